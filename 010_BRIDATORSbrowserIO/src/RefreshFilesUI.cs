@@ -1,0 +1,357 @@
+using System.Collections.Generic;
+using System.IO;
+using System.Windows.Forms;
+using FolderSync;
+using System.ComponentModel;
+
+namespace BRIDATOR.Sbrowser.IO
+{
+    public partial class RefreshFilesUI : Form
+    {
+        private string _targetPath = "";
+        private string _sourcePath = "";
+        private string _alertFileIsInUse = "";
+        private SyncStatus _syncStatus;
+        private SyncCompleted _syncCompleted;
+        private CallBacklog _callBackLog;
+        private string _ignoreFileExtensions = string.Empty;
+        public string IgnoreFileExtensions
+        {
+            get { return this._ignoreFileExtensions; }
+            set { this._ignoreFileExtensions = value; }
+        }
+        private bool _removeFileAttributes = true;
+        public bool RemoveFileAttributes
+        {
+            get { return this._removeFileAttributes; }
+            set { this._removeFileAttributes = value; }
+        }
+
+        /// <summary>
+        /// This constructor scans the folders synchronously, but its result is discarded: the list
+        /// stays empty and the panels stay hidden, so the form shows only the loading label. The
+        /// sync callbacks also stay null.
+        /// </summary>
+        public RefreshFilesUI(string sourcePath, string targetPath)
+        {
+            InitializeComponent();
+            this._sourcePath = sourcePath.Trim();
+            this._targetPath = targetPath.Trim();
+            // The target folder is created before scanning so that the comparison has a local
+            // folder to read even on first use.
+            CreateStorageLocalFolder(Path.Combine(this._targetPath));
+
+            LoadFiles();
+
+        }
+
+        /// <summary>
+        /// The scan runs on a background worker so the form can paint the loading label meanwhile.
+        /// The list is filled only when the worker completes.
+        /// </summary>
+        public RefreshFilesUI(string sourcePath, string targetPath, SyncStatus syncStatus, SyncCompleted syncCompleted, CallBacklog callBackLog)
+        {
+            InitializeComponent();
+            this._sourcePath = sourcePath.Trim();
+            this._targetPath = targetPath.Trim();
+            this._syncStatus = syncStatus;
+            this._syncCompleted = syncCompleted;
+            this._callBackLog = callBackLog;
+            CreateStorageLocalFolder(Path.Combine(this._targetPath));
+            // This empty list is passed as the worker argument, but bk_DoWork never reads it and
+            // builds its own list.
+            List<Files> fileList = new List<Files>();
+            //1. Create Background Worker class
+            BackgroundWorker _bk = new BackgroundWorker();
+            //2. Create the DoWork event handler
+            _bk.DoWork += new DoWorkEventHandler(bk_DoWork);
+            // 3. Create theRunWoekerCompletedevent handler
+            _bk.RunWorkerCompleted += new RunWorkerCompletedEventHandler(bk_RunWorkerCompleted);
+            // 4. Call theRunWorkerAsync()method to run Worker
+            _bk.RunWorkerAsync(fileList);
+        }
+
+        /// <summary>
+        /// This runs on the UI thread, so touching the controls here is allowed. If LoadFiles
+        /// threw, reading e.Result throws again here.
+        /// </summary>
+        private void bk_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
+        {
+            //6. Fill the Grid on the form with the data from the worker
+            List<Files> fileList = (List<Files>)e.Result;
+            ChkLstFiles.SetObjects(fileList);
+            lblLoading.Visible = false;
+            panRefresh.Visible = true;
+            // An empty result swaps the file panel for the no-data panel, so the refresh button
+            // cannot be pressed with nothing listed.
+            if (this.ChkLstFiles.Items.Count == 0)
+            {
+                this.panNodata.Visible = true;
+                panRefresh.Visible = false;
+            }
+
+
+        }
+
+        /// <summary>
+        /// This runs on a worker thread. LoadFiles reads only path fields and the log callback, not
+        /// controls.
+        /// </summary>
+        private void bk_DoWork(object sender, DoWorkEventArgs e)
+        {
+            e.Result = LoadFiles();
+        }
+
+        public enum TextCode
+        {
+            /// <summary>
+            /// The form text
+            /// </summary>
+            FormText,
+            /// <summary>
+            /// The label which is visible while loading data
+            /// </summary>
+            LoadingText,
+            /// <summary>
+            /// The text next to the select all checkbox
+            /// </summary>
+            SelectAllText,
+            /// <summary>
+            /// The text in the refresh button
+            /// </summary>
+            Refreshbuttontext,
+            /// <summary>
+            /// The text above the modified files list
+            /// </summary>
+            ModifiedHelptext,
+            /// <summary>
+            /// The text of the no files modified panel
+            /// </summary>
+            NoFilesModifiedText,
+
+            /// <summary>
+            /// Unlike the other codes, this is not shown on the form. It is handed to FolderSync
+            /// when the refresh starts.
+            /// </summary>
+            AlertForFileInUse
+        }
+
+        /// <summary>
+        /// Path.Combine with a single argument returns it unchanged, so all three names hold the
+        /// same path. CreateDirectory also creates missing parent folders.
+        /// </summary>
+        private static void CreateStorageLocalFolder(string Plocalpath)
+        {
+            string syncLocalPackageStoage = Path.Combine(Plocalpath);
+            string localSha1PackageLocation = Path.Combine(syncLocalPackageStoage);
+            //create local folder for storing the package
+            if (!Directory.Exists(localSha1PackageLocation))
+            {
+                Directory.CreateDirectory(localSha1PackageLocation);
+            }
+        }
+
+        /// <summary>
+        /// Each file name that FolderSync reports becomes one row. The list is empty, not null,
+        /// when nothing differs.
+        /// </summary>
+        private List<Files> LoadFiles()
+        {
+            List<Files> fileList = new List<Files>();
+
+            var fileSync = new FolderSync.FolderSync(this._sourcePath, this._targetPath, this._callBackLog);
+            List<string> modified = fileSync.GetSynchronizableFiles();
+            Files f = null;
+            foreach (string file in modified)
+            {
+                f = new Files();
+                f.FileNames = file;
+                fileList.Add(f);
+            }
+
+            return fileList;
+        }
+
+        private void BtnRefresh_Click(object sender, System.EventArgs e)
+        {
+            // Nothing happens when no row is ticked, and the dialog stays open.
+            if (this.ChkLstFiles.CheckedObjects.Count > 0)
+            {
+                List<string> selectedFiles = new List<string>();
+                foreach (Files f in this.ChkLstFiles.CheckedObjects)
+                {
+                    selectedFiles.Add(f.FileNames);
+                }
+                if (selectedFiles.Count > 0)
+                {
+                    // The alert text is always passed, even when empty, so FolderSync gets the
+                    // translation set through SetText or the empty default.
+                    Dictionary<FolderSync.TextCode, string> d = new Dictionary<FolderSync.TextCode, string>();
+                    d.Add(FolderSync.TextCode.AlertForFileInUse, this._alertFileIsInUse);
+
+                    var fileSync = new FolderSync.FolderSync(this._sourcePath, this._targetPath, selectedFiles, this._syncStatus, this._syncCompleted, this._callBackLog);
+                    fileSync.SetText(d);
+                    // These options are copied before Start, since the sync is expected to read
+                    // them when it runs.
+                    fileSync.IgnoreFileExtensions = IgnoreFileExtensions;
+                    fileSync.RemoveFileAttributes = RemoveFileAttributes;
+
+                    fileSync.Start();
+                    // The dialog closes right after Start. Any further progress is reported only
+                    // through the status, completion and log callbacks.
+                    this.Close();
+                    
+                }
+            }
+
+
+        }
+
+        private void chkSelectAll_CheckedChanged(object sender, System.EventArgs e)
+        {
+            if (this.chkSelectAll.Checked)
+                this.ChkLstFiles.CheckAll();
+            else
+                this.ChkLstFiles.UncheckAll();
+        }
+
+        /// <summary>
+        /// Sets the language's texts which are situated on the main form
+        /// </summary>
+        /// <exclude />
+        /// <param name="formText"></param>
+        [System.Obsolete]
+        public void SetText(string formText)
+        {
+            SetText(formText, null, null, null);
+        }
+
+        /// <summary>
+        /// Sets the language's texts which are situated on the main form
+        /// </summary>
+        /// <exclude />
+        /// <param name="formText"></param>
+        /// <param name="loadingText"></param>
+        [System.Obsolete]
+        public void SetText(string formText, string loadingText)
+        {
+            SetText(formText, loadingText, null, null);
+        }
+
+        /// <summary>
+        /// Sets the language's texts which are situated on the main form
+        /// </summary>
+        /// <exclude />
+        /// <param name="formText"></param>
+        /// <param name="loadingText"></param>
+        /// <param name="selectAllText"></param>
+        [System.Obsolete]
+        public void SetText(string formText, string loadingText, string selectAllText)
+        {
+            SetText(formText, loadingText, selectAllText, null);
+        }
+
+        /// <summary>
+        /// Sets the language's texts which are situated on the main form
+        /// </summary>
+        /// <exclude />
+        /// <param name="formText"></param>
+        /// <param name="loadingText"></param>
+        /// <param name="selectAllText"></param>
+        /// <param name="refreshbuttontext"></param>
+        [System.Obsolete]
+        public void SetText(string formText, string loadingText, string selectAllText, string refreshbuttontext)
+        {
+            SetText(formText, loadingText, selectAllText, refreshbuttontext, null);
+        }
+
+        /// <summary>
+        /// Sets the language's texts which are situated on the main form
+        /// </summary>
+        /// <exclude />
+        /// <param name="formText"></param>
+        /// <param name="loadingText"></param>
+        /// <param name="selectAllText"></param>
+        /// <param name="refreshbuttontext"></param>
+        /// <param name="listHelptext"></param>
+        [System.Obsolete]
+        public void SetText(string formText, string loadingText, string selectAllText, string refreshbuttontext, string listHelptext)
+        {
+            // The six-argument overload already sets every one of these texts, so the assignments
+            // below repeat the same values.
+            SetText(formText, loadingText, selectAllText, refreshbuttontext, listHelptext, null);
+
+            this.Text = string.IsNullOrEmpty(formText) ? this.Text : formText;
+            this.lblLoading.Text = string.IsNullOrEmpty(loadingText) ? this.lblLoading.Text : loadingText;
+            this.chkSelectAll.Text = string.IsNullOrEmpty(selectAllText) ? this.chkSelectAll.Text : selectAllText;
+            this.BtnRefresh.Text = string.IsNullOrEmpty(refreshbuttontext) ? this.BtnRefresh.Text : refreshbuttontext;
+            this.lblListHelpText.Text = string.IsNullOrEmpty(listHelptext) ? this.lblListHelpText.Text : listHelptext;
+
+        }
+
+        /// <summary>
+        /// Sets the language's texts which are situated on the main form
+        /// </summary>
+        /// <exclude />
+        /// <param name="formText"></param>
+        /// <param name="loadingText"></param>
+        /// <param name="selectAllText"></param>
+        /// <param name="refreshbuttontext"></param>
+        /// <param name="listnotModifiedHelptext"></param>
+        /// <param name="notModifiedText"></param>
+        [System.Obsolete]
+        public void SetText(string formText, string loadingText, string selectAllText, string refreshbuttontext, string listnotModifiedHelptext, string notModifiedText)
+        {
+            // A null or empty argument keeps the current text, so callers may pass null for labels
+            // they do not translate.
+            this.Text = string.IsNullOrEmpty(formText) ? this.Text : formText;
+            this.lblLoading.Text = string.IsNullOrEmpty(loadingText) ? this.lblLoading.Text : loadingText;
+            this.chkSelectAll.Text = string.IsNullOrEmpty(selectAllText) ? this.chkSelectAll.Text : selectAllText;
+            this.BtnRefresh.Text = string.IsNullOrEmpty(refreshbuttontext) ? this.BtnRefresh.Text : refreshbuttontext;
+            this.lblListHelpText.Text = string.IsNullOrEmpty(listnotModifiedHelptext) ? this.lblListHelpText.Text : listnotModifiedHelptext;
+            this.lblNoFilesModifiedText.Text = string.IsNullOrEmpty(notModifiedText) ? this.lblNoFilesModifiedText.Text : notModifiedText;
+
+
+        }
+        /// <summary>
+        /// Only the keys present are applied. An empty or null value keeps the current text, except
+        /// for the file-in-use alert, which is stored as given.
+        /// </summary>
+        public void SetText(Dictionary<TextCode,string> dicTranslate)
+        {
+            foreach (TextCode foreachTextCode in dicTranslate.Keys)
+            {
+                    string foreachtext = string.Empty;
+                    // The key comes from the dictionary's own Keys, so this lookup always
+                    // succeeds.
+                    dicTranslate.TryGetValue(foreachTextCode, out foreachtext);
+                    switch (foreachTextCode)
+                    {
+                        case TextCode.FormText:
+                            this.Text = string.IsNullOrEmpty(foreachtext) ? this.Text : foreachtext;
+                            break;
+                        case TextCode.LoadingText:
+                            this.lblLoading.Text = string.IsNullOrEmpty(foreachtext) ? this.lblLoading.Text : foreachtext;
+                            break;
+                        case TextCode.ModifiedHelptext:
+                            this.lblListHelpText.Text = string.IsNullOrEmpty(foreachtext) ? this.lblListHelpText.Text : foreachtext;
+                            break;
+                        case TextCode.NoFilesModifiedText:
+                            this.lblNoFilesModifiedText.Text = string.IsNullOrEmpty(foreachtext) ? this.lblNoFilesModifiedText.Text : foreachtext;
+                            break;
+                        case TextCode.Refreshbuttontext:
+                            this.BtnRefresh.Text = string.IsNullOrEmpty(foreachtext) ? this.BtnRefresh.Text : foreachtext;
+                            break;
+                        case TextCode.SelectAllText:
+                            this.chkSelectAll.Text = string.IsNullOrEmpty(foreachtext) ? this.chkSelectAll.Text : foreachtext;
+                            break;
+                        case TextCode.AlertForFileInUse:
+                            this._alertFileIsInUse = foreachtext;
+                            break;
+                    }
+            }
+        }
+
+    }
+
+}
