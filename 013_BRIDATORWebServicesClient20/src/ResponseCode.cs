@@ -21,6 +21,7 @@ namespace BRIDATOR.WebServices.Client_2_0 {
     /// </summary>
     [Flags]
     public enum ResultInclusionFlags {
+        None = 0,
         INCLUDE_CANDIDATE = 1,
         INCLUDE_CENTER = 2,
         INCLUDE_EVENT = 4,
