@@ -61,7 +61,7 @@ namespace FACETS
             // The binding name is also the last path segment of the endpoint address, so both must
             // change together.
             System.ServiceModel.EndpointAddress endpointAddress = new System.ServiceModel.EndpointAddress(this.endPointUri + "/" + tapasBindingName);
-            System.ServiceModel.ChannelFactory<IFacetsService> facetsServiceFactory = new System.ServiceModel.ChannelFactory<IFacetsService>();
+            System.ServiceModel.ChannelFactory<IFacetsService> facetsServiceFactory = new System.ServiceModel.ChannelFactory<IFacetsService>(wsHttpBinding, endpointAddress);
             facetsServiceFactory.Endpoint.Address = endpointAddress;
             facetsServiceFactory.Endpoint.Binding = wsHttpBinding;
 
