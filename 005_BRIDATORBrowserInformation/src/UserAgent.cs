@@ -664,7 +664,7 @@ namespace BRIDATOR.BrowserInformation
         {
             IPAddress ip;
             long LongIP = IP2Long(clientIP);
-            if (String.IsNullOrEmpty(clientIP) || !IPAddress.TryParse(clientIP, out ip) || LongIP == 0)
+            if (String.IsNullOrEmpty(clientIP) || !System.Net.IPAddress.TryParse(clientIP, out ip) || LongIP == 0)
             {
                 return false;
             }
