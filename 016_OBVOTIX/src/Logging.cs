@@ -381,7 +381,7 @@ namespace OBVOTIX
                             url = msg.Substring(stack);
                             if (url.Length > 1000)
                                 url = url.Substring(0, 1000);
-                            msg = msg.Substring(0, stack);
+                            msg = msg.Substring(0, endoffset);
                             if (msg.Length > 1000)
                                 msg = msg.Substring(0, 1000);
                             xdoc.DocumentElement.SetAttribute("msg", RemoveInvalidXmlChars(msg));
