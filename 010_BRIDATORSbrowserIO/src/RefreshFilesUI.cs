@@ -1,7 +1,9 @@
 using System.Collections.Generic;
 using System.IO;
 using System.Windows.Forms;
-using FolderSync;
+using SyncStatus = BRIDATOR.Sbrowser.IO.FolderSync.SyncStatus;
+using SyncCompleted = BRIDATOR.Sbrowser.IO.FolderSync.SyncCompleted;
+using CallBacklog = BRIDATOR.Sbrowser.IO.FolderSync.CallBacklog;
 using System.ComponentModel;
 
 namespace BRIDATOR.Sbrowser.IO
@@ -159,7 +161,7 @@ namespace BRIDATOR.Sbrowser.IO
         {
             List<Files> fileList = new List<Files>();
 
-            var fileSync = new FolderSync.FolderSync(this._sourcePath, this._targetPath, this._callBackLog);
+            var fileSync = new FolderSync(this._sourcePath, this._targetPath, this._callBackLog);
             List<string> modified = fileSync.GetSynchronizableFiles();
             Files f = null;
             foreach (string file in modified)
@@ -189,7 +191,7 @@ namespace BRIDATOR.Sbrowser.IO
                     Dictionary<FolderSync.TextCode, string> d = new Dictionary<FolderSync.TextCode, string>();
                     d.Add(FolderSync.TextCode.AlertForFileInUse, this._alertFileIsInUse);
 
-                    var fileSync = new FolderSync.FolderSync(this._sourcePath, this._targetPath, selectedFiles, this._syncStatus, this._syncCompleted, this._callBackLog);
+                    var fileSync = new FolderSync(this._sourcePath, this._targetPath, selectedFiles, this._syncStatus, this._syncCompleted, this._callBackLog);
                     fileSync.SetText(d);
                     // These options are copied before Start, since the sync is expected to read
                     // them when it runs.
