@@ -291,7 +291,7 @@ Partial Public Class Generate
         End If
     End Function
 
-    Public Function GetStyleAttribute(strStyle As String, strAttribute As String, defaultValue As String) As String
+    Public Function GetStyleAttribute(strStyle As String, strAttribute As String, Optional defaultValue As String = "") As String
         Dim strData As String
         Dim strValue As String
         Dim match As Match

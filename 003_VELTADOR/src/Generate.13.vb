@@ -51,6 +51,11 @@ Partial Public Class Generate
         EnumSafari = 4
         EnumChrome = 5
         EnumUnknown = 6
+        EnumIE = EnumInternetExplorer
+        IE = EnumInternetExplorer
+        EnumIE7 = 7
+        EnumIE8 = 8
+        Other = EnumUnknown
     End Enum
 
     Public Enum ClosingTagType
@@ -71,6 +76,9 @@ Partial Public Class Generate
         ETSEquation = 4
         ETSGraph = 5
         TinyMCE = 6
+        EnumMath = 7
+        EnumChemistry = 8
+        EnumNotSpecified = None
     End Enum
 
     Public Enum ItemPartType
@@ -208,6 +216,7 @@ Partial Public Class Generate
         EnumItem = 0
         EnumGroup = 1
         EnumNoSequence = 2
+        EnumIndividual = EnumItem
     End Enum
 
     Private Enum MCOptionLabelText
@@ -230,6 +239,7 @@ Partial Public Class Generate
         Radio = 9
         Checkbox = 10
         BigCheckbox = 11
+        EnumNotSet = -1
     End Enum
 
     Private Enum MCOptionStrikeoutLocation
@@ -238,6 +248,43 @@ Partial Public Class Generate
         AfterSelector = 2
         BeforeText = 3
         AfterText = 4
+        EnumDisabled = None
+    End Enum
+
+    ''' <summary>
+    ''' Bits of the test options word (TestOptions) that DeliveryOptions does not name. Where a
+    ''' DeliveryOptions bit means the same, it is used; the others take bits no option uses
+    ''' (128 and 32768 are the retired EnableZoomOld and NoValue, 2^60 and up are unassigned).
+    ''' </summary>
+    Private Enum TestOptionsType As Long
+        AllowRightClickMenu = 128
+        TableFree = 1152921504606846976
+        MCRowTextEnabled = 2305843009213693952
+        MCOptionsEnabled = 4611686018427387904
+        SpellCheckEnabled = DeliveryOptions.EnumTestOptionsExtended.EnableSpellcheckInEssays
+    End Enum
+
+    Private Enum ItemDeliveryOptions As Long
+        HTML5AccessibilityRole = DeliveryOptions.EnumTestOptions.EnableAccessibility
+        HTML5AccessibilityLandmarkDescriptions = DeliveryOptions.EnumTestOptions.EnhancedAccessibility
+        OutsourcedItemAccessibility = DeliveryOptions.EnumTestOptionsExtended.EnableAccessibilityMode3
+        IgnoreTabNavigationMechanisms = 32768
+        DesktopManager = &H8000000000000000L
+    End Enum
+
+    ''' <summary>
+    ''' Read only by the table-role code, so it shares the bit of MCOptionsEnabled.
+    ''' </summary>
+    Private Enum TestEngineOptions As Long
+        AccessibilityReviewOff = TestOptionsType.MCOptionsEnabled
+    End Enum
+
+    ''' <summary>
+    ''' Layout bits of the presentation options word beyond Navigator.EnumPresentationOptions.
+    ''' </summary>
+    Private Enum PresentationOptions As Long
+        FormWithTables = 262144
+        NoTable = 524288
     End Enum
 
 #End Region

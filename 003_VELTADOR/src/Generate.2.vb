@@ -312,7 +312,7 @@ Partial Public Class Generate
         Get
             ' Each test-option property tests one bit of TestOptions. Any nonzero result reads
             ' as True.
-            Return CBool(TestOptions And CUInt(Utility.TestOptions.AllowRightClickMenu))
+            Return CBool(TestOptions And CUInt(TestOptionsType.AllowRightClickMenu))
         End Get
     End Property
 
@@ -321,7 +321,7 @@ Partial Public Class Generate
     ''' </summary>
     Public ReadOnly Property DisplayRubies() As Boolean
         Get
-            Return CBool(TestOptions And CLng(Utility.TestOptions.DisplayRubies))
+            Return CBool(TestOptions And CLng(DeliveryOptions.EnumTestOptions.EnableRubies))
         End Get
     End Property
 
@@ -330,7 +330,7 @@ Partial Public Class Generate
     ''' </summary>
     Public ReadOnly Property ShowItemTooltips() As Boolean
         Get
-            Return CBool(TestOptions And CUInt(Utility.TestOptions.ShowTooltips))
+            Return CBool(TestOptions And CUInt(DeliveryOptions.EnumTestOptions.EnableItemTooltips))
         End Get
     End Property
 
@@ -339,7 +339,7 @@ Partial Public Class Generate
     ''' </summary>
     Public ReadOnly Property EnableTextToSpeech() As Boolean
         Get
-            Return CBool(TestOptions And CUInt(Utility.TestOptions.EnableTextToSpeech))
+            Return CBool(TestOptions And CUInt(DeliveryOptions.EnumTestOptions.EnableTextToSpeech))
         End Get
     End Property
 
@@ -348,7 +348,7 @@ Partial Public Class Generate
     ''' </summary>
     Public ReadOnly Property AutoReadAlways() As Boolean
         Get
-            Return CBool(TestOptions And CUInt(Utility.TestOptions.AutoReadAlways))
+            Return CBool(TestOptions And CUInt(DeliveryOptions.EnumTestOptions.AutoReadAlways))
         End Get
     End Property
 
@@ -357,7 +357,7 @@ Partial Public Class Generate
     ''' </summary>
     Public ReadOnly Property AutoReadInitialOnly() As Boolean
         Get
-            Return CBool(TestOptions And CUInt(Utility.TestOptions.AutoReadInitialOnly))
+            Return CBool(TestOptions And CUInt(DeliveryOptions.EnumTestOptions.AutoReadInitialOnly))
         End Get
     End Property
 

@@ -181,9 +181,9 @@ Partial Public Class Generate
                             .Append("].points[")
                             .Append(i)
                             .Append("] = { x:")
-                            .Append(objRegion.Item(i).X)
+                            .Append(objRegion(i).X)
                             .Append(", y:")
-                            .Append(objRegion.Item(i).Y)
+                            .Append(objRegion(i).Y)
                             .Append(" };")
                             .Append(Utility.NewLine)
                         Next

@@ -187,10 +187,10 @@ Partial Public Class Navigator
                     Dim elm As XmlElement = doc.CreateElement("item")
                     ' Numbers are written with the invariant culture so the stored XML is the same
                     ' whatever the server culture.
-                    VELTADORUtility.SetAttributeValue(elm, "itemtype", VELTADORUtility.GetItemTypeValue(oItem.ItemType).ToString(Globalization.CultureInfo.InvariantCulture))
+                    VELTADORUtility.SetAttributeValue(elm, "itemtype", VELTADORUtility.GetItemTypeValue(oItem.ItemType).ToString(System.Globalization.CultureInfo.InvariantCulture))
                     VELTADORUtility.SetAttributeValue(elm, "key", oItem.Key)
-                    VELTADORUtility.SetAttributeValue(elm, "maxscore", oItem.MaxScore.ToString(Globalization.CultureInfo.InvariantCulture))
-                    VELTADORUtility.SetAttributeValue(elm, "minscore", oItem.MinScore.ToString(Globalization.CultureInfo.InvariantCulture))
+                    VELTADORUtility.SetAttributeValue(elm, "maxscore", oItem.MaxScore.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                    VELTADORUtility.SetAttributeValue(elm, "minscore", oItem.MinScore.ToString(System.Globalization.CultureInfo.InvariantCulture))
 
                     VELTADORUtility.SetAttributeValue(elm, "name", oItem.ItemID)
                     If oItem.IsPretest Then
@@ -211,34 +211,34 @@ Partial Public Class Navigator
                     Long.TryParse(oItem.ScenarioID, lngScenarioID)
                     If lngScenarioID > 0 Then
                         VELTADORUtility.SetAttributeValue(elm, "scenario", strScenario)
-                        VELTADORUtility.SetAttributeValue(elm, "scenarioid", lngScenarioID.ToString(Globalization.CultureInfo.InvariantCulture))
-                        VELTADORUtility.SetAttributeValue(elm, "scenarioseq", intScenarioSequence.ToString(Globalization.CultureInfo.InvariantCulture))
-                        VELTADORUtility.SetAttributeValue(elm, "scenarioseqdelivered", intScenarioSequenceDelivered.ToString(Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "scenarioid", lngScenarioID.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "scenarioseq", intScenarioSequence.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "scenarioseqdelivered", intScenarioSequenceDelivered.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     End If
 
                     Long.TryParse(oItem.SectionID, lngSectionID)
                     If lngSectionID > 0 Then
                         VELTADORUtility.SetAttributeValue(elm, "section", strSection)
-                        VELTADORUtility.SetAttributeValue(elm, "sectionid", lngSectionID.ToString(Globalization.CultureInfo.InvariantCulture))
-                        VELTADORUtility.SetAttributeValue(elm, "sectionseq", intSectionSequence.ToString(Globalization.CultureInfo.InvariantCulture))
-                        VELTADORUtility.SetAttributeValue(elm, "sectionseqdelivered", intSectionSequenceDelivered.ToString(Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "sectionid", lngSectionID.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "sectionseq", intSectionSequence.ToString(System.Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "sectionseqdelivered", intSectionSequenceDelivered.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     End If
 
                     VELTADORUtility.SetAttributeValue(elm, "seq", oItem.ItemSequence)
-                    VELTADORUtility.SetAttributeValue(elm, "seqdelivered", oItem.Sequence.ToString(Globalization.CultureInfo.InvariantCulture))
+                    VELTADORUtility.SetAttributeValue(elm, "seqdelivered", oItem.Sequence.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     If oItem.IsUnscored Then
                         VELTADORUtility.SetAttributeValue(elm, "unscored", "1")
                     Else
                         VELTADORUtility.SetAttributeValue(elm, "unscored", "0")
                     End If
-                    VELTADORUtility.SetAttributeValue(elm, "usedon", intUsedOn.ToString(Globalization.CultureInfo.InvariantCulture))
+                    VELTADORUtility.SetAttributeValue(elm, "usedon", intUsedOn.ToString(System.Globalization.CultureInfo.InvariantCulture))
 
                     If oItem.IWBankID <> 0 Then
-                        VELTADORUtility.SetAttributeValue(elm, "iwbankid", oItem.IWBankID.ToString(Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "iwbankid", oItem.IWBankID.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     End If
 
                     If oItem.IWItemID <> 0 Then
-                        VELTADORUtility.SetAttributeValue(elm, "iwitemid", oItem.IWItemID.ToString(Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "iwitemid", oItem.IWItemID.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     End If
 
                     'Transform to ItemActionType (object_type) + ItemType (item_type)
@@ -254,10 +254,10 @@ Partial Public Class Navigator
                     VELTADORUtility.SetAttributeValue(elm, "clonefamily", oItem.CloneFamily)
 
                     If oItem.FormQuestionID <> 0 Then
-                        VELTADORUtility.SetAttributeValue(elm, "formquestionid", oItem.FormQuestionID.ToString(Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "formquestionid", oItem.FormQuestionID.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     End If
                     If oItem.TestBlockID <> 0 Then
-                        VELTADORUtility.SetAttributeValue(elm, "testblockid", oItem.TestBlockID.ToString(Globalization.CultureInfo.InvariantCulture))
+                        VELTADORUtility.SetAttributeValue(elm, "testblockid", oItem.TestBlockID.ToString(System.Globalization.CultureInfo.InvariantCulture))
                     End If
 
                     If oItem.Retry Then

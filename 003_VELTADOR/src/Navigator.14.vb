@@ -96,7 +96,7 @@ Partial Public Class Navigator
                     objPage = Me(aryItems)
                     objPage.AddToHistory()
 
-                    If aryItems(0).Trim.Length <> 0 AndAlso Not objPage.Item(aryItems(0)) Then
+                    If aryItems(0).Trim.Length <> 0 AndAlso Not objPage(aryItems(0)) Then
                         GoToItem(aryItems(0))
 
                         objPage = Me(aryItems)

@@ -115,6 +115,9 @@ Partial Public Class Navigator
         SetIncomplete = 2
         LeaveComplete = 3
         CompleteReadOnlyExceptEssaysAndAudioCapture = 4
+        Ignore = 5
+        Abandon = 6
+        PartialAsAbandon = 7
     End Enum
 
     Public Enum EnumReviewToCaller
@@ -122,6 +125,7 @@ Partial Public Class Navigator
         Delivery = 1
         Reporting = 2
         Specified = 3
+        None = Normal
     End Enum
 
     Public Sub ResubmitSurvey()
@@ -272,6 +276,8 @@ Partial Public Class Navigator
         delvReviewNavigateOnce = 10                 'for review only, when a test has only one item, then go immediately to that item when clicking on the test from list of tests
         delvOnlyReviewAllowed = 11                  'when delv30 or 
         delvNoCustom = 65535                        'javascript implements what to do when this value is encountered.
+        delvNormal = delvYes
+        delvUnread = delvYes
     End Enum
 
     ''' <summary>
@@ -363,6 +369,9 @@ Partial Public Class Navigator
     Public Enum EnumTestMode
         etmNormal = 0
         etmReadOnlyReview = 1
+        etmContinue = 2
+        enNormal = etmNormal
+        ReadWrite = etmNormal
     End Enum
 
 End Class

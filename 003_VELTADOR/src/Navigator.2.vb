@@ -154,7 +154,7 @@ Partial Public Class Navigator
     '''   root of the Groups in <paramref name="IncludedItems">IncludedItems.</paramref>
     ''' </returns>
     ''' <remarks> </remarks>
-    Public Default Overloads ReadOnly Property CurrentPage(IncludedItems As String()) As Page
+    Public Default ReadOnly Property Item(IncludedItems As String()) As Page
         Get
 
             ' Loads the result first so that mobjResultXml and mobjCurrentXMLElement are populated
@@ -319,7 +319,7 @@ Partial Public Class Navigator
                 End If
             End If
 
-            Return Me.CurrentPage(arrCPRIPointers)
+            Return Me.Item(arrCPRIPointers)
 
         End Get
     End Property

@@ -381,10 +381,10 @@ Partial Public Class Navigator
                 ' element instead.
                 If Not blnHasPassage AndAlso Not strSelectionType.Equals("Renvivik", StringComparison.OrdinalIgnoreCase) Then
                     If Me.EnableTextToSpeech Then blnTTS = 1
-                    Dim objAdaptive As New Adaptive(Me.ProgramID, Me.TestName, Me.FormID, _
+                    Dim objAdaptive As New AdaptiveRenvivik(Me.ProgramID, Me.TestName, Me.FormID, _
                                         Me.StorageObject, Me.StorageObject.IgnoreCache, Me.Language, blnTTS, _
                                         Convert.ToInt64(VELTADORUtility.GetAttributeValue(objGroup, "AdaptiveSectionID", "0")))
-                    objNewSectionResult = objAdaptive.SelectNext(objGroup, resultGroup, mlngResultID, Me.Scoring)
+                    objNewSectionResult = objAdaptive.SelectNext(objGroup, resultGroup, mlngResultID, Me.Scoring, Me.UpdateDynamicTestXml)
                     If Not objNewSectionResult Is Nothing Then
                         mblnIsNewAdaptiveSelection = True
                         Me.UpdateDynamicTestXml = True

@@ -706,6 +706,64 @@ Public Class Page
         mtGuess = 2
         mtMarkPage = 3
         mtGuessPage = 4
+        Check = mtMarkPage
+        Highlight = mtGuessPage
+        emtUserMarking = mtMarkPage
+        emtUserMarkingFixedMode = mtGuessPage
+    End Enum
+
+    ''' <summary>
+    ''' The OT (object type) numbers of result and test elements; an item is 4.
+    ''' </summary>
+    Public Enum EnumObjectType
+        otTopic = 1
+        otSection = 2
+        otItem = 4
+        otSurvey = 5
+        otTutorial = 6
+        otScoreReport = 8
+    End Enum
+
+    ''' <summary>
+    ''' The WR (when review) values of a group; a missing WR is wrNo.
+    ''' </summary>
+    Public Enum EnumWhenReview
+        wrNo = 0
+        wrForComment = 1
+        wrOnlyCompare = 2
+        wrAtEnd = 3
+        wrAtAnyTime = 4
+        wrAfterFinalRetry = 5
+    End Enum
+
+    Public Enum EnumReviewStatus
+        rvsCompleteAllItems = 0
+        rvsImplicitlyComplete = 1
+        rvsCompleteSkippedItems = 2
+    End Enum
+
+    ''' <summary>
+    ''' The Solutions value of the result root; a missing value is soWhenAppropriate.
+    ''' </summary>
+    Public Enum EnumSolutionsAvailable
+        soWhenAppropriate = 0
+        soNever = 1
+        soAfterCompletion = 2
+    End Enum
+
+    ''' <summary>
+    ''' Del values that include an element in a page whatever the review mode.
+    ''' </summary>
+    Public Enum EnumDeleteType
+        dtIncluded = 20
+        dtAdd = 21
+    End Enum
+
+    ''' <summary>
+    ''' The SOR value of an item; a missing SOR is RCONESSAY_NO.
+    ''' </summary>
+    Public Enum EnumScoreReportItems
+        RCONESSAY_NO = 0
     End Enum
 
     ''' <summary>
@@ -1912,7 +1970,7 @@ Public Class Page
     ''' TestMaster is inherited.
     ''' </summary>
     Private Function GetDefaultTestMaster() As String
-        Return "<style>" & Resources.GetResource("DefaultTestmaster") & "</style>"
+        Return "<style>" & Storage.Resources.GetResource("DefaultTestmaster") & "</style>"
     End Function
 
     ''' <summary>
@@ -1927,7 +1985,7 @@ Public Class Page
         blnReadOnly = IsReadOnly
 
         'Viewpoint 3.5.1 Skips SPM 5297, 6549 (Dev Task 7026)
-        If NavigatorObject.IgnoreReviewDeliveryMode = False AndAlso NavigatorObject.ReviewMode <> EnumReviewMode.reviewNone Then
+        If NavigatorObject.IgnoreReviewDeliveryMode = False AndAlso NavigatorObject.ReviewMode <> Navigator.ReviewNavigationModes.reviewNone Then
             lngDeliveryModes = lngDeliveryModes Or 4
         End If
 

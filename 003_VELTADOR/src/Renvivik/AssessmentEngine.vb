@@ -606,13 +606,13 @@ Public Class AssessmentEngine
         Dim pool As List(Of AdaptiveItemStruct) = itemPool.Items.ToList()
 
         ' Items removed here are not counted in any of the elimination totals.
-        If (session.ScreenAccommodation <> ITS.Scripting.ScreenAccommodationType.None) Then
+        If (session.ScreenAccommodation <> ScreenAccommodationType.None) Then
             Select Case (session.ScreenAccommodation)
-                Case ITS.Scripting.ScreenAccommodationType.ScreenReader
+                Case ScreenAccommodationType.ScreenReader
                     pool = pool.Where(Function(i) Not i.ScreenAudioExcluded).ToList()
-                Case ITS.Scripting.ScreenAccommodationType.BrailleReader
+                Case ScreenAccommodationType.BrailleReader
                     pool = pool.Where(Function(i) Not i.BrailleExcluded).ToList()
-                Case ITS.Scripting.ScreenAccommodationType.Both
+                Case ScreenAccommodationType.Both
                     pool = pool.Where(Function(i) Not i.BrailleExcluded AndAlso Not i.ScreenAudioExcluded).ToList()
             End Select
         End If
@@ -846,7 +846,7 @@ Public Class AssessmentEngine
         If session.AdaptiveTestInstanceId <> 0 Then
             Trace.WriteLine(String.Format(CultureInfo.InvariantCulture, "Forcibly scoring test instance {0}.", session.AdaptiveTestInstanceId))
             ' A spoil reason wins over any score.
-            If session.SpoilReason <> AssessmentSpoilReason.None Then
+            If session.SpoilReason <> AssessmentSpoilReason.NotSpoiled Then
                 summary = New AdaptiveTestSummary(session.AdaptiveTestInstanceId, session.SpoilReason)
             Else
                 If session.State.EntireTest.CanCalculateAbility Then

@@ -9,6 +9,11 @@ Public Class CustomerTestSettings
     Private Shared Name As String = GetType(CustomerTestSettings).FullName
 
     ''' <summary>
+    ''' A testlet score is saved only once the testlet holds at least this many responses.
+    ''' </summary>
+    Public Const MinimumTotalResponsesToPublishScore As Integer = 1
+
+    ''' <summary>
     ''' AllowedAreaIds starts as an empty list, so callers can add to it without a null check.
     ''' </summary>
     Public Sub New()

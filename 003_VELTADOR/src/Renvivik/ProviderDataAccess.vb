@@ -540,7 +540,7 @@ Namespace Renvivik
       For Each Testlet As ITestletState In testletCollection
         Dim TestletParams As AdaptiveTestletParameters = LoadTestletParameters(Testlet.AdaptiveTestletId)
         Dim metric As String = TestletParams.UnitAbbreviation
-        Dim responses As ReadOnlyScoredResponsesCollection = Testlet.Responses
+        Dim responses As AdaptiveItemResponseCollection = Testlet.Responses
         Dim items As Integer
         If Not responses Is Nothing Then
           items = responses.Count
@@ -566,7 +566,7 @@ Namespace Renvivik
 
       Select Case areaId
         ' Spanish math uses the same unit parameters as mathematics.
-        Case Library.SubjectAreaId.Mathematics, Library.SubjectAreaId.SpanishMath
+        Case SubjectArea.Math, SubjectArea.SpanishMath
 
           If TestletDictionary.ContainsKey("@AlgScaledScore") Then
             command.Parameters.AddWithValue("@AlgScaledScore", TestletDictionary("@AlgScaledScore"))
@@ -619,7 +619,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@StatsStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.LanguageArts
+        Case SubjectArea.LanguageArts
 
           If TestletDictionary.ContainsKey("@CapScaledScore") Then
             command.Parameters.AddWithValue("@CapScaledScore", TestletDictionary("@CapScaledScore"))
@@ -662,7 +662,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@SpeechStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.Science
+        Case SubjectArea.Science
 
           If TestletDictionary.ContainsKey("@EcoScaledScore") Then
             command.Parameters.AddWithValue("@EcoScaledScore", TestletDictionary("@EcoScaledScore"))
@@ -695,7 +695,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@ProcessStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.CompositeScience
+        Case SubjectArea.CompScience
 
           If TestletDictionary.ContainsKey("@PhysicaScaledScore") Then
             command.Parameters.AddWithValue("@PhysicaScaledScore", TestletDictionary("@PhysicaScaledScore"))
@@ -728,7 +728,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@EarthStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.Reading
+        Case SubjectArea.Reading
 
           If TestletDictionary.ContainsKey("@FicScaledScore") Then
             command.Parameters.AddWithValue("@FicScaledScore", TestletDictionary("@FicScaledScore"))
@@ -771,7 +771,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@VocStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.ReadingFoundations
+        Case SubjectArea.ReadingFoundations
 
           If TestletDictionary.ContainsKey("@PhAwScaledScore") Then
             command.Parameters.AddWithValue("@PhAwScaledScore", TestletDictionary("@PhAwScaledScore"))
@@ -814,7 +814,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@VocRFStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.Algebra
+        Case SubjectArea.Algebra
 
           If TestletDictionary.ContainsKey("@BfuncScaledScore") Then
             command.Parameters.AddWithValue("@BfuncScaledScore", TestletDictionary("@BfuncScaledScore"))
@@ -897,7 +897,7 @@ Namespace Renvivik
             command.Parameters.AddWithValue("@TrigStandardError", DBNull.Value)
           End If
 
-        Case Library.SubjectAreaId.Geometry
+        Case SubjectArea.Geometry
 
           If TestletDictionary.ContainsKey("@CirScaledScore") Then
             command.Parameters.AddWithValue("@CirScaledScore", TestletDictionary("@CirScaledScore"))
@@ -2556,7 +2556,7 @@ Namespace Renvivik
       For Each Testlet As ITestletState In testletCollection
         Dim TestletParams As AdaptiveTestletParameters = LoadTestletParameters(Testlet.AdaptiveTestletId)
         Dim metric As String = TestletParams.UnitAbbreviation
-        Dim responses As ReadOnlyScoredResponsesCollection = Testlet.Responses
+        Dim responses As AdaptiveItemResponseCollection = Testlet.Responses
         Dim items As Integer
         If Not responses Is Nothing Then
           items = responses.Count
@@ -2631,7 +2631,7 @@ Namespace Renvivik
       For Each Testlet As ITestletState In testletCollection
         Dim TestletParams As AdaptiveTestletParameters = LoadTestletParameters(Testlet.AdaptiveTestletId)
         Dim metric As String = TestletParams.UnitAbbreviation
-        Dim responses As ReadOnlyScoredResponsesCollection = Testlet.Responses
+        Dim responses As AdaptiveItemResponseCollection = Testlet.Responses
         Dim items As Integer
         If Not responses Is Nothing Then
           items = responses.Count
@@ -3246,7 +3246,7 @@ Namespace Renvivik
 
           'Set the next testlet according to the testlet of the response.
           If testletResponse.AdaptiveTestletId <> testletId Then
-            Dim testDef As AdaptiveTestDefinition = context.LoadTestDefinition(session.AdaptiveTestDefinitionId)
+            Dim testDef As AdaptiveTestDefinition = DirectCast(context.LoadTestDefinition(session.AdaptiveTestDefinitionId), AdaptiveTestDefinition)
             Dim next1 As NextTestlet = testDef.GetNextTestlet(testletId)
             Dim sp As Logit = Logit.Meaningless
             If (Not session.State.EntireTest.CanCalculateAbility) AndAlso session.State.EntireTest.Count > 0 Then

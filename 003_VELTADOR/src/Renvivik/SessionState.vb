@@ -41,7 +41,7 @@ Public Class SessionState
         EntireTest = New AdaptiveItemResponseCollection()
         Me.IrregularityDetectionOption = goofOffOption
 
-        If Me.IrregularityDetectionOption <> IrregularityDetectionOption.None Then
+        If Me.IrregularityDetectionOption <> IrregularityDetectionOption.DoNotDetect Then
             Me.IrregularityTracker = New IrregularityTracker()
         End If
 
@@ -163,7 +163,7 @@ Public Class SessionState
         ' Detection is skipped when the option is None or the caller asks to ignore it, and the
         ' skip is logged. The tracker is created here if the option was switched on after
         ' construction.
-        If Me.IrregularityDetectionOption <> IrregularityDetectionOption.None AndAlso Not ignoreIrregularity Then
+        If Me.IrregularityDetectionOption <> IrregularityDetectionOption.DoNotDetect AndAlso Not ignoreIrregularity Then
 
             If Me.IrregularityTracker Is Nothing Then
 
