@@ -150,7 +150,7 @@ Public Module EncryptionHelper
     ''' level of security - USED FOR ITS BACKUPS ONLY
     ''' </summary>
     ''' <param name="udt">ITS STANDARD HEADER WITH CRITICAL FIELDS LOADED</param>
-    Public Sub EncryptITSHeader(ByVal udt As TypeInfo.TypeITSStandardHeader)
+    Public Sub EncryptITSHeader(ByVal udt As TypeInfo.TypeBRIDATORStandardHeader)
         Dim bytXOR() As Byte
         Dim strValue As String
         Dim iUpperBound As Integer
@@ -218,7 +218,7 @@ Public Module EncryptionHelper
     ''' </summary>
     ''' <param name="udt">ITS STANDARD HEADER WITH CRITICAL FIELDS LOADED</param>
     ''' <remarks>USED FOR ITS BACKUPS ONLY</remarks>
-    Public Sub DecryptITSHeader(ByVal udt As TypeInfo.TypeITSStandardHeader)
+    Public Sub DecryptITSHeader(ByVal udt As TypeInfo.TypeBRIDATORStandardHeader)
         Dim bytXOR() As Byte
         Dim bytTempArray() As Byte
         Dim strValue As String
@@ -262,7 +262,7 @@ Public Module EncryptionHelper
     ''' </summary>
     ''' <param name="udt"></param>
     ''' <returns></returns>
-    Private Function FindEndOfData(ByVal udt As TypeInfo.TypeITSStandardHeader) As Integer
+    Private Function FindEndOfData(ByVal udt As TypeInfo.TypeBRIDATORStandardHeader) As Integer
         ' Create buffer to access our value easily
         Dim mbufXOR As ManagedBuffer = BufferManagement.OpenBuffer(udt.KeyValues)
 
