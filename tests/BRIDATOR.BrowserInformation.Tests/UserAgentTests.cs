@@ -1,8 +1,10 @@
 using System;
+using System.Data;
 using System.IO;
 using System.Web;
 using System.Web.Hosting;
 using BRIDATOR.BrowserInformation;
+using SqlServer.StandIn;
 using Xunit;
 
 namespace BRIDATOR.BrowserInformation.Tests
@@ -63,6 +65,32 @@ namespace BRIDATOR.BrowserInformation.Tests
             Assert.Equal("MacOSXSB", agent.SecureBrowserIdentifier);
             Assert.Equal("6.5", agent.SecureBrowserVersion);
             Assert.Equal("1.2", agent.SecureBrowserConfigID);
+        }
+
+        [Fact]
+        public void CheckBrowser_GivesOkForSupportedAndErrorForUnsupportedBrowser()
+        {
+            DataTable supported = new DataTable();
+            supported.Columns.Add("ApplicationID", typeof(long));
+            supported.Columns.Add("Sequence", typeof(short));
+            supported.Columns.Add("Browser", typeof(string));
+            supported.Columns.Add("Version", typeof(string));
+            supported.Columns.Add("LoginAllowed", typeof(bool));
+            supported.Columns.Add("ProgramID", typeof(long));
+            supported.Rows.Add(7L, (short)1, "Chrome", "1", true, DBNull.Value);
+            supported.Rows.Add(7L, (short)1, "IE", "8", false, DBNull.Value);
+            supported.Rows.Add(8L, (short)1, "Chrome", "3", false, DBNull.Value);
+
+            using (SqlServer.StandIn.SqlServer database = new SqlServer.StandIn.SqlServer())
+            {
+                database.AddProcedure("dbo.ITS_BrowserInfo_QuerySupportedBrowsers", supported);
+
+                Request("Mozilla/5.0 (Windows; U; Windows NT 6.0; en-US) AppleWebKit/530.5 (KHTML, like Gecko) Chrome/2.0.172.31 Safari/530.5");
+                Assert.Equal(SupportedBrowserResult.OK, SupportedBrowser.CheckBrowser(7, database.ConnectionString));
+
+                Request("Mozilla/4.0 (compatible; MSIE 7.0; Windows NT 6.1; Trident/4.0)");
+                Assert.Equal(SupportedBrowserResult.Error, SupportedBrowser.CheckBrowser(7, database.ConnectionString));
+            }
         }
     }
 }
