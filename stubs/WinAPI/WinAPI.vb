@@ -102,23 +102,50 @@ Namespace OBVOTIX.WinAPI
             Return True
         End Function
 
-        ''' <summary>WM_CLOSE closes a form; key messages reach the control's key events.</summary>
-        Private Sub Deliver(window As Control, msg As UInteger, wParam As IntPtr)
+        ''' <summary>
+        ''' WM_CLOSE closes a form as a posted WM_CLOSE does (no user's close); key messages reach
+        ''' the control's key events; any other message goes to the control's WndProc.
+        ''' </summary>
+        Private Sub Deliver(window As Control, msg As UInteger, wParam As IntPtr, lParam As IntPtr)
             Select Case msg
                 Case WM_CLOSE
-                    If TypeOf window Is Form Then DirectCast(window, Form).Close()
+                    If TypeOf window Is Form Then CloseForm(DirectCast(window, Form))
                 Case WM_KEYDOWN, WM_KEYUP
                     Dim message As Message = Message.Create(window.Handle, CInt(msg), wParam, IntPtr.Zero)
                     window.PreProcessMessage(message)
+                Case Else
+                    CallWndProc(window, CInt(msg), wParam, lParam)
             End Select
         End Sub
 
+        Private ReadOnly WndProcMethod As Reflection.MethodInfo = GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+
+        Private Sub CallWndProc(window As Control, msg As Integer, wParam As IntPtr, lParam As IntPtr)
+            WndProcMethod.Invoke(window, New Object() {Message.Create(window.Handle, msg, wParam, lParam)})
+        End Sub
+
+        ''' <summary>
+        ''' The form's closing events see CloseReason.None, as for a WM_CLOSE posted on Windows
+        ''' (Mono's Close() reports every close as UserClosing).
+        ''' </summary>
+        Private Sub CloseForm(form As Form)
+            Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+            Dim fireClosing As Reflection.MethodInfo = GetType(Form).GetMethod("FireClosingEvents", flags)
+            Dim suppressClosing As Reflection.FieldInfo = GetType(Form).GetField("suppress_closing_events", flags)
+            If fireClosing Is Nothing OrElse suppressClosing Is Nothing Then
+                form.Close()
+            ElseIf Not CBool(fireClosing.Invoke(form, New Object() {CloseReason.None, False})) Then
+                suppressClosing.SetValue(form, True)
+                form.Close()
+            End If
+        End Sub
+
         Public Function PostMessage(hWnd As IntPtr, Msg As UInteger, wParam As IntPtr, lParam As IntPtr) As Boolean
-            Return OnWindow(hWnd, Sub(w) Deliver(w, Msg, wParam), True)
+            Return OnWindow(hWnd, Sub(w) Deliver(w, Msg, wParam, lParam), True)
         End Function
 
         Public Function SendMessage(hWnd As IntPtr, Msg As UInteger, wParam As IntPtr, lParam As IntPtr) As IntPtr
-            OnWindow(hWnd, Sub(w) Deliver(w, Msg, wParam), False)
+            OnWindow(hWnd, Sub(w) Deliver(w, Msg, wParam, lParam), False)
             Return IntPtr.Zero
         End Function
 
@@ -134,6 +161,10 @@ Namespace OBVOTIX.WinAPI
 
         Public Function AttachThreadInput(idAttach As Integer, idAttachTo As Integer, fAttach As Boolean) As Boolean
             Return idAttachTo <> 0
+        End Function
+
+        Public Function AttachThreadInput(idAttach As UInteger, idAttachTo As UInteger, fAttach As Boolean) As Boolean
+            Return idAttachTo <> 0UI
         End Function
 
         Public Function SetForegroundWindow(hWnd As IntPtr) As Boolean
@@ -341,6 +372,165 @@ Namespace OBVOTIX.WinAPI
                 Case 4 : Return order < 0
                 Case 5 : Return order <= 0
             End Select
+            Return False
+        End Function
+
+        ' The exam window's calls (part 014): hot keys, redraws, the docked application bar.
+
+        Public Enum WindowsMessages
+            WM_SIZE = &H5
+            WM_MOUSEACTIVATE = &H21
+            WM_DISPLAYCHANGE = &H7E
+            WM_NCHITTEST = &H84
+            WM_NCLBUTTONDOWN = &HA1
+            WM_NCLBUTTONDBLCLK = &HA3
+            WM_SIZING = &H214
+            WM_HOTKEY = &H312
+        End Enum
+
+        <Flags>
+        Public Enum RedrawWindowFlags As UInteger
+            Invalidate = &H1
+            AllChildren = &H80
+            UpdateNow = &H100
+        End Enum
+
+        <Flags>
+        Public Enum SetWindowPosFlags As UInteger
+            SWP_NOSIZE = &H1
+            SWP_NOMOVE = &H2
+            SWP_NOACTIVATE = &H10
+        End Enum
+
+        Public Enum ABMsg
+            ABM_NEW = 0
+            ABM_REMOVE = 1
+            ABM_QUERYPOS = 2
+            ABM_SETPOS = 3
+        End Enum
+
+        Public Enum ABEdge
+            ABE_LEFT = 0
+            ABE_TOP = 1
+            ABE_RIGHT = 2
+            ABE_BOTTOM = 3
+        End Enum
+
+        Public Structure RECT
+            Public Left As Integer
+            Public Top As Integer
+            Public Right As Integer
+            Public Bottom As Integer
+        End Structure
+
+        Public Structure APPBARDATA
+            Public cbSize As Integer
+            Public hWnd As IntPtr
+            Public uCallbackMessage As Integer
+            Public uEdge As Integer
+            Public rc As RECT
+            Public lParam As IntPtr
+        End Structure
+
+        Public ReadOnly HWND_TOP As IntPtr = IntPtr.Zero
+
+        Private ReadOnly HotKeys As New List(Of KeyValuePair(Of Form, System.Windows.Forms.Keys))
+        Private ReadOnly WindowMessages As New List(Of String)
+        Private HotKeyFilter As HotKeyMessageFilter
+
+        ''' <summary>
+        ''' The key (with its modifiers) pressed in any window of this process reaches the form as
+        ''' WM_HOTKEY, lParam holding the modifiers (Alt 1, Control 2, Shift 4) and the virtual key.
+        ''' </summary>
+        Public Function RegisterHotKey(form As Form, key As System.Windows.Forms.Keys) As Boolean
+            SyncLock HotKeys
+                If HotKeyFilter Is Nothing Then
+                    HotKeyFilter = New HotKeyMessageFilter()
+                    Application.AddMessageFilter(HotKeyFilter)
+                End If
+                HotKeys.Add(New KeyValuePair(Of Form, System.Windows.Forms.Keys)(form, key))
+            End SyncLock
+            Return True
+        End Function
+
+        Public Function UnregisterHotKey(form As Form) As Boolean
+            SyncLock HotKeys
+                Return HotKeys.RemoveAll(Function(h) h.Key Is form) > 0
+            End SyncLock
+        End Function
+
+        Private Class HotKeyMessageFilter
+            Implements IMessageFilter
+
+            Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+                If m.Msg <> CInt(WM_KEYDOWN) AndAlso m.Msg <> &H104 Then Return False
+                Dim key As System.Windows.Forms.Keys = CType(m.WParam.ToInt32() And &HFFFF, System.Windows.Forms.Keys) Or Control.ModifierKeys
+                Dim target As Form
+                SyncLock HotKeys
+                    target = HotKeys.Where(Function(h) h.Value = key).Select(Function(h) h.Key).FirstOrDefault()
+                End SyncLock
+                If target Is Nothing OrElse target.IsDisposed Then Return False
+                Dim modifiers As Integer = If((key And System.Windows.Forms.Keys.Alt) <> 0, 1, 0) Or If((key And System.Windows.Forms.Keys.Control) <> 0, 2, 0) Or If((key And System.Windows.Forms.Keys.Shift) <> 0, 4, 0)
+                Dim vk As Integer = CInt(key And System.Windows.Forms.Keys.KeyCode)
+                CallWndProc(target, CInt(WindowsMessages.WM_HOTKEY), IntPtr.Zero, New IntPtr((vk << 16) Or modifiers))
+                Return True
+            End Function
+        End Class
+
+        ''' <summary>Numbers each message name from &amp;HC000 on, the same name the same number.</summary>
+        Public Function RegisterWindowMessage(lpString As String) As Integer
+            SyncLock WindowMessages
+                If Not WindowMessages.Contains(lpString) Then WindowMessages.Add(lpString)
+                Return &HC000 + WindowMessages.IndexOf(lpString)
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' The shell's application bars: a docked bar's rectangle is kept inside the screen's work
+        ''' area; no work area is given up for it here.
+        ''' </summary>
+        Public Function SHAppBarMessage(dwMessage As Integer, ByRef pData As APPBARDATA) As UInteger
+            Select Case CType(dwMessage, ABMsg)
+                Case ABMsg.ABM_QUERYPOS, ABMsg.ABM_SETPOS
+                    Dim area As Drawing.Rectangle = Screen.PrimaryScreen.WorkingArea
+                    pData.rc.Left = Math.Max(pData.rc.Left, area.Left)
+                    pData.rc.Right = Math.Min(pData.rc.Right, area.Right)
+                    pData.rc.Bottom = Math.Min(pData.rc.Bottom, area.Bottom)
+                    pData.rc.Top = Math.Max(pData.rc.Top, area.Top)
+            End Select
+            Return 1UI
+        End Function
+
+        Public Function SetWindowPos(hWnd As IntPtr, hWndInsertAfter As IntPtr, x As Integer, y As Integer, cx As Integer, cy As Integer, uFlags As SetWindowPosFlags) As Boolean
+            Return OnWindow(hWnd, Sub(w)
+                                      If (uFlags And SetWindowPosFlags.SWP_NOMOVE) = 0 Then w.Location = New Drawing.Point(x, y)
+                                      If (uFlags And SetWindowPosFlags.SWP_NOSIZE) = 0 Then w.Size = New Drawing.Size(cx, cy)
+                                      If hWndInsertAfter = HWND_TOP Then w.BringToFront()
+                                  End Sub, False)
+        End Function
+
+        Public Function GetActiveWindow() As IntPtr
+            Dim active As Form = Form.ActiveForm
+            Return If(active Is Nothing, IntPtr.Zero, active.Handle)
+        End Function
+
+        Public Function RedrawWindow(hWnd As IntPtr, lprcUpdate As IntPtr, hrgnUpdate As IntPtr, flags As RedrawWindowFlags) As Boolean
+            Return OnWindow(hWnd, Sub(w)
+                                      If (flags And RedrawWindowFlags.Invalidate) <> 0 Then w.Invalidate((flags And RedrawWindowFlags.AllChildren) <> 0)
+                                      If (flags And RedrawWindowFlags.UpdateNow) <> 0 Then w.Update()
+                                  End Sub, False)
+        End Function
+
+        Public Function UpdateWindow(hWnd As IntPtr) As Boolean
+            Return OnWindow(hWnd, Sub(w) w.Update(), False)
+        End Function
+
+        Public Sub ClearClipboard()
+            Clipboard.Clear()
+        End Sub
+
+        ''' <summary>The work area is the desktop's own here: it cannot be set (False).</summary>
+        Public Function SetWorkspace(workArea As RECT) As Boolean
             Return False
         End Function
 
