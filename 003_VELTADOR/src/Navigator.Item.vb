@@ -186,6 +186,16 @@ Public Class Item
         End Get
     End Property
 
+    ''' <summary>
+    ''' The name the item has in the result's RSI list (the items of a Specified review): its
+    ''' test Name.
+    ''' </summary>
+    Public ReadOnly Property RSI As String
+        Get
+            Return ItemID
+        End Get
+    End Property
+
     Public ReadOnly Property TabTitle As String
         Get
             Dim titleValue As String = VELTADORUtility.GetAttributeValue(mobjItem, "TabTitle", "")
@@ -1570,6 +1580,14 @@ Public Class Item
             Return (VELTADORUtility.GetAttributeValueByLanguageCode(mobjItem, "KeyWeight1", XMLResult.DocumentElement.GetAttribute("Language"), "1"))
         End Get
     End Property
+
+    ''' <summary>
+    ''' OT numbers of ITS item kinds; a matrix (matching) item. The value is not known: it follows
+    ''' Navigator.EnumItemTypeCodes and is set by no element of the first commit's content.
+    ''' </summary>
+    Public Enum EnumITSItem
+        matrix = 19
+    End Enum
 
     Public Enum ItemScoringMethod
         Standard

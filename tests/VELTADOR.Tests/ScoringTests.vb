@@ -1,0 +1,48 @@
+Imports System.Xml
+Imports VELTADOR.Renvivik
+Imports Xunit
+
+''' <summary>
+''' Scoring jobs that need no content: a Programming item's answer under a MultiKeyExpression key
+''' (Item), and the Renvivik ability estimate of report ScoringType 12 (Report).
+''' </summary>
+Public Class ScoringTests
+
+    Private Shared Function Choices(xml As String) As XmlNodeList
+        Dim document As New XmlDocument()
+        document.LoadXml(xml)
+        Return document.DocumentElement.SelectNodes("Choice")
+    End Function
+
+    <Fact>
+    Public Sub ProgrammingAnswerIsScoredByTheChoicesItHolds()
+        Dim nodes As XmlNodeList = Choices(
+            "<Choices Language=""TSQL"">" &
+            "<Choice AnswerValue=""A""><Text>SELECT *</Text></Choice>" &
+            "<Choice AnswerValue=""B""><Text>WHERE id = 1</Text></Choice>" &
+            "<Choice AnswerValue=""C""><Text>ORDER BY name</Text></Choice></Choices>")
+
+        Dim answer As String = New Programming().ParseAnswer("select  *" & vbCrLf & "from t -- where id = 1" & vbCrLf & "order by NAME", nodes, "TSQL")
+
+        Assert.Equal("A,C", answer)
+        Assert.Equal(1D, New ExpressionScoring("A AND C", "1", answer).ScoreAnswer())
+        Assert.Equal(0D, New ExpressionScoring("A AND B", "1", answer).ScoreAnswer())
+    End Sub
+
+    <Fact>
+    Public Sub AbilityLiesBetweenTheDifficultiesOfMixedResponses()
+        Dim responses As New AdaptiveItemResponseCollection()
+        responses.Add(New AdaptiveItemResponse(New Logit(-1D), True), False)
+        responses.Add(New AdaptiveItemResponse(New Logit(0D), True), False)
+        responses.Add(New AdaptiveItemResponse(New Logit(1D), False), False)
+        responses.Add(New AdaptiveItemResponse(New Logit(2D), False), False)
+        responses.CalculateProperties()
+
+        Assert.True(responses.CanCalculateAbility)
+        Dim ability As Decimal = responses.Proficiency.ToDecimal()
+        Assert.InRange(ability, -1D, 2D)
+        Assert.Equal(-1D, responses.MinimumDifficulty.ToDecimal())
+        Assert.Equal(2D, responses.MaximumDifficulty.ToDecimal())
+    End Sub
+
+End Class
