@@ -52,7 +52,14 @@ namespace StandIn
             string pem = "-----BEGIN CERTIFICATE-----\n" +
                 Convert.ToBase64String(certificate.RawData, Base64FormattingOptions.InsertLineBreaks) + "\n-----END CERTIFICATE-----\n";
             Directory.CreateDirectory(Path.GetDirectoryName(TrustFile));
-            if (!File.Exists(TrustFile) || File.ReadAllText(TrustFile) != pem) File.WriteAllText(TrustFile, pem);
+            if (!File.Exists(TrustFile) || File.ReadAllText(TrustFile) != pem)
+            {
+                // Written aside and renamed into place, so a client never reads it half-written.
+                string written = TrustFile + "." + Guid.NewGuid().ToString("N");
+                File.WriteAllText(written, pem);
+                if (File.Exists(TrustFile)) File.Replace(written, TrustFile, null);
+                else try { File.Move(written, TrustFile); } catch (IOException) { File.Delete(written); }
+            }
             this.handler = handler;
             listener = new TcpListener(IPAddress.Loopback, port);
             listener.Start();
