@@ -2809,7 +2809,7 @@ Partial Public Class Generate
                         ' Set variables used to determine if TinyMCE Language file exist and to set page direction
                         iso6392Culture = Utility.GetCultureInfoByThreeLetterWindowsLanguageName(currentLanguage)
 
-                        Dim applicationPath As String = System.Web.HttpRuntime.AppDomainAppPath
+                        Dim applicationPath As String = If(System.Web.HttpRuntime.AppDomainAppPath, AppDomain.CurrentDomain.BaseDirectory)
 
                         ' First try the browser language
                         If (tinymceLanguageFileInBrowserLanguage.Length > 0) AndAlso (File.Exists(Path.Combine(applicationPath, String.Format("scripts/tinymce/langs/{0}.js", currentBrowserLanguage).Replace("/", Path.DirectorySeparatorChar)))) Then
@@ -3460,9 +3460,9 @@ Partial Public Class Generate
                         If Not String.IsNullOrEmpty(mstrItemAnswer) Then
                             ' A saved answer takes precedence over prefill text. With neither, the
                             ' editor starts empty.
-                            builder.Append(Microsoft.JScript.GlobalObject.encodeURIComponent(mstrItemAnswer))
+                            builder.Append(PublicUtility.JavascriptEncodeURIComponent(mstrItemAnswer))
                         ElseIf Not String.IsNullOrEmpty(mstrEssayPrefill) Then
-                            builder.Append(Microsoft.JScript.GlobalObject.encodeURIComponent(mstrEssayPrefill))
+                            builder.Append(PublicUtility.JavascriptEncodeURIComponent(mstrEssayPrefill))
                         End If
 
 
@@ -3852,7 +3852,7 @@ Partial Public Class Generate
                         mstrPageLoadScript.Append(mlngItemSequence)
                         mstrPageLoadScript.Append(intOptionSequence)
                         mstrPageLoadScript.Append(".value = decodeURIComponent(""")
-                        mstrPageLoadScript.Append(Microsoft.JScript.GlobalObject.encodeURIComponent(strSecondAnswer))
+                        mstrPageLoadScript.Append(PublicUtility.JavascriptEncodeURIComponent(strSecondAnswer))
                         mstrPageLoadScript.Append(""");")
                     End If
 
@@ -4799,14 +4799,14 @@ Partial Public Class Generate
                                 strSplit(0) = strSplit(0).TrimStart("-".ToCharArray())
                             End If
 
-                            mstrPageLoadScript.Append(Microsoft.JScript.GlobalObject.encodeURIComponent(strSplit(0).Trim()))
+                            mstrPageLoadScript.Append(PublicUtility.JavascriptEncodeURIComponent(strSplit(0).Trim()))
                         ElseIf strFractionPart.Equals("D", StringComparison.Ordinal) Then
                             Dim strSplit() As String = prefillValue.Split("&".ToCharArray())
-                            mstrPageLoadScript.Append(Microsoft.JScript.GlobalObject.encodeURIComponent(strSplit(1).Trim()))
+                            mstrPageLoadScript.Append(PublicUtility.JavascriptEncodeURIComponent(strSplit(1).Trim()))
                         Else
                             ' ** all strSecondAnswers get saved ENCODED so to load them
                             ' ** back into the web form, they need to be DEcoded before loading
-                            mstrPageLoadScript.Append(Microsoft.JScript.GlobalObject.encodeURIComponent(prefillValue.Trim().Replace("%2C", ",")))
+                            mstrPageLoadScript.Append(PublicUtility.JavascriptEncodeURIComponent(prefillValue.Trim().Replace("%2C", ",")))
 
                         End If
                         mstrPageLoadScript.Append(""");")

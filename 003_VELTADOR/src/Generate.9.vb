@@ -207,7 +207,7 @@ Partial Public Class Generate
         ' text.
         stb.Append("<a href=""javascript:veltador.displayDefinition('")
         ' The definition reaches the script percent-encoded; for example, a space arrives as %20.
-        stb.Append(GlobalObject.encodeURIComponent(Defintion.Replace("'", "\'")))
+        stb.Append(PublicUtility.JavascriptEncodeURIComponent(Defintion.Replace("'", "\'")))
         stb.Append("')"">")
 
         Return stb.ToString

@@ -34,6 +34,7 @@ Public Class ScriptHostTests
 
     <Theory>
     <InlineData("javascript", "var a = 1;" & vbLf & "undefinedThing.call();")>
+    <InlineData("javascript", "var a = 1;" & vbLf & "function F( {")>
     <InlineData("vbscript", "Function F()" & vbLf & "  F = ScoringScriptGlobal.NoSuchMember" & vbLf & "End Function")>
     Public Sub ScriptErrorsComeBackAsScriptExceptionWithTheirLine(language As String, code As String)
         Using engine As New ScriptEngine(language)

@@ -46,7 +46,8 @@ Namespace Global.ITS.Scripting
         Public Function Parse(code As String) As Script
             Run(code, Function()
                           If mobjJScript IsNot Nothing Then
-                              mobjJScript.Execute(code)
+                              Dim objPrepared As Prepared(Of Acornima.Ast.Script) = Engine.PrepareScript(code)
+                              mobjJScript.Execute(objPrepared)
                           Else
                               mobjVBScript.AddCode(code)
                           End If
@@ -84,11 +85,18 @@ Namespace Global.ITS.Scripting
                 Return work()
             Catch ex As ScriptException
                 Throw
-            Catch ex As Acornima.ParseErrorException
-                Throw New ScriptException(ex.HResult, mstrSource & " compilation error", ex.Description, ex.LineNumber, ex.Column, ScriptException.LineText(code, ex.LineNumber), ex)
             Catch ex As VBScript.VBScriptError
                 Throw New ScriptException(ex.Number, mstrSource & If(ex.IsCompileError, " compilation error", " runtime error"), ex.Description, ex.Line, ex.Column, ex.Text, ex)
             Catch ex As Exception
+                Dim objParseError As Exception = ex
+                While objParseError IsNot Nothing AndAlso Not TypeOf objParseError Is Acornima.ParseErrorException
+                    objParseError = objParseError.InnerException
+                End While
+                If objParseError IsNot Nothing Then
+                    With DirectCast(objParseError, Acornima.ParseErrorException)
+                        Throw New ScriptException(.HResult, mstrSource & " compilation error", .Description, .LineNumber, .Column, ScriptException.LineText(code, .LineNumber), ex)
+                    End With
+                End If
                 Dim objLocation As Acornima.SourceLocation
                 Dim intLine As Integer = 0
                 Dim intColumn As Integer = 0
