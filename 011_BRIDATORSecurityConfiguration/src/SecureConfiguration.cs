@@ -1,4 +1,4 @@
-using ITS.GCOUtility;
+using BRIDATOR.Data;
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -458,7 +458,7 @@ namespace BRIDATOR.SecurityConfiguration
                     query += (InstitutionID > 0) ? "&InstitutionID=" + InstitutionID : String.Empty;
                     query += (CandidateID > 0) ? "&CandidateID=" + CandidateID : String.Empty;
                     query += (!String.IsNullOrEmpty(Language) ? "&Language=" + Language : String.Empty);
-                    Url = baseUri.Scheme + "://" + baseUri.Host + baseUri.AbsolutePath;
+                    Url = baseUri.Scheme + "://" + baseUri.Authority + baseUri.AbsolutePath;
                     if (!String.IsNullOrEmpty(query))
                     {
                         Url += "?" + query;
@@ -499,7 +499,7 @@ namespace BRIDATOR.SecurityConfiguration
                     query += (!String.IsNullOrEmpty(IpAddress) ? "&IPAddress=" + IpAddress : String.Empty);
                     query += (InstitutionID > 0) ? "&InstitutionID=" + InstitutionID : String.Empty;
                     query += (CandidateID > 0) ? "&CandidateID=" + CandidateID : String.Empty;
-                    Url = baseUri.Scheme + "://" + baseUri.Host + baseUri.AbsolutePath;
+                    Url = baseUri.Scheme + "://" + baseUri.Authority + baseUri.AbsolutePath;
                     if (!String.IsNullOrEmpty(query))
                     {
                         Url += "?" + query;
@@ -888,7 +888,7 @@ namespace BRIDATOR.SecurityConfiguration
         /// </summary>
         private string GetConfigFilePath(bool checkFileExists)
         {
-            string folder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().CodeBase);
+            string folder = Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().CodeBase).LocalPath);
 
             //get xml path. programID_language_config.xml
             var filename = _programID + "_" + this._language + "_" + FILENAME;
