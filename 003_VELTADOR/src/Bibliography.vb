@@ -42,6 +42,7 @@ Partial Public Class Generate
         ''' XML Export
         '''</summary>
         EnumXML
+        EnumITS = EnumOBVOTIX
     End Enum
 
 #End Region

@@ -402,7 +402,7 @@ Partial Public Class Build
             Dim objNumberItem As Item
             'Get numbering item as long as we are not on multiple items
 
-            If items.Count > 1 AndAlso (objItem.ObjectType <> CATItemType.ctGroup OrElse Not Convert.ToBoolean(Convert.ToInt32(objItem.CountMe))) Then
+            If items.Count > 1 AndAlso (objItem.ObjectType <> EnumObjectType.EnumGroupQuestions OrElse Not Convert.ToBoolean(Convert.ToInt32(objItem.CountMe))) Then
                 objNumberItem = CType(items.Item(2), Item)
             Else
                 objNumberItem = objItem
@@ -438,7 +438,7 @@ Partial Public Class Build
                     Else
                         ' FindIndex returns -1 when the item's RSI is not listed, so that item is
                         ' numbered 0.
-                        intActualNumber = Array.FindIndex(itemArray, Function(x) x = objCurrentItem.RSI) + 1
+                        intActualNumber = Array.FindIndex(itemArray, Function(x) x = objCurrentItem.ItemID) + 1
                     End If
                     fHasCountMeItem = True
                     ' Consecutive numbers are merged into ranges. For sequences 3, 4, 5 and 8 with

@@ -252,7 +252,7 @@ Partial Public Class Build
                         Dim blnUnvisited = (Not .ItemType.StartsWith("Essay", StringComparison.OrdinalIgnoreCase) AndAlso Not .IsComplete OrElse .Answer.Length = 0)
 
                         'Cause we going to show all items, check is item on page, is it active
-                        If .ObjectType = Element.ElementType.eItem AndAlso
+                        If .ObjectType = ObjectType.otItem AndAlso
                            .ShowInReview Then
 
                             ' With the markedorincomplete filter only items counted above or

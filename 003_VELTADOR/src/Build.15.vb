@@ -392,14 +392,14 @@ Partial Public Class Build
                                             VELTADORUtility.SplitURID(strImgName, strStorageAppName, strParameters)
                                             mobjStorage.GetMediaAttribute(strImgName, mstrLanguage, blnMediaIsSecure)
                                             Dim strUrl As String = String.Empty
-                                            If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.SecureMedia OrElse blnMediaIsSecure = True) Then
+                                            If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.Unsecure OrElse blnMediaIsSecure = True) Then
                                                 strUrl = mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() + "&AUC=1", strStorageAppName, FormID, ContainerVersion, "")
                                             Else
                                                 strUrl = mobjStorage.GetMediaUrl(mstrLanguage, Me.GetQueryStringData(), strStorageAppName, FormID, ContainerVersion, "")
                                             End If
                                             stbWorkArea.Append(strUrl)
 
-                                            If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.DoNotCache) Then
+                                            If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.High) Then
                                                 stbWorkArea.Append(strParameters)
                                             Else
                                                 stbWorkArea.Append("%securedlink ")
@@ -713,13 +713,13 @@ Partial Public Class Build
                         If Not BuildGenerate.Scramble Then
                             VELTADORUtility.SplitURID(strImageName, strStorageAppName, strParameters)
                             mobjStorage.GetMediaAttribute(strImageName, mstrLanguage, blnMediaIsSecure)
-                            If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.SecureMedia OrElse blnMediaIsSecure = True) Then
-                                stbWorkArea.Append(mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() & "&AUC=1", strStorageAppName, Me.FormID, Me.ContainerVersion))
+                            If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.Unsecure OrElse blnMediaIsSecure = True) Then
+                                stbWorkArea.Append(mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() & "&AUC=1", strStorageAppName, Me.FormID, Me.ContainerVersion, ""))
                             Else
-                                stbWorkArea.Append(mobjStorage.GetMediaUrl(mstrLanguage, GetQueryStringData(), strStorageAppName, Me.FormID, Me.ContainerVersion))
+                                stbWorkArea.Append(mobjStorage.GetMediaUrl(mstrLanguage, GetQueryStringData(), strStorageAppName, Me.FormID, Me.ContainerVersion, ""))
                             End If
 
-                            If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.DoNotCache) Then
+                            If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.High) Then
                                 stbWorkArea.Append(strParameters)
                             Else
                                 stbWorkArea.Append("%securedlink ")
@@ -1611,12 +1611,12 @@ Partial Public Class Build
                                     VELTADORUtility.SplitURID(strAltImg, strStorageAppName, strParameters)
                                     mobjStorage.GetMediaAttribute(strAltImg, mstrLanguage, blnMediaIsSecure)
                                     Dim sblUrl As StringBuilder = New StringBuilder()
-                                    If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.SecureMedia OrElse blnMediaIsSecure = True) Then
-                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() + "&AUC=1", strStorageAppName, FormID, ContainerVersion))
+                                    If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.Unsecure OrElse blnMediaIsSecure = True) Then
+                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() + "&AUC=1", strStorageAppName, FormID, ContainerVersion, ""))
                                     Else
-                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, Me.GetQueryStringData(), strStorageAppName, FormID, ContainerVersion))
+                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, Me.GetQueryStringData(), strStorageAppName, FormID, ContainerVersion, ""))
                                     End If
-                                    If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.DoNotCache) Then
+                                    If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.High) Then
                                         sblUrl.Append(strParameters)
                                     Else
                                         sblUrl.Append("%securedlink ")
@@ -1665,12 +1665,12 @@ Partial Public Class Build
                                     VELTADORUtility.SplitURID(strAltImg, strStorageAppName, strParameters)
                                     mobjStorage.GetMediaAttribute(strAltImg, mstrLanguage, blnMediaIsSecure)
                                     Dim sblUrl As StringBuilder = New StringBuilder()
-                                    If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.SecureMedia OrElse blnMediaIsSecure = True) Then
-                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() + "&AUC=1", strStorageAppName, FormID, ContainerVersion))
+                                    If (mobjStorage.CachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.Unsecure OrElse blnMediaIsSecure = True) Then
+                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() + "&AUC=1", strStorageAppName, FormID, ContainerVersion, ""))
                                     Else
-                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, Me.GetQueryStringData(), strStorageAppName, FormID, ContainerVersion))
+                                        sblUrl.Append(mobjStorage.GetMediaUrl(mstrLanguage, Me.GetQueryStringData(), strStorageAppName, FormID, ContainerVersion, ""))
                                     End If
-                                    If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.DoNotCache) Then
+                                    If (mobjStorage.CachingSecurity <> Storage.IStorage.EnumCachingSecurity.High) Then
                                         sblUrl.Append(strParameters)
                                     Else
                                         sblUrl.Append("%securedlink ")

@@ -110,7 +110,7 @@ Partial Public Class Build
             ' Public caching or secure media use the program ID plus "&AUC=1" as query data, so
             ' program 42 gives "42&AUC=1". Otherwise the request's query string data is used. The
             ' key is appended after the media URL.
-            If lngCachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.cachingPublic OrElse blnSecure Then
+            If lngCachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.Unsecure OrElse blnSecure Then
                 url = mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() & "&AUC=1", strContainer, FormID, mobjNavigator.ContainerVersion, "") & strKey
             Else
                 url = mobjStorage.GetMediaUrl(mstrLanguage, GetQueryStringData(), strContainer, FormID, mobjNavigator.ContainerVersion, "") & strKey

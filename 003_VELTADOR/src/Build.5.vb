@@ -67,7 +67,7 @@ Partial Public Class Build
          ' Render the resource based on its type
          Dim objResourceType As BRIDATOR.Data.TypeInfo.EnumResourceTypes = mobjStorage.GetResourceType(objExhibit.Urid, Language)
          Select Case objResourceType
-            Case BRIDATOR.Data.TypeInfo.EnumResourceTypes.Item
+            Case BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtElement
                Dim strHeader As String = String.Empty
                Dim strExhibitText As String = String.Empty
                Dim strFullText As String = String.Empty
@@ -75,7 +75,7 @@ Partial Public Class Build
 
                pageHeader.Append(strHeader)
                strExhibitOutput.Append(strExhibitText)
-            Case BRIDATOR.Data.TypeInfo.EnumResourceTypes.Graphic
+            Case BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtGraphic
                Dim imageFilename As String = Nothing
                Dim strGuid As String = Nothing
                Dim enmSecurity As IStorage.EnumCachingSecurity = mobjStorage.CachingSecurity
@@ -107,7 +107,7 @@ Partial Public Class Build
                Dim strExhibitLink As String = String.Empty
                ' Secured media gets a URL built from the program ID with "&AUC=1". Otherwise
                ' the current query string data is used.
-               If enmSecurity = IStorage.EnumCachingSecurity.CacheAll OrElse blnIsSecure Then
+               If enmSecurity = IStorage.EnumCachingSecurity.Unsecure OrElse blnIsSecure Then
                   strExhibitLink = mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString & "&AUC=1", strGuid, FormID, ContainerVersion, "")
                Else
                   ' use non secured link, with the appropriate Query options
@@ -115,7 +115,7 @@ Partial Public Class Build
                End If
 
                sbImage.Append(strExhibitLink)
-               If enmSecurity <> IStorage.EnumCachingSecurity.CacheNone OrElse blnIsSecure Then
+               If enmSecurity <> IStorage.EnumCachingSecurity.High OrElse blnIsSecure Then
                   ' A file link has its filename attribute-encoded, not URL-encoded, so the
                   ' path is not percent-escaped.
                   If Not strExhibitLink.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then

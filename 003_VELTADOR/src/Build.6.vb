@@ -303,7 +303,7 @@ Partial Public Class Build
 
 					' One unmarked question clears the page mark flag. Only Check and Highlight
 					' mark types set it, at 163.
-					If vTempItem.IsMarked = False AndAlso vTempItem.ObjectType = PageObjectType.Question Then
+					If vTempItem.IsMarked = False AndAlso vTempItem.ObjectType = ObjectType.otItem Then
 						mblnMarkPage = False
 					End If
 
@@ -316,7 +316,7 @@ Partial Public Class Build
 						vExhibitItemCount = vItemsWithExhibits.Count - vExhibitItemCount
 					End If
 
-					If vTempItem.ObjectType = PageObjectType.Question OrElse vTempItem.ObjectType = PageObjectType.Activity Then
+					If vTempItem.ObjectType = ObjectType.otItem OrElse vTempItem.ObjectType = ObjectType.otBrowser Then
 						vMultiItemGroup = True
 					Else
 						vMultiItemGroup = False

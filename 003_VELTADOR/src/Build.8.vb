@@ -162,7 +162,7 @@ Partial Public Class Build
                     ' %querystringdata% is filled with ProgramID and "&AUC=1". When caching is
                     ' allowed, the URL is left as returned. Otherwise a "%securedlink ...%"
                     ' placeholder is left and mblnHasSecuredLinks is set.
-                    If blnSize OrElse cacheOption = IStorage.EnumCachingSecurity.NoSecurity Then
+                    If blnSize OrElse cacheOption = IStorage.EnumCachingSecurity.Unsecure Then
                         strAudioIntroUrl = mobjStorage.GetMediaUrl(Language, GetQueryStringData, strAudioContainer, FormID, ContainerVersion, "").Replace("%querystringdata%", String.Concat(ProgramID.ToString, "&AUC=1"))
 
                         ' File URLs get only attribute encoding, because URL encoding would turn
@@ -173,7 +173,7 @@ Partial Public Class Build
                             strAudioIntroUrl = strAudioIntroUrl & HttpUtility.HtmlAttributeEncode(strMediaPattern)
                         End If
 
-                    ElseIf cacheOption <> IStorage.EnumCachingSecurity.NoCaching Then
+                    ElseIf cacheOption <> IStorage.EnumCachingSecurity.High Then
                         strAudioIntroUrl = mobjStorage.GetMediaUrl(Language, GetQueryStringData, strAudioContainer, FormID, ContainerVersion, "")
 
                         If Not strAudioIntroUrl.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
@@ -315,7 +315,7 @@ Partial Public Class Build
                     ' "projectURID/_Sprite_A.png".
                     imageDimension = "_" & mobjStorage.Version & ".png"
 
-                    If blnSize OrElse cacheOption = IStorage.EnumCachingSecurity.NoSecurity Then
+                    If blnSize OrElse cacheOption = IStorage.EnumCachingSecurity.Unsecure Then
                         strImageUrl = mobjStorage.GetMediaUrl(Language, GetQueryStringData, projectURID, FormID, ContainerVersion, "").Replace("%querystringdata%", String.Concat(ProgramID.ToString, "&AUC=1"))
 
                         If Not strImageUrl.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
@@ -324,7 +324,7 @@ Partial Public Class Build
                             strImageUrl = strImageUrl & HttpUtility.HtmlAttributeEncode(strMediaPattern.Replace(".png", imageDimension))
                         End If
 
-                    ElseIf cacheOption <> IStorage.EnumCachingSecurity.NoCaching Then
+                    ElseIf cacheOption <> IStorage.EnumCachingSecurity.High Then
                         strImageUrl = mobjStorage.GetMediaUrl(Language, GetQueryStringData, projectURID, FormID, ContainerVersion, "")
 
                         If Not strImageUrl.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
@@ -510,7 +510,7 @@ Partial Public Class Build
                         If Not String.IsNullOrWhiteSpace(viewType) Then
                             VELTADORUtility.SetAttributeValue(docItem.DocumentElement, "ViewType", viewType)
                         End If
-                        If PageReadOnly Then
+                        If BuildGenerate.PageReadOnly Then
                             VELTADORUtility.SetAttributeValue(docItem.DocumentElement, "ReadOnly", "1")
                         End If
 
@@ -566,16 +566,16 @@ Partial Public Class Build
                         ' is URI-encoded here and decoded in the browser, so quotes or line breaks
                         ' in the XML or script cannot end the string literal early.
                         If (mobjNavigator.TestOverrides And 65536L) = 0 Then
-                            AppendToPageScript("SetupLiveApplication(""")
-                            AppendToPageScript(.ApplicationType)
-                            AppendToPageScript(""", decodeURIComponent(""")
-                            AppendToPageScript(PublicUtility.JavascriptEncodeURIComponent(docItem.DocumentElement.OuterXml))
-                            AppendToPageScript("""), decodeURIComponent(""")
-                            AppendToPageScript(PublicUtility.JavascriptEncodeURIComponent(strScoringScript))
-                            AppendToPageScript("""), decodeURIComponent(""")
-                            AppendToPageScript(PublicUtility.JavascriptEncodeURIComponent(projectURID))
-                            AppendToPageScript("""));")
-                            AppendToPageScript(Utility.NewLine)
+                            BuildGenerate.AppendToPageScript("SetupLiveApplication(""")
+                            BuildGenerate.AppendToPageScript(.ApplicationType)
+                            BuildGenerate.AppendToPageScript(""", decodeURIComponent(""")
+                            BuildGenerate.AppendToPageScript(PublicUtility.JavascriptEncodeURIComponent(docItem.DocumentElement.OuterXml))
+                            BuildGenerate.AppendToPageScript("""), decodeURIComponent(""")
+                            BuildGenerate.AppendToPageScript(PublicUtility.JavascriptEncodeURIComponent(strScoringScript))
+                            BuildGenerate.AppendToPageScript("""), decodeURIComponent(""")
+                            BuildGenerate.AppendToPageScript(PublicUtility.JavascriptEncodeURIComponent(projectURID))
+                            BuildGenerate.AppendToPageScript("""));")
+                            BuildGenerate.AppendToPageScript(Utility.NewLine)
                         End If
                         mstrApplicationType = .ApplicationType
                         mblnProcessedLiveApp = True
@@ -712,7 +712,7 @@ Partial Public Class Build
                     ' ex. en-US, fr-FR, es-ES, etc...
                     Dim sAllowedLanguageFormats As String = .AllowedLanguageFormats
 
-                    AddAllowedLanguageFormats(sAllowedLanguageFormats)
+                    BuildGenerate.AddAllowedLanguageFormats(sAllowedLanguageFormats)
                 End If
 
             End With
@@ -727,7 +727,7 @@ Partial Public Class Build
             End With
 
             'Append the item details to the main page return
-            ConfigureItem(strItemType, blnIsSprite, lngCurrentItemIndex, strItemID, intSeq, strItemKey, intMinSelected, intMaxAllowed, blnIsMarked, blnIsMarkedForComment, blnIsCorrect, _
+            BuildGenerate.ConfigureItem(strItemType, blnIsSprite, lngCurrentItemIndex, strItemID, intSeq, strItemKey, intMinSelected, intMaxAllowed, blnIsMarked, blnIsMarkedForComment, blnIsCorrect, _
                 intDiagCode, strAnswer, blnAllowStrikeOut, blnSkipSolution, intMinGroupsToSelected, strPassageID, strItemData, strItemStrikeout, blnRandomOptions, strRandomOptionOrder, strRandomOptionKey, blnAnswerLocked, intGroupCount, blnItemIsReadOnly, strAnswerLockGroupHeader, _
                 strAnswerLockGroupPlaceHolder, strAnswerLockGroupFooter, blnAllowPrevious, intNumDistractors, intNumAnswers, strRandomExceptions, workAreaNode, sourceAreaNode, groupsNode, strPassageHighlight, blnIsDomc, dblAnswerWeight, intNumDOMCans, intSelectedDOMCans, currentItem.ItemElement, currentItem.ResultItemElement)
 
@@ -809,7 +809,7 @@ Partial Public Class Build
             End If
             ' Neutral values for a non-question item. The maximum of 1, allow-previous True and
             ' weight 0.5 match the defaults used in the question branch.
-            ConfigureItem(strItemType, blnIsSprite, 0, "", 0, "", 0, 1, False, False, False, _
+            BuildGenerate.ConfigureItem(strItemType, blnIsSprite, 0, "", 0, "", 0, 1, False, False, False, _
                 0, "", False, False, 0, "", "", "", _
                 False, "", "", False, 0, _
                 False, "", "", "", True, 0, 0, "", Nothing, Nothing, Nothing, "", False, 0.5D, 0, 0, Nothing, Nothing)
@@ -846,7 +846,7 @@ Partial Public Class Build
         If blnQuestion Then
 
             'replace the answer element of Item to Essay file Answer element
-            If (EssayEntryType = Generate.EssayEntry.File AndAlso currentItem.IsEssay AndAlso Not currentItem.IsEssayFile) Then
+            If (BuildGenerate.EssayEntryType = Generate.EssayEntry.File AndAlso currentItem.IsEssay AndAlso Not currentItem.IsEssayFile) Then
                 currentItem.IsEssayFile = True
             End If
 
@@ -855,26 +855,26 @@ Partial Public Class Build
                 currentItem.Answer = strResultItemData
             End If
 
-            If RandomOptions AndAlso strItemType.Equals("MultipleChoice", StringComparison.Ordinal) Then
+            If BuildGenerate.RandomOptions AndAlso strItemType.Equals("MultipleChoice", StringComparison.Ordinal) Then
 
-                strItemKey = RandomOptionKey
+                strItemKey = BuildGenerate.RandomOptionKey
 
                 ' The stored randomization is updated only when the order built for this page
                 ' differs from the one the item held before building. An unchanged order therefore
                 ' never calls UpdateSharedOptionRandomization.
-                If Not String.Compare(strRandomOptionOrder, RandomOptionOrder, StringComparison.Ordinal) = 0 Then
+                If Not String.Compare(strRandomOptionOrder, BuildGenerate.RandomOptionOrder, StringComparison.Ordinal) = 0 Then
                     currentItem.RandomOptionKey = strItemKey
-                    currentItem.RandomOptionOrder = RandomOptionOrder
-                    If Not String.IsNullOrEmpty(RandomDistractorOrder) Then
-                        currentItem.RandomDistractorOrder = RandomDistractorOrder
+                    currentItem.RandomOptionOrder = BuildGenerate.RandomOptionOrder
+                    If Not String.IsNullOrEmpty(BuildGenerate.RandomDistractorOrder) Then
+                        currentItem.RandomDistractorOrder = BuildGenerate.RandomDistractorOrder
                     End If
                     currentItem.UpdateSharedOptionRandomization()
                 End If
             End If
 
             ' Both arrays must already be sized to hold lngCurrentItemIndex.
-            mblnMCHasCustomLabel(lngCurrentItemIndex) = MCHasCustomLabel
-            mintMCGroupTotal(lngCurrentItemIndex) = MCGroupTotal
+            mblnMCHasCustomLabel(lngCurrentItemIndex) = BuildGenerate.MCHasCustomLabel
+            mintMCGroupTotal(lngCurrentItemIndex) = BuildGenerate.MCGroupTotal
 
             ' Page scoring data is joined with "~|~" because a single key can already contain
             ' commas. For example, keys "A" and "B,C" give "A~|~B,C". Index 1 starts new lists, so
@@ -960,7 +960,7 @@ Partial Public Class Build
                     ' JavaScript literals such as JSON, and "{}" stands in when either is absent
                     ' or empty. Prepending keeps these variables ahead of the rest of the page
                     ' script.
-                    PrependToPageScript(String.Format("<script>{0}var veltadorSimulationInitializationData = {1};{2}var" & _
+                    BuildGenerate.PrependToPageScript(String.Format("<script>{0}var veltadorSimulationInitializationData = {1};{2}var" & _
                                        " veltadorSimulationSavedState = {3};{4}var veltadorSimulationIsApplication = {5};{6}</script>{7}",
                                             Utility.NewLine, initializationData, Utility.NewLine, savedState, Utility.NewLine, isApplication, Utility.NewLine, Utility.NewLine))
                 End With
@@ -982,7 +982,7 @@ Partial Public Class Build
         If blnQuestion Then
             Dim itemPrompt As String = String.Empty
             Dim itemPromptTokens As String = String.Empty
-            Dim choicesCount As Integer = NumOptions
+            Dim choicesCount As Integer = BuildGenerate.NumOptions
 
             'Hard-code the answer section for the Custom Item to pick up the answers from this hidden field
             If strItemType.Equals("CustomItem", StringComparison.OrdinalIgnoreCase) Then
@@ -1178,7 +1178,7 @@ Partial Public Class Build
             End If
 
             'Append prompt in item based on prompt level
-            strItemBody = ParseITSProtocol(ItemShell(IgnoreITSProtocolParsing, blnIsMarkedComplete, mintImageCount, (blnGroupedForDisplay OrElse ((TestOptions And 524288L) = 524288L)), _
+            strItemBody = ParseITSProtocol(BuildGenerate.ItemShell(IgnoreITSProtocolParsing, blnIsMarkedComplete, mintImageCount, (blnGroupedForDisplay OrElse ((TestOptions And 524288L) = 524288L)), _
                 strItemHeader, itemPromptTokens, isVisible, VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "LCURL", "")), conditionalHtmlCacheKeys).Replace("%item%", strItemBody)
 
             If Not String.IsNullOrEmpty(itemPromptTokens) Then
@@ -1210,7 +1210,7 @@ Partial Public Class Build
                             itemPrompt = String.Concat(itemPrompt, " ", GetVELTADORPrompt("item-casestudy", "The question is part of a traditional case study."))
                         End If
 
-                        If PageReadOnly Then
+                        If BuildGenerate.PageReadOnly Then
                             itemPrompt = String.Concat(GetVELTADORPrompt("item-readonly", "This is a read only version of the item. You can only view the question and provide comments. You cannot change the answer."), " ", itemPrompt)
                         End If
 
@@ -1227,7 +1227,7 @@ Partial Public Class Build
             If ((mudtPageCaller = EnumPageCaller.EnumBuildItem AndAlso blnGroupedForDisplay) OrElse _
                     (mudtPageCaller <> EnumPageCaller.EnumBuildReview AndAlso ((TestOptions And 72057594038452256L) = 524288L))) Then
                 'Display the item on screen if the player is reviewing a Display item that is grouped for display.
-                strItemBody = "<div id=""dspshl" & lngCurrentItemIndex.ToString & """ class=""displayShell"" style=""width:100%;""" & GetTabIndexAttribute(False) & ">" & Utility.NewLine & strItemBody & Utility.NewLine & "</div>" & Utility.NewLine
+                strItemBody = "<div id=""dspshl" & lngCurrentItemIndex.ToString & """ class=""displayShell"" style=""width:100%;""" & BuildGenerate.GetTabIndexAttribute(False) & ">" & Utility.NewLine & strItemBody & Utility.NewLine & "</div>" & Utility.NewLine
             End If
         End If
 
@@ -1243,15 +1243,15 @@ Partial Public Class Build
             Dim retItemIntro As New StringBuilder(String.Concat("<div style=""display:none;""><audio src=""", strAudioIntroUrl, """ id=""itemAudioIntro""></audio></div>"))
             retItemIntro.Append(Utility.NewLine)
             strItemBody = String.Concat(retItemIntro.ToString, strItemBody)
-            HasHtml5MultimediaTag = True
+            BuildGenerate.HasHtml5MultimediaTag = True
         End If
 
         '''''''''Used for Navigation counter control Processing, see comments in local property decleration area '''''''''''''''''''
         mblnProcessedItems = True
-        mblnIsPassageHighlight = mblnIsPassageHighlight OrElse IsPassageHighlight
+        mblnIsPassageHighlight = mblnIsPassageHighlight OrElse BuildGenerate.IsPassageHighlight
 
         ' This runs last, after every page member for this item has been updated.
-        FinalizeItem()
+        BuildGenerate.FinalizeItem()
 
         Return strItemScript
 

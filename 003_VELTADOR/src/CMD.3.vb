@@ -142,14 +142,14 @@ Partial Public Class CMD
 
                     lngReturn = 2
                     mbytBinaryData = Me.ProcessImageScript()
-                    Me.CachingSecurity = IStorage.EnumCachingSecurity.None
+                    Me.CachingSecurity = IStorage.EnumCachingSecurity.High
                     Me.SetContentTypeFromURID(URID)
 
                 Case COMMAND_CANDIDATEPICTURE
 
                     lngReturn = 2
                     mbytBinaryData = Me.ProcessCandidatePicture()
-                    Me.CachingSecurity = IStorage.EnumCachingSecurity.None
+                    Me.CachingSecurity = IStorage.EnumCachingSecurity.High
 
                 Case COMMAND_STRING
 
@@ -159,7 +159,7 @@ Partial Public Class CMD
                     'Do not cache server side calculations
                     '
                     If mblnHasUncachables Then
-                        Me.CachingSecurity = IStorage.EnumCachingSecurity.None
+                        Me.CachingSecurity = IStorage.EnumCachingSecurity.High
                     Else
                         Me.CachingSecurity = Me.StringCachingSecurity
                     End If
@@ -168,7 +168,7 @@ Partial Public Class CMD
                 Case COMMAND_SAVE
 
                     mstrStringData = Me.ProcessSaveCommand
-                    Me.CachingSecurity = IStorage.EnumCachingSecurity.None
+                    Me.CachingSecurity = IStorage.EnumCachingSecurity.High
                     Me.SetContentTypeFromURID(URID)
 
                 Case COMMAND_ITEMREVIEW, COMMAND_ITEMREVIEWUPDATE
@@ -179,13 +179,13 @@ Partial Public Class CMD
                         ' page.
                         lngReturn = 3
                     End If
-                    Me.CachingSecurity = IStorage.EnumCachingSecurity.None
+                    Me.CachingSecurity = IStorage.EnumCachingSecurity.High
                     Me.SetContentTypeFromURID(URID)
 
                 Case Else
 
                     mstrStringData = Me.ProcessCmd(strCMD)
-                    Me.CachingSecurity = IStorage.EnumCachingSecurity.None
+                    Me.CachingSecurity = IStorage.EnumCachingSecurity.High
                     Me.SetContentTypeFromURID(URID)
 
             End Select

@@ -249,7 +249,7 @@ Partial Public Class CMD
 
                     ' A page whose chosen entry is not an item flags an error, so the method
                     ' returns False without looking at any examinee.
-                    If currentItemOnPage.ObjectType <> ItemType.Item Then
+                    If currentItemOnPage.ObjectType <> Build.ObjectType.otItem Then
                         cgiError = True
                     End If
                 Else

@@ -103,7 +103,7 @@ Partial Public Class CMD
 
                 'Check if Password was Passed this will be applied to the results for any generation
                 If Not String.IsNullOrEmpty(ContainerPassword) Then
-                    Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "FAP", ContainerPassword)
+                    VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "FAP", ContainerPassword)
                 End If
 
                 blnReExamineeCheck = True
@@ -245,7 +245,7 @@ Partial Public Class CMD
                         If mblnActiveSessionIDPassedIn AndAlso mobjNavigator.ActiveSessionID <> ActiveSessionID Then
 
                             ' reset the proctor command sequence
-                            Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", "0")
+                            VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", "0")
 
                             'Set Active SessionID based on input from calling application
                             mobjNavigator.ActiveSessionID = ActiveSessionID
@@ -267,7 +267,7 @@ Partial Public Class CMD
                         ElseIf mblnCohortIDPassedIn AndAlso mobjNavigator.CohortID <> CohortID Then
 
                             ' reset the proctor command sequence
-                            Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", "0")
+                            VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", "0")
 
                             'Set CohortID based on input from calling application
                             'This should happen for regular Proctor Tests as well as Review All 
@@ -296,7 +296,7 @@ Partial Public Class CMD
                             shtIteration)
 
                         ' if we are "live" proctored, check for proctor navigation
-                        If (mobjNavigator.TestOptions And 33554432L) <> 0L AndAlso shtIteration > Convert.ToInt16(Storage.VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", "0")) Then
+                        If (mobjNavigator.TestOptions And 33554432L) <> 0L AndAlso shtIteration > Convert.ToInt16(VELTADOR.Storage.VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", "0")) Then
 
                             ' no change if we are complete (yet)
                             If Not mobjNavigator.IsComplete OrElse strProctorNavUrl.StartsWith("~~", StringComparison.Ordinal) Then
@@ -309,7 +309,7 @@ Partial Public Class CMD
                         ' PLS records the last proctor iteration already applied. With PLS "3" and
                         ' iteration 4, the navigation is applied and "4" is stored. On the next
                         ' start 4 > 4 is false, so the same proctor command is not replayed.
-                        Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", shtIteration.ToString)
+                        VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", shtIteration.ToString)
 
                         ' save the proctor host name / image host name on the root element
                         If String.IsNullOrEmpty(PropertiesXml) OrElse PropertiesXml.IndexOf("ErrorRestart=""1""", StringComparison.Ordinal) < 0 AndAlso PropertiesXml.IndexOf("<ProctorHostURL", StringComparison.Ordinal) < 0 Then
@@ -481,7 +481,7 @@ Partial Public Class CMD
             .MediaUrlOverride = MediaUrlOverride
 
             ' check to see if we ignore navigation tags on the build object
-            Dim strIgnoreNavigationTags As String = Storage.VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "SRO", "")
+            Dim strIgnoreNavigationTags As String = VELTADOR.Storage.VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "SRO", "")
             ' SRO 0 or 1 ignores navigation tags, and other numbers do not. An absent or
             ' non-numeric SRO leaves the Build default.
             If Not String.IsNullOrEmpty(strIgnoreNavigationTags) AndAlso Utility.IsStringNumeric(strIgnoreNavigationTags) Then
@@ -520,7 +520,7 @@ Partial Public Class CMD
 
             ' Stores the sequence of the proctor command just applied in PLS, so a later start
             ' skips it when comparing iterations.
-            Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", ProctorCommandSequence.ToString)
+            VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "PLS", ProctorCommandSequence.ToString)
         End If
 
         ' post process test of navigator object to see if navigation was requested
@@ -680,7 +680,7 @@ Partial Public Class CMD
                 strError = ProcessScorePreviewCommand()
             Case COMMAND_TESTOPTIONS
                 ' save the document options in the result properties
-                Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "DOptn", TestOptions.ToString())
+                VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "DOptn", TestOptions.ToString())
                 strError = ProcessNavigationCommand(COMMAND_RELOAD)
             Case COMMAND_RELOAD
                 strError = ProcessNavigationCommand(COMMAND_RELOAD)
@@ -695,7 +695,7 @@ Partial Public Class CMD
                 mobjNavigator.SwapLanguage(Language)
                 strError = ProcessNavigationCommand(COMMAND_SWAPLANGUAGE)
             Case COMMAND_START
-                strError = ProcessStartCommand(blnIsStart)
+                strError = ProcessStartCommand(blnIsStart, False)
             Case COMMAND_STARTMEDIACACHE
                 ' A media-cache start clears blnIsStart, so no start data row is written.
                 strError = ProcessStartCommand(False, True)
@@ -721,7 +721,7 @@ Partial Public Class CMD
                 strError = ProcessNavigationCommand(COMMAND_PREVIOUS)
             Case COMMAND_QUIT, COMMAND_PAUSE, COMMAND_CONTINUEURL, COMMAND_EXTERNALURL
                 If IsCohortCommand Then
-                    Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "CC", strUpcase)
+                    VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "CC", strUpcase)
                 End If
                 strError = ProcessQuitCommand(strUpcase)
             Case COMMAND_INACTIVITYTIMEOUT

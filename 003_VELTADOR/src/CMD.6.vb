@@ -423,8 +423,8 @@ NO_INVALID_GUID_PROCESSING:
 
         ' Storage.ResourceType describes the resource fetched by the previous call, so it must
         ' be read after GetResourceData.
-        mblnIsElementResource = (Storage.ResourceType = EnumResourceTypes.Element)
-        IsStringData = (mblnIsElementResource OrElse (Storage.ResourceType = EnumResourceTypes.StringResource))
+        mblnIsElementResource = (Storage.ResourceType = EnumResourceTypes.rtElement)
+        IsStringData = (mblnIsElementResource OrElse (Storage.ResourceType = EnumResourceTypes.rtStringResource))
 
         If (IsStringData AndAlso Not data Is Nothing) Then
 

@@ -72,7 +72,7 @@ Public Class FrameTagHandler : Implements ITagHandler
 
     'Does the condition parsing determine not to process
     Private mblnConditionalPreventsProcessing As Boolean = False
-    Private menumCachingSecurityLevel As VELTADOR.Storage.IStorage.EnumCachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.XML
+    Private menumCachingSecurityLevel As VELTADOR.Storage.IStorage.EnumCachingSecurity = VELTADOR.Storage.IStorage.EnumCachingSecurity.High
 #End Region
 
 #Region " Properties "
@@ -374,7 +374,7 @@ Public Class FrameTagHandler : Implements ITagHandler
 
                         ' With Signature caching, or when variables were found, data= carries
                         ' the program ID instead of the query string, and AUC=1 is added.
-                        If menumCachingSecurityLevel = Storage.IStorage.EnumCachingSecurity.Signature OrElse blnFoundAtLeastOneITSVariable Then
+                        If menumCachingSecurityLevel = Storage.IStorage.EnumCachingSecurity.Unsecure OrElse blnFoundAtLeastOneITSVariable Then
                             AppendToFrame(strHTML.Replace("its://", "itdmedia.aspx?data=" & mobjStorage.ProgramID.ToString & "&cv=" & EscapeUrlValue(ContainerVersion) & "&programid=" & mobjStorage.ProgramID.ToString & "&language=" & EscapeUrlValue(mstrLanguage) & "&ck=" & System.Web.HttpUtility.UrlEncode(strConditionalHash) & "&AUC=1&urid=").Replace("\"c, "/"c))
                         Else
                             AppendToFrame(strHTML.Replace("its://", "itdmedia.aspx?data=" & EscapeUrlValue(QueryStringData) & "&cv=" & EscapeUrlValue(ContainerVersion) & "&programid=" & mobjStorage.ProgramID.ToString & "&language=" & EscapeUrlValue(mstrLanguage) & "&ck=" & System.Web.HttpUtility.UrlEncode(strConditionalHash) & "&urid=").Replace("\"c, "/"c))

@@ -13,7 +13,7 @@ Public Class KeyValue
     'Index Returns the ordinal Index of the specified key
     'To get the Index of the key "abc"
     'KeyValue.Index("abc") 
-    Default Public ReadOnly Property Index(ByVal Key As String) As Integer
+    Public ReadOnly Property Index(ByVal Key As String) As Integer
         Get
             If Me.mKeyValue.ContainsKey(Key) Then
                 Dim count As Integer
@@ -53,7 +53,7 @@ Public Class KeyValue
     'Item Use this to set/get the value of a specific key
     'Dim Value As String = KeyValue.Item("abc")
     'KeyValue.Item("abc") = "Value"
-    Public Property Item(ByVal Key As String) As String
+    Default Public Property Item(ByVal Key As String) As String
         Get
             If Me.mKeyValue.ContainsKey(Key) Then
                 Return Convert.ToString(Me.mKeyValue.Item(Key))
@@ -78,7 +78,7 @@ Public Class KeyValue
     'Use this to set/get the value of a specific key, by its index'ed location
     'Dim Value As String = KeyValue.Item(3)
     'KeyValue.Item(3) = "Value"
-    Public Property Item(ByVal Index As Integer) As String
+    Default Public Property Item(ByVal Index As Integer) As String
         Get
             'Any chance we get out of the valid range of index?
             If Index <= 0 OrElse Index > Me.mKeyValue.Count Then Return String.Empty

@@ -2939,7 +2939,7 @@ Public Class Report
     ''' other section links from that form are not copied. Nothing happens when the section name is
     ''' not found.
     ''' </summary>
-    Friend Sub ImportFormToSection(ByVal formReportToImport As Report, ByVal sectionToImportTo As String)
+    Friend Function ImportFormToSection(ByVal formReportToImport As Report, ByVal sectionToImportTo As String) As String
         Dim intSectionIndex As Integer
         Dim intNumSectionItems As Integer
         Dim lngKey As Long
@@ -2990,8 +2990,9 @@ Public Class Report
                 Array.Sort(mrgtSectionItems, 1, mlngNumSectionItems, New ReportingItemSort)
             End If
         End If
+        Return sectionToImportTo
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Finds the band of the interpretation table that contains the scaled score and copies its

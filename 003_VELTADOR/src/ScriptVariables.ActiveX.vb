@@ -903,7 +903,7 @@ Public Class ScriptVariables
   Public Function ScoreFACETS(ByVal EndPointUri As String, ByVal ClientId As String, ByVal Password As String,
                                ByVal programCandidateId As String, ByVal testCode As String, ByVal responseString As String) As String
     Dim wrapper = New FACETS.FACETSWrapper(EndPointUri, ClientId, Password)
-    Dim browserLanguage As String = BRIDATOR.BrowserInformation.PublicUtility.ConvertThreeLetterLanguageToBrowserLanguage(LanguageCode)
+    Dim browserLanguage As String = PublicUtility.ConvertThreeLetterLanguageToBrowserLanguage(LanguageCode)
     Return wrapper.CalculateStaticScore(testCode, browserLanguage, programCandidateId, responseString)
   End Function
 

@@ -200,7 +200,7 @@ Partial Public Class TagHandler
                     ' Get URL. If the student has the rights to view the image directly then
                     ' show the image directly. Otherwise, put the image in the secured file caching
                     ' directory and show it there
-                    If menumCachingSecurityLevel = IStorage.EnumCachingSecurity.Full OrElse blnImgRestricted Then
+                    If menumCachingSecurityLevel = IStorage.EnumCachingSecurity.Unsecure OrElse blnImgRestricted Then
                         ' Full security or a restricted image passes the program ID plus
                         ' "&AUC=1" in place of QueryStringData. Both calls pass cachingKey, so
                         ' BeginDocument must have run first.
@@ -213,7 +213,7 @@ Partial Public Class TagHandler
                     ' the URL starts with "file". Only with security None and an unrestricted
                     ' image is a "%securedlink ...%" marker written instead, and
                     ' mblnHasSecuredLinks records that the output now holds one.
-                    If menumCachingSecurityLevel <> IStorage.EnumCachingSecurity.None OrElse blnImgRestricted Then
+                    If menumCachingSecurityLevel <> IStorage.EnumCachingSecurity.High OrElse blnImgRestricted Then
                         If Not strTagUrl.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
                             strNewUrl = strTagUrl & HttpUtility.UrlEncode(strMedia)
                         Else

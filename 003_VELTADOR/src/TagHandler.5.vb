@@ -302,6 +302,7 @@ Partial Public Class TagHandler : Implements ITagHandler
 
     Public Enum CursorLocation
         EnumBlank
+        EnumInit = EnumBlank
         EnumHead
         EnumBody
         EnumItemPart

@@ -1222,7 +1222,7 @@ Partial Public Class TagHandler
 #Region " Private Constants "
 
   Private mobjTagParser As TagParser
-  Public WriteOnly Property TagParserReference() As TagParser
+  Public WriteOnly Property TagParserReference() As TagParser Implements ITagHandler.TagParserReference
       Set(ByVal Value As TagParser)
           mobjTagParser = Value
           ' Assigning Nothing stores no parser and leaves every tag list untouched.

@@ -799,7 +799,7 @@ Partial Public Class TagHandler
                                         ' unsecured caching for this media, the URL is built
                                         ' from ProgramID plus AUC=1 instead of
                                         ' QueryStringData.
-                                        If menumCachingSecurityLevel = IStorage.EnumCachingSecurity.EnumNone OrElse blnAllowUnsecuredCaching Then
+                                        If menumCachingSecurityLevel = IStorage.EnumCachingSecurity.Unsecure OrElse blnAllowUnsecuredCaching Then
                                             strMediaUrl = mobjStorage.GetMediaUrl(mstrLanguage, mobjStorage.ProgramID.ToString() & "&AUC=1", strMediaPath, mobjNavigator.FormID, mobjNavigator.ContainerVersion, cachingKey)
                                         Else
                                             strMediaUrl = mobjStorage.GetMediaUrl(mstrLanguage, QueryStringData, strMediaPath, mobjNavigator.FormID, mobjNavigator.ContainerVersion, cachingKey)
@@ -812,7 +812,7 @@ Partial Public Class TagHandler
                                         ' one. Otherwise the name is URL-encoded, or
                                         ' attribute-encoded when the media URL begins with
                                         ' "file".
-                                        If menumCachingSecurityLevel <> IStorage.EnumCachingSecurity.EnumHigh OrElse blnAllowUnsecuredCaching Then
+                                        If menumCachingSecurityLevel <> IStorage.EnumCachingSecurity.High OrElse blnAllowUnsecuredCaching Then
                                             If Not strMediaUrl.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
                                                 sbImage.Append(HttpUtility.UrlEncode(strMediaName))
                                             Else
@@ -1026,7 +1026,7 @@ Partial Public Class TagHandler
                                 strURID = .AttributeValue(intCount).Substring(6).Replace("\"c, "/"c)
                                 mobjStorage.GetStringAttribute(strURID, mstrLanguage, blnAllowUnsecuredCaching)
                                 Dim strCacheKeys As String = Utility.GetConditionalHtmlCacheKeys(mobjNavigator.TestOptions, UIStyle, UserAgent, QueryOptions, mobjNavigator.TestOverrides, mobjNavigator.DeliveryModes, mobjNavigator.ConfiguredTools)
-                                If menumCachingSecurityLevel = IStorage.EnumCachingSecurity.EnumNone OrElse blnAllowUnsecuredCaching Then
+                                If menumCachingSecurityLevel = IStorage.EnumCachingSecurity.Unsecure OrElse blnAllowUnsecuredCaching Then
                                     strUrl = "itdmedia.aspx?data=" & mobjStorage.ProgramID.ToString() &
                                              "&cv=" & VELTADORUtility.GetAttributeValue(mobjNavigator.TestXml.DocumentElement, "Version", "") &
                                              "&programid=" & mobjStorage.ProgramID.ToString() &

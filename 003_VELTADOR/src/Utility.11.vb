@@ -83,7 +83,7 @@ Partial Module Utility
                             ' PublicNoSecureSecuredLinks, get a public URL with the
                             ' placeholder filled in here.
                             If bPrintFlag OrElse _
-                               enuCachingSecurity = IStorage.EnumCachingSecurity.PublicNoSecureSecuredLinks Then
+                               enuCachingSecurity = IStorage.EnumCachingSecurity.Unsecure Then
 
                                 ' With ProgramID 42 the placeholder becomes "42&AUC=1".
                                 NewUrl = StorageObject.GetMediaUrl(Language, _
@@ -101,7 +101,7 @@ Partial Module Utility
                                 Else
                                     NewUrl += Web.HttpUtility.HtmlAttributeEncode(VELTADORDescriptor)
                                 End If
-                            ElseIf enuCachingSecurity <> IStorage.EnumCachingSecurity.NoCacheSecure Then
+                            ElseIf enuCachingSecurity <> IStorage.EnumCachingSecurity.High Then
                                 NewUrl = StorageObject.GetMediaUrl(Language, _
                                                 "%querystringdata%", _
                                                 VELTADORIdentifier, _
@@ -420,7 +420,7 @@ Partial Module Utility
 
     End Sub
 
-    Public Function CreateDynamicScriptTag(ByVal scriptPath As String, ByVal ignoreCache As Boolean) As String
+    Public Function CreateDynamicScriptTag(ByVal scriptPath As String, Optional ByVal ignoreCache As Boolean = False) As String
         Dim cache As Web.Caching.Cache = VELTADORUtility.GetCache(False)
         Dim cacheKey As String = Nothing
         Dim cacheValue As String = Nothing
@@ -590,7 +590,7 @@ Partial Module Utility
     ''' Works like CreateDynamicScriptTag, for a stylesheet link; media is written only when
     ''' given.
     ''' </summary>
-    Public Function CreateDynamicCSSTag(ByVal cssPath As String, ByVal ignoreCache As Boolean, Optional ByVal media As String = "") As String
+    Public Function CreateDynamicCSSTag(ByVal cssPath As String, Optional ByVal ignoreCache As Boolean = False, Optional ByVal media As String = "") As String
         Dim cache As Web.Caching.Cache = VELTADORUtility.GetCache(False)
         Dim cacheKey As String = Nothing
         Dim cacheValue As String = Nothing

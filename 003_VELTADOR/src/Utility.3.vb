@@ -53,7 +53,7 @@ Partial Friend Module Utility
                 End If
                 FromCache = True
             ElseIf (dsAdaptive.Tables.Count >= 7) Then
-                Dim builder As Text.StringBuilder
+                Dim builder As System.Text.StringBuilder
                 Dim objTestFragment As XmlDocumentFragment
                 'Look to see if we want to expand the simulation BEFORE updating the XML DOM
                 If (Microsoft.JScript.Convert.ToBoolean(Microsoft.JScript.Convert.ToInt32(VELTADORUtility.GetAttributeValue(CType(objTestXml.DocumentElement.SelectSingleNode("Test"), XmlElement), "AdaptiveSimulation", "0"))) _
@@ -242,7 +242,7 @@ Partial Friend Module Utility
                 End If
 
                 ' Add the Strands into the Test Fragment dom
-                builder = New Text.StringBuilder("<Strands>")
+                builder = New System.Text.StringBuilder("<Strands>")
                 If dsAdaptive.Tables(2).Rows.Count > 0 Then
                     For Each rowStrand As System.Data.DataRow In dsAdaptive.Tables(2).Rows
                         ' Each Append after the first opens by closing the previous attribute's
@@ -373,7 +373,7 @@ Partial Friend Module Utility
                             If Not rowReportingGroup.IsNull("ScaleID") Then
                                 ' Scaled Scores
                                 Dim scales As DataView = New DataView(dsAdaptive.Tables(5), "ScaleID=" & Convert.ToString(rowReportingGroup("ScaleID")), "", DataViewRowState.CurrentRows)
-                                Dim textBuilder As Text.StringBuilder = New Text.StringBuilder()
+                                Dim textBuilder As System.Text.StringBuilder = New System.Text.StringBuilder()
                                 If (scales IsNot Nothing AndAlso scales.Count > 0) Then
                                     ' Set after the first row, so NewLine separates rows with none
                                     ' leading or trailing.
@@ -401,7 +401,7 @@ Partial Friend Module Utility
                             If Not rowReportingGroup.IsNull("ScoreIntID") Then
                                 ' Score Interpretation
                                 Dim scoreInterpretations As DataView = New DataView(dsAdaptive.Tables(6), "ScoreIntID=" & Convert.ToString(rowReportingGroup("ScoreIntID")), "", DataViewRowState.CurrentRows)
-                                Dim textBuilder As Text.StringBuilder = New StringBuilder()
+                                Dim textBuilder As System.Text.StringBuilder = New StringBuilder()
                                 If scoreInterpretations IsNot Nothing AndAlso scoreInterpretations.Count > 0 Then
                                     Dim firstItem As Boolean = False
                                     For Each rowScoreInterpretation As DataRowView In scoreInterpretations
@@ -478,7 +478,7 @@ Partial Friend Module Utility
 
                 If dsAdaptive.Tables(3).Rows.Count > 0 Then
                     'Adds the Reporting Groups and their  Items to the Test Fragments dom
-                    Dim builderReporting As Text.StringBuilder = Nothing
+                    Dim builderReporting As System.Text.StringBuilder = Nothing
                     Dim reportGroupName As String = String.Empty
 
                     ' Items are grouped by runs of consecutive rows with the same Name, so this
@@ -490,7 +490,7 @@ Partial Friend Module Utility
                         If (Not reportGroupName.Equals(groupName, StringComparison.Ordinal)) Then
                             'First in a Subgroup or the first one
                             AddReportingGroupItems(objTestXml, reportGroupName, builderReporting)
-                            builderReporting = New Text.StringBuilder
+                            builderReporting = New System.Text.StringBuilder
                             reportGroupName = groupName
                         End If
                         builderReporting.Append("<Item Key=""")

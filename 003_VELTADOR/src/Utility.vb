@@ -73,7 +73,7 @@ Partial Module Utility
     ''' <summary>
     ''' NewLine is always CR LF, whatever Environment.NewLine is on the host.
     ''' </summary>
-    Public NewLine As String = $"{CrChar}{LfChar}"
+    Public ReadOnly Property NewLine As String = $"{CrChar}{LfChar}"
 
     ''' <summary>
     ''' Column 1 is a regular expression and column 0 the name returned for it. GetOperatingSystem
@@ -397,7 +397,7 @@ Partial Module Utility
                         ' converts to -1, onto a score of 1. For p = 0.6 and information 0.24, a
                         ' correct answer moves Theta up by 0.4 / 0.24 ≈ 1.67. As information
                         ' grows, later steps shrink.
-                        strandData.Theta += (Math.Abs(item.Correct) - successProbability) / strandData.Information
+                        strandData.Theta += (Math.Abs(CInt(item.Correct)) - successProbability) / strandData.Information
                     End If
 
                     ' Lambda is summed only when a strand is set. Each item adds the
