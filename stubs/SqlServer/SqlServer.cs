@@ -1,7 +1,8 @@
 // Stand-in for SQL Server, which can't be had here: a small TDS 7.4 server on 127.0.0.1 (no
 // encryption, SQL log-in accepted as given) that answers stored-procedure calls (RPC requests).
-// Each procedure is a table: a call returns the rows whose columns named like its parameters
-// (without "@") hold the parameters' values; columns no parameter names are not filtered on.
+// Each procedure is a table: a call returns the rows whose columns named like its input
+// parameters (without "@") hold the parameters' values (columns no parameter names are not
+// filtered on), and fills each output parameter from the column of its name in the first row.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -202,11 +203,22 @@ namespace SqlServer.StandIn
             string name = Encoding.Unicode.GetString(r.ReadBytes(nameLength * 2));
             r.ReadUInt16();
             Dictionary<string, object> parameters = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase);
+            List<KeyValuePair<string, byte[]>> outputs = new List<KeyValuePair<string, byte[]>>();
             while (r.BaseStream.Position < r.BaseStream.Length)
             {
-                string parameter = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2)).TrimStart('@');
-                r.ReadByte();
-                parameters[parameter] = ReadValue(r);
+                string parameter = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2));
+                bool output = (r.ReadByte() & 0x01) != 0;
+                long start = r.BaseStream.Position;
+                object value = ReadValue(r);
+                if (!output)
+                {
+                    parameters[parameter.TrimStart('@')] = value;
+                    continue;
+                }
+                // Output parameters are filled from the first row; their TYPE_INFO is kept to write the value back.
+                byte[] raw = new byte[r.BaseStream.Position - start];
+                Array.Copy(message, (int)start, raw, 0, raw.Length);
+                outputs.Add(new KeyValuePair<string, byte[]>(parameter, raw.Take(TypeInfoLength(raw)).ToArray()));
             }
 
             DataTable table;
@@ -261,6 +273,20 @@ namespace SqlServer.StandIn
             }
             w.Write((byte)0x79);
             w.Write(0);
+            for (int i = 0; i < outputs.Count; i++)
+            {
+                string column = outputs[i].Key.TrimStart('@');
+                object value = rows.Count > 0 && table.Columns.Contains(column) ? rows[0][column] : DBNull.Value;
+                byte[] typeInfo = outputs[i].Value;
+                w.Write((byte)0xAC);
+                w.Write((ushort)i);
+                w.Write(BVarChar(outputs[i].Key));
+                w.Write((byte)0x01);
+                w.Write(0);
+                w.Write((ushort)0x0001);
+                w.Write(typeInfo);
+                WriteValue(w, typeInfo, value);
+            }
             Done(w, 0xFE, 0x0010, rows.Count);
             return tokens.ToArray();
         }
@@ -272,6 +298,37 @@ namespace SqlServer.StandIn
             if (type == typeof(int)) return 4;
             if (type == typeof(long)) return 8;
             throw new NotSupportedException("Column type " + type + " is not served.");
+        }
+
+        private static int TypeInfoLength(byte[] typeInfo)
+        {
+            return typeInfo[0] == 0xA7 || typeInfo[0] == 0xE7 ? 8 : 2;
+        }
+
+        /// <summary>Writes value in the form the TYPE_INFO of an output parameter gives.</summary>
+        private static void WriteValue(BinaryWriter w, byte[] typeInfo, object value)
+        {
+            byte type = typeInfo[0];
+            if (type == 0xA7 || type == 0xE7)
+            {
+                bool plp = typeInfo[1] == 0xFF && typeInfo[2] == 0xFF;
+                if (value == DBNull.Value)
+                {
+                    if (plp) w.Write(ulong.MaxValue); else w.Write((ushort)0xFFFF);
+                    return;
+                }
+                byte[] text = (type == 0xE7 ? Encoding.Unicode : Encoding.GetEncoding(1252)).GetBytes(Convert.ToString(value));
+                if (plp) { w.Write((ulong)text.Length); w.Write((uint)text.Length); w.Write(text); w.Write(0u); }
+                else { w.Write((ushort)text.Length); w.Write(text); }
+                return;
+            }
+            int length = typeInfo[1];
+            if (value == DBNull.Value) { w.Write((byte)0); return; }
+            w.Write((byte)length);
+            if (type == 0x68) w.Write(Convert.ToBoolean(value));
+            else if (type == 0x6D && length == 8) w.Write(Convert.ToDouble(value));
+            else if (type == 0x6D) w.Write(Convert.ToSingle(value));
+            else w.Write(BitConverter.GetBytes(Convert.ToInt64(value)), 0, length);
         }
 
         /// <summary>Reads a parameter's TYPE_INFO and value (integer, bit, float and character types).</summary>
