@@ -9,7 +9,8 @@ Partial Public Class Navigator
 
     ''' <summary>
     ''' OT (object type) numbers of result and test elements, as Build numbers them: a section is
-    ''' 2, a question item 4, a display item 7, a score report 8 and a scenario 13.
+    ''' 2, a question item 4, a display item 7, a score report 8, a scenario 13 and a scorable
+    ''' remote item 30 (Build.OBJECT_TYPE_SCORABLE_REMOTE).
     ''' </summary>
     Public Enum ObjectType
         Section = 2
@@ -19,7 +20,7 @@ Partial Public Class Navigator
         Item_ScoreReport = 8
         objScenario = 13
         objResultScenario = 13
-        objRemoteItem = 16
+        objRemoteItem = 30
     End Enum
 
     ''' <summary>

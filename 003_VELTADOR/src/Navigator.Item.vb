@@ -186,16 +186,6 @@ Public Class Item
         End Get
     End Property
 
-    ''' <summary>
-    ''' The name the item has in the result's RSI list (the items of a Specified review): its
-    ''' test Name.
-    ''' </summary>
-    Public ReadOnly Property RSI As String
-        Get
-            Return ItemID
-        End Get
-    End Property
-
     Public ReadOnly Property TabTitle As String
         Get
             Dim titleValue As String = VELTADORUtility.GetAttributeValue(mobjItem, "TabTitle", "")
