@@ -3,13 +3,29 @@ Imports System.Text
 Imports System.Web
 Imports BRIDATOR.Data
 
-Friend Class SecureQueryString
+Public Class SecureQueryString
 
   Private mlngResultID As Long
   Private mlngProgramID As Long
   Private mlngFormID As Long
   Private mstrLanguage As String
   Private mstrValidationGuid As String
+  Private mstrMediaUrlOverride As String
+  Private mlngTestOptions As Long
+  Private mlngFlags As Long
+  Private mlngCustomOptions As Long
+  Private mstrErrorUrl As String
+  Private mstrUIStyle As String
+  Private mstrContainerVersion As String
+  Private mstrHtmlStrict As String
+  Private mstrMetaIE As String
+  Private mblnScrambled As Boolean
+  Private mlngQueryOptions As Long
+  Private mblnUsesAdminPassword As Boolean
+  Private mlngTestOverrides As Long
+  Private mlngDeliveryModes As Long
+  Private mlngTools As Long
+  Private mstrExtendableQueryString As String
 
   Private Shared Function GetSBPrivateKey() As Byte()
     Static aryKey() As Byte = Encoding.UTF8.GetBytes("REPLACE_WITH_SB_PRIVATE_KEY")
@@ -68,7 +84,7 @@ Friend Class SecureQueryString
     Return strData
   End Function
 
-  Private Shared Function QueryStringEncode(ByVal value As String) As String
+  Public Shared Function QueryStringEncode(ByVal value As String) As String
     Dim strTemp As String
     strTemp = TamperProofStringEncode(value, GetUrlEncryptionKey)
     ' Base64 can contain "+", "/" and "=", so the value is URL-encoded before it goes in a query
@@ -76,14 +92,32 @@ Friend Class SecureQueryString
     Return HttpUtility.UrlEncode(strTemp)
   End Function
 
-  Private Shared Function QueryStringDecode(ByVal value As String) As String
+  Public Shared Function QueryStringDecode(ByVal value As String) As String
     Return TamperProofStringDecode(value, GetUrlEncryptionKey)
   End Function
 
   ''' <summary>
   ''' Language and ValidationGuid must not contain ",", or the fields after them shift when parsed.
   ''' </summary>
-  Public Shared Function BuildQueryStringData(ByVal ResultID As Long, ByVal ProgramID As Long, ByVal Language As String, ByVal ValidationGuid As String) As String
+  Public Shared Function BuildQueryStringData(ByVal ResultID As Long, ByVal ProgramID As Long, ByVal Language As String, ByVal ValidationGuid As String,
+                                              Optional ByVal MediaUrlOverride As String = "", Optional ByVal TestOptions As Long = 0, Optional ByVal FormID As Long = 0,
+                                              Optional ByVal Flags As Long = 0, Optional ByVal CustomOptions As Long = 0, Optional ByVal ErrorUrl As String = "",
+                                              Optional ByVal UIStyle As String = "", Optional ByVal ContainerVersion As String = "", Optional ByVal Html5Strict As String = "",
+                                              Optional ByVal MetaIE As String = "", Optional ByVal Scrambled As Boolean = False, Optional ByVal QueryOptions As Long = 0,
+                                              Optional ByVal UsesAdminPassword As Boolean = False, Optional ByVal TestOverrides As Long = 0, Optional ByVal DeliveryModes As Long = 0,
+                                              Optional ByVal Tools As Long = 0, Optional ByVal ExtendableQueryString As String = "") As String
+    Return QueryStringEncode(BuildData(ResultID, ProgramID, Language, ValidationGuid, MediaUrlOverride, TestOptions, FormID, Flags, CustomOptions, ErrorUrl, UIStyle,
+                                       ContainerVersion, Html5Strict, MetaIE, Scrambled, QueryOptions, UsesAdminPassword, TestOverrides, DeliveryModes, Tools, ExtendableQueryString))
+  End Function
+
+  ''' <summary>
+  ''' The fields after ValidationGuid are URL-encoded, so they may hold ",".
+  ''' </summary>
+  Private Shared Function BuildData(ByVal ResultID As Long, ByVal ProgramID As Long, ByVal Language As String, ByVal ValidationGuid As String,
+                                    ByVal MediaUrlOverride As String, ByVal TestOptions As Long, ByVal FormID As Long, ByVal Flags As Long, ByVal CustomOptions As Long,
+                                    ByVal ErrorUrl As String, ByVal UIStyle As String, ByVal ContainerVersion As String, ByVal Html5Strict As String, ByVal MetaIE As String,
+                                    ByVal Scrambled As Boolean, ByVal QueryOptions As Long, ByVal UsesAdminPassword As Boolean, ByVal TestOverrides As Long,
+                                    ByVal DeliveryModes As Long, ByVal Tools As Long, ByVal ExtendableQueryString As String) As String
     Dim sb As New StringBuilder
 
     ' A random first field means the same inputs give a different value each time.
@@ -97,20 +131,67 @@ Friend Class SecureQueryString
     sb.Append(",")                              ' Separator
     sb.Append(ProgramID)                        ' Program ID
     sb.Append(",")                              ' Separator
-    sb.Append(0)                                ' Form ID
+    sb.Append(FormID)                           ' Form ID
     sb.Append(",")                              ' Separator
     sb.Append(Language)                         ' Language code
     sb.Append(",")                              ' Separator
     If Not String.IsNullOrEmpty(ValidationGuid) Then ' Validation guid
       sb.Append(ValidationGuid)                 ' Validation guid
     End If
-    Return QueryStringEncode(sb.ToString)
+    For Each value As Object In New Object() {MediaUrlOverride, TestOptions, Flags, CustomOptions, ErrorUrl, UIStyle, ContainerVersion, Html5Strict, MetaIE,
+                                              Scrambled, QueryOptions, UsesAdminPassword, TestOverrides, DeliveryModes, Tools, ExtendableQueryString}
+      sb.Append(",")
+      sb.Append(HttpUtility.UrlEncode(Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture)))
+    Next
+    Return sb.ToString
   End Function
 
+  ''' <summary>
+  ''' Builds tamper-proof data from the query string members of source (a CMD or anything with
+  ''' the same properties) that ParseTimeBasedData accepts for the given number of hours.
+  ''' </summary>
+  Public Shared Function BuildTimeBasedSecurityData(ByVal source As Object, ByVal hours As Long) As String
+    Dim strData As String = BuildData(ReadMember(source, "ResultID", 0L), ReadMember(source, "ProgramID", 0L), ReadMember(source, "Language", ""),
+                                      ReadMember(source, "ValidationGuid", ""), ReadMember(source, "MediaUrlOverride", ""), ReadMember(source, "TestOptions", 0L),
+                                      ReadMember(source, "FormID", 0L), ReadMember(source, "Flags", 0L), ReadMember(source, "CustomOptions", 0L),
+                                      ReadMember(source, "ErrorUrl", ""), ReadMember(source, "UIStyle", ""), ReadMember(source, "ContainerVersion", ""),
+                                      ReadMember(source, "Html5Strict", ""), ReadMember(source, "MetaIE", ""), ReadMember(source, "Scrambled", False),
+                                      ReadMember(source, "QueryOptions", 0L), ReadMember(source, "UsesAdminPassword", False), ReadMember(source, "TestOverrides", 0L),
+                                      ReadMember(source, "DeliveryModes", 0L), ReadMember(source, "ConfiguredTools", 0L), ReadMember(source, "ExtendableQueryString", ""))
+    Return TamperProofStringEncode(DateTime.UtcNow.AddHours(hours).Ticks.ToString(System.Globalization.CultureInfo.InvariantCulture) & ";" & strData, GetUrlEncryptionKey)
+  End Function
+
+  Private Shared Function ReadMember(ByVal source As Object, ByVal name As String, ByVal defaultValue As Object) As Object
+    Try
+      Dim value As Object = CallByName(source, name, CallType.Get)
+      Return If(value, defaultValue)
+    Catch ex As Exception
+      Return defaultValue
+    End Try
+  End Function
+
+  ''' <summary>
+  ''' Reads data from BuildTimeBasedSecurityData. Tampered or expired data leaves every member
+  ''' at 0 or "".
+  ''' </summary>
+  Public Sub ParseTimeBasedData(ByVal Data As String)
+    Dim strTemp As String = TamperProofStringDecode(Data, GetUrlEncryptionKey)
+    Dim intPos As Integer = strTemp.IndexOf(";"c)
+    Dim lngExpires As Long = 0
+    If intPos < 0 OrElse Not Long.TryParse(strTemp.Substring(0, intPos), lngExpires) OrElse lngExpires < DateTime.UtcNow.Ticks Then
+      ParseData("")
+    Else
+      ParseData(strTemp.Substring(intPos + 1))
+    End If
+  End Sub
+
   Public Sub ParseQueryStringData(ByVal Data As String)
+    ParseData(QueryStringDecode(Data))
+  End Sub
+
+  Private Sub ParseData(ByVal strTemp As String)
     Dim aryElements() As String
 
-    Dim strTemp As String = QueryStringDecode(Data)
     ' A rejected value decodes to "", which splits into one element, so the version check below
     ' fails.
     aryElements = strTemp.Split(",".ToCharArray)
@@ -121,6 +202,10 @@ Friend Class SecureQueryString
     mlngFormID = 0
     mstrLanguage = ""
     mstrValidationGuid = ""
+    Dim aryExtra(15) As String
+    For i As Integer = 0 To aryExtra.Length - 1
+      aryExtra(i) = ""
+    Next
     ' The reset runs before this check, so a rejected value leaves 0 or "" rather than values from
     ' an earlier parse.
     If aryElements.Length > 1 AndAlso Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString.Equals(aryElements(1), StringComparison.Ordinal) Then
@@ -140,8 +225,33 @@ Friend Class SecureQueryString
       If aryElements.Length > 6 Then
         mstrValidationGuid = aryElements(6)
       End If
+      For i As Integer = 7 To Math.Min(aryElements.Length - 1, 6 + aryExtra.Length)
+        aryExtra(i - 7) = HttpUtility.UrlDecode(aryElements(i))
+      Next
     End If
+    mstrMediaUrlOverride = aryExtra(0)
+    mlngTestOptions = ToLong(aryExtra(1))
+    mlngFlags = ToLong(aryExtra(2))
+    mlngCustomOptions = ToLong(aryExtra(3))
+    mstrErrorUrl = aryExtra(4)
+    mstrUIStyle = aryExtra(5)
+    mstrContainerVersion = aryExtra(6)
+    mstrHtmlStrict = aryExtra(7)
+    mstrMetaIE = aryExtra(8)
+    mblnScrambled = aryExtra(9).Equals("True", StringComparison.OrdinalIgnoreCase)
+    mlngQueryOptions = ToLong(aryExtra(10))
+    mblnUsesAdminPassword = aryExtra(11).Equals("True", StringComparison.OrdinalIgnoreCase)
+    mlngTestOverrides = ToLong(aryExtra(12))
+    mlngDeliveryModes = ToLong(aryExtra(13))
+    mlngTools = ToLong(aryExtra(14))
+    mstrExtendableQueryString = aryExtra(15)
   End Sub
+
+  Private Shared Function ToLong(ByVal value As String) As Long
+    Dim lngValue As Long = 0
+    Long.TryParse(value, System.Globalization.NumberStyles.Integer, System.Globalization.CultureInfo.InvariantCulture, lngValue)
+    Return lngValue
+  End Function
 
   Public ReadOnly Property ResultID As Long
     Get
@@ -170,6 +280,102 @@ Friend Class SecureQueryString
   Public ReadOnly Property ValidationGuid As String
     Get
       Return mstrValidationGuid
+    End Get
+  End Property
+
+  Public ReadOnly Property MediaUrlOverride As String
+    Get
+      Return mstrMediaUrlOverride
+    End Get
+  End Property
+
+  Public ReadOnly Property TestOptions As Long
+    Get
+      Return mlngTestOptions
+    End Get
+  End Property
+
+  Public ReadOnly Property Flags As Long
+    Get
+      Return mlngFlags
+    End Get
+  End Property
+
+  Public ReadOnly Property CustomOptions As Long
+    Get
+      Return mlngCustomOptions
+    End Get
+  End Property
+
+  Public ReadOnly Property ErrorUrl As String
+    Get
+      Return mstrErrorUrl
+    End Get
+  End Property
+
+  Public ReadOnly Property UIStyle As String
+    Get
+      Return mstrUIStyle
+    End Get
+  End Property
+
+  Public ReadOnly Property ContainerVersion As String
+    Get
+      Return mstrContainerVersion
+    End Get
+  End Property
+
+  Public ReadOnly Property HtmlStrict As String
+    Get
+      Return mstrHtmlStrict
+    End Get
+  End Property
+
+  Public ReadOnly Property MetaIE As String
+    Get
+      Return mstrMetaIE
+    End Get
+  End Property
+
+  Public ReadOnly Property Scrambled As Boolean
+    Get
+      Return mblnScrambled
+    End Get
+  End Property
+
+  Public ReadOnly Property QueryOptions As Long
+    Get
+      Return mlngQueryOptions
+    End Get
+  End Property
+
+  Public ReadOnly Property UsesAdminPassword As Boolean
+    Get
+      Return mblnUsesAdminPassword
+    End Get
+  End Property
+
+  Public ReadOnly Property TestOverrides As Long
+    Get
+      Return mlngTestOverrides
+    End Get
+  End Property
+
+  Public ReadOnly Property DeliveryModes As Long
+    Get
+      Return mlngDeliveryModes
+    End Get
+  End Property
+
+  Public ReadOnly Property Tools As Long
+    Get
+      Return mlngTools
+    End Get
+  End Property
+
+  Public ReadOnly Property ExtendableQueryString As String
+    Get
+      Return mstrExtendableQueryString
     End Get
   End Property
 

@@ -574,14 +574,6 @@ Partial Public Class Storage
 
 #End Region
 
-    Private Structure CommentData
-        Public ResultID As Long
-        Public ItemName As String
-        Public PublishingKey As Long
-        Public Comment As String
-        Public DateTimeUTC As DateTime
-    End Structure
-
     Private Structure MediaAttributes
         Public IsCached As Boolean
         Public IsString As Boolean

@@ -529,7 +529,7 @@ Partial Public Class Storage
     Dim resourceCache As Cache = VELTADORUtility.GetCache(IgnoreCache)
     Dim cacheKey As String = Nothing
     Dim cacheVersion As Short = -1
-    Dim cacheResourceType As EnumResourceTypes = EnumResourceTypes.rtUnknown
+    Dim cacheResourceType As EnumResourceTypes = EnumResourceTypes.rtInvalid
 
     ' Adaptive simulations never touch the cache or storage. Every item is built from the
     ' AdaptiveItem template with version 1.
@@ -587,7 +587,7 @@ Partial Public Class Storage
     Dim resourceCache As Cache = VELTADORUtility.GetCache(IgnoreCache)
     Dim cacheKey As String = Nothing
     Dim cacheVersion As Short = -1
-    Dim cacheResourceType As EnumResourceTypes = EnumResourceTypes.rtUnknown
+    Dim cacheResourceType As EnumResourceTypes = EnumResourceTypes.rtInvalid
 
     If resourceCache IsNot Nothing Then
       cacheKey = String.Format("{0}|{1}|RESOURCE|{2}", ProgramID, urid.Replace("\"c, "/"c), language).ToUpperInvariant()
@@ -635,7 +635,7 @@ Partial Public Class Storage
     Dim cacheKey As String = Nothing
     Dim resourceString As String = Nothing
     Dim cacheVersion As Short = -1
-    Dim cacheResourceType As EnumResourceTypes = EnumResourceTypes.rtUnknown
+    Dim cacheResourceType As EnumResourceTypes = EnumResourceTypes.rtInvalid
 
     ' The template is used only for adaptive simulations whose urid contains "_PublishTestXML_",
     ' matched case-sensitively. All other strings take the normal cached path.
@@ -667,7 +667,7 @@ Partial Public Class Storage
       Dim resourceFolder As String = String.Empty
       Dim resourceName As String = String.Empty
       Version = 1
-      ResourceType = EnumResourceTypes.rtString
+      ResourceType = EnumResourceTypes.rtStringResource
       VELTADORUtility.SplitURID(urid, resourceFolder, resourceName, "")
       ' Only the exact text Name="AdaptiveSimulation" in the template is replaced. Any other
       ' spacing or quoting leaves the name unchanged.
@@ -687,7 +687,7 @@ Partial Public Class Storage
     Dim cacheInfoText As String = Nothing
     Dim cacheInfoParts As String() = Nothing
 
-    cacheResourceType = EnumResourceTypes.rtUnknown
+    cacheResourceType = EnumResourceTypes.rtInvalid
     cacheVersion = -1
 
     If resourceCache IsNot Nothing Then
@@ -737,7 +737,7 @@ Partial Public Class Storage
       If ResourceType = EnumResourceTypes.rtSecureMedia Then
         ResourceType = EnumResourceTypes.rtMedia
       ElseIf ResourceType = EnumResourceTypes.rtSecureString Then
-        ResourceType = EnumResourceTypes.rtString
+        ResourceType = EnumResourceTypes.rtStringResource
       End If
     End If
 

@@ -54,7 +54,7 @@ Partial Public Class Storage
             If intVersion > 0 Then
                 'We have data in the cache, may just need to reference it.
                 Select Case reType
-                    Case TypeInfo.EnumResourceTypes.rtXML
+                    Case TypeInfo.EnumResourceTypes.rtElement
                         xmlDoc = DirectCast(objCache(strRefId), XmlDocument)
                         If Not xmlDoc Is Nothing Then
                             ' XML is cached as the whole document, but returned as the UTF-16
@@ -70,7 +70,7 @@ Partial Public Class Storage
                         Me.ResourceType = reType
                         Me.Version = intVersion
                         Exit Select
-                    Case TypeInfo.EnumResourceTypes.rtString
+                    Case TypeInfo.EnumResourceTypes.rtStringResource
                         strResourceString = CStr(objCache(strRefId))
                         ' An empty cached string counts as a miss, so empty strings are read
                         ' from storage on every call.
@@ -94,7 +94,7 @@ Partial Public Class Storage
             Me.mblnForceLanguageOrBlank = False
             Me.OpenResource(urid, language)
             Select Case Me.ResourceType
-                Case TypeInfo.EnumResourceTypes.rtXML
+                Case TypeInfo.EnumResourceTypes.rtElement
                     xmlDoc = Me.ReadElement(False)
                     If Not xmlDoc Is Nothing Then
                         objMach = System.Text.Encoding.Unicode.GetBytes(xmlDoc.DocumentElement.InnerText)
@@ -123,14 +123,14 @@ Partial Public Class Storage
                     ' MaxMediaSize bytes, and a cache exists. Otherwise every call reads
                     ' storage again.
                     If reType = TypeInfo.EnumResourceTypes.rtMedia AndAlso
-                        unsecuredCaching = False AndAlso CachingSecurity = EnumCachingSecurityType.cstAlwaysCacheUnsecured _
+                        unsecuredCaching = False AndAlso CachingSecurity = EnumCachingSecurity.High _
                             AndAlso objMach.Length <= MaxMediaSize AndAlso Not objCache Is Nothing Then
                         objCache.Insert(strRefId, objMach, New CacheDependency(New String() {Me.GetResourceLocationFromURID(urid), VELTADORUtility.GetAssemblyLocation(Nothing)}), Cache.NoAbsoluteExpiration, TimeSpan.FromMilliseconds(VELTADORUtility.GetSlidingExpiration()))
                         objCache.Insert(strRefId & "|Info", Convert.ToInt32(Me.ResourceType).ToString & "," & Me.Version, New CacheDependency(New String() {Me.GetResourceLocationFromURID(urid), VELTADORUtility.GetAssemblyLocation(Nothing)}, New String() {strRefId}), Cache.NoAbsoluteExpiration, TimeSpan.FromMilliseconds(VELTADORUtility.GetSlidingExpiration()))
                     End If
                 ' A negative rtString is also treated as a string resource. GetMediaAttribute
                 ' accepts the same pair.
-                Case TypeInfo.EnumResourceTypes.rtString, -TypeInfo.EnumResourceTypes.rtString
+                Case TypeInfo.EnumResourceTypes.rtStringResource, -TypeInfo.EnumResourceTypes.rtStringResource
                     strResourceString = Me.ReadString(unsecuredCaching)
                     ' Encoding.Unicode gives two bytes per character, so "ab" becomes 4 bytes.
                     objMach = System.Text.Encoding.Unicode.GetBytes(strResourceString)
@@ -182,14 +182,14 @@ Partial Public Class Storage
                 ' zero for mediaType, height, width and colors.
                 Case TypeInfo.EnumResourceTypes.rtGraphic, TypeInfo.EnumResourceTypes.rtMedia
                     Me.ReadMediaAttribute(mediaType, height, width, colors, unsecuredCache)
-                Case TypeInfo.EnumResourceTypes.rtString, -TypeInfo.EnumResourceTypes.rtString
+                Case TypeInfo.EnumResourceTypes.rtStringResource, -TypeInfo.EnumResourceTypes.rtStringResource
                     mediaType = 0
                     height = 0
                     width = 0
                     colors = 0
                     blnIsString = True
                     Me.ReadStringAttribute(unsecuredCache)
-                Case TypeInfo.EnumResourceTypes.rtXML
+                Case TypeInfo.EnumResourceTypes.rtElement
                     mediaType = 0
                     height = 0
                     width = 0

@@ -617,7 +617,7 @@ Partial Public Class Storage
                                              .PublishingKey = Convert.ToInt64(publishingKey),
                                              .Comment = comment,
                                              .DateTimeUTC = DateTime.UtcNow})
-                                VELTADORUtility.SaveSecureStringFile(JsonConvert.SerializeObject(comments, Formatting.Indented, New JsonSerializerSettings() With {.ReferenceLoopHandling = ReferenceLoopHandling.Ignore}), completefilename)
+                                VELTADORUtility.SaveSecureStringFile(JsonConvert.SerializeObject(comments, Newtonsoft.Json.Formatting.Indented, New JsonSerializerSettings() With {.ReferenceLoopHandling = ReferenceLoopHandling.Ignore}), completefilename)
                             Case IStorage.EnumStorageLocation.slDatabase
 
                                 Dim Params(4) As SqlParameter

@@ -512,7 +512,7 @@ Partial Public Class Storage
         Dim strLocalFile As String = Nothing
         Dim strLanguage As String = Nothing
 
-        Dim tHdr As TypeITSStandardHeader
+        Dim tHdr As TypeBRIDATORStandardHeader
         Dim tEntry As TypeResourceEntry
         Dim tRes As TypeResourceHeader
 
@@ -560,7 +560,7 @@ Partial Public Class Storage
 
             CloseBuffer(mbufFileText)
 
-            If Not ValidITSHeader(tHdr, "RES") Then
+            If Not ValidBRIDATORHeader(tHdr, "RES") Then
                 Throw New Exception("Invalid test resource file signature.")
             Else
                 ' Header fields are decrypted only after the signature check.

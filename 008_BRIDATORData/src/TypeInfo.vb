@@ -15,6 +15,16 @@ Public Module TypeInfo
         rtNone = 5
         rtContainer = 6
         rtResource = 7
+        rtItem = 8
+        restAdaptive = 9
+        rtSecureMedia = 10
+        rtSecureString = 11
+        rtXSLTParameters = 12
+        ' Unencrypted string and media resources (Storage.2.2)
+        srString = 13
+        srStringLong = 14
+        srMedia = 15
+        srResumeMedia = 16
     End Enum
 
     Public Enum EnumTypeObjectType
