@@ -496,83 +496,34 @@ Namespace VBScript
 
         ' Precedence, lowest first: Imp, Eqv, Xor, Or, And, Not, comparison, &, + -, Mod, \, * /, unary -, ^.
         Public Function ParseExpression() As Expr
-            Return ParseBinary(0)
+            Return ParseLevel(LogicalLevels, 0, AddressOf ParseNot)
         End Function
 
-        Private Shared ReadOnly Levels As String()() = {
+        Private Shared ReadOnly LogicalLevels As String()() = {
             New String() {"Imp"}, New String() {"Eqv"}, New String() {"Xor"}, New String() {"Or"}, New String() {"And"}}
 
-        Private Function ParseBinary(level As Integer) As Expr
-            If level >= Levels.Length Then Return ParseNot()
-            Dim objLeft As Expr = ParseBinary(level + 1)
-            While Levels(level).Any(Function(op) Current.Is_(op))
-                Dim strOp As String = Current.Text
+        Private Shared ReadOnly ArithmeticLevels As String()() = {
+            New String() {"=", "<>", "<", ">", "<=", ">=", "Is"}, New String() {"&"}, New String() {"+", "-"},
+            New String() {"Mod"}, New String() {"\"}, New String() {"*", "/"}}
+
+        ''' <summary>
+        ''' Left-associative binary operators of levels(level) and above, over operands that
+        ''' <paramref name="operand"/> parses.
+        ''' </summary>
+        Private Function ParseLevel(levels As String()(), level As Integer, operand As Func(Of Expr)) As Expr
+            If level >= levels.Length Then Return operand()
+            Dim objLeft As Expr = ParseLevel(levels, level + 1, operand)
+            While levels(level).Any(Function(op) Current.Is_(op))
+                Dim strOp As String = Current.Text.ToLowerInvariant()
                 mintPos += 1
-                objLeft = New BinaryExpr With {.Op = strOp.ToLowerInvariant(), .Left = objLeft, .Right = ParseBinary(level + 1)}
+                objLeft = New BinaryExpr With {.Op = strOp, .Left = objLeft, .Right = ParseLevel(levels, level + 1, operand)}
             End While
             Return objLeft
         End Function
 
         Private Function ParseNot() As Expr
             If Accept("Not") Then Return New UnaryExpr With {.Op = "not", .Operand = ParseNot()}
-            Return ParseComparison()
-        End Function
-
-        Private Function ParseComparison() As Expr
-            Dim objLeft As Expr = ParseConcat()
-            While Current.Is_("=") OrElse Current.Is_("<>") OrElse Current.Is_("<") OrElse Current.Is_(">") OrElse Current.Is_("<=") OrElse Current.Is_(">=") OrElse Current.Is_("Is")
-                Dim strOp As String = Current.Text.ToLowerInvariant()
-                mintPos += 1
-                objLeft = New BinaryExpr With {.Op = strOp, .Left = objLeft, .Right = ParseConcat()}
-            End While
-            Return objLeft
-        End Function
-
-        Private Function ParseConcat() As Expr
-            Dim objLeft As Expr = ParseAdditive()
-            While Current.Is_("&")
-                mintPos += 1
-                objLeft = New BinaryExpr With {.Op = "&", .Left = objLeft, .Right = ParseAdditive()}
-            End While
-            Return objLeft
-        End Function
-
-        Private Function ParseAdditive() As Expr
-            Dim objLeft As Expr = ParseMod()
-            While Current.Is_("+") OrElse Current.Is_("-")
-                Dim strOp As String = Current.Text
-                mintPos += 1
-                objLeft = New BinaryExpr With {.Op = strOp, .Left = objLeft, .Right = ParseMod()}
-            End While
-            Return objLeft
-        End Function
-
-        Private Function ParseMod() As Expr
-            Dim objLeft As Expr = ParseIntDivide()
-            While Current.Is_("Mod")
-                mintPos += 1
-                objLeft = New BinaryExpr With {.Op = "mod", .Left = objLeft, .Right = ParseIntDivide()}
-            End While
-            Return objLeft
-        End Function
-
-        Private Function ParseIntDivide() As Expr
-            Dim objLeft As Expr = ParseMultiply()
-            While Current.Is_("\")
-                mintPos += 1
-                objLeft = New BinaryExpr With {.Op = "\", .Left = objLeft, .Right = ParseMultiply()}
-            End While
-            Return objLeft
-        End Function
-
-        Private Function ParseMultiply() As Expr
-            Dim objLeft As Expr = ParseUnary()
-            While Current.Is_("*") OrElse Current.Is_("/")
-                Dim strOp As String = Current.Text
-                mintPos += 1
-                objLeft = New BinaryExpr With {.Op = strOp, .Left = objLeft, .Right = ParseUnary()}
-            End While
-            Return objLeft
+            Return ParseLevel(ArithmeticLevels, 0, AddressOf ParseUnary)
         End Function
 
         Private Function ParseUnary() As Expr
