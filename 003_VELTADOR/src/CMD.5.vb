@@ -829,7 +829,7 @@ Partial Public Class CMD
         If Not String.IsNullOrEmpty(strError) Then
             ' Replaces %resultid% and %restart% in the page. %restart% gets URI-encoded,
             ' time-based security data.
-            strResult = mobjBuild.FixQueryStringData(strError).Replace("%resultid%", ResultID.ToString).Replace("%restart%", Utility.EncodeURIComponent(SecureQueryString.BuildTimeBasedSecurityData(Me, 8L)))
+            strResult = mobjBuild.FixQueryStringData(strError).Replace("%resultid%", ResultID.ToString).Replace("%restart%", Utility.EncodeURIComponent(VELTADOR.Storage.SecureQueryString.BuildTimeBasedSecurityData(Me, 8L)))
         ElseIf strUpcase.StartsWith(COMMAND_ITEMREVIEW) Then
             ' Item review commands may return an empty body without the error page.
             strResult = ""

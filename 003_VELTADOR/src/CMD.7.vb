@@ -375,7 +375,7 @@ Partial Public Class CMD
                 Me.mobjNavigator.Answers,
                 Me.mobjBuild.CurrentNumber,
                 Me.mobjNavigator.CurrentNavigation,
-                VELTADOR.Storage.Enumerations.VELTADORResultStatus.Active,
+                Me.StartTypeID,
                 remainingMinutes,
                 Me.mobjNavigator.LastModificationApplied,
                 Me.UserID,
@@ -524,7 +524,7 @@ Partial Public Class CMD
               .ProcessMarkReadOnlyCommand = False
               VELTADOR.Storage.VELTADORUtility.SetCascadingAttribute(.CurrentPage.XMLResultElement, "ronly", "True")
               'When Mark Items Read Only Without Clicking The Next Button After Discarding Any Changes Is Selected The Delivery For The Question Is Changed To Review
-              VELTADOR.Storage.VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(CInt(VELTADOR.Storage.Enumerations.DeliveryMode.dmReviewOr5000Recs)))
+              VELTADOR.Storage.VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(CInt(Navigator.DeliverableOptions.delvOnlyReviewAllowed)))
             End If
 
             ' WinCBT 52014: Let Irregularity (DKT) have priority over Audio Capture (WSE)
@@ -583,7 +583,7 @@ Partial Public Class CMD
             .UpdateReadOnlyResult(False, blnMarkCorrect, isSwap, False)
 
             If strCommand.Equals(COMMAND_MARKREADONLYNONAV) Then
-              VELTADOR.Storage.VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(CInt(VELTADOR.Storage.Enumerations.DeliveryMode.dmReviewOr5000Recs)))
+              VELTADOR.Storage.VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(CInt(Navigator.DeliverableOptions.delvOnlyReviewAllowed)))
             End If
 
           End If

@@ -56,7 +56,7 @@ Partial Friend Module Utility
                 Dim builder As System.Text.StringBuilder
                 Dim objTestFragment As XmlDocumentFragment
                 'Look to see if we want to expand the simulation BEFORE updating the XML DOM
-                If (Microsoft.JScript.Convert.ToBoolean(Microsoft.JScript.Convert.ToInt32(VELTADORUtility.GetAttributeValue(CType(objTestXml.DocumentElement.SelectSingleNode("Test"), XmlElement), "AdaptiveSimulation", "0"))) _
+                If (Convert.ToBoolean(JScriptToInt32(VELTADORUtility.GetAttributeValue(CType(objTestXml.DocumentElement.SelectSingleNode("Test"), XmlElement), "AdaptiveSimulation", "0"))) _
                     AndAlso dsAdaptive.Tables(0).Rows.Count > 1) Then
                     ' Simulation mode needs one adaptive group per section row, so the single
                     ' empty adaptive group is cloned before any section is processed. The clones

@@ -70,7 +70,7 @@ Partial Module Utility
 			' if there are multipe sections in the exam
 			' *** NOTE : ONLY WORKS IF THE ADAPTIVE STRANDS WILL FALL IN THE ADAPTIVE SECTION!
 			' TWO SELECTION GROUPS MIGHT CONTRIBUTE TO A SINGLE SECTION!!!
-			If Microsoft.JScript.Convert.ToBoolean(Microsoft.JScript.Convert.ToInt32(VELTADORUtility.GetAttributeValue(DirectCast(objTestXml.DocumentElement.SelectSingleNode("Test"), XmlElement), "AdaptiveSimulation", "0"))) Then
+			If Convert.ToBoolean(JScriptToInt32(VELTADORUtility.GetAttributeValue(DirectCast(objTestXml.DocumentElement.SelectSingleNode("Test"), XmlElement), "AdaptiveSimulation", "0"))) Then
 				' Each section row after the first gets its own copy of the item-less adaptive
 				' group, so the loop below can claim a separate group per row. Keys come from
 				' the row number, so three rows give the copies keys 3 and 4.
@@ -624,7 +624,7 @@ Partial Module Utility
 	''' </summary>
 	Private Function IsTutorialOrSurveyGroup(group As XmlElement) As Boolean
 		If group IsNot Nothing Then
-			Dim OT As Integer = Microsoft.JScript.Convert.ToInt32(VELTADORUtility.GetAttributeValue(group, "OT", "0"))
+			Dim OT As Integer = JScriptToInt32(VELTADORUtility.GetAttributeValue(group, "OT", "0"))
 
 			' not a tutorial or survey - check parent
 			If OT = 5 OrElse OT = 6 Then

@@ -457,7 +457,7 @@ Partial Module Utility
         ' Null and empty input both give "". encodeURI leaves reserved characters such as / ?
         ' & = unescaped; use EncodeURIComponent for a single value.
         If Not String.IsNullOrEmpty(strText) Then
-            Return Microsoft.JScript.GlobalObject.encodeURI(strText)
+            Return JScriptEncode(strText, URI_UNESCAPED & URI_RESERVED)
         Else
             Return ""
         End If
@@ -473,7 +473,7 @@ Partial Module Utility
         ' Escapes of reserved characters such as %2F stay encoded, and a malformed escape
         ' sequence throws.
         If Not String.IsNullOrEmpty(strText) Then
-            Return Microsoft.JScript.GlobalObject.decodeURI(strText)
+            Return Uri.UnescapeDataString(strText)
         Else
             Return ""
         End If
@@ -537,7 +537,7 @@ Partial Module Utility
     ''' </summary>
     Public Function EncodeURIComponent(ByVal strText As String) As String
         If Not String.IsNullOrEmpty(strText) Then
-            Return Microsoft.JScript.GlobalObject.encodeURIComponent(strText)
+            Return JScriptEncode(strText, URI_UNESCAPED)
         Else
             Return ""
         End If
@@ -545,7 +545,7 @@ Partial Module Utility
 
     Public Function DecodeURIComponent(ByVal strText As String) As String
         If Not String.IsNullOrEmpty(strText) Then
-            Return Microsoft.JScript.GlobalObject.decodeURIComponent(strText)
+            Return Uri.UnescapeDataString(strText)
         Else
             Return ""
         End If
@@ -561,7 +561,7 @@ Partial Module Utility
         ' Characters above U+00FF become %uXXXX, which only Unescape or JavaScript unescape
         ' reverse.
         If Not String.IsNullOrEmpty(strText) Then
-            Return Microsoft.JScript.GlobalObject.escape(strText)
+            Return JScriptEscape(strText)
         Else
             Return ""
         End If
@@ -575,7 +575,7 @@ Partial Module Utility
     ''' <remarks></remarks>
     Public Function Unescape(ByVal strText As String) As String
         If strText IsNot Nothing AndAlso strText.Length <> 0 Then
-            Return Microsoft.JScript.GlobalObject.unescape(strText)
+            Return JScriptUnescape(strText)
         Else
             Return ""
         End If
@@ -729,7 +729,7 @@ Partial Module Utility
                         chTemp = CType("%", Char)) Then
                     .Append(chTemp)
                 Else
-                    Dim ch As Integer = Microsoft.JScript.Convert.ToInt32(chTemp)
+                    Dim ch As Integer = JScriptToInt32(chTemp)
                     ' Codes below 0x10 are padded to two digits, e.g. 9 gives %09.
                     If ch < &H10 Then
                         .Append("%0" & ch.ToString("x").ToUpperInvariant)
@@ -897,12 +897,12 @@ Partial Module Utility
             ' fall back to the defaults shown, and any nonzero Correct value counts as
             ' correct.
             Dim adItem As New AdaptiveItemData() With {
-                                                          .Correct = Convert.ToBoolean(Microsoft.JScript.Convert.ToInt32(VELTADORUtility.GetAttributeValue(entry, "Correct", "0"))),
+                                                          .Correct = Convert.ToBoolean(JScriptToInt32(VELTADORUtility.GetAttributeValue(entry, "Correct", "0"))),
                                                           .Difficulty = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "Diff", "0")),
                                                           .Sequence = Convert.ToInt32(VELTADORUtility.GetAttributeValue(entry, "Seq", "0")),
                                                           .Strand = Convert.ToInt32(VELTADORUtility.GetAttributeValue(entry, "Strand", "0")),
-                                                          .Discrimination = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "Dscrm", Microsoft.JScript.Convert.ToString(0.5875440658049353))),
-                                                          .GuessProbability = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "Guess", Microsoft.JScript.Convert.ToString(0.0))),
+                                                          .Discrimination = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "Dscrm", JScriptToString(0.5875440658049353))),
+                                                          .GuessProbability = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "Guess", JScriptToString(0.0))),
                                                           .Score = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "RawScore", "0")),
                                                           .MaxScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(entry, "MXS", "1")),
                                                           .TotalSteps = Convert.ToInt32(VELTADORUtility.GetAttributeValue(entry, "RSC", "1"))

@@ -117,7 +117,7 @@ Partial Module Utility
                 ' Score-function term for the non-Rasch models: (u - P) * 1.702 * a / (1 - c) * (P
                 ' - c) / P. Here u is the absolute value of the converted Correct flag, so it
                 ' stays 0 or 1 even if the conversion yields -1 for true.
-                pExp = pExp + CDec((((Math.Abs(Microsoft.JScript.Convert.ToInt32(item.Correct)) - prob) * 1.702D) * (item.Discrimination / (1.0 - item.GuessProbability)) * (prob - item.GuessProbability)) / prob)
+                pExp = pExp + CDec((((Math.Abs(JScriptToInt32(item.Correct)) - prob) * 1.702D) * (item.Discrimination / (1.0 - item.GuessProbability)) * (prob - item.GuessProbability)) / prob)
                 pVar += GetInformation(prob, item.Discrimination, item.GuessProbability)
             End If
         Next
