@@ -537,7 +537,7 @@ Public Class Access
         ' Branch one unpacks the existing project zip onto the subst drive root and only reopens
         ' the shown documents. Branch two runs on a reset or when nothing could be unpacked: it
         ' rebuilds templates and documents from storage and repackages the zip.
-        If Not ignoreExistingDocuments AndAlso MOS.UnpackageProjectFiles(_projectFile, _projectName, String.Format("{0}:\", MOS._substDrive)) Then
+        If Not ignoreExistingDocuments AndAlso MOS.UnpackageProjectFiles(_projectFile, _projectName, String.Format("{0}:{1}", MOS._substDrive, IO.Path.DirectorySeparatorChar)) Then
 
             Dim documentsNodeList As XmlNodeList = itemXml.DocumentElement.SelectNodes("document")
 
@@ -556,7 +556,7 @@ Public Class Access
                 ' The returned data is ignored. The call is made only so ResourceType reflects
                 ' this resource, which decides the Text versus file handling below.
                 _veltadorStorage.GetResourceData(logicalName, _language, logErrors)
-                If CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.str Then
+                If CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
                     'If Text flag then add the buffer in the Document List Field of the TokenDictionary
                     MOS.GetDocumentFilenameAndType(documentFilename, documentType)
                     documentType = "Text"
@@ -664,7 +664,7 @@ Public Class Access
 
                 'Here is where we handle situations where we have log-able content
                 'If it is a Text flag then add the buffer in the Document List Field of the TokenDictionary
-                If CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.str Then
+                If CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
                     MOS.GetDocumentFilenameAndType(documentFilename, documentType)
                     documentType = "Text"
 
@@ -711,7 +711,7 @@ Public Class Access
                 End If
                 ' Packaging right after creation makes the zip hold the starting state before any
                 ' candidate edit.
-                MOS.PackageProjectFiles(_projectFile, String.Format("{0}:\", MOS._substDrive), Nothing)
+                MOS.PackageProjectFiles(_projectFile, String.Format("{0}:{1}", MOS._substDrive, IO.Path.DirectorySeparatorChar), Nothing)
             End If
         End If
 
@@ -1492,7 +1492,7 @@ Public Class Access
             If Not IsReadOnly Then
                 ' Packaged after the database file has been released, so the zip holds the saved
                 ' state.
-                MOS.PackageProjectFiles(_projectFile, String.Format("{0}:\", MOS._substDrive), Nothing)
+                MOS.PackageProjectFiles(_projectFile, String.Format("{0}:{1}", MOS._substDrive, IO.Path.DirectorySeparatorChar), Nothing)
 
             End If
 
@@ -1598,6 +1598,11 @@ Public Class Access
     ''' Applications need to do any needed special processing before calling this routine
     ''' from outside
     ''' </summary>
+    ''' <summary>The name the engine closes this application by.</summary>
+    Public Sub CloseAccess()
+        CloseApplication()
+    End Sub
+
     Public Sub CloseApplication() Implements IOfficeApplication.CloseApplication
         ' Stop monitoring window creation for the list of open dialog windows
         StopMonitoringWindowCreation()

@@ -24,7 +24,7 @@ Public Class AccessScriptInterface
     Private _isReset As Boolean = False
     Private _isReadOnly As Boolean = False
     Private _inActionInTimer As Boolean = False
-    Private _accessApplication As Access.Application = Nothing
+    Private _accessApplication As Microsoft.Office.Interop.Access.Application = Nothing
     Private _actions As New Collection
     Private _specifiedTrappedActions As New Collection
     Private _genericTrappedActions As New Collection
@@ -617,7 +617,7 @@ Public Class AccessScriptInterface
     Public Sub ShowTransitionScreen()
         ' With no callback set this does nothing.
         If _engineCallback IsNot Nothing Then
-            _engineCallback("ShowTransitionScreen")
+            _engineCallback(New Object() {"ShowTransitionScreen"})
         End If
     End Sub
 
@@ -629,7 +629,7 @@ Public Class AccessScriptInterface
     ''' </remarks>
     Public Sub HideTransitionScreen()
         If _engineCallback IsNot Nothing Then
-            _engineCallback("HideTransitionScreen")
+            _engineCallback(New Object() {"HideTransitionScreen"})
         End If
     End Sub
 
@@ -788,7 +788,7 @@ Public Class PowerPointScriptInterface
     Private _isReset As Boolean = False
     Private _isReadOnly As Boolean = False
     Private _inActionInTimer As Boolean = False
-    Private _powerPointApplication As PowerPoint.Application = Nothing
+    Private _powerPointApplication As Microsoft.Office.Interop.PowerPoint.Application = Nothing
     Private _actions As New Collection
     Private _specifiedTrappedActions As New Collection
     Private _genericTrappedActions As New Collection
@@ -1354,7 +1354,7 @@ Public Class PowerPointScriptInterface
     ''' </remarks>
     Public Sub ShowTransitionScreen()
         If _engineCallback IsNot Nothing Then
-            _engineCallback("ShowTransitionScreen")
+            _engineCallback(New Object() {"ShowTransitionScreen"})
         End If
     End Sub
 
@@ -1366,7 +1366,7 @@ Public Class PowerPointScriptInterface
     ''' </remarks>
     Public Sub HideTransitionScreen()
         If _engineCallback IsNot Nothing Then
-            _engineCallback("HideTransitionScreen")
+            _engineCallback(New Object() {"HideTransitionScreen"})
         End If
     End Sub
 #End Region

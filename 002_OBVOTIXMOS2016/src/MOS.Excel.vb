@@ -473,7 +473,7 @@ Public Class Excel
 
         ' A reset ignores the saved package. Otherwise an unpacked package is reused, and its
         ' documents open only if the file exists.
-        If (Not ignoreExistingDocuments) AndAlso UnpackageProjectFiles(_projectFile, _projectName, $"{_substDrive}:\") Then
+        If (Not ignoreExistingDocuments) AndAlso UnpackageProjectFiles(_projectFile, _projectName, $"{_substDrive}:{IO.Path.DirectorySeparatorChar}") Then
 
             Dim documentNodes As XmlNodeList = itemXml.DocumentElement.SelectNodes("document")
 
@@ -488,7 +488,7 @@ Public Class Excel
 
                 Dim conv As Boolean
                 _veltadorStorage.GetResourceData(urid, _language, conv)
-                If (_veltadorStorage.ResourceType = EnumResourceTypes.Text_File) Then
+                If (_veltadorStorage.ResourceType = EnumResourceTypes.rtStringResource) Then
                     GetDocumentFilenameAndType(filename, documentType)
                     documentType = "Text"
                 Else
@@ -528,7 +528,7 @@ Public Class Excel
 
                 mediaContent = _veltadorStorage.GetResourceData(urid, _language, conv)
                 ' Text resources are decoded as UTF-16 and written out as UTF-8.
-                If (_veltadorStorage.ResourceType = EnumResourceTypes.Text_File) Then
+                If (_veltadorStorage.ResourceType = EnumResourceTypes.rtStringResource) Then
                     GetDocumentFilenameAndType(filename, documentType)
                     documentType = "Text"
                     Logging.LogDriver($"Start Creating {documentType} - {filename}")
@@ -566,7 +566,7 @@ Public Class Excel
                     End Try
                 End If
 
-                MOS.PackageProjectFiles(_projectFile, $"{_substDrive}:\", Nothing)
+                MOS.PackageProjectFiles(_projectFile, $"{_substDrive}:{IO.Path.DirectorySeparatorChar}", Nothing)
             End If
         End If
 
@@ -869,7 +869,7 @@ Public Class Excel
         End If
 
         ' The COM reference is released here, while the workbook stays open in Excel.
-        Marshal.FinalReleaseComObject(document)
+        If Marshal.IsComObject(document) Then Marshal.FinalReleaseComObject(document)
         document = Nothing
 
         Logging.LogDriver($"End OpenDocument - {strDocumentFilename}")
@@ -1117,13 +1117,13 @@ Public Class Excel
                         End If
 
 
-                        Marshal.FinalReleaseComObject(document)
+                        If Marshal.IsComObject(document) Then Marshal.FinalReleaseComObject(document)
                         document = Nothing
                     Next
                 End If
 
                 If (Not IsReadOnly) Then
-                    PackageProjectFiles(_projectFile, $"{_substDrive}:\", Nothing)
+                    PackageProjectFiles(_projectFile, $"{_substDrive}:{IO.Path.DirectorySeparatorChar}", Nothing)
                 End If
             End If
 
@@ -1215,7 +1215,7 @@ Public Class Excel
                                 'Do Nothing
                             End Try
 
-                            Marshal.FinalReleaseComObject(document)
+                            If Marshal.IsComObject(document) Then Marshal.FinalReleaseComObject(document)
                         End If
 
                         document = Nothing
@@ -1285,6 +1285,11 @@ Public Class Excel
             ' Clearing runs even when Quit failed or was skipped.
             ClearApplicationFromMemory()
         End If
+    End Sub
+
+    ''' <summary>The name the engine closes this application by.</summary>
+    Public Sub CloseExcel()
+        CloseApplication()
     End Sub
 
     Public Sub CloseApplication() Implements IOfficeApplication.CloseApplication

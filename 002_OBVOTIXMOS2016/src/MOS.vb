@@ -47,6 +47,11 @@ Public Class MOS
         Level2
         Level3
         Force
+        ' Names the callers use: None (no recovery yet) in Excel; Restart (dialogs force a
+        ' restart) and NoRestart (nothing saved or scored) in the engine.
+        None = DetectingDialogs
+        NoRestart = Level3
+        Restart = Force
     End Enum
 
     ''' <summary>
@@ -112,11 +117,17 @@ Public Class MOS
     ''' <summary>
     ''' Wait does not cancel the action. On timeout the action keeps running on the thread pool
     ''' and False is returned. An exception from the action comes out of Wait wrapped in an
-    ''' AggregateException. CInt throws OverflowException for timeouts above Integer.MaxValue
+    ''' AggregateException and is rethrown unwrapped. CInt throws OverflowException for timeouts above Integer.MaxValue
     ''' milliseconds.
     ''' </summary>
     Public Shared Function RunActionWithTimeout(action As Action, timeoutInMilliseconds As Long) As Boolean
-        Return Task.Run(action).Wait(CInt(timeoutInMilliseconds))
+        Try
+            Return Task.Run(action).Wait(CInt(timeoutInMilliseconds))
+        Catch ex As AggregateException When ex.InnerExceptions.Count = 1
+            ' The action's own exception, so that callers can tell COM errors apart.
+            Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+            Throw
+        End Try
     End Function
 
     ''' <summary>
@@ -1353,8 +1364,8 @@ Public Class MOS
                     End If
                 End If
 
-                Dim basePath As String = $"{preferredDrive}:\"
-                Dim capturePath As String = $"{preferredDrive}:\testcapture.prn"
+                Dim basePath As String = $"{preferredDrive}:{IO.Path.DirectorySeparatorChar}"
+                Dim capturePath As String = IO.Path.Combine(basePath, "testcapture.prn")
                 Dim officeTestDeliveryPrinterName As String = String.Empty
                 '=======================================================================================================================
 
@@ -1835,7 +1846,7 @@ Public Class MOS
             Dim originalDrive As String = _myDocumentsDirectory.Substring(0, 1)
 
             '=== MyDocuments
-            If _oldMyDocumentsDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldMyDocumentsDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 ' A saved path that points into the substituted drive is mapped back under the
                 ' profile. With drive Q, "Q:\Documents" becomes "%USERPROFILE%\Documents", and
                 ' it is expanded here because Shell Folders hold literal paths.
@@ -1864,7 +1875,7 @@ Public Class MOS
             End If
 
             '=== MyPictures
-            If _oldMyPicturesDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldMyPicturesDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 _oldMyPicturesDirectory = Environment.ExpandEnvironmentVariables(_oldMyPicturesDirectory.Replace($"{_substDrive}:", "%USERPROFILE%"))
             End If
 
@@ -1890,7 +1901,7 @@ Public Class MOS
             End If
 
             '=== My Video
-            If _oldMyVideoDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldMyVideoDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 _oldMyVideoDirectory = Environment.ExpandEnvironmentVariables(_oldMyVideoDirectory.Replace($"{_substDrive}:", "%USERPROFILE%"))
             End If
 
@@ -1916,7 +1927,7 @@ Public Class MOS
             End If
 
             '=== User MyDocuments
-            If _oldUserMyDocumentsDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldUserMyDocumentsDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 ' User Shell Folders keep the unexpanded %USERPROFILE% form.
                 _oldUserMyDocumentsDirectory = _oldUserMyDocumentsDirectory.Replace($"{_substDrive}:", "%USERPROFILE%")
             End If
@@ -1938,7 +1949,7 @@ Public Class MOS
             End If
 
             '=== User MyPictures
-            If _oldUserMyPicturesDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldUserMyPicturesDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 _oldUserMyPicturesDirectory = _oldUserMyPicturesDirectory.Replace($"{_substDrive}:", "%USERPROFILE%")
             End If
 
@@ -1959,7 +1970,7 @@ Public Class MOS
             End If
 
             '=== My User Video
-            If _oldUserMyVideoDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldUserMyVideoDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 _oldUserMyVideoDirectory = _oldUserMyVideoDirectory.Replace($"{_substDrive}:", "%USERPROFILE%")
             End If
 
@@ -1980,7 +1991,7 @@ Public Class MOS
             End If
 
             '=== My User 3D Objects
-            If _oldUser3DObjectsDirectory.StartsWith($"{_substDrive}:\", StringComparison.OrdinalIgnoreCase) Then
+            If _oldUser3DObjectsDirectory.StartsWith($"{_substDrive}:{IO.Path.DirectorySeparatorChar}", StringComparison.OrdinalIgnoreCase) Then
                 _oldUser3DObjectsDirectory = _oldUser3DObjectsDirectory.Replace($"{_substDrive}:", "%USERPROFILE%")
             End If
 

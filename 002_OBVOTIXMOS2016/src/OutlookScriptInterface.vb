@@ -371,13 +371,13 @@ Public Class OutlookScriptInterface
 
     Public Sub ShowTransitionScreen()
         If _engineCallback IsNot Nothing Then
-            _engineCallback("ShowTransitionScreen")
+            _engineCallback(New Object() {"ShowTransitionScreen"})
         End If
     End Sub
 
     Public Sub HideTransitionScreen()
         If _engineCallback IsNot Nothing Then
-            _engineCallback("HideTransitionScreen")
+            _engineCallback(New Object() {"HideTransitionScreen"})
         End If
     End Sub
 

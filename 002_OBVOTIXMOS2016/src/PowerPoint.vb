@@ -379,7 +379,7 @@ Public Class PowerPoint
 		_projectFile = _veltadorStorage.ResultsLocation & _sessionId & "-" & _projectName & ".zip"
 
 		If Not ignoreExistingDocuments AndAlso
-		   MOS.UnpackageProjectFiles(_projectFile, _projectName, $"{MOS._substDrive}:\") Then
+		   MOS.UnpackageProjectFiles(_projectFile, _projectName, $"{MOS._substDrive}:{IO.Path.DirectorySeparatorChar}") Then
 			Dim documentNodeList As Xml.XmlNodeList = itemXml.DocumentElement.SelectNodes("document")
 
 			For Each documentElement As Xml.XmlElement In documentNodeList
@@ -393,7 +393,7 @@ Public Class PowerPoint
 
 				_veltadorStorage.GetResourceData(documentUrid, _language, resourceId)
 
-				If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.Text Then
+				If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
 					MOS.GetDocumentFilenameAndType(documentFilename, resourceType)
 					resourceType = "Text"
 				Else
@@ -466,7 +466,7 @@ Public Class PowerPoint
 
 				documentData = _veltadorStorage.GetResourceData(documentUrid, _language, resourceId)
 
-				If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.Text Then
+				If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
 					MOS.GetDocumentFilenameAndType(documentFilename, resourceType)
 					resourceType = "Text"
 					Logging.LogDriver($"Start Creating {resourceType} - {documentFilename}")
@@ -501,7 +501,7 @@ Public Class PowerPoint
 					End Try
 				End If
 
-				MOS.PackageProjectFiles(_projectFile, $"{MOS._substDrive}:\", Nothing)
+				MOS.PackageProjectFiles(_projectFile, $"{MOS._substDrive}:{IO.Path.DirectorySeparatorChar}", Nothing)
 			End If
 		End If
 
@@ -738,7 +738,7 @@ Public Class PowerPoint
 			_unclosableDocuments.Add(powerpointDocumentName)
 		End If
 
-		Runtime.InteropServices.Marshal.FinalReleaseComObject(powerpointDocument)
+		If Runtime.InteropServices.Marshal.IsComObject(powerpointDocument) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(powerpointDocument)
 		powerpointDocument = Nothing
 		Logging.LogDriver($"End OpenDocument - {strDocumentFilename}")
 
@@ -938,13 +938,13 @@ Public Class PowerPoint
 							Catch
 							End Try
 						End If
-						Runtime.InteropServices.Marshal.FinalReleaseComObject(document)
+						If Runtime.InteropServices.Marshal.IsComObject(document) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(document)
 						document = Nothing
 					Next
 				End If
 
 				If Not IsReadOnly Then
-					MOS.PackageProjectFiles(_projectFile, $"{MOS._substDrive}:\", Nothing)
+					MOS.PackageProjectFiles(_projectFile, $"{MOS._substDrive}:{IO.Path.DirectorySeparatorChar}", Nothing)
 				End If
 			End If
 
@@ -1017,7 +1017,7 @@ Public Class PowerPoint
 							  End Sub, 10000)
 						Catch
 						End Try
-						Runtime.InteropServices.Marshal.FinalReleaseComObject(document)
+						If Runtime.InteropServices.Marshal.IsComObject(document) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(document)
 						document = Nothing
 						count -= 1
 					End While
@@ -1093,6 +1093,11 @@ Public Class PowerPoint
 			End Try
 		Next
 		Logging.LogDriver("End RemoveOfficeFiles")
+	End Sub
+
+	''' <summary>The name the engine closes this application by.</summary>
+	Public Sub ClosePowerPoint()
+		CloseApplication()
 	End Sub
 
 	Public Sub CloseApplication() Implements IOfficeApplication.CloseApplication

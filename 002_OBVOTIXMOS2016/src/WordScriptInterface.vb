@@ -474,13 +474,13 @@ Public Class WordScriptInterface
 
 	Public Sub ShowTransitionScreen()
 		If _engineCallback IsNot Nothing Then
-			_engineCallback.Invoke("ShowTransitionScreen")
+			_engineCallback.Invoke(New Object() {"ShowTransitionScreen"})
 		End If
 	End Sub
 
 	Public Sub HideTransitionScreen()
 		If _engineCallback IsNot Nothing Then
-			_engineCallback.Invoke("HideTransitionScreen")
+			_engineCallback.Invoke(New Object() {"HideTransitionScreen"})
 		End If
 	End Sub
 

@@ -1,0 +1,64 @@
+Imports System.Runtime.InteropServices
+Imports Microsoft.Win32
+Imports Xunit
+
+''' <summary>
+''' The shared MOS members the engine calls between tasks.
+''' </summary>
+<Collection("Office machine")>
+Public Class MOSSharedTests
+    Public Sub New(machine As OfficeMachine)
+    End Sub
+
+    Private Shared Function VideoFolder() As String
+        Using shellFolders As RegistryKey = Registry.CurrentUser.OpenSubKey(OfficeMachine.UserShellFolders)
+            Return CStr(shellFolders.GetValue("My Video", "", RegistryValueOptions.DoNotExpandEnvironmentNames))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ResourcesFallBackToTheDefaultWhenStorageHasNone()
+        Dim storage As New ExamStorage()
+        storage.Strings("OfficeUI/TransitionMessage") = "Please wait"
+        storage.Media("OfficeUI/TransitionLogo") = {1, 2, 3}
+
+        Assert.Equal("Please wait", MOS.GetResourceString(storage, "OfficeUI/TransitionMessage", "ENU", ""))
+        Assert.Equal("none", MOS.GetResourceString(storage, "OfficeUI/Missing", "ENU", "none"))
+        Assert.Equal(New Byte() {1, 2, 3}, MOS.GetResourceMedia(storage, "OfficeUI/TransitionLogo", "ENU", Nothing))
+        Assert.Null(MOS.GetResourceMedia(storage, "OfficeUI/Missing", "ENU", Nothing))
+    End Sub
+
+    ''' <summary>
+    ''' A session that ended without closing its application leaves the folders redirected; the
+    ''' engine's ForceRegistryRestore at the next start puts them back.
+    ''' </summary>
+    <Fact>
+    Public Sub ForceRegistryRestorePutsBackFoldersOfAnUnfinishedSession()
+        Dim storage As New ExamStorage() With {.ResultsLocation = Environment.CurrentDirectory & "\"}
+        Dim excel As New Excel(storage, "Exam", "Form", "ENU", "S1", False, False, 1, Nothing, Function(p) 600, False, Date.Now, False)
+        Assert.Equal(MOS._myVideoDirectory, VideoFolder())
+
+        MOS.ForceRegistryRestore()
+
+        Assert.Equal(Environment.ExpandEnvironmentVariables(OfficeMachine.ProfileFolders("My Video")), VideoFolder())
+        Assert.Equal(0, MOS._totalSetupsCalled)
+        Assert.Equal("", Interaction.GetSetting("MOS", "User Shell Folders", "My Video", ""))
+    End Sub
+
+    ''' <summary>
+    ''' An Office call that fails because the application is busy is tried again until it
+    ''' succeeds within its time.
+    ''' </summary>
+    <Fact>
+    Public Sub TryUntilSuccessRetriesBusyCalls()
+        Dim attempts As Integer = 0
+
+        MOS.TryUntilSuccess(Sub()
+                                attempts += 1
+                                If attempts < 3 Then Throw New COMException("Busy", &H800A03EC)
+                            End Sub, 5000)
+
+        Assert.Equal(3, attempts)
+    End Sub
+
+End Class
