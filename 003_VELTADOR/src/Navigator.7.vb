@@ -768,12 +768,12 @@ Partial Public Class Navigator
             Dim objXmlNewTest As XmlElement = Nothing
 
             'get the old section node in the test
-            objXmlOldTest = VELTADORUtility.GetTestElement(VELTADORUtility.GetSectionElement(Me.ResultXml, oldCurrent), Me.TestXml, True)
+            objXmlOldTest = VELTADORUtility.GetTestElement(VELTADORUtility.GetSectionElement(VELTADORUtility.GetResultElement(oldCurrent, Me.ResultXml, True)), Me.TestXml, True)
 
             'if the node is critical then continue
             If Not objXmlOldTest Is Nothing AndAlso VELTADORUtility.GetAttributeValue(objXmlOldTest, "Critical", "0").Equals("1", StringComparison.Ordinal) Then
                 'get the new section node in the test
-                objXmlNewTest = VELTADORUtility.GetTestElement(VELTADORUtility.GetSectionElement(Me.ResultXml, newCurrent), Me.TestXml, True)
+                objXmlNewTest = VELTADORUtility.GetTestElement(VELTADORUtility.GetSectionElement(VELTADORUtility.GetResultElement(newCurrent, Me.ResultXml, True)), Me.TestXml, True)
 
                 'if the new section is not the same as the old section
                 'then we have left the section and it is compeleted.
