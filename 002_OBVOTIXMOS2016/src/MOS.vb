@@ -1621,8 +1621,8 @@ Public Class MOS
                 End If
 
                 If String.IsNullOrEmpty(_oldUserCommonPicturesDirectory) Then
-                    If lclsKEY5 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "CommonPictures", lclsKEY5)
+                    If lclsKEY12 IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "CommonPictures", lclsKEY12)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -1633,8 +1633,8 @@ Public Class MOS
                 End If
 
                 If String.IsNullOrEmpty(_oldUserCommonVideoDirectory) Then
-                    If lclsKEY6 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "CommonVideo", lclsKEY6)
+                    If lclsKEY13 IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "CommonVideo", lclsKEY13)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -2017,6 +2017,42 @@ Public Class MOS
                 Catch
                 End Try
                 _oldUser3DObjectsDirectory = String.Empty
+            End If
+
+            '=== Restore the common document directories, kept by setup like the user's own
+            For Each commonFolder As String() In {
+                    New String() {"Shell Folders", "Common Documents", _oldCommonDocumentsDirectory},
+                    New String() {"Shell Folders", "CommonPictures", _oldCommonPicturesDirectory},
+                    New String() {"Shell Folders", "CommonVideo", _oldCommonVideoDirectory},
+                    New String() {"User Shell Folders", "Common Documents", _oldUserCommonDocumentsDirectory},
+                    New String() {"User Shell Folders", "CommonPictures", _oldUserCommonPicturesDirectory},
+                    New String() {"User Shell Folders", "CommonVideo", _oldUserCommonVideoDirectory}}
+                If String.IsNullOrEmpty(commonFolder(2)) = False Then
+                    Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey($"Software\Microsoft\Windows\CurrentVersion\Explorer\{commonFolder(0)}\", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                        actionKey.SetValue(commonFolder(1), commonFolder(2), If(commonFolder(0) = "Shell Folders", RegistryValueKind.String, RegistryValueKind.ExpandString))
+                    End Using
+
+                    Try
+                        DeleteSetting("MOS", commonFolder(0), commonFolder(1))
+                    Catch
+                    End Try
+                End If
+            Next
+            _oldCommonDocumentsDirectory = String.Empty
+            _oldCommonPicturesDirectory = String.Empty
+            _oldCommonVideoDirectory = String.Empty
+            _oldUserCommonDocumentsDirectory = String.Empty
+            _oldUserCommonPicturesDirectory = String.Empty
+            _oldUserCommonVideoDirectory = String.Empty
+
+            '=== Restore the default printer that the capture printer replaced
+            Dim savedDefaultPrinter As String = GetSetting("MOS", "Setup", "DefaultPrinter", "")
+            If String.IsNullOrEmpty(savedDefaultPrinter) = False Then
+                Try
+                    Utilities.PrinterSettings.SetDefaultPrinter(savedDefaultPrinter)
+                    DeleteSetting("MOS", "Setup", "DefaultPrinter")
+                Catch
+                End Try
             End If
 
             '=== Restore the Sign in options
