@@ -18,7 +18,7 @@ Public Module Encryption
     End Function
 
     Public Function Encrypt(ByVal data As Byte(), ByVal method As String, ByVal key As String) As Byte()
-        Return Transform(data, method, Encoding.UTF8.GetBytes(key), True)
+        Return Transform(data, method, EncryptionHelper.StringToBytes(key), True)
     End Function
 
     Public Function Decrypt(ByVal data As Byte(), ByVal method As String, ByVal key As Byte()) As Byte()
@@ -26,7 +26,7 @@ Public Module Encryption
     End Function
 
     Public Function Decrypt(ByVal data As Byte(), ByVal method As String, ByVal key As String) As Byte()
-        Return Transform(data, method, Encoding.UTF8.GetBytes(key), False)
+        Return Transform(data, method, EncryptionHelper.StringToBytes(key), False)
     End Function
 
     Private Function Transform(ByVal data As Byte(), ByVal method As String, ByVal key As Byte(), ByVal forEncryption As Boolean) As Byte()
