@@ -22,6 +22,8 @@ using OBVOTIX.ITS;
 
 namespace OBVOTIX.Driver
 {
+    using WinAPI = OBVOTIX.WinAPI.WinAPI;
+
     /// <summary>
     /// Exam browser window.
     /// </summary>

@@ -122,11 +122,11 @@ namespace OBVOTIX.ITS {
 			IStorage storageObject = new Storage();
 			storageObject.ProgramID = programId;
 			storageObject.ResourcesLocation = resourceLocation;
-			storageObject.ResourcesType = IStorage.EnumStorageLocation.Path;
+			storageObject.ResourcesType = IStorage.EnumStorageLocation.slFiles;
 			storageObject.ResultsLocation = resultLocation;
-			storageObject.ResultsType = IStorage.EnumStorageLocation.Path;
+			storageObject.ResultsType = IStorage.EnumStorageLocation.slFiles;
 			storageObject.SupportPath = supportLocation;
-			storageObject.CachingSecurity = IStorage.EnumCachingSecurity.AppDomain;
+			storageObject.CachingSecurity = IStorage.EnumCachingSecurity.High;
 			storageObject.MaxMediaSize = 0;
 			storageObject.MaintainCompressionMethod = true;
 			storageObject.AdminPassword = containerPassword;
@@ -656,6 +656,27 @@ namespace OBVOTIX.ITS {
 			}
 		}
 
+        // Its own method: Mono has no System.Diagnostics.Eventing.Reader, and the missing types fail
+        // the method that names them when it is compiled, so only this call fails (inside the try).
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        private static void WriteEventLog(ExamStartData examStartData) {
+            //this is a filter criterion. E.g. ExamDateTime set to 10:00:00AM EST. DiaTime would get exported at SytemTime >= this filter
+            string dtFrom = examStartData.ExamDateTime.ToString("yyyy-MM-ddTHH:mm:ss.fffffff00K", CultureInfo.InvariantCulture);
+            string sQuery = String.Format("*[System/TimeCreated/@SystemTime >='{0}']", dtFrom);
+            //query Application Log only.
+            EventLogQuery elQuery = new EventLogQuery(@"Application", PathType.LogName, sQuery);
+
+            EventLogReader elReader = new EventLogReader(elQuery);
+            StringBuilder sbRawDiagTime = new StringBuilder();
+            sbRawDiagTime.Append("<Events>");
+            //fetch all records and process
+            for (EventRecord element = elReader.ReadEvent(); element != null; element = elReader.ReadEvent()) {
+                sbRawDiagTime.Append(element.ToXml());
+            }
+            sbRawDiagTime.Append("</Events>");
+            File.WriteAllText(Path.Combine(workingPath, resultId + ".eventlog"), sbRawDiagTime.ToString(), Encoding.Unicode);
+        }
+
         internal static System.Net.WebRequest GetResultBinFile(object input) {
             Logging.AddScope("GetResultBinFile");
 			LogDriver("Start GetResultBinFile");
@@ -685,21 +706,7 @@ namespace OBVOTIX.ITS {
                 }
 
                 try {
-                    //this is a filter criterion. E.g. ExamDateTime set to 10:00:00AM EST. DiaTime would get exported at SytemTime >= this filter
-                    string dtFrom = examStartData.ExamDateTime.ToString("yyyy-MM-ddTHH:mm:ss.fffffff00K", CultureInfo.InvariantCulture);
-                    string sQuery = String.Format("*[System/TimeCreated/@SystemTime >='{0}']", dtFrom);
-                    //query Application Log only.
-                    EventLogQuery elQuery = new EventLogQuery(@"Application", PathType.LogName, sQuery);
-
-                    EventLogReader elReader = new EventLogReader(elQuery);
-                    StringBuilder sbRawDiagTime = new StringBuilder();
-                    sbRawDiagTime.Append("<Events>");
-                    //fetch all records and process
-                    for (EventRecord element = elReader.ReadEvent(); element != null; element = elReader.ReadEvent()) {
-                        sbRawDiagTime.Append(element.ToXml());
-                    }
-                    sbRawDiagTime.Append("</Events>");
-                    File.WriteAllText(Path.Combine(workingPath, resultId + ".eventlog"), sbRawDiagTime.ToString(), Encoding.Unicode);
+                    WriteEventLog(examStartData);
                 } catch {
                     //silence is golden since it's suposed to be a best effort
                 }
@@ -1000,18 +1007,17 @@ namespace OBVOTIX.ITS {
 				resultItem.MarkedForReview = item.IsMarked;
 				resultItem.TimeInvolved = item.VisitTime / 1000;
 				resultItem.TotalTime = item.VisitTime / 1000;
-				string sCommentFile = local::Path.Combine(resultLocation, resultId + "-" + item.ItemID + ".comment");
-				if (local::File.Exists(sCommentFile))
+				System.Data.DataSet commentSet = storageObject.GetItemComments(resultId, item.ItemID);
+				if (commentSet != null && commentSet.Tables[0].Rows.Count > 0)
                 {
-                    List<ITSSchemeHandlerFactory.CommentData> comments =
-                        JsonConvert.DeserializeObject<List<ITSSchemeHandlerFactory.CommentData>>(GetSecureStringFile(sCommentFile));
+                    List<string> comments = commentSet.Tables[0].Rows.Cast<System.Data.DataRow>().Select(row => (string)row["Comment"]).ToList();
                     StringBuilder sbComments = new StringBuilder();
                     comments.ForEach(comment => {
                             if (sbComments.Length > 0)
                             {
                                 sbComments.Append("\r\n");
                             }
-                            sbComments.Append(comment.Comment);
+                            sbComments.Append(comment);
                         }
                     );
                     resultItem.Comments = sbComments.ToString();
@@ -1036,7 +1042,7 @@ namespace OBVOTIX.ITS {
                             resultItem.ScoringPoints.Add(new ScoringPoint {
                                 CandidateResponse = item.Answer,
                                 IsScored = item.IsComplete,
-                                RawScore = category.Value,
+                                RawScore = (decimal)category.Value,
                                 Weight = item.Weight,
                                 SkillGroupNum = skillGroupNum
                             });

@@ -15,6 +15,8 @@ using CallBacklog=BRIDATOR.Sbrowser.IO.FolderSync.CallBacklog;
 
 namespace OBVOTIX.ITS
 {
+    using WinAPI = OBVOTIX.WinAPI.WinAPI;
+
     public class ExternalObject
     {
         private const uint WM_CLOSE = 0x0010;
@@ -191,13 +193,13 @@ namespace OBVOTIX.ITS
         private void SyncShowStatus(FolderSync.SyncMethods syncMethod, long currentIndex, long totalIndex)
         {
             var statusString = string.Empty;
-            if (syncMethod==FolderSync.SyncMethods.CopyFiles)
+            if (syncMethod==FolderSync.SyncMethods.Copy)
                 statusString = string.Format(GetLanguageText("CopyingFiles", "Copying {0} of {1}"), currentIndex, totalIndex);
-            else if (syncMethod==FolderSync.SyncMethods.DeleteFiles)
+            else if (syncMethod==FolderSync.SyncMethods.Delete)
                 statusString = string.Format(GetLanguageText("DeletingFiles", "Deleting {0} of {1}"), currentIndex, totalIndex);
             else if (syncMethod==FolderSync.SyncMethods.GenerateManifest)
                 statusString = GetLanguageText("GeneratingManifest", "Generating manifest...");
-            else if (syncMethod==FolderSync.SyncMethods.VerifyManifest)
+            else if (syncMethod==FolderSync.SyncMethods.VerifingManifest)
                 statusString = GetLanguageText("VerifyingManifest", "Verifying manifest...");
 
             if (ShowCopyStatus != null)
@@ -299,7 +301,7 @@ namespace OBVOTIX.ITS
                     // This will override default internationalized text in control.
                     var textParameter = new Dictionary<FolderSync.TextCode, string>
                     {
-                        {FolderSync.TextCode.CopyFail, copyFailMessage}
+                        {FolderSync.TextCode.AlertForFileInUse, copyFailMessage}
                     };
                     folderSync.SetText(textParameter);
                 }
@@ -329,17 +331,17 @@ namespace OBVOTIX.ITS
                 refreshFilesUI.RemoveFileAttributes = true;
                 var textParameter = new Dictionary<RefreshFilesUI.TextCode, string>
                 {
-                    {RefreshFilesUI.TextCode.Caption, GetLanguageText("RefreshCaption", "Select Files to Update")},
-                    {RefreshFilesUI.TextCode.Loading, GetLanguageText("RefreshLoading", "Loading...")},
-                    {RefreshFilesUI.TextCode.ModifiedHelp, GetLanguageText("ModifiedHelp", "The files below have been modified or are missing:")},
-                    {RefreshFilesUI.TextCode.NoFilesModified, GetLanguageText("NoFilesModified", "You have not modified any files. All files are in their original state. There are no data files to refresh.")},
-                    {RefreshFilesUI.TextCode.Refresh, GetLanguageText("RefreshButton", "Refresh")},
-                    {RefreshFilesUI.TextCode.SelectAll, GetLanguageText("RefreshSelectAll", "Select All")}
+                    {RefreshFilesUI.TextCode.FormText, GetLanguageText("RefreshCaption", "Select Files to Update")},
+                    {RefreshFilesUI.TextCode.LoadingText, GetLanguageText("RefreshLoading", "Loading...")},
+                    {RefreshFilesUI.TextCode.ModifiedHelptext, GetLanguageText("ModifiedHelp", "The files below have been modified or are missing:")},
+                    {RefreshFilesUI.TextCode.NoFilesModifiedText, GetLanguageText("NoFilesModified", "You have not modified any files. All files are in their original state. There are no data files to refresh.")},
+                    {RefreshFilesUI.TextCode.Refreshbuttontext, GetLanguageText("RefreshButton", "Refresh")},
+                    {RefreshFilesUI.TextCode.SelectAllText, GetLanguageText("RefreshSelectAll", "Select All")}
                 };
                 var copyFailMessage = GetLanguageText("CopyFail", "");
                 if (!string.IsNullOrWhiteSpace(copyFailMessage))
                 {
-                    textParameter.Add(RefreshFilesUI.TextCode.CopyFail, copyFailMessage);
+                    textParameter.Add(RefreshFilesUI.TextCode.AlertForFileInUse, copyFailMessage);
                 }
                 refreshFilesUI.SetText(textParameter);
                 refreshFilesUI.ShowDialog(Engine.browserForm);

@@ -48,7 +48,7 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 	/// <summary>
 	/// The veltador SQS
 	/// </summary>
-	private VELTADOR.SecureQueryString veltadorSQS = new VELTADOR.SecureQueryString();
+	private SecureQueryString veltadorSQS = new SecureQueryString();
 
 	/// <summary>
 	/// Initializes a new instance of the <see cref="ITSSchemeHandlerFactory" /> class.
@@ -470,15 +470,15 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 
 			// fill in ResourceLocation
 			cmd.ResourceLocation = Engine.resourceLocation;
-			cmd.ResourceType = IStorage.EnumStorageLocation.FileStorage;
+			cmd.ResourceType = IStorage.EnumStorageLocation.slFiles;
 
 			// fill in ResultLocation
 			cmd.ResultLocation = Engine.resultLocation;
-			cmd.ResultType = IStorage.EnumStorageLocation.FileStorage;
+			cmd.ResultType = IStorage.EnumStorageLocation.slFiles;
 
 			// fill in misc
 			cmd.SupportPath = Engine.supportLocation;
-			cmd.CachingSecurity = IStorage.EnumCachingSecurity.HashCheck;
+			cmd.CachingSecurity = IStorage.EnumCachingSecurity.SecureBrowser;
 			cmd.MaxMediaSize = 0;
 			cmd.ContainerPassword = Engine.containerPassword;
 
@@ -885,15 +885,15 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 
 		// fill in ResourceLocation
 		veltadorTool.ResourceLocation = Engine.resourceLocation;
-		veltadorTool.ResourceType = IStorage.EnumStorageLocation.FileStorage;
+		veltadorTool.ResourceType = IStorage.EnumStorageLocation.slFiles;
 
 		// fill in ResultLocation
 		veltadorTool.ResultLocation = Engine.resultLocation;
 		veltadorTool.RestrictedConnection = "";
-		veltadorTool.ResultType = IStorage.EnumStorageLocation.FileStorage;
+		veltadorTool.ResultType = IStorage.EnumStorageLocation.slFiles;
 
 		// fill in misc
-		veltadorTool.CachingSecurity = IStorage.EnumCachingSecurity.HashCheck;
+		veltadorTool.CachingSecurity = IStorage.EnumCachingSecurity.SecureBrowser;
 		veltadorTool.MaxMediaSize = 0;
 
 		// specify don't restart if completed
@@ -1121,10 +1121,10 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 		store.ProgramID = programId;
 		store.SupportPath = Engine.supportLocation;
 		store.ResourcesLocation = Engine.resourceLocation;
-		store.ResourcesType = IStorage.EnumStorageLocation.FileStorage;
+		store.ResourcesType = IStorage.EnumStorageLocation.slFiles;
 		store.ResultsLocation = Engine.resultLocation;
-		store.ResultsType = IStorage.EnumStorageLocation.FileStorage;
-		store.CachingSecurity = IStorage.EnumCachingSecurity.HashCheck;
+		store.ResultsType = IStorage.EnumStorageLocation.slFiles;
+		store.CachingSecurity = IStorage.EnumCachingSecurity.SecureBrowser;
 		store.MaxMediaSize = 0;
 		store.SaveComment(resultId, strItem, strPublishingKey, strComment, sGuid);
 
@@ -1194,10 +1194,10 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 		store.ProgramID = programId;
 		store.SupportPath = Engine.supportLocation;
 		store.ResourcesLocation = Engine.resourceLocation;
-		store.ResourcesType = IStorage.EnumStorageLocation.FileStorage;
+		store.ResourcesType = IStorage.EnumStorageLocation.slFiles;
 		store.ResultsLocation = Engine.resultLocation;
-		store.ResultsType = IStorage.EnumStorageLocation.FileStorage;
-		store.CachingSecurity = IStorage.EnumCachingSecurity.HashCheck;
+		store.ResultsType = IStorage.EnumStorageLocation.slFiles;
+		store.CachingSecurity = IStorage.EnumCachingSecurity.SecureBrowser;
 		store.MaxMediaSize = 0;
 
 		// return data
@@ -1284,14 +1284,14 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 		// fill in ResourceLocation
 		veltadorTool.SupportPath = Engine.supportLocation;
 		veltadorTool.ResourceLocation = Engine.resourceLocation;
-		veltadorTool.ResourceType = IStorage.EnumStorageLocation.FileStorage;
+		veltadorTool.ResourceType = IStorage.EnumStorageLocation.slFiles;
 
 		// fill in ResultLocation
 		veltadorTool.ResultLocation = Engine.resultLocation;
-		veltadorTool.ResultType = IStorage.EnumStorageLocation.FileStorage;
+		veltadorTool.ResultType = IStorage.EnumStorageLocation.slFiles;
 
 		// fill in misc
-		veltadorTool.CachingSecurity = IStorage.EnumCachingSecurity.HashCheck;
+		veltadorTool.CachingSecurity = IStorage.EnumCachingSecurity.SecureBrowser;
 		veltadorTool.MaxMediaSize = 0;
 		veltadorTool.ContainerPassword = Engine.containerPassword;
 		veltadorTool.TestOptions = testOptions;
@@ -1340,7 +1340,7 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 		veltadorTool.ProcessMediaRequest();
 
 		// only allow download from temp folder
-		if ((veltadorTool.CachingSecurity != IStorage.EnumCachingSecurity.MD5CheckSum) && !String.IsNullOrEmpty(reqAUC) && reqAUC.Equals("1", StringComparison.Ordinal))
+		if ((veltadorTool.CachingSecurity != IStorage.EnumCachingSecurity.Medium) && !String.IsNullOrEmpty(reqAUC) && reqAUC.Equals("1", StringComparison.Ordinal))
 		{
 			Engine.LogError(String.Format("VELTADORMedia - Urid: {0}, Language: {1}, ProgramID: {2}, Security Violation", urid, language, programId, veltadorTool.ContentType));
 			return null;
