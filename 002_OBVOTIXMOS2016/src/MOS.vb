@@ -148,11 +148,12 @@ Public Class MOS
                     Throw New Exception("Timed out")
                 End If
             Catch ex As COMException
-                ' Once the whole budget is spent, the first time through hides the transition
+                ' Once the budget is spent (counting the 500 ms pause below, after which no
+                ' time would be left for another try), the first time through hides the transition
                 ' screen through EngineCallback. It then clears the callback so this happens
                 ' only once and restarts the stopwatch for one more full budget. Without a
                 ' callback, the COM error is rethrown.
-                If elapsedWatch.ElapsedMilliseconds > timeoutInMilliseconds Then
+                If elapsedWatch.ElapsedMilliseconds + 500 >= timeoutInMilliseconds Then
                     If EngineCallback IsNot Nothing Then
                         EngineCallback.Invoke(New Object() {"HideTransitionScreen"})
                         EngineCallback = Nothing

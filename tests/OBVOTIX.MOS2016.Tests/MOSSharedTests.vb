@@ -46,19 +46,24 @@ Public Class MOSSharedTests
     End Sub
 
     ''' <summary>
-    ''' An Office call that fails because the application is busy is tried again until it
-    ''' succeeds within its time.
+    ''' An Office call that fails because the application is busy is tried again; once its time
+    ''' is spent the engine is told to hide the transition screen, once, and the call gets one
+    ''' more spell.
     ''' </summary>
     <Fact>
-    Public Sub TryUntilSuccessRetriesBusyCalls()
+    Public Sub TryUntilSuccessRetriesBusyCallsAndHidesTheTransitionScreen()
+        Dim calls As New List(Of String)
         Dim attempts As Integer = 0
+        MOS.EngineCallback = Sub(args) calls.Add(CStr(args(0)))
 
         MOS.TryUntilSuccess(Sub()
                                 attempts += 1
                                 If attempts < 3 Then Throw New COMException("Busy", &H800A03EC)
-                            End Sub, 5000)
+                            End Sub, 1000)
 
         Assert.Equal(3, attempts)
+        Assert.Equal({"HideTransitionScreen"}, calls)
+        Assert.Null(MOS.EngineCallback)
     End Sub
 
 End Class

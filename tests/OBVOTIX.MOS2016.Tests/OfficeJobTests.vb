@@ -68,6 +68,7 @@ Public Class OfficeJobTests
             office.InitializeScripting(variables)
             office.RunPreLoadScript("Exam")
             office.SetupDocuments(item)
+            Assert.Equal(MOS.RecoveryLevels.NoRestart, MOS.RecoveryLevel)
             Assert.NotEmpty(Process.GetProcessesByName(processName))
             Assert.True(File.Exists(Path.Combine(MOS._myDocumentsDirectory, fileName)))
             office.RunInitializeScript("Exam")
