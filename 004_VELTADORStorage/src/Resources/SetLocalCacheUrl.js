@@ -1,0 +1,2 @@
+var mediaCacheUrl = decodeURIComponent('%mediacacheurl%');
+var mediaCacheFile = decodeURIComponent('%cachedfilename%');
