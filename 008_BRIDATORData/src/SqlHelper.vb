@@ -19,9 +19,12 @@ Public NotInheritable Class SqlHelper
             param = New SqlParameter(ParamName, DbType)
         End If
 
-        param.Direction = ParameterDirection.Input
+        ' Without a value the parameter is an output one: callers read .Value after the call.
         If Value IsNot Nothing Then
+            param.Direction = ParameterDirection.Input
             param.Value = Value
+        Else
+            param.Direction = ParameterDirection.Output
         End If
 
         Return param
