@@ -1,0 +1,144 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using System.Windows.Forms;
+using CefSharp.WinForms;
+using Newtonsoft.Json.Linq;
+using OBVOTIX.ConsoleStandIn;
+using OBVOTIX.ITS;
+
+namespace OBVOTIX.Driver.Tests
+{
+    /// <summary>
+    /// One run of OBVOTIX.Driver's Main, on its own STA thread, against the console stand-in with
+    /// the sample exam (its exam.json changed as a test asks), held while its exam window is open.
+    /// </summary>
+    internal sealed class ExamWindow : IDisposable
+    {
+        private readonly Thread consoleThread;
+        private readonly Thread driverThread;
+
+        public ConsoleServer Console { get; }
+        public StringWriter ConsoleOutput { get; } = new StringWriter();
+        public string ExamFolder { get; }
+        public long CandidateExamID { get; }
+        public BrowserForm Form { get; }
+
+        public ExamWindow(Action<JObject> changeExam = null, long candidateExamId = 0)
+        {
+            string baseDirectory = AppDomain.CurrentDomain.BaseDirectory;
+            CandidateExamID = candidateExamId != 0 ? candidateExamId : DateTime.UtcNow.Ticks % 1000000000000;
+            ExamFolder = Path.Combine(baseDirectory, "runs", CandidateExamID.ToString());
+            foreach (string file in Directory.GetFiles(Path.Combine(baseDirectory, "Exam"), "*", SearchOption.AllDirectories))
+            {
+                string copy = Path.Combine(ExamFolder, file.Substring(Path.Combine(baseDirectory, "Exam").Length + 1));
+                Directory.CreateDirectory(Path.GetDirectoryName(copy));
+                File.Copy(file, copy, true);
+            }
+            JObject exam = JObject.Parse(File.ReadAllText(Path.Combine(ExamFolder, "exam.json")));
+            changeExam?.Invoke(exam);
+            File.WriteAllText(Path.Combine(ExamFolder, "exam.json"), exam.ToString());
+
+            Console = new ConsoleServer(FreePort(), ExamFolder, Path.Combine(ExamFolder, "received"), CandidateExamID, TextWriter.Synchronized(ConsoleOutput));
+            consoleThread = new Thread(Console.Run) { IsBackground = true };
+            consoleThread.Start();
+            driverThread = new Thread(() => Program.Main(new[] { Console.Url })) { IsBackground = true };
+            driverThread.SetApartmentState(ApartmentState.STA);
+            driverThread.Start();
+
+            Form = WaitFor(() => Engine.browserForm as BrowserForm, 60);
+            WaitFor(() => Form.IsHandleCreated && Browser.IsBrowserInitialized && !string.IsNullOrEmpty(Browser.Address) && Browser.Address != "about:blank", 60);
+            Thread.Sleep(500);
+        }
+
+        public ChromiumWebBrowser Browser => (ChromiumWebBrowser)Form.Browser;
+
+        /// <summary>The object the page's script reaches as window.external.</summary>
+        public ExternalObject External => (ExternalObject)Browser.GetBoundObject("external");
+
+        public T OnWindow<T>(Func<T> read) => (T)Form.Invoke(read);
+
+        public void OnWindow(Action action) => Form.Invoke(action);
+
+        /// <summary>Presses keys (X keysym names, e.g. "Control_L", "F1") in the exam window, as the user would.</summary>
+        public void Press(params string[] keysyms)
+        {
+            XInput.Activate(OnWindow(() => Form.Handle));
+            IntPtr target = OnWindow(() =>
+            {
+                Browser.Focus();
+                return Browser.Handle;
+            });
+            XInput.Press(target, keysyms);
+            Settle();
+        }
+
+        /// <summary>
+        /// Lets the window finish what the page's call queued (the window pumps its messages while
+        /// it lays itself out, so a read right after the call could come between).
+        /// </summary>
+        public void Settle()
+        {
+            Thread.Sleep(500);
+            if (Form.IsHandleCreated && !Form.IsDisposed)
+                OnWindow(() => Application.DoEvents());
+        }
+
+        /// <summary>Whether the driver has left the exam window (and gone on with the console's jobs).</summary>
+        public bool WindowClosed => Form.IsDisposed || !Form.Visible;
+
+        /// <summary>Waits until the driver's run ends (the console said Close).</summary>
+        public bool WaitForEnd(int seconds) => driverThread.Join(seconds * 1000);
+
+        public static T WaitFor<T>(Func<T> probe, int seconds)
+        {
+            DateTime end = DateTime.UtcNow.AddSeconds(seconds);
+            while (true)
+            {
+                T value = default(T);
+                try
+                {
+                    value = probe();
+                }
+                catch (Exception)
+                {
+                }
+                if (!Equals(value, default(T)))
+                    return value;
+                if (DateTime.UtcNow > end)
+                    throw new TimeoutException("Gave up waiting after " + seconds + " s.");
+                Thread.Sleep(100);
+            }
+        }
+
+        private static int FreePort()
+        {
+            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            return port;
+        }
+
+        /// <summary>Closes the exam window as the page's CloseBrowser does and lets the run end.</summary>
+        public void Dispose()
+        {
+            if (driverThread.IsAlive)
+            {
+                try
+                {
+                    if (!Form.IsDisposed)
+                        External.CloseBrowser();
+                }
+                catch (Exception)
+                {
+                }
+                WaitForEnd(60);
+            }
+            Console.Dispose();
+        }
+    }
+}
