@@ -42,7 +42,7 @@ Partial Public Class Generate
         ''' XML Export
         '''</summary>
         EnumXML
-        EnumITS = EnumOBVOTIX
+        EnumITS = EnumVELTADOR
     End Enum
 
 #End Region
