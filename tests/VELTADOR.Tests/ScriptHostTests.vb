@@ -32,6 +32,29 @@ Public Class ScriptHostTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An item scoring script reaches its Item through ItemScriptVariables; the Item's named
+    ''' members win over its default Properties(name), as under Active Scripting.
+    ''' </summary>
+    <Fact>
+    Public Sub ItemScoringScriptReadsTheItemThroughItemScriptVariables()
+        Dim test As New Xml.XmlDocument()
+        test.LoadXml("<Result><Props><Item Key=""K1"" Name=""Q3"" OT=""4"" ItemType=""InputText""/></Props></Result>")
+        Dim result As New Xml.XmlDocument()
+        result.LoadXml("<Result Language=""ENU""><Props><Item Key=""K1"" OT=""4"" ans=""blue""/></Props></Result>")
+        Dim item As New Item With {.XMLResult = result}
+        item.ItemElement = DirectCast(test.DocumentElement.FirstChild.FirstChild, Xml.XmlElement)
+        item.ResultItemElement = DirectCast(result.DocumentElement.FirstChild.FirstChild, Xml.XmlElement)
+
+        Using engine As New ScriptEngine("javascript")
+            engine.SetGlobalItem("ItemScriptVariables", New ItemScriptVariables With {.VELTADORItemObject = New WeakReference(item)})
+            Dim script As ParsedScript = engine.Parse(
+                "function scoreItem() { var i = ItemScriptVariables.VELTADORItemObject.Target; return i.ItemID + '=' + i.answer; }")
+
+            Assert.Equal("Q3=blue", DirectCast(script.CallMethod("scoreItem"), String))
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("javascript", "var a = 1;" & vbLf & "undefinedThing.call();")>
     <InlineData("javascript", "var a = 1;" & vbLf & "function F( {")>

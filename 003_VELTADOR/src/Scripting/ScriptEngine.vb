@@ -20,7 +20,10 @@ Namespace Global.ITS.Scripting
             Select Case If(language, String.Empty).Trim().ToLowerInvariant()
                 Case "javascript", "jscript", "ecmascript"
                     mstrSource = "Microsoft JScript"
-                    mobjJScript = New Engine(Sub(options) options.Interop.TypeResolver = New TypeResolver With {.MemberNameComparer = StringComparer.OrdinalIgnoreCase})
+                    mobjJScript = New Engine(Sub(options) options.Interop.TypeResolver = New TypeResolver With {
+                        .MemberNameComparer = StringComparer.OrdinalIgnoreCase,
+                        .MemberFilter = Function(member) Not IsPropertyWithParameters(member),
+                        .MemberNameCreator = AddressOf MemberNames})
                 Case "vbscript"
                     mstrSource = "Microsoft VBScript"
                     mobjVBScript = New VBScript.VBScriptEngine()
@@ -28,6 +31,24 @@ Namespace Global.ITS.Scripting
                     Throw New ScriptException(429, "ITS.Scripting", "Unknown script language: " & language, 0, 0, String.Empty, Nothing)
             End Select
         End Sub
+
+        ''' <summary>
+        ''' Properties with parameters (an Item's default Properties(name), ScriptVariables.Report(key))
+        ''' are left out of Jint's member lookup, which would otherwise try such an indexer before
+        ''' the named members. Script calls them like functions through their getters, as JScript
+        ''' called such properties of COM objects.
+        ''' </summary>
+        Private Shared Function IsPropertyWithParameters(member As Reflection.MemberInfo) As Boolean
+            Return TypeOf member Is Reflection.PropertyInfo AndAlso DirectCast(member, Reflection.PropertyInfo).GetIndexParameters().Length > 0
+        End Function
+
+        Private Shared Iterator Function MemberNames(member As Reflection.MemberInfo) As IEnumerable(Of String)
+            Yield member.Name
+            Dim objMethod As Reflection.MethodInfo = TryCast(member, Reflection.MethodInfo)
+            If objMethod IsNot Nothing AndAlso objMethod.IsSpecialName AndAlso objMethod.Name.StartsWith("get_", StringComparison.Ordinal) AndAlso objMethod.GetParameters().Length > 0 Then
+                Yield objMethod.Name.Substring(4)
+            End If
+        End Function
 
         ''' <summary>
         ''' Makes <paramref name="value"/> a global of the script under <paramref name="name"/>.
