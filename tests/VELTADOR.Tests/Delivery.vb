@@ -19,6 +19,9 @@ Friend Class Delivery
 
     Private Shared mlngNextResult As Long = 1000
 
+    ''' <summary>CMD.ResultIsComplete after the last Start (015 then drops the local cache URL).</summary>
+    Public StartedComplete As Boolean
+
     Public Sub New()
         ResultID = Threading.Interlocked.Increment(mlngNextResult)
         For Each name As String In {"Content", "Results", "Support"}
@@ -67,6 +70,7 @@ Friend Class Delivery
         command.ResultID = If(restart, ResultID, 0)
         command.LocalResultID = ResultID
         Assert.Equal(1L, command.ProcessRequest("START"))
+        StartedComplete = command.ResultIsComplete
         Return command.StringData
     End Function
 

@@ -68,6 +68,22 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub ACompletedResultRestartsAsComplete()
+        Using d As New Delivery()
+            d.Start()
+            d.Send("NEXT", "Q1", Delivery.Answer(1, "2"))
+            d.Send("SCOREREPORT", "Q2")
+            Assert.False(d.StartedComplete)
+
+            Dim frameset As String = d.Start(restart:=True)
+
+            Assert.True(d.StartedComplete)
+            Assert.Contains("var vWasComplete = true;", frameset)
+            Assert.Equal("2", ResultItem(d.OpenNavigator(), "Q1").GetAttribute("ans"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ItemsAreScoredByKeyExpressionAndScriptAsEngineScoreExamReadsThem()
         Using d As New Delivery()
             AnswerToQ3(d, "blue")
