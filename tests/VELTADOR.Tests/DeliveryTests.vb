@@ -107,12 +107,13 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
-    Public Sub ScoreReportShowsTheFormScoreAndTheEssayAndExternalReports()
+    Public Sub ScoreReportOfTheFinishedResultShowsTheFormScoreAndTheEssayAndExternalReports()
         Using d As New Delivery()
             AnswerToQ3(d, "")
-            d.Send("NEXT", "Q4")
+            Assert.Contains("veltador.aspx?cmd=item&data=", d.Send("SCOREREPORT", "Q4"))
+            Assert.True(d.OpenNavigator().IsComplete)
 
-            Dim html As String = d.Send("NEXT", "Review")
+            Dim html As String = d.Send("ITEM", "")
 
             Assert.Contains("<p id=""score"">3 / 6</p>", html)
             Assert.Contains("<p id=""essays"">0</p>", html)
