@@ -167,10 +167,16 @@ Namespace VBScript
                         If objDim.Bounds(i) IsNot Nothing AndAlso objDim.Bounds(i).Count > 0 Then
                             Dim arrLengths As Integer() = objDim.Bounds(i).Select(Function(b) Conversions.ToInteger(Evaluate(b, frame)) + 1).ToArray()
                             objValue = Array.CreateInstance(GetType(Object), arrLengths)
+                            Dim objOld As Array = TryCast(GetVariable(objDim.Names(i), frame), Array)
+                            If objDim.Preserve AndAlso objOld IsNot Nothing AndAlso objOld.Rank = 1 AndAlso arrLengths.Length = 1 Then
+                                Array.Copy(objOld, DirectCast(objValue, Array), Math.Min(objOld.Length, arrLengths(0)))
+                            End If
                         ElseIf objDim.Bounds(i) IsNot Nothing Then
                             objValue = New Object() {}
                         End If
-                        If frame.Locals IsNot Nothing Then
+                        If objDim.IsReDim Then
+                            SetVariable(objDim.Names(i), objValue, frame)
+                        ElseIf frame.Locals IsNot Nothing Then
                             frame.Locals(objDim.Names(i)) = objValue
                         Else
                             mobjGlobals(objDim.Names(i)) = objValue
@@ -229,7 +235,7 @@ Namespace VBScript
                     Dim objSubject As Object = Evaluate(objSelect.Subject, frame)
                     For Each objCase In objSelect.Cases
                         For Each objValue As Expr In objCase.Item1
-                            If Conversions.ToBoolean(Operators.CompareObjectEqual(objSubject, Evaluate(objValue, frame), False)) Then
+                            If CaseMatches(objSubject, objValue, frame) Then
                                 ExecuteBlock(objCase.Item2, frame)
                                 Return
                             End If
@@ -245,6 +251,21 @@ Namespace VBScript
                     mobjErr.Clear()
             End Select
         End Sub
+
+        ''' <summary>
+        ''' A Case item: a value (equal), "a To b" (within) or "Is op value".
+        ''' </summary>
+        Private Function CaseMatches(subject As Object, item As Expr, frame As Frame) As Boolean
+            Dim objRange As BinaryExpr = TryCast(item, BinaryExpr)
+            If objRange IsNot Nothing AndAlso objRange.Op = "to" Then
+                Return Conversions.ToBoolean(Binary(">=", subject, Evaluate(objRange.Left, frame))) AndAlso
+                       Conversions.ToBoolean(Binary("<=", subject, Evaluate(objRange.Right, frame)))
+            End If
+            If objRange IsNot Nothing AndAlso objRange.Left Is Nothing Then
+                Return Conversions.ToBoolean(Binary(objRange.Op, subject, Evaluate(objRange.Right, frame)))
+            End If
+            Return Conversions.ToBoolean(Operators.CompareObjectEqual(subject, Evaluate(item, frame), False))
+        End Function
 
         Private Shared Function NumberValue(value As Double) As Object
             If value = Math.Floor(value) AndAlso Math.Abs(value) <= Integer.MaxValue Then Return CInt(value)
@@ -365,10 +386,10 @@ Namespace VBScript
         End Function
 
         Private Shared Function Index(target As Object, args As Object()) As Object
+            If args.Length = 0 Then Return target
             If TypeOf target Is Array Then
                 Return DirectCast(target, Array).GetValue(args.Select(Function(a) Conversions.ToInteger(a)).ToArray())
             End If
-            If args.Length = 0 Then Return target
             Return NewLateBinding.LateIndexGet(target, args, Nothing)
         End Function
 

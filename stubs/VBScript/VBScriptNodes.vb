@@ -55,6 +55,8 @@ Namespace VBScript
         Inherits Statement
         Public Names As New List(Of String)
         Public Bounds As New List(Of List(Of Expr))
+        Public IsReDim As Boolean
+        Public Preserve As Boolean
     End Class
 
     Friend Class AssignStatement

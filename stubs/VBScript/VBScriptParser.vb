@@ -282,9 +282,9 @@ Namespace VBScript
                 procedures(objProc.Name) = objProc
                 Return Nothing
             End If
+            Dim blnReDim As Boolean = Current.Is_("ReDim")
             If Accept("Dim") OrElse Accept("ReDim") Then
-                Accept("Preserve")
-                Dim objDim As New DimStatement
+                Dim objDim As New DimStatement With {.IsReDim = blnReDim, .Preserve = Accept("Preserve")}
                 Do
                     Dim strName As String = ExpectName()
                     Dim lstBounds As List(Of Expr) = Nothing
@@ -480,7 +480,16 @@ Namespace VBScript
                 Else
                     Dim lstValues As New List(Of Expr)
                     Do
-                        lstValues.Add(ParseExpression())
+                        If Accept("Is") Then
+                            ' Case Is > 5: the subject is the left operand.
+                            Dim strOp As String = Current.Text
+                            mintPos += 1
+                            lstValues.Add(New BinaryExpr With {.Op = strOp, .Right = ParseExpression()})
+                        Else
+                            Dim objValue As Expr = ParseExpression()
+                            If Accept("To") Then objValue = New BinaryExpr With {.Op = "to", .Left = objValue, .Right = ParseExpression()}
+                            lstValues.Add(objValue)
+                        End If
                     Loop While Accept(",")
                     objSelect.Cases.Add(Tuple.Create(lstValues, ParseBlock(procedures)))
                 End If
