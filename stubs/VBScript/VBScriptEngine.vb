@@ -66,6 +66,7 @@ Namespace VBScript
             Public ReadOnly Locals As Dictionary(Of String, Object)
             Public ResumeNext As Boolean
             Public ExitKind As String
+            Public ReadOnly WithTargets As New Stack(Of Object)
 
             Public Sub New(procedure As Procedure)
                 Me.Procedure = procedure
@@ -243,6 +244,15 @@ Namespace VBScript
                     Next
                     ExecuteBlock(objSelect.ElseBody, frame)
 
+                Case TypeOf statement Is WithStatement
+                    Dim objWith As WithStatement = DirectCast(statement, WithStatement)
+                    frame.WithTargets.Push(Evaluate(objWith.Target, frame))
+                    Try
+                        ExecuteBlock(objWith.Body, frame)
+                    Finally
+                        frame.WithTargets.Pop()
+                    End Try
+
                 Case TypeOf statement Is ExitStatement
                     frame.ExitKind = DirectCast(statement, ExitStatement).Kind
 
@@ -321,6 +331,9 @@ Namespace VBScript
 
         Private Function Evaluate(expr As Expr, frame As Frame) As Object
             Select Case True
+                Case TypeOf expr Is WithTargetExpr
+                    Return frame.WithTargets.Peek()
+
                 Case TypeOf expr Is LiteralExpr
                     Return DirectCast(expr, LiteralExpr).Value
 

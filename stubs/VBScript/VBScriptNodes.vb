@@ -32,6 +32,13 @@ Namespace VBScript
         Public HasParentheses As Boolean
     End Class
 
+    ''' <summary>
+    ''' The object of the innermost With block.
+    ''' </summary>
+    Friend Class WithTargetExpr
+        Inherits Expr
+    End Class
+
     Friend Class UnaryExpr
         Inherits Expr
         Public Op As String
@@ -106,6 +113,12 @@ Namespace VBScript
         Public Subject As Expr
         Public Cases As New List(Of Tuple(Of List(Of Expr), List(Of Statement)))
         Public ElseBody As List(Of Statement)
+    End Class
+
+    Friend Class WithStatement
+        Inherits Statement
+        Public Target As Expr
+        Public Body As List(Of Statement)
     End Class
 
     Friend Class ExitStatement

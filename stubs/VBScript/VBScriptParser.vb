@@ -322,6 +322,13 @@ Namespace VBScript
                 Return objLoop
             End If
             If Accept("Select") Then Return ParseSelect(procedures)
+            If Accept("With") Then
+                Dim objWith As New WithStatement With {.Target = ParseExpression()}
+                objWith.Body = ParseBlock(procedures)
+                Expect("End")
+                Expect("With")
+                Return objWith
+            End If
             If Accept("Exit") Then
                 Dim strKind As String = ExpectName()
                 Return New ExitStatement With {.Kind = strKind.ToLowerInvariant()}
@@ -593,6 +600,10 @@ Namespace VBScript
                     mintPos += 1
                     Return New NameExpr With {.Name = objToken.Text}
             End Select
+            If Current.Is_(".") Then
+                ' .Member inside a With block.
+                Return New WithTargetExpr
+            End If
             If Accept("(") Then
                 Dim objInner As Expr = ParseExpression()
                 Expect(")")
