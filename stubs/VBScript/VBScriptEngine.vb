@@ -1,8 +1,8 @@
 ' Stand-in for the Windows VBScript engine (vbscript.dll), which cannot be had here. It runs the
 ' VBScript that VELTADOR's script host hands it: expressions (scoring keys, conditionals and
-' variables over the objects added as globals) and scripts of Functions and Subs with Dim, If,
-' variables over the objects added as globals) and scripts of Functions and Subs with Dim, ReDim, If,
-' For, For Each, Do, While, Select Case, With, Exit and On Error Resume Next. Members of host objects
+' variables over the objects added as globals) and scripts of Functions and Subs with Dim, ReDim,
+' If, For, For Each, Do, While, Select Case, With, Exit and On Error Resume Next. Members of host
+' objects are reached late-bound and without regard to case, as through IDispatch; missing trailing
 ' optional arguments take their defaults.
 Imports System.Globalization
 Imports System.Reflection
