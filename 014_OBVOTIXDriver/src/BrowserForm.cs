@@ -252,7 +252,7 @@ namespace OBVOTIX.Driver
                 Engine.LogDriver(String.Format("Before Start Security Call - Environment: {0}, ProgramID: {1}", environment, OBVOTIX.ITS.Engine.programId));
 
                 
-                _security = new SecureConfiguration("https://config.example/sbrowser/ws/GetConfiguration.aspx",
+                _security = new SecureConfiguration(System.Configuration.ConfigurationManager.AppSettings["SecureConfigurationUrl"] ?? "https://config.example/sbrowser/ws/GetConfiguration.aspx",
                     "APP_ID_PLACEHOLDER", OBVOTIX.ITS.Engine.programId, environment, "",
                     0, 0, sbLogDelegate, sbErrorLogDelegate, OBVOTIX.ITS.Engine.examLanguage);
                 _security.SetLoggingPath(Path.Combine(OBVOTIX.ITS.Engine.workingPath, OBVOTIX.ITS.Engine.resultId.ToString() + ".securitylog"));
@@ -597,7 +597,7 @@ namespace OBVOTIX.Driver
         /// </summary>
         void OnGetApplicationHeight(object sender, GetApplicationHeightArgs args)
         {
-            this.UIThread(() =>
+            this.UIThreadInvoke(() =>
             {
                 // The sign of the percentage is ignored. For example, on a 1080 px screen, 30
                 // gives 1080 * 0.30 = 324.

@@ -42,6 +42,9 @@ namespace OBVOTIX.Driver.Tests
             changeExam?.Invoke(exam);
             File.WriteAllText(Path.Combine(ExamFolder, "exam.json"), exam.ToString());
 
+            // Each exam starts in a fresh process in use; SetupExam only ever adds to these flags.
+            Engine.testOptions = 0;
+            Engine.testOverrides = 0;
             Console = new ConsoleServer(FreePort(), ExamFolder, Path.Combine(ExamFolder, "received"), CandidateExamID, TextWriter.Synchronized(ConsoleOutput));
             consoleThread = new Thread(Console.Run) { IsBackground = true };
             consoleThread.Start();
@@ -85,6 +88,19 @@ namespace OBVOTIX.Driver.Tests
             Thread.Sleep(500);
             if (Form.IsHandleCreated && !Form.IsDisposed)
                 OnWindow(() => Application.DoEvents());
+        }
+
+        /// <summary>Waits for the program's dialog with that caption to come up.</summary>
+        public Form Dialog(string caption) =>
+            WaitFor(() => Application.OpenForms.Cast<Form>().ToArray().FirstOrDefault(f => f.Text == caption && f.Visible), 30);
+
+        /// <summary>Presses the keys in a dialog of the program, as the user would.</summary>
+        public void Answer(Form dialog, params string[] keysyms)
+        {
+            IntPtr handle = (IntPtr)dialog.Invoke((Func<IntPtr>)(() => dialog.Handle));
+            XInput.Activate(handle);
+            XInput.Press(handle, keysyms);
+            Thread.Sleep(500);
         }
 
         /// <summary>Whether the driver has left the exam window (and gone on with the console's jobs).</summary>
