@@ -3,6 +3,8 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 using System.Windows.Forms;
 using CefSharp.WinForms;
@@ -65,6 +67,30 @@ namespace OBVOTIX.Driver.Tests
         public T OnWindow<T>(Func<T> read) => (T)Form.Invoke(read);
 
         public void OnWindow(Action action) => Form.Invoke(action);
+
+        /// <summary>
+        /// What the page's script sends to the program's pages: a request for http://itslocal/ +
+        /// pathAndQuery (with the page's session data for {data}), form fields posted when given.
+        /// Returns the page that comes back.
+        /// </summary>
+        public string Request(string pathAndQuery, string fields = null)
+        {
+            string data = WaitFor(() => SessionData(Browser.Source), 30);
+            string url = "http://itslocal/" + pathAndQuery.Replace("{data}", Uri.EscapeDataString(data));
+            Browser.Load(url, fields == null ? "GET" : "POST", fields == null ? null : Encoding.UTF8.GetBytes(fields), "application/x-www-form-urlencoded").Wait();
+            return Browser.Source;
+        }
+
+        private string sessionData;
+
+        /// <summary>The session data the pages carry for the next request (the start page's first).</summary>
+        private string SessionData(string page)
+        {
+            Match match = Regex.Match(page, "vQueryStringData = (?:decodeURIComponent\\(')?\"?([^'\"]+)");
+            if (match.Success)
+                sessionData = Uri.UnescapeDataString(match.Groups[1].Value);
+            return sessionData;
+        }
 
         /// <summary>Presses keys (X keysym names, e.g. "Control_L", "F1") in the exam window, as the user would.</summary>
         public void Press(params string[] keysyms)
