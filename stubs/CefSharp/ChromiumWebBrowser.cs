@@ -76,6 +76,12 @@ namespace CefSharp.WinForms
             get { lock (executedScripts) return executedScripts.ToArray(); }
         }
 
+        /// <summary>
+        /// The page's own script, where a test plays the page: it answers each script evaluated on
+        /// the page (null: none runs and the evaluation fails).
+        /// </summary>
+        public Func<string, object> PageScript { get; set; }
+
         /// <summary>The object bound under the given name for page script, or null.</summary>
         public object GetBoundObject(string name)
         {
@@ -141,6 +147,9 @@ namespace CefSharp.WinForms
         {
             lock (executedScripts)
                 executedScripts.Add(script);
+            Func<string, object> pageScript = PageScript;
+            if (pageScript != null)
+                return Task.FromResult(new JavascriptResponse { Success = true, Result = pageScript(script) });
             return Task.FromResult(new JavascriptResponse { Success = false, Message = "The stand-in browser runs no script." });
         }
 

@@ -27,6 +27,11 @@ namespace OBVOTIX.ConsoleStandIn
         /// <summary>Every body the driver posted, in order, with the job it came from.</summary>
         public List<KeyValuePair<string, JToken>> Received { get; } = new List<KeyValuePair<string, JToken>>();
         public string Url { get; }
+        /// <summary>
+        /// What the console answers the driver's next pings with, in order, as a proctor commands
+        /// it (PauseExam; ResumeExam with the seconds to add; ShutdownExam); Ping once none is left.
+        /// </summary>
+        public System.Collections.Concurrent.ConcurrentQueue<KeyValuePair<string, object>> PingAnswers { get; } = new System.Collections.Concurrent.ConcurrentQueue<KeyValuePair<string, object>>();
         /// <summary>The copy of the result file the driver reported, once it has.</summary>
         public string ResultFileCopy { get; private set; }
 
@@ -107,6 +112,10 @@ namespace OBVOTIX.ConsoleStandIn
                     input = new { CandidateExamID = candidateExamId };
                     break;
                 case "ping":
+                    KeyValuePair<string, object> command;
+                    next = PingAnswers.TryDequeue(out command) ? command.Key : "Ping";
+                    input = command.Value;
+                    break;
                 case "currentexam/pause":
                 case "currentexam/resume":
                 case "currentexam/shutdown":
