@@ -91,6 +91,8 @@ Partial Public Class CMD
                 'cr655 re-enabling guid check using result stored guid
                 If .GuidValidated(True) Then
                     Me.ValidationGuid = .ValidationGuid
+                    ' The report page must carry the new token too, or the next request is refused.
+                    Me.mobjBuild.ValidationGuid = .ValidationGuid
                     ''Only update the result if the current page is not marked read only
                     ''Answers may be sent for a read only page during scoring
                     If (Not .CurrentPageIsReadOnly OrElse .CommentMode OrElse .IsComplete) Then

@@ -475,6 +475,8 @@ Partial Public Class CMD
 
           ' BUG 36675
           Me.ValidationGuid = .ValidationGuid
+          ' The page built below must carry the new token too, or the next request is refused.
+          Me.mobjBuild.ValidationGuid = .ValidationGuid
 
           ' if we are in ReadOnlyReview and the Result.RestartInstruction is UpdateReadOnly OR if we are still in complete mode
           ' and the current item is readonly AND we are in a commentMode then do the update else dont

@@ -24,6 +24,8 @@ Partial Public Class CMD
         With mobjNavigator
             If .GuidValidated() Then
                 Me.ValidationGuid = .ValidationGuid
+                ' The page built below must carry the new token too, or the next request is refused.
+                mobjBuild.ValidationGuid = .ValidationGuid
                 If Not mblnItemPreviewMode Then
                     .UpdateResult(False, False, False, False, False)
                 End If

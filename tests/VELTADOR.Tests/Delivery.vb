@@ -1,5 +1,6 @@
 Imports System.Collections.Specialized
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports VELTADOR.Storage
 Imports Xunit
 
@@ -71,7 +72,17 @@ Friend Class Delivery
         command.LocalResultID = ResultID
         Assert.Equal(1L, command.ProcessRequest("START"))
         StartedComplete = command.ResultIsComplete
-        Return command.StringData
+        Return KeepData(command.StringData)
+    End Function
+
+    ' The secure data token of the last page (its vQueryStringData), which the page sends with
+    ' the next command as VELTADOR.aspx?data=...
+    Private mstrData As String
+
+    Private Function KeepData(html As String) As String
+        Dim found As Match = Regex.Match(If(html, ""), "vQueryStringData = (?:decodeURIComponent\(')?""?([^'"";)]+)")
+        If found.Success Then mstrData = Uri.UnescapeDataString(found.Groups(1).Value)
+        Return html
     End Function
 
     ''' <summary>VELTADOR.aspx?CMD=...: a command with the fields the page posts.</summary>
@@ -83,8 +94,12 @@ Friend Class Delivery
         command.Language = "ENU"
         command.ResultID = ResultID
         command.Target = target
+        ' As 015's VELTADORPage: the session GUID comes from the page's data token.
+        Dim data As New SecureQueryString()
+        data.ParseQueryStringData(mstrData)
+        command.ValidationGuid = data.ValidationGuid
         command.ProcessRequest(commandName)
-        Return command.StringData
+        Return KeepData(command.StringData)
     End Function
 
     ''' <summary>VELTADORMedia.aspx: the bytes and type of a media resource.</summary>
