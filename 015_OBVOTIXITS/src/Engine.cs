@@ -684,10 +684,11 @@ namespace OBVOTIX.ITS {
 			DriverRequest postData = new DriverRequest();
 			dynamic request = input;
 			long candidateExamId = ((string)request.ToString()).Contains("CandidateExamID") ? Convert.ToInt64(request.CandidateExamID) : Convert.ToInt64(request);
-            string strZipLock = EncryptionHelper.DecryptWithALP(zipLock);
             string[] optimizerStrings = new string[] { };
             resultId = candidateExamId;
             try {
+                // In the try: while zipLock is a placeholder, its decryption fails and the job reports it.
+                string strZipLock = EncryptionHelper.DecryptWithALP(zipLock);
                 ExamStartData examStartData = GetExamData(candidateExamId);
                 int iLastDot = examStartData.ExamID.LastIndexOf(".", StringComparison.Ordinal);
 

@@ -155,6 +155,7 @@ namespace OBVOTIX.ITS
             SetWindowTitleChanged = null;
             GetApplicationHeightCalled = null;
             Engine.LogDriver("End Shutdown");
+            GC.SuppressFinalize(this);
         }
         #endregion
 

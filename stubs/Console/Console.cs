@@ -1,13 +1,16 @@
 // Stand-in for the exam console, the server that commands OBVOTIX.Driver.exe (it can't be had
-// here). It listens on 127.0.0.1 and answers the driver's calls to
+// here). It listens on 127.0.0.1 (plain HTTP/1.1 over TCP, which takes the driver's multi-line
+// Error header as folded lines) and answers the driver's calls to
 // /v1/Driver/OBVOTIX.Driver.exe/<job> with the next job in the NextDriverFunction header and its
 // input as the JSON body, walking the driver through one exam: Init, HealthCheck, ExamsAvailable,
-// StartExam (the sample exam of its Exam folder), the results, the result file, the driver log,
+// StartExam (the sample exam of its Exam folder), the results (scored as they stand if the exam
+// was left incomplete), the result file, the driver log,
 // the clean-up and Close. It prints every body it receives and keeps a copy of the result file.
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Net;
+using System.Net.Sockets;
 using System.Text;
 using Ionic.Zip;
 using Newtonsoft.Json;
@@ -18,7 +21,9 @@ namespace OBVOTIX.ConsoleStandIn
     public class ConsoleServer : IDisposable
     {
         public const string DriverPath = "/v1/Driver/OBVOTIX.Driver.exe/";
-        private readonly HttpListener listener = new HttpListener();
+        private readonly TcpListener listener;
+        private bool closed;
+        private bool rescored;
         private readonly string examFolder;
         private readonly string receivedFolder;
         private readonly long candidateExamId;
@@ -32,6 +37,7 @@ namespace OBVOTIX.ConsoleStandIn
         /// it (PauseExam; ResumeExam with the seconds to add; ShutdownExam); Ping once none is left.
         /// </summary>
         public System.Collections.Concurrent.ConcurrentQueue<KeyValuePair<string, object>> PingAnswers { get; } = new System.Collections.Concurrent.ConcurrentQueue<KeyValuePair<string, object>>();
+        private bool restarting;
         /// <summary>The copy of the result file the driver reported, once it has.</summary>
         public string ResultFileCopy { get; private set; }
 
@@ -42,7 +48,7 @@ namespace OBVOTIX.ConsoleStandIn
             this.receivedFolder = receivedFolder;
             this.candidateExamId = candidateExamId;
             this.output = output;
-            listener.Prefixes.Add(Url);
+            listener = new TcpListener(IPAddress.Loopback, port);
         }
 
         public static void Main(string[] args)
@@ -60,31 +66,65 @@ namespace OBVOTIX.ConsoleStandIn
         public void Run()
         {
             listener.Start();
-            while (listener.IsListening)
+            while (!closed)
             {
-                HttpListenerContext context = listener.GetContext();
-                if (Answer(context) == "Close")
-                    listener.Stop();
+                using (TcpClient client = listener.AcceptTcpClient())
+                using (NetworkStream stream = client.GetStream())
+                    closed = Answer(stream) == "Close";
             }
+            listener.Stop();
         }
 
-        private string Answer(HttpListenerContext context)
+        private static string ReadLine(Stream stream)
         {
-            string path = context.Request.Url.AbsolutePath;
+            StringBuilder line = new StringBuilder();
+            int b;
+            while ((b = stream.ReadByte()) >= 0 && b != '\n')
+                if (b != '\r')
+                    line.Append((char)b);
+            return line.ToString();
+        }
+
+        private string Answer(NetworkStream stream)
+        {
+            string[] requestLine = ReadLine(stream).Split(' ');
+            Dictionary<string, string> headers = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            string name = null;
+            for (string line = ReadLine(stream); line.Length > 0; line = ReadLine(stream))
+            {
+                if ((line[0] == ' ' || line[0] == '\t') && name != null)
+                    headers[name] += "\n" + line;
+                else if (line.IndexOf(':') > 0)
+                {
+                    name = line.Substring(0, line.IndexOf(':'));
+                    headers[name] = line.Substring(name.Length + 1).Trim();
+                }
+            }
+            string value;
+            if (headers.TryGetValue("Expect", out value) && value.Equals("100-continue", StringComparison.OrdinalIgnoreCase))
+                Write(stream, "HTTP/1.1 100 Continue\r\n\r\n");
+            byte[] content = new byte[headers.TryGetValue("Content-Length", out value) ? int.Parse(value) : 0];
+            for (int read = 0, n; read < content.Length && (n = stream.Read(content, read, content.Length - read)) > 0; read += n) { }
+
+            string path = new Uri(new Uri(Url), requestLine[1]).AbsolutePath;
             string job = path.StartsWith(DriverPath, StringComparison.OrdinalIgnoreCase) ? path.Substring(DriverPath.Length) : path;
-            string body;
-            using (StreamReader reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
-                body = reader.ReadToEnd();
+            string body = Encoding.UTF8.GetString(content);
             JToken received = string.IsNullOrEmpty(body) ? JValue.CreateNull() : JToken.Parse(body);
-            if (context.Request.HttpMethod == "POST")
+            if (requestLine[0] == "POST")
             {
                 Received.Add(new KeyValuePair<string, JToken>(job, received));
-                output.WriteLine("<< {0}{1}", job, context.Request.Headers["Error"] != null ? " (Error: " + context.Request.Headers["Error"] + ")" : "");
+                output.WriteLine("<< {0}{1}", job, headers.TryGetValue("Error", out value) ? " (Error: " + value + ")" : "");
                 output.WriteLine(received.ToString(Formatting.Indented));
             }
-
             string next;
             object input = null;
+            if (restarting && job.Equals("CurrentExam/Results", StringComparison.OrdinalIgnoreCase))
+            {
+                // Asked to restart the driver, the console starts the same exam again once its
+                // window has ended, as a new driver would be told to.
+                restarting = false;
+                job = "examsavailable";
+            }
             switch (job.ToLowerInvariant())
             {
                 case "init":
@@ -99,7 +139,9 @@ namespace OBVOTIX.ConsoleStandIn
                     input = StartData();
                     break;
                 case "currentexam/results":
-                    next = "GetResultBinFile";
+                    // An exam left incomplete ("Pause") is scored as it stands (GetResults).
+                    next = (bool)received["CompletedSuccessfully"] || rescored ? "GetResultBinFile" : "GetResults";
+                    rescored = next == "GetResults";
                     input = new { CandidateExamID = candidateExamId };
                     break;
                 case "currentexam/resultbinfile":
@@ -119,7 +161,10 @@ namespace OBVOTIX.ConsoleStandIn
                 case "currentexam/pause":
                 case "currentexam/resume":
                 case "currentexam/shutdown":
+                    next = "Ping";
+                    break;
                 case "restart":
+                    restarting = true;
                     next = "Ping";
                     break;
                 default:
@@ -127,12 +172,16 @@ namespace OBVOTIX.ConsoleStandIn
                     break;
             }
             output.WriteLine(">> {0}", next);
-            context.Response.AddHeader("NextDriverFunction", next);
             byte[] answer = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(input));
-            context.Response.ContentType = "application/json";
-            context.Response.OutputStream.Write(answer, 0, answer.Length);
-            context.Response.Close();
+            Write(stream, string.Format("HTTP/1.1 200 OK\r\nNextDriverFunction: {0}\r\nContent-Type: application/json\r\nContent-Length: {1}\r\nConnection: close\r\n\r\n", next, answer.Length));
+            stream.Write(answer, 0, answer.Length);
             return next;
+        }
+
+        private static void Write(Stream stream, string text)
+        {
+            byte[] bytes = Encoding.ASCII.GetBytes(text);
+            stream.Write(bytes, 0, bytes.Length);
         }
 
         /// <summary>The sample exam: its exam.json with the content path and this exam's id and times.</summary>
@@ -164,9 +213,7 @@ namespace OBVOTIX.ConsoleStandIn
 
         public void Dispose()
         {
-            if (listener.IsListening)
-                listener.Stop();
-            listener.Close();
+            listener.Stop();
         }
     }
 }
