@@ -74,18 +74,22 @@ namespace OBVOTIX.Driver.Tests
                 ChromiumWebBrowser browser = (ChromiumWebBrowser)form.Browser;
                 string data = WaitFor(() => SessionData(browser.Source), "the start page");
                 Assert.Contains("flag colour", Send(browser, ref data, "ITEM", ""));
-                Assert.Contains("Select the two prime numbers.", Send(browser, ref data, "NEXT", "CurrentItems=Q1&TimeSpentOnObject=1000&R1=2&MaxSelectionAllowed=1"));
+                Send(browser, ref data, "NEXT", "CurrentItems=Q1&TimeSpentOnObject=1000&R1=2&MaxSelectionAllowed=1");
+                Send(browser, ref data, "NEXT", "CurrentItems=Q2&TimeSpentOnObject=1000&R1=1%2C3&MaxSelectionAllowed=3");
+                Send(browser, ref data, "NEXT", "CurrentItems=Review&TimeSpentOnObject=1000");
+                Assert.Contains("Describe your favourite place.", Send(browser, ref data, "NEXT", "CurrentItems=Q3&TimeSpentOnObject=1000&R1=blue&MaxSelectionAllowed=1"));
+                Send(browser, ref data, "SCOREREPORT", "CurrentItems=Q4&TimeSpentOnObject=1000");
                 ((ExternalObject)browser.GetBoundObject("external")).CloseBrowser();
 
                 Assert.True(driver.Join(TimeSpan.FromMinutes(2)), "the driver did not end");
                 Assert.Null(driverError);
-                JToken[] results = console.Received.Where(r => r.Key == "CurrentExam/Results").Select(r => r.Value).ToArray();
-                Assert.Equal("Pause", (string)results[0]["ErrorObj"]);
-                JToken scored = results.Last();
-                Assert.True((bool)scored["CompletedSuccessfully"], scored.ToString());
-                var scores = scored["ResultObj"]["Items"].ToDictionary(i => (string)i["ItemID"], i => (decimal)i["ScoringPoints"][0]["RawScore"]);
+                JToken results = console.Received.First(r => r.Key == "CurrentExam/Results").Value;
+                Assert.True((bool)results["CompletedSuccessfully"], results.ToString());
+                var scores = results["ResultObj"]["Items"].ToDictionary(i => (string)i["ItemID"], i => (decimal)i["ScoringPoints"][0]["RawScore"]);
                 Assert.Equal(1m, scores["Q1"]);
-                Assert.Equal(0m, scores["Q2"]);
+                Assert.Equal(2m, scores["Q2"]);
+                Assert.Equal(3m, scores["Q3"]);
+                Assert.Equal(0m, scores["Q4"]);
                 Assert.Equal("CurrentExam/Cleanup", console.Received.Last().Key);
             }
         }
