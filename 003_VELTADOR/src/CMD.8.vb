@@ -184,6 +184,8 @@ Partial Public Class CMD
         With mobjNavigator
             If .GuidValidated() Then
                 Me.ValidationGuid = .ValidationGuid
+                ' The page built below must carry the new token too, or the next request is refused.
+                mobjBuild.ValidationGuid = .ValidationGuid
                 ' Unlike the item path, UpdateResult runs here even in item preview mode.
                 ' Irregularities and IsStart are also not checked on this path.
                 .UpdateResult(False, False, False, False, False)
@@ -270,6 +272,8 @@ Partial Public Class CMD
         With mobjNavigator
             If .GuidValidated() Then
                 Me.ValidationGuid = .ValidationGuid
+                ' The page built below must carry the new token too, or the next request is refused.
+                mobjBuild.ValidationGuid = .ValidationGuid
                 ' The timeout path calls UpdateResult with True as the fourth argument, unlike the
                 ' other navigation paths.
                 .UpdateResult(False, False, False, True, False)

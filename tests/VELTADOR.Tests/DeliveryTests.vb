@@ -49,6 +49,8 @@ Public Class DeliveryTests
             Assert.Contains("key=""102""", review)
             Assert.Contains("Type the colour of a clear sky.", d.Send("EXITSECTION", "Review"))
             Assert.Contains("Describe your favourite place.", d.Send("NEXT", "Q3"))
+            Assert.Contains("Which flag colour is shown?", d.Send("GOTOSECTION", "Q4", target:="S1"))
+            Assert.Contains("Describe your favourite place.", d.Send("GOTOITEM", "Q1", target:="Q4"))
             Assert.Contains("key=""202""", d.Send("REVIEW", "Q4"))
             Assert.Contains("Score report", d.Send("NEXT", "Review"))
         End Using
