@@ -189,7 +189,7 @@ Public Class StorageTests
                                         Date.UtcNow, False, 1.0, "", "1", "", "", True, Nothing, Nothing, 0L, 0L, 30L, False, False, 0D, 0D, False, 0S))
         Dim file As String = Path.Combine(folder, "42.result")
         Assert.True(IO.File.Exists(file))
-        Assert.DoesNotContain("Q1", Encoding.UTF8.GetString(IO.File.ReadAllBytes(file)))
+        Assert.DoesNotContain("ValidationGuid", Encoding.UTF8.GetString(IO.File.ReadAllBytes(file)))
 
         Dim active As Boolean, startNumber, cbtStartNumber, ppStartNumber As Short, retrieveAnnotations, sessionComplete, sessionPaused, expire, scoringComplete As Boolean
         Dim annotations, validationGuid, backgroundSaveXml, startGuid, lastValidationGuid, answers, navigateTo As String
