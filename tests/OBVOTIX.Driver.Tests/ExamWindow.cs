@@ -1,8 +1,10 @@
 using System;
+using System.Collections.Concurrent;
 using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Runtime.CompilerServices;
 using System.Text;
 using System.Text.RegularExpressions;
 using System.Threading;
@@ -21,13 +23,38 @@ namespace OBVOTIX.Driver.Tests
     internal sealed class ExamWindow : IDisposable
     {
         private readonly Thread consoleThread;
-        private readonly Thread driverThread;
+        private readonly ManualResetEvent ended = new ManualResetEvent(false);
+
+        /// <summary>
+        /// The driver's runs, one after another on one STA thread that lives as long as the tests:
+        /// Windows Forms here posts every synchronization-context callback (BackgroundWorker's
+        /// completion, awaits) to the first thread that used it, so that thread must stay. It is
+        /// started when this assembly loads, before any test touches Windows Forms.
+        /// </summary>
+        private static BlockingCollection<Action> DriverRuns;
+
+        [ModuleInitializer]
+        internal static void StartDriverThread()
+        {
+            DriverRuns = new BlockingCollection<Action>();
+            ManualResetEvent started = new ManualResetEvent(false);
+            Thread thread = new Thread(() =>
+            {
+                SynchronizationContext.SetSynchronizationContext(new WindowsFormsSynchronizationContext());
+                started.Set();
+                foreach (Action run in DriverRuns.GetConsumingEnumerable())
+                    run();
+            }) { IsBackground = true };
+            thread.SetApartmentState(ApartmentState.STA);
+            thread.Start();
+            started.WaitOne();
+        }
 
         public ConsoleServer Console { get; }
         public StringWriter ConsoleOutput { get; } = new StringWriter();
         public string ExamFolder { get; }
         public long CandidateExamID { get; }
-        public BrowserForm Form { get; }
+        public BrowserForm Form { get; private set; }
 
         public ExamWindow(Action<JObject> changeExam = null, long candidateExamId = 0)
         {
@@ -50,11 +77,27 @@ namespace OBVOTIX.Driver.Tests
             Console = new ConsoleServer(FreePort(), ExamFolder, Path.Combine(ExamFolder, "received"), CandidateExamID, TextWriter.Synchronized(ConsoleOutput));
             consoleThread = new Thread(Console.Run) { IsBackground = true };
             consoleThread.Start();
-            driverThread = new Thread(() => Program.Main(new[] { Console.Url })) { IsBackground = true };
-            driverThread.SetApartmentState(ApartmentState.STA);
-            driverThread.Start();
+            string[] args = { Console.Url };
+            DriverRuns.Add(() =>
+            {
+                try
+                {
+                    Program.Main(args);
+                }
+                finally
+                {
+                    ended.Set();
+                }
+            });
 
-            Form = WaitFor(() => Engine.browserForm as BrowserForm, 60);
+            WaitForWindow(null);
+        }
+
+        /// <summary>Waits for the driver's exam window (another than the one given) to show its first page.</summary>
+        public void WaitForWindow(BrowserForm previous)
+        {
+            Form = WaitFor(() => Engine.browserForm is BrowserForm form && form != previous ? form : null, 60);
+            sessionData = null;
             WaitFor(() => Form.IsHandleCreated && Browser.IsBrowserInitialized && !string.IsNullOrEmpty(Browser.Address) && Browser.Address != "about:blank", 60);
             Thread.Sleep(500);
         }
@@ -133,7 +176,7 @@ namespace OBVOTIX.Driver.Tests
         public bool WindowClosed => Form.IsDisposed || !Form.Visible;
 
         /// <summary>Waits until the driver's run ends (the console said Close).</summary>
-        public bool WaitForEnd(int seconds) => driverThread.Join(seconds * 1000);
+        public bool WaitForEnd(int seconds) => ended.WaitOne(seconds * 1000);
 
         public static T WaitFor<T>(Func<T> probe, int seconds)
         {
@@ -168,7 +211,7 @@ namespace OBVOTIX.Driver.Tests
         /// <summary>Closes the exam window as the page's CloseBrowser does and lets the run end.</summary>
         public void Dispose()
         {
-            if (driverThread.IsAlive)
+            if (!ended.WaitOne(0))
             {
                 try
                 {
@@ -182,5 +225,14 @@ namespace OBVOTIX.Driver.Tests
             }
             Console.Dispose();
         }
+    }
+}
+
+namespace System.Runtime.CompilerServices
+{
+    /// <summary>Marks a method the runtime calls when the assembly loads (C# 9 module initializers).</summary>
+    [AttributeUsage(AttributeTargets.Method, Inherited = false)]
+    internal sealed class ModuleInitializerAttribute : Attribute
+    {
     }
 }
