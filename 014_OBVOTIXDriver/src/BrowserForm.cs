@@ -252,7 +252,9 @@ namespace OBVOTIX.Driver
                 Engine.LogDriver(String.Format("Before Start Security Call - Environment: {0}, ProgramID: {1}", environment, OBVOTIX.ITS.Engine.programId));
 
                 
-                _security = new SecureConfiguration(System.Configuration.ConfigurationManager.AppSettings["SecureConfigurationUrl"] ?? "https://config.example/sbrowser/ws/GetConfiguration.aspx",
+                // Read from the program's config file: under Mono, System.Web's first use (HttpUtility)
+                // puts the web configuration behind ConfigurationManager.AppSettings.
+                _security = new SecureConfiguration(System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Configuration.ConfigurationUserLevel.None).AppSettings.Settings["SecureConfigurationUrl"]?.Value ?? "https://config.example/sbrowser/ws/GetConfiguration.aspx",
                     "APP_ID_PLACEHOLDER", OBVOTIX.ITS.Engine.programId, environment, "",
                     0, 0, sbLogDelegate, sbErrorLogDelegate, OBVOTIX.ITS.Engine.examLanguage);
                 _security.SetLoggingPath(Path.Combine(OBVOTIX.ITS.Engine.workingPath, OBVOTIX.ITS.Engine.resultId.ToString() + ".securitylog"));

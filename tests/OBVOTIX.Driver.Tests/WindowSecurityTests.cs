@@ -17,11 +17,12 @@ namespace OBVOTIX.Driver.Tests
         [Fact]
         public void SecurityLoadsFromTheServiceAndAViolationClosesTheExam()
         {
+            string cache = Path.Combine(Path.GetDirectoryName(new Uri(typeof(SecureConfiguration).Assembly.CodeBase).LocalPath), "211_ENU_config.xml");
+            File.Delete(cache);
             using (WindowScreensTests.SecurityService())
             using (Process violator = Process.Start(new ProcessStartInfo("sleep", "60") { UseShellExecute = false }))
             using (ExamWindow exam = new ExamWindow(e => e["QAMode"] = false))
             {
-                string cache = Path.Combine(Path.GetDirectoryName(new Uri(typeof(SecureConfiguration).Assembly.CodeBase).LocalPath), Engine.programId + "_ENU_config.xml");
                 Assert.Contains("<Options>8199</Options>", File.ReadAllText(cache));
                 string securityLog = File.ReadAllText(Path.Combine(Engine.workingPath, exam.CandidateExamID + ".securitylog"));
                 Assert.Contains("SecureSystem: window " + exam.OnWindow(() => exam.Form.Handle), securityLog);
