@@ -14,7 +14,8 @@ static class Regedit
 {
     static int Main(string[] args)
     {
-        string file = args.FirstOrDefault(a => !a.StartsWith("/"));
+        // Options are "/S" and the like; a file's path here may start with "/" too.
+        string file = args.FirstOrDefault(a => !(a.Length == 2 && a.StartsWith("/")));
         if (file == null || !File.Exists(file)) return 1;
         RegistryKey key = null;
         foreach (string line in Lines(File.ReadAllText(file)))

@@ -71,9 +71,11 @@ namespace OBVOTIX.Driver.Tests
             changeExam?.Invoke(exam);
             File.WriteAllText(Path.Combine(ExamFolder, "exam.json"), exam.ToString());
 
-            // Each exam starts in a fresh process in use; SetupExam only ever adds to these flags.
+            // Each exam starts in a fresh process in use; SetupExam only ever adds to these flags,
+            // and CloseBrowser's shutdown flag stays set.
             Engine.testOptions = 0;
             Engine.testOverrides = 0;
+            Engine.shuttingDown = false;
             Console = new ConsoleServer(FreePort(), ExamFolder, Path.Combine(ExamFolder, "received"), CandidateExamID, TextWriter.Synchronized(ConsoleOutput));
             consoleThread = new Thread(Console.Run) { IsBackground = true };
             consoleThread.Start();

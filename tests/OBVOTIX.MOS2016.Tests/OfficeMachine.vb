@@ -22,7 +22,8 @@ Public Class OfficeMachine
     Public Sub New()
         Dim hostPrograms As String = Directory.CreateDirectory(Path.Combine(Root, "bin")).FullName
         For Each program As String In {"subst", "regedit"}
-            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program & ".exe"), Path.Combine(hostPrograms, program), True)
+            ' A script that runs the stand-in: Mono runs a .NET program found on PATH through the shell only under its full name.
+            File.WriteAllText(Path.Combine(hostPrograms, program), $"#!/bin/sh{vbLf}exec mono ""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program & ".exe")}"" ""$@""{vbLf}")
             Process.Start("chmod", "+x " & Path.Combine(hostPrograms, program)).WaitForExit()
         Next
         Environment.SetEnvironmentVariable("PATH", hostPrograms & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
