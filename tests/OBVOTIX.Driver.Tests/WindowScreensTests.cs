@@ -24,7 +24,7 @@ namespace OBVOTIX.Driver.Tests
             using (SecurityService())
             using (ExamWindow exam = new ExamWindow(e => e["QAMode"] = false))
             {
-                exam.External.SetupTransitionScreen("SAMPLE/NoSuchLogo", "Setting up the task", "DejaVu Sans", 20F, 1);
+                exam.External.SetupTransitionScreen("SAMPLE/logo.png", "Setting up the task", "DejaVu Sans", 20F, 1);
                 exam.External.ShowTransitionScreen();
                 exam.Settle();
                 Transition transition = Assert.Single(Open<Transition>());
@@ -32,6 +32,7 @@ namespace OBVOTIX.Driver.Tests
                 Assert.Equal("Setting up the task", message.Text);
                 Assert.Equal(20F, message.Font.Size);
                 Assert.True(message.Font.Bold);
+                Assert.NotNull(exam.OnWindow(() => transition.Controls.OfType<PictureBox>().Single().Image));
                 exam.External.HideTransitionScreen();
                 exam.Settle();
                 Assert.Empty(Open<Transition>());
