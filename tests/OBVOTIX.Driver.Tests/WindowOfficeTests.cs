@@ -2,7 +2,6 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Reflection;
-using Microsoft.Win32;
 using Newtonsoft.Json.Linq;
 using Xunit;
 
@@ -12,45 +11,6 @@ namespace OBVOTIX.Driver.Tests
     [Collection("OBVOTIX.Driver")]
     public class WindowOfficeTests
     {
-        /// <summary>
-        /// The exam machine the Office drivers expect: subst and regedit on PATH, a Windows
-        /// profile's shell folders in the registry, a working folder where the substituted drive appears.
-        /// </summary>
-        private sealed class OfficeMachine : IDisposable
-        {
-            private readonly string root = Path.Combine(Path.GetTempPath(), "DriverOffice-" + Guid.NewGuid().ToString("N"));
-            private readonly string oldDirectory = Environment.CurrentDirectory;
-            private readonly string oldPath = Environment.GetEnvironmentVariable("PATH");
-
-            public OfficeMachine()
-            {
-                string programs = Directory.CreateDirectory(Path.Combine(root, "bin")).FullName;
-                foreach (string program in new[] { "subst", "regedit" })
-                {
-                    // A script that runs the stand-in: Mono runs a .NET program found on PATH through the shell only under its full name.
-                    File.WriteAllText(Path.Combine(programs, program), "#!/bin/sh\nexec mono \"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program + ".exe") + "\" \"$@\"\n");
-                    Process.Start("chmod", "+x " + Path.Combine(programs, program)).WaitForExit();
-                }
-                Environment.SetEnvironmentVariable("PATH", programs + Path.PathSeparator + oldPath);
-                Environment.SetEnvironmentVariable("USERPROFILE", Directory.CreateDirectory(Path.Combine(root, "profile")).FullName);
-                Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(root, "work")).FullName;
-                Registry.CurrentUser.DeleteSubKeyTree(@"Software\VB and VBA Program Settings\MOS", false);
-                using (RegistryKey folders = Registry.CurrentUser.CreateSubKey(@"Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders"))
-                {
-                    folders.SetValue("AppData", @"%USERPROFILE%\AppData\Roaming", RegistryValueKind.ExpandString);
-                    folders.SetValue("Personal", @"%USERPROFILE%\Documents", RegistryValueKind.ExpandString);
-                    folders.SetValue("My Pictures", @"%USERPROFILE%\Pictures", RegistryValueKind.ExpandString);
-                    folders.SetValue("My Video", @"%USERPROFILE%\Videos", RegistryValueKind.ExpandString);
-                }
-            }
-
-            public void Dispose()
-            {
-                Environment.CurrentDirectory = oldDirectory;
-                Environment.SetEnvironmentVariable("PATH", oldPath);
-            }
-        }
-
         private static bool HookedReadOnly(ExamWindow exam) =>
             exam.OnWindow(() => (bool)typeof(BrowserForm).GetField("_isAppReadOnly", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(exam.Form));
 
@@ -73,7 +33,8 @@ namespace OBVOTIX.Driver.Tests
             // The review (read-only) mode: the exam mode also packs the documents into a zip whose password is a placeholder.
             const string item = "<item Project=\"PBudget\" ReadOnly=\"1\"><document urid=\"SAMPLE/Budget.xlsx\" filename=\"Budget.xlsx\" show=\"true\"/></item>";
             const string task = "{\"application\":\"Excel2016\",\"total\":1,\"scripts\":[{\"script\":\"Function Score()\\r\\nEnd Function\",\"container\":\"SAMPLE\"}]}";
-            using (new OfficeMachine())
+            // The exam machine the Office drivers expect, as 002's own tests set it up.
+            using (new OBVOTIX.MOS2016.Tests.OfficeMachine())
             {
                 using (ExamWindow exam = new ExamWindow())
                 {
