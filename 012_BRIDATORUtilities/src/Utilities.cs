@@ -465,8 +465,8 @@ namespace BRIDATOR.Utilities
             string giveCode = string.Empty;
             string validationCode = string.Empty;
 
-            if (givenCodeDecrypted.Length > 11) giveCode = givenCodeDecrypted.Substring(12);
-            if (validationCodeDecrypted.Length > 11) validationCode = validationCodeDecrypted.Substring(12);
+            if (givenCodeDecrypted.Length > 11) giveCode = givenCodeDecrypted.Substring(11);
+            if (validationCodeDecrypted.Length > 11) validationCode = validationCodeDecrypted.Substring(11);
 
             bool validationPassed = (giveCode == validationCode);
 
@@ -480,7 +480,7 @@ namespace BRIDATOR.Utilities
                     validationCodeDecrypted = EncryptionHelper.XOREncrypt(validationCodeDecrypted, mstrEncryptionKey);
                 }
 
-                if (validationCodeDecrypted.Length > 11) validationCode = validationCodeDecrypted.Substring(12);
+                if (validationCodeDecrypted.Length > 11) validationCode = validationCodeDecrypted.Substring(11);
                 validationPassed = (giveCode == validationCode);
             }
 

@@ -29,6 +29,9 @@ namespace BRIDATOR.Utilities.Tests
             Assert.False(check.ValidateCode(code, 5));
             Assert.Equal(2, check.ErrCode);
             Assert.Equal("Security code is invalid.", check.ErrDescription);
+
+            // A number differing only in its first digit is another result too.
+            Assert.False(For("Ann Lee", 70431).ValidateCode(For("Ann Lee", 80431).GenerateCode(), 5));
         }
 
         [Fact]
