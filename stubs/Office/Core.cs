@@ -47,6 +47,9 @@ namespace Microsoft.Office.Core
                 RedirectStandardError = true
             };
             _process = Process.Start(info);
+            // The child takes the program's name only once it runs it; callers look it up by name at once.
+            for (var wait = Stopwatch.StartNew(); wait.ElapsedMilliseconds < 10000; System.Threading.Thread.Sleep(10))
+                if (Array.Exists(Process.GetProcessesByName(name), p => p.Id == _process.Id)) break;
         }
 
         public int Id => _process.Id;
