@@ -1,8 +1,15 @@
 // Stand-in for SQL Server, which can't be had here: a small TDS 7.4 server on 127.0.0.1 (no
 // encryption, SQL log-in accepted as given) that answers stored-procedure calls (RPC requests).
-// Each procedure is a table: a call returns the rows whose columns named like its input
-// parameters (without "@") hold the parameters' values (columns no parameter names are not
-// filtered on), and fills each output parameter from the column of its name in the first row.
+// Each procedure is given one table per result set (AddProcedure(name, table1, table2, ...)): a
+// call returns, from each table in turn, the rows whose columns named like its input parameters
+// (without "@") hold the parameters' values (columns no parameter names are not filtered on), and
+// fills each output parameter from the column of its name in the first table's first such row.
+// Parameters of the integer, bit, float, decimal/numeric, money, date/time, uniqueidentifier,
+// char/varchar/text (and their n- forms), binary/varbinary/image and xml types are read; columns
+// are served by their .NET type (string as nvarchar(max), byte[] as varbinary(max), DateTime as
+// datetime, decimal as decimal(38, its largest scale), Guid, bool, integers, float, double).
+// It stores nothing: LastCall gives a procedure's last input parameters, for the caller to hand
+// back in a table as the stored data.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -18,7 +25,8 @@ namespace SqlServer.StandIn
     public class SqlServer : IDisposable
     {
         private readonly TcpListener listener;
-        private readonly Dictionary<string, DataTable> procedures = new Dictionary<string, DataTable>(StringComparer.OrdinalIgnoreCase);
+        private readonly Dictionary<string, DataTable[]> procedures = new Dictionary<string, DataTable[]>(StringComparer.OrdinalIgnoreCase);
+        private readonly Dictionary<string, Dictionary<string, object>> lastCalls = new Dictionary<string, Dictionary<string, object>>(StringComparer.OrdinalIgnoreCase);
         private volatile bool stopped;
 
         public SqlServer()
@@ -33,10 +41,17 @@ namespace SqlServer.StandIn
             get { return "Data Source=127.0.0.1," + ((IPEndPoint)listener.LocalEndpoint).Port + ";Initial Catalog=StandIn;User ID=standin;Password=standin;Pooling=false;Encrypt=false"; }
         }
 
-        /// <summary>Makes the procedure (with or without its "dbo." prefix) answer from rows.</summary>
-        public void AddProcedure(string name, DataTable rows)
+        /// <summary>Makes the procedure (with or without its "dbo." prefix) answer with one result set per table.</summary>
+        public void AddProcedure(string name, params DataTable[] resultSets)
         {
-            lock (procedures) procedures[Unqualified(name)] = rows;
+            lock (procedures) procedures[Unqualified(name)] = resultSets;
+        }
+
+        /// <summary>The input parameters (names without "@") of the procedure's last call, as a database would have stored them; null before any call.</summary>
+        public IDictionary<string, object> LastCall(string name)
+        {
+            Dictionary<string, object> parameters;
+            lock (procedures) return lastCalls.TryGetValue(Unqualified(name), out parameters) ? parameters : null;
         }
 
         private static string Unqualified(string name)
@@ -208,170 +223,286 @@ namespace SqlServer.StandIn
             {
                 string parameter = Encoding.Unicode.GetString(r.ReadBytes(r.ReadByte() * 2));
                 bool output = (r.ReadByte() & 0x01) != 0;
-                long start = r.BaseStream.Position;
-                object value = ReadValue(r);
-                if (!output)
-                {
-                    parameters[parameter.TrimStart('@')] = value;
-                    continue;
-                }
                 // Output parameters are filled from the first row; their TYPE_INFO is kept to write the value back.
-                byte[] raw = new byte[r.BaseStream.Position - start];
-                Array.Copy(message, (int)start, raw, 0, raw.Length);
-                outputs.Add(new KeyValuePair<string, byte[]>(parameter, raw.Take(TypeInfoLength(raw)).ToArray()));
+                byte[] typeInfo = ReadTypeInfo(r, message);
+                object value = ReadValue(r, typeInfo);
+                if (output) outputs.Add(new KeyValuePair<string, byte[]>(parameter, typeInfo));
+                else parameters[parameter.TrimStart('@')] = value;
             }
 
-            DataTable table;
+            DataTable[] tables;
             lock (procedures)
             {
-                if (!procedures.TryGetValue(Unqualified(name), out table))
+                lastCalls[Unqualified(name)] = parameters;
+                if (!procedures.TryGetValue(Unqualified(name), out tables))
                     return ErrorReply("Could not find stored procedure '" + name + "'.", 0xFE);
-                table = table.Copy();
+                tables = tables.Select(t => t.Copy()).ToArray();
             }
-            List<DataRow> rows = table.Rows.Cast<DataRow>().Where(row => parameters.All(p =>
-                !table.Columns.Contains(p.Key) || Equals(Convert.ToString(row[p.Key]), Convert.ToString(p.Value)))).ToList();
 
             MemoryStream tokens = new MemoryStream();
             BinaryWriter w = new BinaryWriter(tokens, Encoding.Unicode);
-            w.Write((byte)0x81);
-            w.Write((ushort)table.Columns.Count);
-            foreach (DataColumn column in table.Columns)
+            List<DataRow> first = null;
+            foreach (DataTable table in tables)
             {
-                w.Write(0);
-                w.Write((ushort)0x0001);
-                Type type = column.DataType;
-                if (type == typeof(string)) { w.Write((byte)0xE7); w.Write((ushort)8000); w.Write(new byte[] { 0x09, 0x04, 0xD0, 0x00, 0x34 }); }
-                else if (type == typeof(bool)) { w.Write((byte)0x68); w.Write((byte)1); }
-                else if (type == typeof(double)) { w.Write((byte)0x6D); w.Write((byte)8); }
-                else { w.Write((byte)0x26); w.Write((byte)IntegerSize(type)); }
-                w.Write(BVarChar(column.ColumnName));
-            }
-            foreach (DataRow row in rows)
-            {
-                w.Write((byte)0xD1);
-                foreach (DataColumn column in table.Columns)
+                List<DataRow> rows = table.Rows.Cast<DataRow>().Where(row => parameters.All(p =>
+                    !table.Columns.Contains(p.Key) || Equals(Convert.ToString(row[p.Key]), Convert.ToString(p.Value)))).ToList();
+                if (first == null) first = rows;
+                byte[][] columnTypes = table.Columns.Cast<DataColumn>().Select(ColumnTypeInfo).ToArray();
+                w.Write((byte)0x81);
+                w.Write((ushort)table.Columns.Count);
+                for (int i = 0; i < columnTypes.Length; i++)
                 {
-                    object value = row[column];
-                    Type type = column.DataType;
-                    if (type == typeof(string))
-                    {
-                        if (value == DBNull.Value) { w.Write((ushort)0xFFFF); continue; }
-                        byte[] text = Encoding.Unicode.GetBytes((string)value);
-                        w.Write((ushort)text.Length);
-                        w.Write(text);
-                    }
-                    else if (value == DBNull.Value) w.Write((byte)0);
-                    else if (type == typeof(bool)) { w.Write((byte)1); w.Write((bool)value); }
-                    else if (type == typeof(double)) { w.Write((byte)8); w.Write((double)value); }
-                    else
-                    {
-                        int size = IntegerSize(type);
-                        w.Write((byte)size);
-                        w.Write(BitConverter.GetBytes(Convert.ToInt64(value)), 0, size);
-                    }
+                    w.Write(0);
+                    w.Write((ushort)0x0001);
+                    w.Write(columnTypes[i]);
+                    w.Write(BVarChar(table.Columns[i].ColumnName));
                 }
+                foreach (DataRow row in rows)
+                {
+                    w.Write((byte)0xD1);
+                    for (int i = 0; i < columnTypes.Length; i++) WriteValue(w, columnTypes[i], row[i]);
+                }
+                // DONEINPROC (more, count) after each result set, as for each SELECT of a procedure.
+                w.Write((byte)0xFF);
+                w.Write((ushort)0x0011);
+                w.Write((ushort)0xC1);
+                w.Write((long)rows.Count);
             }
             w.Write((byte)0x79);
             w.Write(0);
             for (int i = 0; i < outputs.Count; i++)
             {
                 string column = outputs[i].Key.TrimStart('@');
-                object value = rows.Count > 0 && table.Columns.Contains(column) ? rows[0][column] : DBNull.Value;
-                byte[] typeInfo = outputs[i].Value;
+                object value = first != null && first.Count > 0 && tables[0].Columns.Contains(column) ? first[0][column] : DBNull.Value;
                 w.Write((byte)0xAC);
                 w.Write((ushort)i);
                 w.Write(BVarChar(outputs[i].Key));
                 w.Write((byte)0x01);
                 w.Write(0);
                 w.Write((ushort)0x0001);
-                w.Write(typeInfo);
-                WriteValue(w, typeInfo, value);
+                w.Write(outputs[i].Value);
+                WriteValue(w, outputs[i].Value, value);
             }
-            Done(w, 0xFE, 0x0010, rows.Count);
+            Done(w, 0xFE, 0x0010, first == null ? 0 : first.Count);
             return tokens.ToArray();
         }
 
-        private static int IntegerSize(Type type)
+        private static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
+
+        /// <summary>The TYPE_INFO a column of the table is served as.</summary>
+        private static byte[] ColumnTypeInfo(DataColumn column)
         {
-            if (type == typeof(byte)) return 1;
-            if (type == typeof(short)) return 2;
-            if (type == typeof(int)) return 4;
-            if (type == typeof(long)) return 8;
+            Type type = column.DataType;
+            if (type == typeof(string)) return new byte[] { 0xE7, 0xFF, 0xFF }.Concat(Collation).ToArray();   // nvarchar(max)
+            if (type == typeof(byte[])) return new byte[] { 0xA5, 0xFF, 0xFF };                               // varbinary(max)
+            if (type == typeof(bool)) return new byte[] { 0x68, 1 };
+            if (type == typeof(double)) return new byte[] { 0x6D, 8 };
+            if (type == typeof(float)) return new byte[] { 0x6D, 4 };
+            if (type == typeof(DateTime)) return new byte[] { 0x6F, 8 };                                      // datetime
+            if (type == typeof(Guid)) return new byte[] { 0x24, 16 };
+            if (type == typeof(decimal))                                                                      // decimal(38, largest scale of its values)
+                return new byte[] { 0x6A, 17, 38, (byte)column.Table.Rows.Cast<DataRow>().Where(row => row[column] != DBNull.Value)
+                    .Select(row => (decimal.GetBits((decimal)row[column])[3] >> 16) & 0xFF).DefaultIfEmpty(0).Max() };
+            if (type == typeof(byte)) return new byte[] { 0x26, 1 };
+            if (type == typeof(short)) return new byte[] { 0x26, 2 };
+            if (type == typeof(int)) return new byte[] { 0x26, 4 };
+            if (type == typeof(long)) return new byte[] { 0x26, 8 };
             throw new NotSupportedException("Column type " + type + " is not served.");
         }
 
-        private static int TypeInfoLength(byte[] typeInfo)
+        /// <summary>Reads a parameter's TYPE_INFO (MS-TDS 2.2.5.6) and returns its bytes.</summary>
+        private static byte[] ReadTypeInfo(BinaryReader r, byte[] message)
         {
-            return typeInfo[0] == 0xA7 || typeInfo[0] == 0xE7 ? 8 : 2;
+            long start = r.BaseStream.Position;
+            byte type = r.ReadByte();
+            switch (type)
+            {
+                case 0x28: break;                                                   // DATEN
+                case 0x24: case 0x26: case 0x68: case 0x6D: case 0x6E: case 0x6F:   // GUID, INTN, BITN, FLTN, MONEYN, DATETIMN: length
+                case 0x29: case 0x2A: case 0x2B: r.ReadByte(); break;               // TIMEN, DATETIME2N, DATETIMEOFFSETN: scale
+                case 0x6A: case 0x6C: r.ReadBytes(3); break;                        // DECIMALN, NUMERICN: length, precision, scale
+                case 0xA5: case 0xAD: r.ReadBytes(2); break;                        // BIGVARBINARY, BIGBINARY: maximum length
+                case 0xA7: case 0xAF: case 0xE7: case 0xEF: r.ReadBytes(7); break;  // BIGVARCHAR, BIGCHAR, NVARCHAR, NCHAR: and collation
+                case 0x22: r.ReadBytes(4); break;                                   // IMAGE: LONGLEN maximum length
+                case 0x23: case 0x63: r.ReadBytes(9); break;                        // TEXT, NTEXT: and collation
+                case 0xF1: if (r.ReadByte() != 0) throw new NotSupportedException("XML schemas are not served."); break;
+                default: throw new NotSupportedException("Parameter type 0x" + type.ToString("X2") + " is not served.");
+            }
+            byte[] typeInfo = new byte[r.BaseStream.Position - start];
+            Array.Copy(message, (int)start, typeInfo, 0, typeInfo.Length);
+            return typeInfo;
         }
 
-        /// <summary>Writes value in the form the TYPE_INFO of an output parameter gives.</summary>
+        private static bool IsBinary(byte type) { return type == 0xA5 || type == 0xAD || type == 0x22; }
+
+        private static Encoding TextEncoding(byte type)
+        {
+            return type == 0xE7 || type == 0xEF || type == 0x63 || type == 0xF1 ? Encoding.Unicode : Encoding.GetEncoding(1252);
+        }
+
+        private static readonly DateTime Day1900 = new DateTime(1900, 1, 1), Day1 = new DateTime(1, 1, 1);
+
+        /// <summary>Reads a value in the form its TYPE_INFO gives.</summary>
+        private static object ReadValue(BinaryReader r, byte[] typeInfo)
+        {
+            byte type = typeInfo[0];
+            byte[] data;
+            if (type == 0xA5 || type == 0xAD || type == 0xA7 || type == 0xAF || type == 0xE7 || type == 0xEF || type == 0xF1)
+            {
+                if (type == 0xF1 || (typeInfo[1] == 0xFF && typeInfo[2] == 0xFF))
+                {
+                    ulong total = r.ReadUInt64();
+                    if (total == ulong.MaxValue) return DBNull.Value;
+                    MemoryStream all = new MemoryStream();
+                    for (uint chunk = r.ReadUInt32(); chunk != 0; chunk = r.ReadUInt32()) all.Write(r.ReadBytes((int)chunk), 0, (int)chunk);
+                    data = all.ToArray();
+                }
+                else
+                {
+                    ushort length = r.ReadUInt16();
+                    if (length == 0xFFFF) return DBNull.Value;
+                    data = r.ReadBytes(length);
+                }
+            }
+            else if (type == 0x22 || type == 0x23 || type == 0x63)
+            {
+                int length = r.ReadInt32();
+                if (length == -1) return DBNull.Value;
+                data = r.ReadBytes(length);
+            }
+            else
+            {
+                int length = r.ReadByte();
+                if (length == 0) return DBNull.Value;
+                data = r.ReadBytes(length);
+            }
+            if (IsBinary(type)) return data;
+            switch (type)
+            {
+                case 0x24: return new Guid(data);
+                case 0x68: return data[0] != 0;
+                case 0x6D: return data.Length == 8 ? BitConverter.ToDouble(data, 0) : BitConverter.ToSingle(data, 0);
+                case 0x26:
+                    {
+                        byte[] wide = new byte[8];
+                        Array.Copy(data, wide, data.Length);
+                        if ((data[data.Length - 1] & 0x80) != 0) for (int i = data.Length; i < 8; i++) wide[i] = 0xFF;
+                        return BitConverter.ToInt64(wide, 0);
+                    }
+                case 0x6A:
+                case 0x6C: // sign (1 = positive), then the value times 10^scale, little-endian
+                    {
+                        byte[] mantissa = new byte[16];
+                        Array.Copy(data, 1, mantissa, 0, data.Length - 1);
+                        if (BitConverter.ToInt32(mantissa, 12) != 0) throw new NotSupportedException("Decimal values over 96 bits are not served.");
+                        return new decimal(BitConverter.ToInt32(mantissa, 0), BitConverter.ToInt32(mantissa, 4), BitConverter.ToInt32(mantissa, 8), data[0] == 0, typeInfo[3]);
+                    }
+                case 0x6E: // money: the value times 10^4, high 4 bytes first; smallmoney: 4 bytes
+                    return (data.Length == 8 ? ((long)BitConverter.ToInt32(data, 0) << 32) | BitConverter.ToUInt32(data, 4) : BitConverter.ToInt32(data, 0)) / 10000m;
+                case 0x6F: // datetime: days since 1900 and 1/300 seconds; smalldatetime: days and minutes
+                    return data.Length == 8
+                        ? Day1900.AddDays(BitConverter.ToInt32(data, 0)).AddTicks(BitConverter.ToUInt32(data, 4) * 100000L / 3)
+                        : Day1900.AddDays(BitConverter.ToUInt16(data, 0)).AddMinutes(BitConverter.ToUInt16(data, 2));
+                case 0x28: return Day1.AddDays(Unsigned(data, 0, 3));
+                case 0x29: return new TimeSpan(Unsigned(data, 0, data.Length) * Pow10(7 - typeInfo[1]));
+                case 0x2A: // time in 10^-scale seconds, then days since 0001-01-01
+                    return Day1.AddDays(Unsigned(data, data.Length - 3, 3)).AddTicks(Unsigned(data, 0, data.Length - 3) * Pow10(7 - typeInfo[1]));
+                case 0x2B: // as DATETIME2 (UTC), then the offset in minutes
+                    {
+                        int time = data.Length - 5;
+                        DateTime utc = Day1.AddDays(Unsigned(data, time, 3)).AddTicks(Unsigned(data, 0, time) * Pow10(7 - typeInfo[1]));
+                        TimeSpan offset = TimeSpan.FromMinutes(BitConverter.ToInt16(data, time + 3));
+                        return new DateTimeOffset(utc.Add(offset), offset);
+                    }
+                default: return TextEncoding(type).GetString(data).TrimStart('\uFEFF');   // xml comes with a byte-order mark
+            }
+        }
+
+        private static long Unsigned(byte[] data, int offset, int count)
+        {
+            long value = 0;
+            for (int i = count - 1; i >= 0; i--) value = (value << 8) | data[offset + i];
+            return value;
+        }
+
+        private static long Pow10(int power)
+        {
+            long value = 1;
+            for (int i = 0; i < power; i++) value *= 10;
+            return value;
+        }
+
+        /// <summary>Writes value in the form a TYPE_INFO gives (of a column or of an output parameter).</summary>
         private static void WriteValue(BinaryWriter w, byte[] typeInfo, object value)
         {
             byte type = typeInfo[0];
-            if (type == 0xA7 || type == 0xE7)
+            if (type == 0xA5 || type == 0xAD || type == 0xA7 || type == 0xAF || type == 0xE7 || type == 0xEF || type == 0xF1)
             {
-                bool plp = typeInfo[1] == 0xFF && typeInfo[2] == 0xFF;
+                bool plp = type == 0xF1 || (typeInfo[1] == 0xFF && typeInfo[2] == 0xFF);
                 if (value == DBNull.Value)
                 {
                     if (plp) w.Write(ulong.MaxValue); else w.Write((ushort)0xFFFF);
                     return;
                 }
-                byte[] text = (type == 0xE7 ? Encoding.Unicode : Encoding.GetEncoding(1252)).GetBytes(Convert.ToString(value));
-                if (plp) { w.Write((ulong)text.Length); w.Write((uint)text.Length); w.Write(text); w.Write(0u); }
-                else { w.Write((ushort)text.Length); w.Write(text); }
+                byte[] data = IsBinary(type) ? (byte[])value : TextEncoding(type).GetBytes(Convert.ToString(value));
+                if (!plp) { w.Write((ushort)data.Length); w.Write(data); return; }
+                w.Write((ulong)data.Length);
+                if (data.Length > 0) { w.Write((uint)data.Length); w.Write(data); }
+                w.Write(0u);
                 return;
             }
-            int length = typeInfo[1];
             if (value == DBNull.Value) { w.Write((byte)0); return; }
-            w.Write((byte)length);
-            if (type == 0x68) w.Write(Convert.ToBoolean(value));
-            else if (type == 0x6D && length == 8) w.Write(Convert.ToDouble(value));
-            else if (type == 0x6D) w.Write(Convert.ToSingle(value));
-            else w.Write(BitConverter.GetBytes(Convert.ToInt64(value)), 0, length);
-        }
-
-        /// <summary>Reads a parameter's TYPE_INFO and value (integer, bit, float and character types).</summary>
-        private static object ReadValue(BinaryReader r)
-        {
-            byte type = r.ReadByte();
             switch (type)
             {
-                case 0x26: // INTN
-                case 0x68: // BITN
-                case 0x6D: // FLTN
+                case 0x24: w.Write((byte)16); w.Write(((Guid)value).ToByteArray()); break;
+                case 0x68: w.Write((byte)1); w.Write(Convert.ToBoolean(value)); break;
+                case 0x6D:
+                    w.Write(typeInfo[1]);
+                    if (typeInfo[1] == 8) w.Write(Convert.ToDouble(value)); else w.Write(Convert.ToSingle(value));
+                    break;
+                case 0x26: w.Write(typeInfo[1]); w.Write(BitConverter.GetBytes(Convert.ToInt64(value)), 0, typeInfo[1]); break;
+                case 0x6A:
+                case 0x6C:
                     {
-                        r.ReadByte();
-                        int length = r.ReadByte();
-                        if (length == 0) return DBNull.Value;
-                        byte[] data = r.ReadBytes(length);
-                        if (type == 0x68) return data[0] != 0;
-                        if (type == 0x6D) return length == 8 ? BitConverter.ToDouble(data, 0) : BitConverter.ToSingle(data, 0);
-                        byte[] wide = new byte[8];
-                        Array.Copy(data, wide, length);
-                        if ((data[length - 1] & 0x80) != 0) for (int i = length; i < 8; i++) wide[i] = 0xFF;
-                        return BitConverter.ToInt64(wide, 0);
+                        decimal number = Convert.ToDecimal(value);
+                        int[] bits = decimal.GetBits(decimal.Truncate(Math.Abs(number) * Pow10(typeInfo[3])));
+                        w.Write((byte)17);
+                        w.Write((byte)(number < 0 ? 0 : 1));
+                        w.Write(bits[0]); w.Write(bits[1]); w.Write(bits[2]); w.Write(0);
+                        break;
                     }
-                case 0xA7: // BIGVARCHAR
-                case 0xE7: // NVARCHAR
+                case 0x6E:
                     {
-                        Encoding encoding = type == 0xE7 ? Encoding.Unicode : Encoding.GetEncoding(1252);
-                        ushort max = r.ReadUInt16();
-                        r.ReadBytes(5);
-                        if (max != 0xFFFF)
-                        {
-                            ushort length = r.ReadUInt16();
-                            return length == 0xFFFF ? (object)DBNull.Value : encoding.GetString(r.ReadBytes(length));
-                        }
-                        ulong total = r.ReadUInt64();
-                        if (total == ulong.MaxValue) return DBNull.Value;
-                        MemoryStream text = new MemoryStream();
-                        for (uint chunk = r.ReadUInt32(); chunk != 0; chunk = r.ReadUInt32()) text.Write(r.ReadBytes((int)chunk), 0, (int)chunk);
-                        return encoding.GetString(text.ToArray());
+                        long money = (long)decimal.Round(Convert.ToDecimal(value) * 10000m);
+                        w.Write(typeInfo[1]);
+                        if (typeInfo[1] == 8) { w.Write((int)(money >> 32)); w.Write((uint)money); } else w.Write((int)money);
+                        break;
                     }
-                default:
-                    throw new NotSupportedException("Parameter type 0x" + type.ToString("X2") + " is not served.");
+                case 0x6F:
+                    {
+                        DateTime time = Convert.ToDateTime(value);
+                        w.Write(typeInfo[1]);
+                        if (typeInfo[1] == 8) { w.Write((time.Date - Day1900).Days); w.Write((uint)(time.TimeOfDay.Ticks * 3 / 100000)); }
+                        else { w.Write((ushort)(time.Date - Day1900).Days); w.Write((ushort)time.TimeOfDay.TotalMinutes); }
+                        break;
+                    }
+                case 0x28: w.Write((byte)3); WriteUnsigned(w, (Convert.ToDateTime(value).Date - Day1).Days, 3); break;
+                case 0x2A:
+                    {
+                        DateTime time = Convert.ToDateTime(value);
+                        int timeLength = typeInfo[1] <= 2 ? 3 : typeInfo[1] <= 4 ? 4 : 5;
+                        w.Write((byte)(timeLength + 3));
+                        WriteUnsigned(w, time.TimeOfDay.Ticks / Pow10(7 - typeInfo[1]), timeLength);
+                        WriteUnsigned(w, (time.Date - Day1).Days, 3);
+                        break;
+                    }
+                default: throw new NotSupportedException("Output type 0x" + type.ToString("X2") + " is not served.");
             }
+        }
+
+        private static void WriteUnsigned(BinaryWriter w, long value, int count)
+        {
+            for (int i = 0; i < count; i++) w.Write((byte)(value >> (8 * i)));
         }
 
         public void Dispose()

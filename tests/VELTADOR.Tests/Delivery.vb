@@ -23,7 +23,11 @@ Friend Class Delivery
     ''' <summary>CMD.ResultIsComplete after the last Start (015 then drops the local cache URL).</summary>
     Public StartedComplete As Boolean
 
-    Public Sub New()
+    ''' <summary>Results in the database of this connection string (database mode) when given.</summary>
+    Private ReadOnly mstrDatabase As String
+
+    Public Sub New(Optional database As String = Nothing)
+        mstrDatabase = database
         ResultID = Threading.Interlocked.Increment(mlngNextResult)
         For Each name As String In {"Content", "Results", "Support"}
             Directory.CreateDirectory(Path.Combine(Folder, name))
@@ -50,8 +54,8 @@ Friend Class Delivery
             .FormID = FormID,
             .ResourceLocation = Path.Combine(Folder, "Content"),
             .ResourceType = IStorage.EnumStorageLocation.slFiles,
-            .ResultLocation = ResultsFolder,
-            .ResultType = IStorage.EnumStorageLocation.slFiles,
+            .ResultLocation = If(mstrDatabase, ResultsFolder),
+            .ResultType = If(mstrDatabase Is Nothing, IStorage.EnumStorageLocation.slFiles, IStorage.EnumStorageLocation.slDatabase),
             .SupportPath = Path.Combine(Folder, "Support"),
             .CachingSecurity = IStorage.EnumCachingSecurity.SecureBrowser,
             .ContainerPassword = "",
@@ -69,7 +73,8 @@ Friend Class Delivery
             "<Language>ENU</Language><FormID>1</FormID><URID>SAMPLE/FORMA</URID></DeliveryOptions>"
         command.ValidationGuid = Guid.NewGuid().ToString()
         command.ResultID = If(restart, ResultID, 0)
-        command.LocalResultID = ResultID
+        ' In database mode the database gives the new result its id.
+        If mstrDatabase Is Nothing Then command.LocalResultID = ResultID
         Assert.Equal(1L, command.ProcessRequest("START"))
         StartedComplete = command.ResultIsComplete
         Return KeepData(command.StringData)
