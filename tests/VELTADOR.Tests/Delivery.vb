@@ -6,7 +6,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Test helper: one candidate's delivery of the sample exam (Content/SAMPLE.res, form
-''' SAMPLE/FORMA) in files mode, with CMD set up as 015's ITSSchemeHandlerFactory does it
+''' SAMPLE/FORMA) in files mode (results in database mode when given a connection string), with CMD set up as 015's ITSSchemeHandlerFactory does it
 ''' (VELTADORStart, VELTADORPage, VELTADORMedia) and Navigator as 015's Engine.ScoreExam does it.
 ''' Each instance works in its own temporary folder.
 ''' </summary>
