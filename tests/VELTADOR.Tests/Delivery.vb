@@ -23,10 +23,14 @@ Friend Class Delivery
     ''' <summary>CMD.ResultIsComplete after the last Start (015 then drops the local cache URL).</summary>
     Public StartedComplete As Boolean
 
+    ''' <summary>The URID of the form Start delivers.</summary>
+    Private ReadOnly mstrFormUrid As String
+
     ''' <summary>Results in the database of this connection string (database mode) when given.</summary>
     Private ReadOnly mstrDatabase As String
 
-    Public Sub New(Optional database As String = Nothing)
+    Public Sub New(Optional formUrid As String = "SAMPLE/FORMA", Optional database As String = Nothing)
+        mstrFormUrid = formUrid
         mstrDatabase = database
         ResultID = Threading.Interlocked.Increment(mlngNextResult)
         For Each name As String In {"Content", "Results", "Support"}
@@ -70,7 +74,7 @@ Friend Class Delivery
         command.ResultMethodID = 1
         command.XMLInformation = "<?xml version='1.0'?><DeliveryOptions Version=""3""><TimeFactor>1</TimeFactor><EventID>1</EventID>" &
             "<ExternalCenterID>1</ExternalCenterID><Overrides>0</Overrides><Options>0</Options><CandidateID>0</CandidateID>" &
-            "<Language>ENU</Language><FormID>1</FormID><URID>SAMPLE/FORMA</URID></DeliveryOptions>"
+            "<Language>ENU</Language><FormID>1</FormID><URID>" & mstrFormUrid & "</URID></DeliveryOptions>"
         command.ValidationGuid = Guid.NewGuid().ToString()
         command.ResultID = If(restart, ResultID, 0)
         ' In database mode the database gives the new result its id.

@@ -124,6 +124,21 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub ATestPublishedAsATreeIsDeliveredScoredAndReportedFromItsFlatLayout()
+        Using d As New Delivery("SAMPLE/FORMB")
+            d.Start()
+            Assert.Contains("Which flag colour is shown?", d.Send("ITEM", ""))
+            Assert.Contains("Select the two prime numbers.", d.Send("NEXT", "Q1", Delivery.Answer(1, "2")))
+
+            Dim nav As Navigator = d.OpenNavigator()
+            nav.ScoreTestAndSetCompleteFlag(False)
+
+            Assert.Equal("1", ResultItem(nav, "Q1").GetAttribute("Correct"))
+            Assert.Equal({101L, 102L}, nav.Scoring.GetReportingGroupItemKeys("G1").Skip(1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MediaRequestReturnsTheFileBytesWithItsType()
         Using d As New Delivery()
             d.Start()
