@@ -18,7 +18,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub DatabaseModeStartsAndMovesToTheNextPage()
-        Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery(database.ConnectionString)
+        Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery(database:=database.ConnectionString)
             database.AddProcedure("VELTADOR_Result_GetNotes_01", Table("ResultNoteID", GetType(Long), "ResultID", GetType(Long), "ItemName", GetType(String), "Note", GetType(String)))
             Dim created As DataTable = Table("ResultID", GetType(Long))
             created.Rows.Add(d.ResultID)
