@@ -16,31 +16,81 @@ Public Class DatabaseTests
         Return result
     End Function
 
+    ''' <summary>
+    ''' The result as the database holds it after a START or save (given its call's parameters), read
+    ''' back by the next command (VELTADOR_Result_Get_02): the result row, then its annotations and
+    ''' modifications (none).
+    ''' </summary>
+    Private Shared Sub HandBack(database As SqlServer.StandIn.SqlServer, resultId As Long, stored As IDictionary(Of String, Object))
+        Dim started As IDictionary(Of String, Object) = database.LastCall("VELTADOR_Start_CreateResultAndStart_19")
+        Dim result As DataTable = Table("ResultID", GetType(Long), "ResultXML", GetType(Byte()), "DynamicTestXML", GetType(Byte()), "DynamicReportData", GetType(Byte()), "Active", GetType(Boolean), "NumStarts", GetType(Short),
+                                        "ValidationGuid", GetType(Guid), "StartGuid", GetType(Guid), "TimeFactor", GetType(Decimal))
+        For Each name As String In {"NumCBTStarts", "NumPPStarts", "SessionComplete", "ConfigurableTools", "EnabledTools", "SaveCounter", "BackgroundSaveXml",
+                                    "TestModify", "LastValidationGuid", "SessionPaused", "NavigateTo", "Answers", "Expire", "ScoringComplete"}
+            result.Columns.Add(name)
+        Next
+        result.Rows.Add(resultId, stored("ResultXML"), stored("DynamicTestXML"), stored("DynamicReportData"), True, 1S, New Guid(stored("ValidationGuid").ToString()), New Guid(CStr(started("StartGuid"))), 1D)
+        database.AddProcedure("VELTADOR_Result_Get_02", result, Table("Annotation", GetType(String)), Table("ResultModificationID", GetType(Long), "ChangeTime", GetType(Long)))
+    End Sub
+
+    ''' <summary>START in database mode (the database gives the new result its id); the next command reads the result back as START stored it.</summary>
+    Private Shared Function Start(database As SqlServer.StandIn.SqlServer, d As Delivery) As String
+        database.AddProcedure("VELTADOR_Result_GetNotes_01", Table("ResultNoteID", GetType(Long), "ResultID", GetType(Long), "ItemName", GetType(String), "Note", GetType(String)))
+        Dim created As DataTable = Table("ResultID", GetType(Long))
+        created.Rows.Add(d.ResultID)
+        database.AddProcedure("VELTADOR_Start_CreateResultAndStart_19", created)
+        Dim page As String = d.Start()
+        HandBack(database, d.ResultID, database.LastCall("VELTADOR_Start_CreateResultAndStart_19"))
+        database.AddProcedure("VELTADOR_Result_Save_09")
+        Return page
+    End Function
+
     <Fact>
     Public Sub DatabaseModeStartsAndMovesToTheNextPage()
         Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery(database:=database.ConnectionString)
-            database.AddProcedure("VELTADOR_Result_GetNotes_01", Table("ResultNoteID", GetType(Long), "ResultID", GetType(Long), "ItemName", GetType(String), "Note", GetType(String)))
-            Dim created As DataTable = Table("ResultID", GetType(Long))
-            created.Rows.Add(d.ResultID)
-            database.AddProcedure("VELTADOR_Start_CreateResultAndStart_19", created)
-
-            Assert.Contains("veltador.aspx?cmd=item&data=", d.Start())
-
-            ' The result as START stored it, read back by the next command: the result row, then
-            ' its annotations and modifications (none).
-            Dim started As IDictionary(Of String, Object) = database.LastCall("VELTADOR_Start_CreateResultAndStart_19")
-            Dim result As DataTable = Table("ResultID", GetType(Long), "ResultXML", GetType(Byte()), "Active", GetType(Boolean), "NumStarts", GetType(Short),
-                                            "ValidationGuid", GetType(Guid), "StartGuid", GetType(Guid), "TimeFactor", GetType(Decimal))
-            For Each name As String In {"NumCBTStarts", "NumPPStarts", "SessionComplete", "ConfigurableTools", "EnabledTools", "SaveCounter", "BackgroundSaveXml",
-                                        "TestModify", "LastValidationGuid", "SessionPaused", "NavigateTo", "Answers", "DynamicTestXML", "DynamicReportData", "Expire", "ScoringComplete"}
-                result.Columns.Add(name)
-            Next
-            result.Rows.Add(d.ResultID, started("ResultXML"), True, 1S, New Guid(CStr(started("ValidationGuid"))), New Guid(CStr(started("StartGuid"))), 1D)
-            database.AddProcedure("VELTADOR_Result_Get_02", result, Table("Annotation", GetType(String)), Table("ResultModificationID", GetType(Long), "ChangeTime", GetType(Long)))
-            database.AddProcedure("VELTADOR_Result_Save_09")
+            Assert.Contains("veltador.aspx?cmd=item&data=", Start(database, d))
 
             Assert.Contains("Select the two prime numbers.", d.Send("NEXT", "Q1", Delivery.Answer(1, "2")))
             Assert.Equal(d.ResultID, database.LastCall("VELTADOR_Result_Save_09")("resultId"))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An adaptive section (SAMPLE/FORMC's group with Sel="1" IRT="1", SelectionType Renvivik) draws
+    ''' from the pool the database gives (items 501-505 of difficulty -1.0 to 1.6, starting ability
+    ''' 0.6): first the item nearest the starting ability, then after a right answer a harder one.
+    ''' </summary>
+    <Fact>
+    Public Sub AdaptiveSectionDeliversTheItemsTheRulePicks()
+        Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery("SAMPLE/FORMC", database.ConnectionString)
+            Dim pool As DataTable = Table("ID", GetType(Long), "PassageID", GetType(Long), "SkillID", GetType(Long), "Difficulty", GetType(Decimal), "ExposureShift", GetType(Decimal),
+                                          "AudioEnabled", GetType(Boolean), "GradeLevel", GetType(Short), "ScreenAudioExcluded", GetType(Boolean), "BraileExcluded", GetType(Boolean), "IsPassageItem", GetType(Boolean))
+            Dim selected As DataTable = Table("ItemID", GetType(Long), "AdaptiveItemID", GetType(Long), "Name", GetType(String), "URID", GetType(String), "ResourceID", GetType(Long),
+                                              "Difficulty", GetType(Decimal), "Active", GetType(Boolean), "Pretest", GetType(Boolean), "Scored", GetType(Boolean), "SkillID", GetType(Long))
+            For Each name As String In {"Version", "ItemXML", "AdaptiveStrandID", "ExposureNum", "Discrimination", "GuessProbability", "ProbabilityBelowAverage",
+                                        "ProbabilityAverage", "ProbabilityAboveAverage", "ProbabilityExcellent", "HeavyUsage", "InvalidSelectionOptions"}
+                selected.Columns.Add(name)
+            Next
+            ' Grade 0: the result names no grade (TG), and the pool is asked for that grade.
+            Dim difficulties As Decimal() = {-1D, -0.3D, 0.2D, 0.9D, 1.6D}
+            For i As Integer = 0 To 4
+                pool.Rows.Add(501 + i, 0, 11, difficulties(i), 0D, False, 0S, False, False, False)
+                selected.Rows.Add(501 + i, 501 + i, "A50" & (i + 1), "SAMPLE/A50" & (i + 1), 501 + i, difficulties(i), True, False, True, 11)
+            Next
+            Dim starting As DataTable = Table("StartingAbility", GetType(Decimal))
+            starting.Rows.Add(0.6D)
+            Dim skills As DataTable = Table("SkillID", GetType(Long), "SkillInStandard", GetType(Boolean))
+            skills.Rows.Add(11, True)
+            database.AddProcedure("VELTADOR_Adaptive_GetRenvivikSelectionData_01", Table("ID", GetType(Long)), pool, starting)
+            database.AddProcedure("VELTADOR_Adaptive_GetRenvivikSkills_01", skills)
+            database.AddProcedure("VELTADOR_Adaptive_GetSelectedData_01", Table("Key", GetType(Long)), selected, Table("Name", GetType(String)), Table("AdaptiveItemID", GetType(Long)))
+            database.AddProcedure("VELTADOR_Adaptive_UpdateAdaptiveItems_01")
+            database.AddProcedure("VELTADOR_Adaptive_SaveExamineeItems_01")
+            Start(database, d)
+
+            Assert.Contains("difficulty 0.9 ", d.Send("NEXT", "Q1", Delivery.Answer(1, "2")))
+            HandBack(database, d.ResultID, database.LastCall("VELTADOR_Result_Save_09"))
+            Assert.Contains("difficulty 1.6 ", d.Send("NEXT", "A504", Delivery.Answer(1, "1")))
         End Using
     End Sub
 
