@@ -335,6 +335,11 @@ namespace SqlServer.StandIn
 
         private static bool IsBinary(byte type) { return type == 0xA5 || type == 0xAD || type == 0x22; }
 
+        /// <summary>Binary, character and xml types, whose values have a two-byte length, or are partly length-prefixed (PLP) when their maximum is "max" (0xFFFF) or for xml.</summary>
+        private static bool IsShortOrPlpLength(byte type) { return type == 0xA5 || type == 0xAD || type == 0xA7 || type == 0xAF || type == 0xE7 || type == 0xEF || type == 0xF1; }
+
+        private static bool IsPlp(byte[] typeInfo) { return typeInfo[0] == 0xF1 || (typeInfo[1] == 0xFF && typeInfo[2] == 0xFF); }
+
         private static Encoding TextEncoding(byte type)
         {
             return type == 0xE7 || type == 0xEF || type == 0x63 || type == 0xF1 ? Encoding.Unicode : Encoding.GetEncoding(1252);
@@ -347,9 +352,9 @@ namespace SqlServer.StandIn
         {
             byte type = typeInfo[0];
             byte[] data;
-            if (type == 0xA5 || type == 0xAD || type == 0xA7 || type == 0xAF || type == 0xE7 || type == 0xEF || type == 0xF1)
+            if (IsShortOrPlpLength(type))
             {
-                if (type == 0xF1 || (typeInfo[1] == 0xFF && typeInfo[2] == 0xFF))
+                if (IsPlp(typeInfo))
                 {
                     ulong total = r.ReadUInt64();
                     if (total == ulong.MaxValue) return DBNull.Value;
@@ -436,9 +441,9 @@ namespace SqlServer.StandIn
         private static void WriteValue(BinaryWriter w, byte[] typeInfo, object value)
         {
             byte type = typeInfo[0];
-            if (type == 0xA5 || type == 0xAD || type == 0xA7 || type == 0xAF || type == 0xE7 || type == 0xEF || type == 0xF1)
+            if (IsShortOrPlpLength(type))
             {
-                bool plp = type == 0xF1 || (typeInfo[1] == 0xFF && typeInfo[2] == 0xFF);
+                bool plp = IsPlp(typeInfo);
                 if (value == DBNull.Value)
                 {
                     if (plp) w.Write(ulong.MaxValue); else w.Write((ushort)0xFFFF);
