@@ -45,6 +45,36 @@ Public Class DatabaseTests
         Return page
     End Function
 
+    ''' <summary>
+    ''' What the database gives an adaptive section with Renvivik selection: the pool of items 501-505
+    ''' (A501-A505, difficulty -1.0 to 1.6) and a starting ability of 0.6.
+    ''' </summary>
+    Private Shared Sub AddPool(database As SqlServer.StandIn.SqlServer)
+        Dim pool As DataTable = Table("ID", GetType(Long), "PassageID", GetType(Long), "SkillID", GetType(Long), "Difficulty", GetType(Decimal), "ExposureShift", GetType(Decimal),
+                                      "AudioEnabled", GetType(Boolean), "GradeLevel", GetType(Short), "ScreenAudioExcluded", GetType(Boolean), "BraileExcluded", GetType(Boolean), "IsPassageItem", GetType(Boolean))
+        Dim selected As DataTable = Table("ItemID", GetType(Long), "AdaptiveItemID", GetType(Long), "Name", GetType(String), "URID", GetType(String), "ResourceID", GetType(Long),
+                                          "Difficulty", GetType(Decimal), "Active", GetType(Boolean), "Pretest", GetType(Boolean), "Scored", GetType(Boolean), "SkillID", GetType(Long))
+        For Each name As String In {"Version", "ItemXML", "AdaptiveStrandID", "ExposureNum", "Discrimination", "GuessProbability", "ProbabilityBelowAverage",
+                                    "ProbabilityAverage", "ProbabilityAboveAverage", "ProbabilityExcellent", "HeavyUsage", "InvalidSelectionOptions"}
+            selected.Columns.Add(name)
+        Next
+        ' Grade 0: the result names no grade (TG), and the pool is asked for that grade.
+        Dim difficulties As Decimal() = {-1D, -0.3D, 0.2D, 0.9D, 1.6D}
+        For i As Integer = 0 To 4
+            pool.Rows.Add(501 + i, 0, 11, difficulties(i), 0D, False, 0S, False, False, False)
+            selected.Rows.Add(501 + i, 501 + i, "A50" & (i + 1), "SAMPLE/A50" & (i + 1), 501 + i, difficulties(i), True, False, True, 11)
+        Next
+        Dim starting As DataTable = Table("StartingAbility", GetType(Decimal))
+        starting.Rows.Add(0.6D)
+        Dim skills As DataTable = Table("SkillID", GetType(Long), "SkillInStandard", GetType(Boolean))
+        skills.Rows.Add(11, True)
+        database.AddProcedure("VELTADOR_Adaptive_GetRenvivikSelectionData_01", Table("ID", GetType(Long)), pool, starting)
+        database.AddProcedure("VELTADOR_Adaptive_GetRenvivikSkills_01", skills)
+        database.AddProcedure("VELTADOR_Adaptive_GetSelectedData_01", Table("Key", GetType(Long)), selected, Table("Name", GetType(String)), Table("AdaptiveItemID", GetType(Long)))
+        database.AddProcedure("VELTADOR_Adaptive_UpdateAdaptiveItems_01")
+        database.AddProcedure("VELTADOR_Adaptive_SaveExamineeItems_01")
+    End Sub
+
     <Fact>
     Public Sub DatabaseModeStartsAndMovesToTheNextPage()
         Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery(database:=database.ConnectionString)
@@ -63,34 +93,46 @@ Public Class DatabaseTests
     <Fact>
     Public Sub AdaptiveSectionDeliversTheItemsTheRulePicks()
         Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery("SAMPLE/FORMC", database.ConnectionString)
-            Dim pool As DataTable = Table("ID", GetType(Long), "PassageID", GetType(Long), "SkillID", GetType(Long), "Difficulty", GetType(Decimal), "ExposureShift", GetType(Decimal),
-                                          "AudioEnabled", GetType(Boolean), "GradeLevel", GetType(Short), "ScreenAudioExcluded", GetType(Boolean), "BraileExcluded", GetType(Boolean), "IsPassageItem", GetType(Boolean))
-            Dim selected As DataTable = Table("ItemID", GetType(Long), "AdaptiveItemID", GetType(Long), "Name", GetType(String), "URID", GetType(String), "ResourceID", GetType(Long),
-                                              "Difficulty", GetType(Decimal), "Active", GetType(Boolean), "Pretest", GetType(Boolean), "Scored", GetType(Boolean), "SkillID", GetType(Long))
-            For Each name As String In {"Version", "ItemXML", "AdaptiveStrandID", "ExposureNum", "Discrimination", "GuessProbability", "ProbabilityBelowAverage",
-                                        "ProbabilityAverage", "ProbabilityAboveAverage", "ProbabilityExcellent", "HeavyUsage", "InvalidSelectionOptions"}
-                selected.Columns.Add(name)
-            Next
-            ' Grade 0: the result names no grade (TG), and the pool is asked for that grade.
-            Dim difficulties As Decimal() = {-1D, -0.3D, 0.2D, 0.9D, 1.6D}
-            For i As Integer = 0 To 4
-                pool.Rows.Add(501 + i, 0, 11, difficulties(i), 0D, False, 0S, False, False, False)
-                selected.Rows.Add(501 + i, 501 + i, "A50" & (i + 1), "SAMPLE/A50" & (i + 1), 501 + i, difficulties(i), True, False, True, 11)
-            Next
-            Dim starting As DataTable = Table("StartingAbility", GetType(Decimal))
-            starting.Rows.Add(0.6D)
-            Dim skills As DataTable = Table("SkillID", GetType(Long), "SkillInStandard", GetType(Boolean))
-            skills.Rows.Add(11, True)
-            database.AddProcedure("VELTADOR_Adaptive_GetRenvivikSelectionData_01", Table("ID", GetType(Long)), pool, starting)
-            database.AddProcedure("VELTADOR_Adaptive_GetRenvivikSkills_01", skills)
-            database.AddProcedure("VELTADOR_Adaptive_GetSelectedData_01", Table("Key", GetType(Long)), selected, Table("Name", GetType(String)), Table("AdaptiveItemID", GetType(Long)))
-            database.AddProcedure("VELTADOR_Adaptive_UpdateAdaptiveItems_01")
-            database.AddProcedure("VELTADOR_Adaptive_SaveExamineeItems_01")
+            AddPool(database)
             Start(database, d)
 
             Assert.Contains("difficulty 0.9 ", d.Send("NEXT", "Q1", Delivery.Answer(1, "2")))
             HandBack(database, d.ResultID, database.LastCall("VELTADOR_Result_Save_09"))
             Assert.Contains("difficulty 1.6 ", d.Send("NEXT", "A504", Delivery.Answer(1, "1")))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An adaptive simulation: the host hands CMD a storage marked IsAdaptiveSimulation, which answers
+    ''' the form with 004's AdaptiveTestXml and every item with its AdaptiveItem. The database gives the
+    ''' section (AS1, Renvivik selection of two to three items) and the pool; START delivers the item
+    ''' nearest the starting ability (A504), its page shows the template's stem and options, and NEXT
+    ''' delivers the next pick: the template has no key, so the answer is wrong and the item easier (A503).
+    ''' </summary>
+    <Fact>
+    Public Sub AdaptiveSimulationDeliversTheRulePicksFromTheTemplates()
+        Using database As New SqlServer.StandIn.SqlServer(), d As New Delivery("SAMPLE/SIMULATION", database.ConnectionString) With {.AdaptiveSimulation = True}
+            Dim section As DataTable = Table("Name", GetType(String), "AdaptiveSectionID", GetType(Long), "SelectionName", GetType(String), "Sel", GetType(Integer), "IRT", GetType(Integer),
+                                             "SelectionType", GetType(String), "MinItems", GetType(Integer), "MaxItems", GetType(Integer), "StdError", GetType(Decimal),
+                                             "MaximumSearchRange", GetType(Integer), "ShiftCorrect", GetType(Decimal), "ShiftIncorrect", GetType(Decimal))
+            section.Rows.Add("AS1", 7, Nothing, 1, 1, "Renvivik", 2, 3, 0.01D, 3, 0.5D, 0.5D)
+            ' No strands, report sections, scales, scores or items to register.
+            database.AddProcedure("VELTADOR_Adaptive_GetExamData_02", section, Table("AdaptiveStrandID", GetType(Long)), Table("Name", GetType(String)), Table("ScaleID", GetType(Long)),
+                                  Table("ScoreIntID", GetType(Long)), Table("AdaptiveItemID", GetType(Long)))
+            database.AddProcedure("VELTADOR44_0_UpdateAdaptiveForm")
+            database.AddProcedure("VELTADOR_Adaptive_GetCandidateHistory_01", Table("ResourceID", GetType(Long)))
+            AddPool(database)
+            Start(database, d)
+            ' The page START built, as the database keeps it for the frameset's first ITEM request.
+            Dim cached As DataTable = Table("ItemHTMLBin", GetType(Byte()), "Used", GetType(Boolean))
+            cached.Rows.Add(database.LastCall("VELTADOR_Start_CreateResultAndStart_19")("ItemHTMLBin"), False)
+            database.AddProcedure("VELTADOR_Page_GetFromCache", cached)
+            Dim first As String = d.Send("ITEM", "")
+            Assert.Contains("<a name=""A504"">", first)
+            Assert.Contains("<p>Adaptive simulation item</p>", first)
+            Assert.Contains("class=""ITSMCOptionText"">D</div>", first)
+
+            Assert.Contains("<a name=""A503"">", d.Send("NEXT", "A504", Delivery.Answer(1, "1")))
         End Using
     End Sub
 

@@ -29,6 +29,9 @@ Friend Class Delivery
     ''' <summary>Results in the database of this connection string (database mode) when given.</summary>
     Private ReadOnly mstrDatabase As String
 
+    ''' <summary>Marks the storage CMD is handed as an adaptive simulation's, as a host running one does.</summary>
+    Public AdaptiveSimulation As Boolean
+
     Public Sub New(Optional formUrid As String = "SAMPLE/FORMA", Optional database As String = Nothing)
         mstrFormUrid = formUrid
         mstrDatabase = database
@@ -53,7 +56,7 @@ Friend Class Delivery
     End Property
 
     Private Function NewCmd() As CMD
-        Return New CMD With {
+        Dim command As New CMD With {
             .ProgramID = ProgramID,
             .FormID = FormID,
             .ResourceLocation = Path.Combine(Folder, "Content"),
@@ -65,6 +68,8 @@ Friend Class Delivery
             .ContainerPassword = "",
             .CompletedRestartInstruction = Navigator.EnumRestartInstruction.Ignore,
             .CompletedRestartDisableTiming = True}
+        If AdaptiveSimulation Then command.Storage.IsAdaptiveSimulation = True
+        Return command
     End Function
 
     ''' <summary>VELTADORStart.aspx: a new result (restart = False) or the same one again.</summary>
