@@ -49,9 +49,9 @@ namespace FACETS
             System.Text.StringBuilder scores = new System.Text.StringBuilder();
 
             string sScoreConfig = "<parameterConfig name=\"SCORES\" value=\"ALLSCR\" xmlns=\"https://facets.example/schema/parameterConfig/\" />";
-            // The candidate ID is passed through XmlConvert.EncodeName before being placed in the
-            // attribute value, so characters not allowed in an XML name are escaped.
-            string sCandidateConfig = "<parameterConfig name=\"CANDIDATE_INFO\" xmlns=\"https://facets.example/schema/parameterConfig/\"><parameter name=\"CANDIDATE_ID\" value=\"" + System.Xml.XmlConvert.EncodeName(programCandidateId) + "\"/></parameterConfig>";
+            // The candidate ID is passed through SecurityElement.Escape before being placed in the
+            // attribute value, so characters with special meaning in XML are escaped.
+            string sCandidateConfig = "<parameterConfig name=\"CANDIDATE_INFO\" xmlns=\"https://facets.example/schema/parameterConfig/\"><parameter name=\"CANDIDATE_ID\" value=\"" + System.Security.SecurityElement.Escape(programCandidateId) + "\"/></parameterConfig>";
 
             string tapasBindingName = "Test";
             System.ServiceModel.WSHttpBinding wsHttpBinding = new System.ServiceModel.WSHttpBinding();
@@ -66,23 +66,32 @@ namespace FACETS
             facetsServiceFactory.Endpoint.Binding = wsHttpBinding;
 
             IFacetsService client = facetsServiceFactory.CreateChannel();
-            ((IClientChannel)client).Open();
-
-
-            using (new OperationContextScope((IContextChannel)client))
+            try
             {
-                // The headers must be added inside the OperationContextScope; they are attached
-                // only to calls made on this channel while the scope is open.
-                OperationContext.Current.OutgoingMessageHeaders.Add(MessageHeader.CreateHeader("ClientID", "", this.clientId));
-                OperationContext.Current.OutgoingMessageHeaders.Add(MessageHeader.CreateHeader("Password", "", this.password));
-                // This sets a process-wide callback on ServicePointManager, so it affects every
-                // HTTPS connection in the AppDomain, not just this call.
-                ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, sslPolicyErrors) => sslPolicyErrors == SslPolicyErrors.None;
-                // The response overwrites sScoreConfig; from here on it holds the XML returned by
-                // the service.
-                sScoreConfig = client.CalculateStaticScore(testCode, locale, sCandidateConfig, responseText);
+                ((IClientChannel)client).Open();
+
+
+                using (new OperationContextScope((IContextChannel)client))
+                {
+                    // The headers must be added inside the OperationContextScope; they are attached
+                    // only to calls made on this channel while the scope is open.
+                    OperationContext.Current.OutgoingMessageHeaders.Add(MessageHeader.CreateHeader("ClientID", "", this.clientId));
+                    OperationContext.Current.OutgoingMessageHeaders.Add(MessageHeader.CreateHeader("Password", "", this.password));
+                    // This sets a process-wide callback on ServicePointManager, so it affects every
+                    // HTTPS connection in the AppDomain, not just this call.
+                    ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, sslPolicyErrors) => sslPolicyErrors == SslPolicyErrors.None;
+                    // The response overwrites sScoreConfig; from here on it holds the XML returned by
+                    // the service.
+                    sScoreConfig = client.CalculateStaticScore(testCode, locale, sCandidateConfig, responseText);
+                }
+                ((IClientChannel)client).Close();
+                facetsServiceFactory.Close();
             }
-            ((IClientChannel)client).Close();
+            finally
+            {
+                ((IClientChannel)client).Abort();
+                facetsServiceFactory.Abort();
+            }
 
             XmlDocument doc = new XmlDocument();
 

@@ -32,6 +32,9 @@ namespace Facets.StandIn
         /// <summary>The service's base address; the client appends "/Test".</summary>
         public string EndPointUri { get { return "https://127.0.0.1:" + server.Port + "/Service/FACETS.svc"; } }
 
+        /// <summary>The candidate ID of the last call scored.</summary>
+        public string CandidateId { get; private set; }
+
         private HttpsReply Answer(HttpsRequest request)
         {
             XmlDocument doc = new XmlDocument();
@@ -51,8 +54,10 @@ namespace Facets.StandIn
                 return Fault(messageId, "TestCode missing");
             XmlDocument candidate = new XmlDocument();
             candidate.LoadXml(Text(call, ns, "f:CandidateXML"));
-            if (candidate.SelectSingleNode("//*[local-name()='parameter' and @name='CANDIDATE_ID']/@value") == null)
+            XmlNode candidateId = candidate.SelectSingleNode("//*[local-name()='parameter' and @name='CANDIDATE_ID']/@value");
+            if (candidateId == null)
                 return Fault(messageId, "CANDIDATE_ID missing");
+            CandidateId = candidateId.Value;
 
             string result = Score(Text(call, ns, "f:ResponseString"));
             string body = "<CalculateStaticScoreResponse xmlns=\"" + ServiceNs + "\"><CalculateStaticScoreResult>" +

@@ -16,6 +16,7 @@ namespace FACETS.Tests
                 string scores = wrapper.CalculateStaticScore("T100", "fra", "cand 42", "A=1,A=0,B=-1.2");
 
                 Assert.Equal("A,0.5;B,-1.2", scores);
+                Assert.Equal("cand 42", service.CandidateId);
             }
         }
     }
