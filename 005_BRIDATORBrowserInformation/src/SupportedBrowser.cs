@@ -59,9 +59,9 @@ namespace BRIDATOR.BrowserInformation
         /// </summary>
         public static SupportedBrowserResult CheckBrowser(Int64 ApplicationID, Int64 ProgramID, string connectionString, bool doFullVersionComparison)
         {
-            // The UserAgent is kept in a static field shared by all callers. Each call replaces it
-            // before reading it.
-            _browserInformation = new UserAgent();
+            // The UserAgent is kept in a local variable, so each call reads only its own
+            // browser information.
+            var browserInformation = new UserAgent();
 
             // Query the list of supported browsers for this application from the database.
             var supportedBrowserList = SupportedBrowserQuery(ApplicationID, connectionString);
@@ -89,7 +89,7 @@ namespace BRIDATOR.BrowserInformation
             // The comparison is exact and case-sensitive, so the stored Browser text must match
             // UserAgent.Browser exactly. With no match the list becomes empty and the result is
             // Unknown.
-            supportedBrowserList = supportedBrowserList.Where(sb => sb.Browser == _browserInformation.Browser ).ToList();
+            supportedBrowserList = supportedBrowserList.Where(sb => sb.Browser == browserInformation.Browser ).ToList();
             supportedBrowserList = supportedBrowserList.OrderBy(s => s.Sequence).ToList(); 
 
             // Determine which browser we are after in the supportedBrowserList that was returned.
@@ -98,12 +98,12 @@ namespace BRIDATOR.BrowserInformation
                 // The first item here should be considered the highest minimum version
                 // supported software that we can run with.
                 var latestSupportedBrowser = supportedBrowserList.FirstOrDefault();
-                string userBrowserVersion = _browserInformation.BrowserVersion;
+                string userBrowserVersion = browserInformation.BrowserVersion;
 
                 if(!doFullVersionComparison)
                 {
                     // if we should only compare the main version, set the user browser version to the Major Version.
-                    userBrowserVersion = _browserInformation.BrowserMajorVersion.ToString();
+                    userBrowserVersion = browserInformation.BrowserMajorVersion.ToString();
                 }
 
                 // We are only bothering to check the latest / highest supported browser version here.
@@ -263,7 +263,5 @@ namespace BRIDATOR.BrowserInformation
         }
 
 #endregion
-
-        static UserAgent _browserInformation;
     }      
 }
