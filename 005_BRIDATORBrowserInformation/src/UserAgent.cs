@@ -672,7 +672,7 @@ namespace BRIDATOR.BrowserInformation
             // Check for valid IP's that are private.
             string[][] privateIPs = new string[][] 
                 { 
-                    new string[]{ "0.0.0.0", "2.255.255.255" },
+                    new string[]{ "0.0.0.0", "0.255.255.255" },
                     new string[]{ "10.0.0.0", "10.255.255.255" },
                     new string[]{ "127.0.0.0", "127.255.255.255" },
                     new string[]{ "169.254.0.0", "169.254.255.255" },
