@@ -647,9 +647,8 @@ namespace BRIDATOR.Configuration
             StringBuilder objEmailTemplate = new StringBuilder();
 
             
-            // The program comes from the current context, not from lngProgramID. lngProgramID only
-            // affects the cache key.
-            string strProgram = ProgramConfiguration.GetProgram();
+            // The program comes from lngProgramID, the same id used in the cache key.
+            string strProgram = ProgramConfiguration.GetProgram(lngProgramID);
 
             string fileName = "";
             if (templateType == EnumTemplateType.CandidateEmail)
@@ -694,9 +693,9 @@ namespace BRIDATOR.Configuration
 		public static string GetLoginTemplate(long lngProgramID, string strFrameworkType)
 		{
             Cache cache = Utilities.GetCache();
-            // The key holds only the program id. After the first build, every framework type for
-            // that program gets the same cached login template.
-            string cacheKey = lngProgramID.ToString() + "_LoginTemplate";
+            // The key holds both program id and framework type, so each pairing is cached on its
+            // own.
+            string cacheKey = lngProgramID.ToString() + "_" + strFrameworkType + "_LoginTemplate";
             string cachedTemplate = null;
 
             if (cache != null)
