@@ -30,9 +30,8 @@ namespace BRIDATOR.Sbrowser.IO
         }
 
         /// <summary>
-        /// This constructor scans the folders synchronously, but its result is discarded: the list
-        /// stays empty and the panels stay hidden, so the form shows only the loading label. The
-        /// sync callbacks also stay null.
+        /// This constructor scans the folders synchronously and fills the list before the form is
+        /// shown. The sync callbacks stay null.
         /// </summary>
         public RefreshFilesUI(string sourcePath, string targetPath)
         {
@@ -43,7 +42,7 @@ namespace BRIDATOR.Sbrowser.IO
             // folder to read even on first use.
             CreateStorageLocalFolder(Path.Combine(this._targetPath));
 
-            LoadFiles();
+            bk_RunWorkerCompleted(this, new RunWorkerCompletedEventArgs(LoadFiles(), null, false));
 
         }
 
@@ -75,12 +74,12 @@ namespace BRIDATOR.Sbrowser.IO
 
         /// <summary>
         /// This runs on the UI thread, so touching the controls here is allowed. If LoadFiles
-        /// threw, reading e.Result throws again here.
+        /// threw, the list is left empty.
         /// </summary>
         private void bk_RunWorkerCompleted(object sender, RunWorkerCompletedEventArgs e)
         {
             //6. Fill the Grid on the form with the data from the worker
-            List<Files> fileList = (List<Files>)e.Result;
+            List<Files> fileList = e.Error == null ? (List<Files>)e.Result : new List<Files>();
             ChkLstFiles.SetObjects(fileList);
             lblLoading.Visible = false;
             panRefresh.Visible = true;
