@@ -585,6 +585,7 @@ namespace BRIDATOR.SecurityConfiguration
             {
                 string logMessage = String.Concat("getWSSecuirtyConfig: ", ex.StackTrace);
                 ErrorCallBack(logMessage);
+                throw;
             }
             return result;
 
@@ -838,6 +839,7 @@ namespace BRIDATOR.SecurityConfiguration
             {
                 string logMessage = "getWSSecuirtyConfig: " + ex.StackTrace;
                 ErrorCallBack(logMessage);
+                throw;
             }
 
             return result;

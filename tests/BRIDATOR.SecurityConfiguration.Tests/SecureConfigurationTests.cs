@@ -122,5 +122,22 @@ namespace BRIDATOR.SecurityConfiguration.Tests
                 File.Delete(CachePath(programId));
             }
         }
+
+        [Fact]
+        public void StartSecurity_WithAConfigurationItCannotRead_Fails()
+        {
+            long programId = 9103;
+            string securityLog = Path.GetTempFileName();
+            try
+            {
+                using (var service = new ConfigurationWebService(0, Salt, "<SecureBrowser />"))
+                    Assert.Throws<Exception>(() => Start(service.Url, programId, securityLog));
+            }
+            finally
+            {
+                File.Delete(securityLog);
+                File.Delete(CachePath(programId));
+            }
+        }
     }
 }
