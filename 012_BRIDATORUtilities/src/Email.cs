@@ -872,7 +872,7 @@ public class Email
                         // A pipe-separated list such as "FRA|ENU" is first narrowed to the single
                         // language the template can use. An empty result switches off every
                         // translation lookup below.
-                        if (Language.Contains("|"))
+                        if (Language != null && Language.Contains("|"))
                         {
                             Language = CheckForAvailableLanguage(Language, System.Convert.ToInt64(dataSet.Tables[0].Rows[i]["EmailTemplateID"]));
                         }
@@ -965,6 +965,7 @@ public class Email
                                 // NULL.
                                 if (AttachmentList.Count > 0)
                                 {
+                                    attachmentIds.Length = 0;
 
                                     foreach (var attachment in AttachmentList)
                                     {
@@ -1232,6 +1233,7 @@ public class Email
 
                                 if (AttachmentList.Count > 0)
                                 {
+                                    attachmentIds.Length = 0;
 
                                     foreach (var attachment in AttachmentList)
                                     {
