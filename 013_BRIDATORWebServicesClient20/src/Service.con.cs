@@ -208,14 +208,21 @@ namespace BRIDATOR.WebServices.Client_2_0
           Array.Copy(fileData, 0, data, curLength, fileData.Length);
           curLength = data.Length;
 
-          // Each file is followed by a line break and the delimiter; no closing "--" is appended
-          // after the last part.
+          // Each file is followed by a line break and the delimiter; the closing "--" is appended
+          // after the loop.
           byte[] subJoin = utf8.GetBytes(Environment.NewLine + boundary);
           Array.Resize(ref data, data.Length + subJoin.Length);
           Array.Copy(subJoin, 0, data, curLength, subJoin.Length);
           curLength = data.Length;
 
         }
+
+        // The last file already ends with the delimiter, so only "--" is needed to close it;
+        // with no files the full closing delimiter follows the last text field.
+        byte[] closing = utf8.GetBytes(files.Count > 0 ? "--" + Environment.NewLine : Environment.NewLine + boundary + "--" + Environment.NewLine);
+        Array.Resize(ref data, data.Length + closing.Length);
+        Array.Copy(closing, 0, data, curLength, closing.Length);
+        curLength = data.Length;
 
         HttpWebRequest request = (HttpWebRequest)WebRequest.Create(uBuild.Uri);
 
