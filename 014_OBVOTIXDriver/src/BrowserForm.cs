@@ -452,6 +452,7 @@ namespace OBVOTIX.Driver
                                 case DriverFunction.Ping:
                                 case DriverFunction.NextTest:
                                 case DriverFunction.PreviousTest:
+                                default:
                                     IntPtr windowHandle = IntPtr.Zero;
                                     ws = Engine.Ping();
                                     responseDataObject = Engine.GetConsoleRequest(ws);
@@ -2117,7 +2118,7 @@ namespace OBVOTIX.Driver
                         IFrame frame = Browser.GetFocusedFrame();
                         // The page result is queued for the ping thread, which reports it to the
                         // console.
-                        PauseExamTimer(frame).ContinueWith((task) => resultQueue.Enqueue(task.Result.ToString()) );
+                        PauseExamTimer(frame).ContinueWith((task) => resultQueue.Enqueue((task.Status == System.Threading.Tasks.TaskStatus.RanToCompletion && task.Result).ToString()) );
                     });
                     break;
                 case WM_RESUME_TIMER:
@@ -2126,14 +2127,14 @@ namespace OBVOTIX.Driver
                     this.UIThreadInvoke(() =>
                     {
                         IFrame frame = Browser.GetFocusedFrame();
-                        ResumeExamTimer(frame, timeValue).ContinueWith((task) => resultQueue.Enqueue(task.Result.ToString()) );
+                        ResumeExamTimer(frame, timeValue).ContinueWith((task) => resultQueue.Enqueue((task.Status == System.Threading.Tasks.TaskStatus.RanToCompletion && task.Result).ToString()) );
                     });
                     break;
                 case WM_SHUTDOWN_DRIVER:
                     this.UIThreadInvoke(() =>
                     {
                         IFrame frame = Browser.GetFocusedFrame();
-                        ShutdownExam(frame).ContinueWith((task) => resultQueue.Enqueue(task.Result.ToString()) );
+                        ShutdownExam(frame).ContinueWith((task) => resultQueue.Enqueue((task.Status == System.Threading.Tasks.TaskStatus.RanToCompletion && task.Result).ToString()) );
                     });
                     break;
                 case WM_INVALID_DOMAIN:

@@ -32,5 +32,22 @@ namespace OBVOTIX.Driver.Tests
                 Assert.Contains(scripts, s => s.Contains("veltador.navigateTD(\"PAUSE\")"));
             }
         }
+
+        [Fact]
+        public void ACommandThePageCannotRunIsReportedAsFailedAndThePingGoesOn()
+        {
+            using (ExamWindow exam = new ExamWindow(e => e["PingRequired"] = true))
+            {
+                // No PageScript: the page's script evaluation fails.
+                exam.Console.PingAnswers.Enqueue(new KeyValuePair<string, object>("PauseExam", null));
+                exam.Console.PingAnswers.Enqueue(new KeyValuePair<string, object>("ResumeExam", 90));
+                exam.External.NavigationComplete();
+
+                ExamWindow.WaitFor(() => exam.Console.Received.ToArray().Any(r => r.Key == "CurrentExam/resume"), 60);
+                var received = exam.Console.Received.ToArray();
+                Assert.False((bool)received.Single(r => r.Key == "CurrentExam/pause").Value["PauseSuccessful"]);
+                Assert.False((bool)received.Single(r => r.Key == "CurrentExam/resume").Value["ResumeSuccessful"]);
+            }
+        }
     }
 }
