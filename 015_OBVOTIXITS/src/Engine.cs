@@ -174,7 +174,8 @@ namespace OBVOTIX.ITS {
 		}
 
         public static void InitializeCefSharp(string[] args, AbstractCefSettings settings, IBrowserProcessHandler browserProcessHandler) {
-            settings.RemoteDebuggingPort = 8088;
+            if (DebuggingSubProcess)
+                settings.RemoteDebuggingPort = 8088;
             settings.CefCommandLineArgs.Add("high-dpi-support", "1");
 			settings.CefCommandLineArgs.Add("force-renderer-accessibility", "1");
 			settings.CefCommandLineArgs.Add("enable-npapi", "1");
