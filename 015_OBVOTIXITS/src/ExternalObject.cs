@@ -382,8 +382,8 @@ namespace OBVOTIX.ITS
                 // When the base directory has no colon (for example a UNC path), _appUserPath is
                 // left unchanged.
                 if (iColon > 0)
-                    _appUserPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory.Substring(0, iColon + 1),
-                        appUserPath);
+                    _appUserPath = AppDomain.CurrentDomain.BaseDirectory.Substring(0, iColon + 1) +
+                        appUserPath;
             }
             else
                 _appUserPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), appUserPath);
