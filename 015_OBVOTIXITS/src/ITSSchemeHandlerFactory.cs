@@ -339,9 +339,9 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 
 		// add scripts as necessary
 		if (htmlPage.IndexOf("jquery-3.4.1.min.js") == -1)
-			buffer.Append("\r\n<scripts src=\"scripts/jquery-3.4.1.min.js\" />");
+			buffer.Append("\r\n<script src=\"scripts/jquery-3.4.1.min.js\"></script>");
 		if (htmlPage.IndexOf("jquery-migrate-3.0.1.min.js") == -1)
-			buffer.Append("\r\n<scripts src=\"scripts/jquery-migrate-3.0.1.min.js\" />");
+			buffer.Append("\r\n<script src=\"scripts/jquery-migrate-3.0.1.min.js\"></script>");
 
 		// add css and scripts as necessary
 		if (htmlPage.IndexOf("jquery-ui.min.css") == -1)
