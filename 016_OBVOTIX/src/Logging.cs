@@ -302,6 +302,8 @@ namespace OBVOTIX
                         // Skips the closing '", ' separator, 3 characters.
                         endoffset += 3;
                     }
+                    else if (endoffset < 0)
+                        endoffset = offset;
                     // Each field is searched only past the previous one, so fields must appear in
                     // this order; the starred form is an alternate spelling of the key.
                     offset = message.IndexOf("items: \"", endoffset, StringComparison.Ordinal);
@@ -315,8 +317,9 @@ namespace OBVOTIX
                     if (offset >= endoffset)
                     {
                         endoffset = message.IndexOf("\", ", offset, StringComparison.Ordinal);
+                        if (endoffset < 0) endoffset = Math.Max(offset, message.Length - 1);
                         xdoc.DocumentElement.SetAttribute("items", RemoveInvalidXmlChars(message.Substring(offset, endoffset - offset)));
-                        endoffset += 3;
+                        endoffset = Math.Min(endoffset + 3, message.Length);
                     }
                     offset = message.IndexOf("location: \"", endoffset, StringComparison.Ordinal);
                     if (offset == -1)
@@ -329,26 +332,29 @@ namespace OBVOTIX
                     if (offset >= endoffset)
                     {
                         endoffset = message.IndexOf("\", ", offset, StringComparison.Ordinal);
+                        if (endoffset < 0) endoffset = Math.Max(offset, message.Length - 1);
                         xdoc.DocumentElement.SetAttribute("location", RemoveInvalidXmlChars(message.Substring(offset, endoffset - offset)));
-                        endoffset += 3;
+                        endoffset = Math.Min(endoffset + 3, message.Length);
                     }
                     offset = message.IndexOf("line: \"", endoffset, StringComparison.Ordinal);
                     if (offset >= endoffset)
                     {
                         offset += 7;
                         endoffset = message.IndexOf("\", ", offset, StringComparison.Ordinal);
+                        if (endoffset < 0) endoffset = Math.Max(offset, message.Length - 1);
                         xdoc.DocumentElement.SetAttribute("line", RemoveInvalidXmlChars(message.Substring(offset, endoffset - offset)));
-                        endoffset += 3;
+                        endoffset = Math.Min(endoffset + 3, message.Length);
                     }
                     offset = message.IndexOf("url: \"", endoffset, StringComparison.Ordinal);
                     if (offset >= endoffset)
                     {
                         offset += 6;
                         endoffset = message.IndexOf("\", ", offset, StringComparison.Ordinal);
+                        if (endoffset < 0) endoffset = Math.Max(offset, message.Length - 1);
                         url = message.Substring(offset, endoffset - offset);
                         if (url.Equals("undefined", StringComparison.Ordinal))
                             url = string.Empty;
-                        endoffset += 3;
+                        endoffset = Math.Min(endoffset + 3, message.Length);
                     }
                     offset = message.IndexOf("msg: \"", endoffset, StringComparison.Ordinal);
                     if (offset >= endoffset)

@@ -84,6 +84,12 @@ namespace OBVOTIX.Tests
             var e = error.DocumentElement;
             Assert.Equal(new[] { "12", "I1", "page", "3", "bad value", "at f()" },
                 new[] { "code", "items", "location", "line", "msg", "url" }.Select(a => e.GetAttribute(a)));
+
+            // The last field has no '", ' after it.
+            Logging.LogError("code: \"13\", items: \"I2\", line: \"4\"");
+            Logging.DisposeLogs();
+            error.LoadXml(Read("43.lasterror"));
+            Assert.Equal(new[] { "13", "I2", "4" }, new[] { "code", "items", "line" }.Select(a => error.DocumentElement.GetAttribute(a)));
         }
 
         [Fact]
