@@ -77,9 +77,9 @@ namespace OBVOTIX
                         // With a 1000 ms request timeout, one attempt can outlast the 500 ms
                         // window, so the loop may run a single try.
                         req.Timeout = 1000;
-                        // The body is UTF-16 (Encoding.Unicode) while the content type names no
+                        // The body is UTF-8, the JSON default, so the content type names no
                         // charset.
-                        byte[] arr = Encoding.Unicode.GetBytes(message);
+                        byte[] arr = Encoding.UTF8.GetBytes(message);
                         using (Stream stream = req.GetRequestStream())
                         {
                             stream.Write(arr, 0, arr.Length);
@@ -107,6 +107,8 @@ namespace OBVOTIX
                             messageSent = true;
                             _webPathValid = false;
                         }
+                        if (resp != null)
+                            resp.Close();
                     }
                     catch (Exception)
                     {

@@ -34,7 +34,7 @@ namespace OBVOTIX.Tests
                 while (listener.IsListening)
                 {
                     var context = listener.GetContext();
-                    using (var reader = new StreamReader(context.Request.InputStream, Encoding.Unicode))
+                    using (var reader = new StreamReader(context.Request.InputStream, Encoding.UTF8))
                         posted.Enqueue(JObject.Parse(reader.ReadToEnd()));
                     context.Response.Close(Encoding.UTF8.GetBytes("{}"), false);
                 }
