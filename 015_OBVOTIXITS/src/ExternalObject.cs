@@ -782,7 +782,7 @@ namespace OBVOTIX.ITS
                     {
                         Engine.LogDriver("Error in Office-CreateApplication");
                         // By calling cleanup that we will be able to clean up the open office app before the mos driver is
-                        // restarted.  This was done because of the case in ticket 25243 where the CloseApps failed
+                        // restarted.
                         try
                         {                        
                             Engine.LogDriver("Start Office-CleanupApplication");
