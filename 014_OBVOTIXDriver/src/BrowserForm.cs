@@ -1911,7 +1911,7 @@ namespace OBVOTIX.Driver
                 case (Int32)WinAPI.WindowsMessages.WM_HOTKEY:
                     // The high word of lParam holds the virtual key. Cases switch on the key
                     // alone, so each key must be registered with only one modifier set.
-                    Int16 hotKeyId = (Int16)(((long)(IntPtr)msg.LParam) >> 16);
+                    Int16 hotKeyId = (Int16)(((long)msg.LParam) >> 16);
                     switch(hotKeyId)
                     {
                          case (Int32)Keys.F1:
@@ -2083,7 +2083,7 @@ namespace OBVOTIX.Driver
                 case WM_SECURITY_VIOLATION:
                     // lParam carries the id of the violating process. The flag makes sure only the
                     // first violation shows a message and closes the browser.
-                    int processId = ((IntPtr)msg.LParam).ToInt32();
+                    int processId = msg.LParam.ToInt32();
                     
                     this.UIThread(() =>
                         {
@@ -2123,7 +2123,7 @@ namespace OBVOTIX.Driver
                     break;
                 case WM_RESUME_TIMER:
                     // lParam carries the seconds to add, as posted by PingConsole.
-                    Int64 timeValue = ((IntPtr)msg.LParam).ToInt64();
+                    Int64 timeValue = msg.LParam.ToInt64();
                     this.UIThreadInvoke(() =>
                     {
                         IFrame frame = Browser.GetFocusedFrame();
@@ -2148,7 +2148,7 @@ namespace OBVOTIX.Driver
                     break;
                 case WM_ZOOM_BROWSER:
                     // Any wParam other than 1 zooms out.
-                    int zoomDirection = ((IntPtr)msg.WParam).ToInt32();
+                    int zoomDirection = msg.WParam.ToInt32();
                     if (zoomDirection == 1)
                         ZoomBrowser(1); // Zoom In
                     else

@@ -572,8 +572,7 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 				cmd.ErrorSeen = errorSeen;
 			}
 
-			// The cast requires Engine.isEquated to hold a bool; null throws here.
-			cmd.NotEquated = !(bool)Engine.isEquated;
+			cmd.NotEquated = !Engine.isEquated;
 			cmd.FormID = Engine.formId;
 
 			string container = String.Empty;
@@ -614,7 +613,7 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 				cmd.ResultID = Engine.resultId;
 			else
 				cmd.ResultID = 0;
-			cmd.LocalResultID = (long)Engine.resultId;
+			cmd.LocalResultID = Engine.resultId;
 			long returnValue = cmd.ProcessRequest(cmdType);
 
 			// if already completed, clear the local cache URL
@@ -1012,7 +1011,7 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 			veltadorTool.Width = testHeight;
 
 		// set cmd fields from values retrieved from query string
-		veltadorTool.ResultID = (long)resultId;
+		veltadorTool.ResultID = resultId;
 		// The swap commands take their language from the query. Every other command uses the
 		// secure data language, or "ENU" when that is empty.
 		if (cmd.Equals("SWAPCONTENTLANGUAGE", StringComparison.Ordinal) || cmd.Equals("SWAPLANGUAGE", StringComparison.Ordinal))
