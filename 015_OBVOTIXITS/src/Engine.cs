@@ -1146,7 +1146,7 @@ namespace OBVOTIX.ITS {
 				qaDevMode = startExamData.QADevMode;
 				testOptions |= 0x42L;
 				if (!startExamData.QALockdownEnabled) {
-					testOptions |= 0x04L;
+					testOptions |= (long)ModeOptions.ExamDebugging;
 				}
 				if (qaDevMode) {
 					testOverrides |= 0x2000L;
