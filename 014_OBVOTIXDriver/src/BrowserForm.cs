@@ -1841,7 +1841,7 @@ namespace OBVOTIX.Driver
             {
                 uCallBack = WinAPI.RegisterWindowMessage("AppBarMessage");
                 abd.uCallbackMessage = uCallBack;
-                uint ret = WinAPI.SHAppBarMessage((int)WinAPI.ABMsg.ABM_NEW, ref abd);
+                WinAPI.SHAppBarMessage((int)WinAPI.ABMsg.ABM_NEW, ref abd);
                 fBarRegistered = true;
             }
             // align the window with the appbar
@@ -2163,8 +2163,7 @@ namespace OBVOTIX.Driver
                     // branch only matters once docked.
                     if(msg.Msg == this.uCallBack)
                     {
-                        IntPtr wParam = msg.WParam;
-                        int uState = wParam.ToInt32();
+                        int uState = msg.WParam.ToInt32();
 
                         switch(uState)
                         {

@@ -183,7 +183,6 @@ namespace OBVOTIX.ITS {
             settings.CefCommandLineArgs.Add("allow-file-access-from-file", "1");
             settings.CefCommandLineArgs.Add("allow-universal-access-from-files", "1");
             settings.UncaughtExceptionStackSize = 10;
-			bool rendering = settings.WindowlessRenderingEnabled;
             InternetProxyInfo internetProxyInformation = ProxyConfig.GetProxyInformation();
             InternetOpenType internetOpenType = internetProxyInformation.AccessType;
             if (internetOpenType == InternetOpenType.Direct)

@@ -91,7 +91,7 @@ namespace OBVOTIX
                             {
                                 using (StreamReader sr = new StreamReader(stream))
                                 {
-                                    string json = sr.ReadToEnd();
+                                    sr.ReadToEnd();
                                     messageSent = true;
                                 }
                             }
