@@ -425,18 +425,18 @@ namespace OBVOTIX.Driver
         private void PingConsole()
         {
             DriverFunction desiredFunction = DriverFunction.Ping;
-            int tempPingInterval;
+            int pingInterval;
 
             // With a job pending, the loop polls every 100 ms so the page result is reported
             // quickly. Otherwise it waits 5 s. WaitOne returns true on cancellation, so the loop
             // ends without finishing the interval.
             while (!_cancelPingTask.Token.IsCancellationRequested)
             {
-                tempPingInterval = 5000;
+                pingInterval = 5000;
                 if(jobQueue.Count > 0)
-                    tempPingInterval = 100;
+                    pingInterval = 100;
 
-                if (!_cancelPingTask.Token.WaitHandle.WaitOne(tempPingInterval))
+                if (!_cancelPingTask.Token.WaitHandle.WaitOne(pingInterval))
                 {
                     try
                     {
@@ -476,11 +476,11 @@ namespace OBVOTIX.Driver
                                             }
                                             catch
                                             {
-                                                String obj = String.Empty;
+                                                String discardedJob = String.Empty;
                                                 // If anything fails after the enqueue, the job is
                                                 // removed again so the loop does not wait forever
                                                 // for a result.
-                                                jobQueue.TryDequeue(out obj);
+                                                jobQueue.TryDequeue(out discardedJob);
                                             }
                                             break;
                                         case DriverFunction.ResumeExam:
@@ -503,8 +503,8 @@ namespace OBVOTIX.Driver
                                             }
                                             catch
                                             {
-                                                String obj = String.Empty;
-                                                jobQueue.TryDequeue(out obj);
+                                                String discardedJob = String.Empty;
+                                                jobQueue.TryDequeue(out discardedJob);
                                             }
                                             break;
                                         case DriverFunction.ShutdownExam:
@@ -518,8 +518,8 @@ namespace OBVOTIX.Driver
                                             }
                                             catch
                                             {
-                                                String obj = String.Empty;
-                                                jobQueue.TryDequeue(out obj);
+                                                String discardedJob = String.Empty;
+                                                jobQueue.TryDequeue(out discardedJob);
                                             }
                                             break;
                                     }
@@ -703,19 +703,19 @@ namespace OBVOTIX.Driver
                         this.MaximumSize = new Size(0, 0);
                     }
 
-                    // Despite the name, this value is the top coordinate. It is the percentage of
-                    // screen height clamped into the allowed top range.
-                    int windowHeight = Convert.ToInt32(Math.Round(screenBounds.Height * delta, MidpointRounding.AwayFromZero));
-                    if (windowHeight < _minTop)
-                        windowHeight = _minTop;
-                    else if (windowHeight > _maxTop)
-                        windowHeight = _maxTop;
+                    // The top is the percentage of screen height clamped into the allowed top
+                    // range.
+                    int windowTop = Convert.ToInt32(Math.Round(screenBounds.Height * delta, MidpointRounding.AwayFromZero));
+                    if (windowTop < _minTop)
+                        windowTop = _minTop;
+                    else if (windowTop > _maxTop)
+                        windowTop = _maxTop;
 
                     // The height runs from that top to the screen bottom plus one border, which
                     // pushes the bottom border below the screen edge.
-                    int windowHeight2 = (screenBounds.Bottom - windowHeight) + borderWidth;
-                    this.Location = new Point(screenBounds.Left - borderWidth, windowHeight);
-                    this.Size = new Size(screenBounds.Width + borderWidth * 2, windowHeight2);
+                    int windowHeight = (screenBounds.Bottom - windowTop) + borderWidth;
+                    this.Location = new Point(screenBounds.Left - borderWidth, windowTop);
+                    this.Size = new Size(screenBounds.Width + borderWidth * 2, windowHeight);
                     appWindowPercentage = Math.Abs(args.Percentage);
                     WindowState = FormWindowState.Normal;
                     this.BringToFront();
@@ -1911,8 +1911,8 @@ namespace OBVOTIX.Driver
                 case (Int32)WinAPI.WindowsMessages.WM_HOTKEY:
                     // The high word of lParam holds the virtual key. Cases switch on the key
                     // alone, so each key must be registered with only one modifier set.
-                    Int16 hotKeyId = (Int16)(((long)msg.LParam) >> 16);
-                    switch(hotKeyId)
+                    Int16 virtualKey = (Int16)(((long)msg.LParam) >> 16);
+                    switch(virtualKey)
                     {
                          case (Int32)Keys.F1:
                             this.UIThread(() =>
@@ -2090,20 +2090,20 @@ namespace OBVOTIX.Driver
                             if(!_securityViolationOccurred)
                             {
                                 _securityViolationOccurred = true;
-                                String violatingProcessName = String.Empty;
+                                String violationMessage = String.Empty;
                                 try
                                 {
                                     Process violatingProcess = Process.GetProcessById(processId);
-                                    violatingProcessName = String.Format("{0} is not allowed to run during the administration of the exam.  The browser has been shut down and will need to be restarted.  This security violation has been logged.", violatingProcess.ProcessName);
+                                    violationMessage = String.Format("{0} is not allowed to run during the administration of the exam.  The browser has been shut down and will need to be restarted.  This security violation has been logged.", violatingProcess.ProcessName);
                                 }
                                 catch
                                 {
-                                    violatingProcessName = "There is a process running that is not allowed to run during the administration of the exam.  The browser has been shut down and will need to be restarted.  This security violation has been logged.";
+                                    violationMessage = "There is a process running that is not allowed to run during the administration of the exam.  The browser has been shut down and will need to be restarted.  This security violation has been logged.";
                                 }
 
-                                Engine.LogError(violatingProcessName);
+                                Engine.LogError(violationMessage);
                                 //IWin32Window is used to set win32 owner
-                                OBVOTIX.ITS.MessageBoxIndirect m = new OBVOTIX.ITS.MessageBoxIndirect(this, violatingProcessName, "Security Violation", MessageBoxButtons.OK, MessageBoxIcon.Hand);
+                                OBVOTIX.ITS.MessageBoxIndirect m = new OBVOTIX.ITS.MessageBoxIndirect(this, violationMessage, "Security Violation", MessageBoxButtons.OK, MessageBoxIcon.Hand);
                                 m.Modality = OBVOTIX.ITS.MessageBoxIndirect.MessageBoxExModality.MB_SYSTEMMODAL;
                                 m.Show();
                                 WinAPI.PostMessage(this.Handle, 16, IntPtr.Zero, IntPtr.Zero);
