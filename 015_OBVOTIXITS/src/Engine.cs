@@ -619,14 +619,14 @@ namespace OBVOTIX.ITS {
 			}
 
 			string resultPath = fileName;
-            byte[] strNewContent = null;
+            byte[] newContent = null;
 
 			using (MemoryStream mStreamData = new MemoryStream(Encryption.Decrypt(ReadFileToByteArray(fileName), "AES256", rs_priv))) {
 				Tuple<string, MemoryStream> tplOptimized = MosOptimizer.OptimizeFile(fileName, mStreamData, optimizerStrings, resultId.ToString());
 				resultPath = tplOptimized.Item1;
-				strNewContent = new byte[tplOptimized.Item2.Length];
+				newContent = new byte[tplOptimized.Item2.Length];
 				tplOptimized.Item2.Position = 0;
-				tplOptimized.Item2.Read(strNewContent, 0, (Int32)tplOptimized.Item2.Length);
+				tplOptimized.Item2.Read(newContent, 0, (Int32)tplOptimized.Item2.Length);
 			}
 
 			string shortName = Path.GetFileName(resultPath);
@@ -634,24 +634,24 @@ namespace OBVOTIX.ITS {
 			if(zipPackage.EntryFileNames.Contains(shortName)) {
 				zipPackage.RemoveEntry(shortName);
 			}
-			zipPackage.AddEntry(shortName, strNewContent);
+			zipPackage.AddEntry(shortName, newContent);
 		}
 
 		internal static void RenameToOriginalFile(String tempZipFile, String unzipLock) {
 			String originalFile = Path.Combine(Path.GetDirectoryName(tempZipFile), Path.GetFileName(tempZipFile).Substring(1));
-			bool isTempExits = File.Exists(tempZipFile);
+			bool isTempExists = File.Exists(tempZipFile);
 			bool isOriginalExists = File.Exists(originalFile);
-			if (isTempExits && !ZipFile.IsZipFile(tempZipFile)) {
-				isTempExits = false; //treat garbage as a failed attempt
+			if (isTempExists && !ZipFile.IsZipFile(tempZipFile)) {
+				isTempExists = false; //treat garbage as a failed attempt
 				File.Delete(tempZipFile);
 			}
 			if (isOriginalExists) {
-				if (isTempExits || (!ZipFile.IsZipFile(originalFile))) {
+				if (isTempExists || (!ZipFile.IsZipFile(originalFile))) {
 					File.Delete(originalFile); //again garbage deleted and replaced by new file
 					isOriginalExists = false;
 				}
 			}
-			if (isTempExits) {
+			if (isTempExists) {
 				File.Move(tempZipFile, originalFile);
 			}
 		}

@@ -101,14 +101,14 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 				string extension = System.IO.Path.GetExtension(path);
 
 				// find the resource
-				Object myObject = global::OBVOTIX.ITS.Properties.Resources.ResourceManager.GetObject(name, resourceCulture);
+				Object resource = global::OBVOTIX.ITS.Properties.Resources.ResourceManager.GetObject(name, resourceCulture);
 				// Resources are either strings or byte arrays. A name with no resource makes
 				// GetObject return null, so GetType throws and the catch below answers with the
 				// error page.
-				if (myObject.GetType().Name.Equals("String", StringComparison.Ordinal))
-					retVal = ResourceHandler.FromString((string)myObject, null, true, ResourceHandler.GetMimeType(extension));
+				if (resource.GetType().Name.Equals("String", StringComparison.Ordinal))
+					retVal = ResourceHandler.FromString((string)resource, null, true, ResourceHandler.GetMimeType(extension));
 				else
-					retVal = ResourceHandler.FromByteArray((byte[])myObject, ResourceHandler.GetMimeType(extension));
+					retVal = ResourceHandler.FromByteArray((byte[])resource, ResourceHandler.GetMimeType(extension));
 			}
 		}
 		catch (Exception ex)
@@ -727,9 +727,9 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 				{
 					string language = userLanguage.Substring(0, 2).ToLowerInvariant();
 					string localeSpecific = userLanguage.PadRight(5).Substring(0, 5).Trim().ToLowerInvariant();
-					int someLoc = localeSpecific.IndexOf(";", StringComparison.Ordinal);
-					if (someLoc != -1)
-						localeSpecific = localeSpecific.Substring(0, someLoc);
+					int semicolonIndex = localeSpecific.IndexOf(";", StringComparison.Ordinal);
+					if (semicolonIndex != -1)
+						localeSpecific = localeSpecific.Substring(0, semicolonIndex);
 
 					// add two letter language and locale specific if we haven't seen it before
 					if (!languagesList.Contains(localeSpecific))
@@ -1331,9 +1331,9 @@ internal class ITSSchemeHandlerFactory : ISchemeHandlerFactory
 			}
 
 		veltadorTool.URID = urid;
-		string isScriptCommand = nvc["ScriptLanguage"];
-		if (!String.IsNullOrEmpty(isScriptCommand))
-			veltadorTool.ScriptLanguage = isScriptCommand;
+		string scriptLanguage = nvc["ScriptLanguage"];
+		if (!String.IsNullOrEmpty(scriptLanguage))
+			veltadorTool.ScriptLanguage = scriptLanguage;
 
 		// process the request which will generate the output
 		veltadorTool.ProcessMediaRequest();
