@@ -420,7 +420,7 @@ Partial Public Class Build
             'To be used while display previous item logic and also to display the proper header, Footer, 
             'Group Place holder
             If blnAnswerLocked Then
-                Dim currPage As Page = CType(mobjNavigator.CurrentPage(), Page)
+                Dim currPage As Page = mobjNavigator.CurrentPage()
 
                 Dim intGroupNumber As Integer = currentItem.AnswerLockSequence
                 Dim intGroupCountTotal As Integer = currentItem.AnswerLockCount

@@ -501,7 +501,7 @@ Partial Public Class Navigator
 #Region  " Command Buttons "
 
     Public Sub GoToSection(ByVal SectionName As String)
-        Dim objAllNodes As IEnumerator = CType(Me.TestXml.DocumentElement.SelectNodes("Props/Group[@Name = '" & SectionName & "' and @OT=" & CType(ObjectType.Section, Integer).ToString(CultureInfo.InvariantCulture) & "]"), XmlNodeList).GetEnumerator
+        Dim objAllNodes As IEnumerator = Me.TestXml.DocumentElement.SelectNodes("Props/Group[@Name = '" & SectionName & "' and @OT=" & CType(ObjectType.Section, Integer).ToString(CultureInfo.InvariantCulture) & "]").GetEnumerator
         Dim objNextSection As XmlElement = Nothing
         Dim objOriginalElement As XmlElement = mobjCurrentXMLElement
         Dim objOriginalResultElement As XmlElement = VELTADORUtility.GetResultElement(mobjCurrentXMLElement, mobjResultXml, True)

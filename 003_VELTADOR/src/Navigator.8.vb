@@ -651,7 +651,7 @@ Partial Public Class Navigator
 
 				' A missing Name attribute gives an empty string, which is matched literally
 				' against @Name.
-				strName = CStr(objItemElement.GetAttribute("Name"))
+				strName = objItemElement.GetAttribute("Name")
 
 				' Find the item
 				objVisitProperties = DirectCast(

@@ -1385,7 +1385,7 @@ Public Class Item
                                             Case Navigator.RetryScoreOption.NoScore
                                                 decRawScore = 0
                                             Case Navigator.RetryScoreOption.LessDeduction
-                                                decRawScore = CDec(decRawScore / 2)
+                                                decRawScore = decRawScore / 2
                                         End Select
 
                                     End If

@@ -247,7 +247,7 @@ Public Class DynamicBreakSectionObject
             Dim e As XmlElement = CType(children.Current, XmlElement)
             If e.Name = "Group" Then
                 location = FirstQuestionNumber(e)
-            ElseIf CStr((Storage.VELTADORUtility.GetAttributeValue(e, "CountMe", "1"))) = "1" AndAlso CStr((Storage.VELTADORUtility.GetAttributeValue(e, "OT", "0"))) = "4" Then
+            ElseIf Storage.VELTADORUtility.GetAttributeValue(e, "CountMe", "1") = "1" AndAlso Storage.VELTADORUtility.GetAttributeValue(e, "OT", "0") = "4" Then
                 If Not Integer.TryParse(Storage.VELTADORUtility.GetAttributeValue(e, "Seq", "0"), location) Then
                     location = 0
                 End If
@@ -261,7 +261,7 @@ Public Class DynamicBreakSectionObject
 
     Public Function FirstQuestionNumber() As Integer
         If DynamicBreakResultElement IsNot Nothing Then
-            Return FirstQuestionNumber(CType(DynamicBreakResultElement, XmlElement))
+            Return FirstQuestionNumber(DynamicBreakResultElement)
         Else
             Return 0
         End If
@@ -281,7 +281,7 @@ Public Class DynamicBreakSectionObject
             Dim e As XmlElement = CType(children(count), XmlElement)
             If e.Name = "Group" Then
                 location = LastQuestionNumber(e)
-            ElseIf CStr((Storage.VELTADORUtility.GetAttributeValue(e, "CountMe", "1"))) = "1" AndAlso CStr((Storage.VELTADORUtility.GetAttributeValue(e, "OT", "0"))) = "4" Then
+            ElseIf Storage.VELTADORUtility.GetAttributeValue(e, "CountMe", "1") = "1" AndAlso Storage.VELTADORUtility.GetAttributeValue(e, "OT", "0") = "4" Then
                 If Not Integer.TryParse(Storage.VELTADORUtility.GetAttributeValue(e, "Seq", "0"), location) Then
                     location = 0
                 End If
@@ -295,7 +295,7 @@ Public Class DynamicBreakSectionObject
 
     Public Function LastQuestionNumber() As Integer
         If DynamicBreakResultElement IsNot Nothing Then
-            Return LastQuestionNumber(CType(DynamicBreakResultElement, XmlElement))
+            Return LastQuestionNumber(DynamicBreakResultElement)
         Else
             Return 0
         End If

@@ -145,7 +145,7 @@ Public Class Page
             If mobjXMLResultElement Is Nothing AndAlso mobjXMLElement IsNot Nothing Then
                 ' Changed is review test page always have 
                 ' GFD="2":Gets result for XpathExpression in Results/Props					
-                mobjXMLResultElement = mobjXMLResult.SelectSingleNode("Result/Props/" & mobjXMLElement.Name & "[@Key='" & CStr(mobjXMLElement.GetAttribute("Key") & "']")) 'return the item
+                mobjXMLResultElement = mobjXMLResult.SelectSingleNode("Result/Props/" & mobjXMLElement.Name & "[@Key='" & mobjXMLElement.GetAttribute("Key") & "']") 'return the item
             End If
             Return mobjXMLResultElement
         End Get
@@ -1380,8 +1380,8 @@ Public Class Page
                 objItem = New Item() With {
                     .WeakNavigator = WeakNavigator,
                     .XMLResult = mobjXMLResult,
-                    .ItemElement = CType(objTestGroup, Xml.XmlElement),
-                    .ResultItemElement = CType(objXMLElement, Xml.XmlElement),
+                    .ItemElement = objTestGroup,
+                    .ResultItemElement = objXMLElement,
                     .Section = strSectionName,
                     .CountingGroupIndex = intCountingGroupIndex
                 }
@@ -1746,7 +1746,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewNormal
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1759,7 +1759,7 @@ Public Class Page
                                     ' never sets both flags, so at most one narrows the result.
                                     If Not mblnCompareReportingGroups OrElse _
                                             (mblnCompareReportingGroups AndAlso _
-                                            Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                            Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                         If mblnCompareItemList = True Then
                                             Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                         Else
@@ -1772,7 +1772,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewMarked
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1781,7 +1781,7 @@ Public Class Page
                                     If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "Marked", "0")) = 1 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                                 (mblnCompareReportingGroups AndAlso _
-                                                Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                                Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If (mblnCompareItemList = True) Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1795,7 +1795,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewMarkedForComment
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1804,7 +1804,7 @@ Public Class Page
                                     If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "Comark", "0")) = 1 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                                 (mblnCompareReportingGroups AndAlso _
-                                                Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                                Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If (mblnCompareItemList = True) Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1818,7 +1818,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewIncomplete
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1827,7 +1827,7 @@ Public Class Page
                                     If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "Complete", "0")) = 0 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                             (mblnCompareReportingGroups AndAlso _
-                                            Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                            Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If mblnCompareItemList = True Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1841,7 +1841,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewIncorrect
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1854,7 +1854,7 @@ Public Class Page
                                     If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objResultElement, "Correct", "0")) = 0 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                             (mblnCompareReportingGroups AndAlso _
-                                            Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                            Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If mblnCompareItemList = True Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1868,7 +1868,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewCorrect
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1877,7 +1877,7 @@ Public Class Page
                                     If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objResultElement, "Correct", "0")) = 1 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                             (mblnCompareReportingGroups AndAlso _
-                                            Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                            Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If mblnCompareItemList = True Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1891,7 +1891,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewComplete
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1900,7 +1900,7 @@ Public Class Page
                                     If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "Complete", "0")) = 1 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                             (mblnCompareReportingGroups AndAlso _
-                                            Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                            Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If mblnCompareItemList = True Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1914,7 +1914,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewMarkedAndCorrect
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1923,7 +1923,7 @@ Public Class Page
                                     If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objResultElement, "Correct", "0")) = 1 AndAlso Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "Marked", "0")) = 1 Then
                                         If Not mblnCompareReportingGroups OrElse _
                                             (mblnCompareReportingGroups AndAlso _
-                                            Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                            Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                             If mblnCompareItemList Then
                                                 Return (Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0)
                                             Else
@@ -1937,7 +1937,7 @@ Public Class Page
 
                         Case Navigator.ReviewNavigationModes.reviewForComment
                             objTestElement = VELTADORUtility.GetTestElement(objResultElement, NavigatorObject.TestXml, True)
-                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "Name", ""))) Then
+                            If NavigatorObject.ReviewAllScenarioItems OrElse IsIncludedItem(VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) Then
                                 Return True
 
                             Else
@@ -1945,7 +1945,7 @@ Public Class Page
                                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "SOR", "0")) = EnumScoreReportItems.RCONESSAY_NO Then
                                     If Not mblnCompareReportingGroups OrElse _
                                         (mblnCompareReportingGroups AndAlso _
-                                        Utility.RPListContainsReportingGroup(CStr(VELTADORUtility.GetAttributeValue(objTestElement, "RP", "")), mstrReviewReports)) Then
+                                        Utility.RPListContainsReportingGroup(VELTADORUtility.GetAttributeValue(objTestElement, "RP", ""), mstrReviewReports)) Then
                                         If mblnCompareItemList = True Then
                                             Return ((Array.IndexOf(mstrReviewItems, VELTADORUtility.GetAttributeValue(objTestElement, "Name", "")) >= 0))
                                         Else

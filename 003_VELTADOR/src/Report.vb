@@ -1349,7 +1349,7 @@ Public Class Report
                     ' Before version 2 there was no GroupType field. "!!!" is taken as the form
                     ' group and everything else as type 2.
                     If intVersion >= 2 Then
-                        .GroupType = CType(BufferManagement.GetInteger(buf), Short)
+                        .GroupType = BufferManagement.GetInteger(buf)
                     Else
                         If .ReportID.Equals("!!!", StringComparison.Ordinal) Then
                             .GroupType = 0

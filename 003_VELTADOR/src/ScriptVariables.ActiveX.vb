@@ -470,7 +470,7 @@ Public Class ScriptVariables
   ''' </summary>
   Public ReadOnly Property [ResultAttribute](ByVal attributeName As String) As String
     Get
-      Dim attr As XmlAttribute = CType(mobjResultXml.DocumentElement.GetAttributeNode(attributeName), XmlAttribute)
+      Dim attr As XmlAttribute = mobjResultXml.DocumentElement.GetAttributeNode(attributeName)
       If attr IsNot Nothing Then
         Return attr.Value
       Else
@@ -489,7 +489,7 @@ Public Class ScriptVariables
 
       Dim objElement As XmlElement = CType(mobjResultXml.SelectSingleNode("Result/Props"), XmlElement)
       If Not objElement Is Nothing Then
-        Dim objAttribute As XmlAttribute = CType(objElement.GetAttributeNode(propertyName), XmlAttribute)
+        Dim objAttribute As XmlAttribute = objElement.GetAttributeNode(propertyName)
         If Not objAttribute Is Nothing Then
           value = objAttribute.Value
         End If
@@ -498,7 +498,7 @@ Public Class ScriptVariables
       If value Is Nothing Then
         objElement = CType(mobjTestXml.SelectSingleNode("Result/Props"), XmlElement)
         If Not objElement Is Nothing Then
-          Dim objAttribute As XmlAttribute = CType(objElement.GetAttributeNode(propertyName), XmlAttribute)
+          Dim objAttribute As XmlAttribute = objElement.GetAttributeNode(propertyName)
           If Not objAttribute Is Nothing Then
             value = objAttribute.Value
           End If
@@ -1527,7 +1527,7 @@ Public Class ScriptVariables
         CType(mobjResultXml.SelectSingleNode("Result/Variables/Variable[@Key='" + variableKey + "']"), XmlElement)
 
       If Not objVariableElement Is Nothing Then
-        objAttribute = CType(objVariableElement.GetAttributeNode("Value"), XmlAttribute)
+        objAttribute = objVariableElement.GetAttributeNode("Value")
         If Not objAttribute Is Nothing Then
           value = objAttribute.Value
         End If

@@ -214,7 +214,7 @@ Partial Friend Module Utility
 
                                     Dim xmlPart As XmlDocumentFragment = BuildAdaptiveItemXml(objTestXml, TestUrid, partUrid, 0, dsAdaptive, objStorage, LanguageCode, xmlAdaptiveItems)
                                     Dim xmlPartItem As XmlElement
-                                    xmlPartItem = CType(xmlAdaptiveItems.CreateElement("Item"), XmlElement)
+                                    xmlPartItem = xmlAdaptiveItems.CreateElement("Item")
                                     xmlPartItem = CType(xmlPart.SelectSingleNode("Item"), XmlElement)
                                     VELTADORUtility.SetPropertyValue(xmlPartItem, "InitSeq", "0")
                                     VELTADORUtility.SetPropertyValue(xmlPartItem, "CountMe", "0")

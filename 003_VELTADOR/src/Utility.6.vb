@@ -311,7 +311,7 @@ Partial Module Utility
 
                                 ' Remove the report XML after it has been serialized. There is also
                                 ' no need to keep the form for mapping.
-                                Dim ReportElement As XmlElement = CType(Nothing, XmlElement)
+                                Dim ReportElement As XmlElement = Nothing
                                 ' The definition must contain a Report child element; without
                                 ' one SelectSingleNode returns Nothing, this call fails and
                                 ' GetTest throws.

@@ -791,7 +791,7 @@ Public Class AssessmentEngine
                     If session.State.PastTestPassages.Contains(id) Then
                         ' A passage from a past test is pushed away by a fixed shift and may then
                         ' fall out of range.
-                        distance += CDec(testlet.PassageInPastTestShift.ToDecimal())
+                        distance += testlet.PassageInPastTestShift.ToDecimal()
                         If distance > testlet.ItemFindParameters.MaximumPassageSearchRange.ToDecimal Then
                             eliminatedByPastTest+=1
                             Continue For

@@ -198,7 +198,7 @@ Namespace Renvivik
             ' For a reference type T this yields Nothing. If T is a structure implementing
             ' ICacheObject, it yields that structure's default value, so callers should not test
             ' only for Nothing.
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -212,7 +212,7 @@ Namespace Renvivik
         ''' <remarks></remarks>
         Public Shared Function [Get](Of T As ICacheObject)(ByVal context As CacheContext, ByVal cacheId As String) As T
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -227,7 +227,7 @@ Namespace Renvivik
 
             ' This returns Nothing rather than an empty dictionary, so callers must check for
             ' Nothing before enumerating. An empty cacheIds array is accepted.
-            Return CType(Nothing, IDictionary(Of String, T))
+            Return Nothing
 
         End Function
 
@@ -241,7 +241,7 @@ Namespace Renvivik
         ''' <remarks></remarks>
         Public Shared Function [Get](Of T As ICacheObject)(ByVal context As CacheContext, ByVal ParamArray cacheIds() As String) As IDictionary(Of String, T)
 
-            Return CType(Nothing, IDictionary(Of String, T))
+            Return Nothing
 
         End Function
 
@@ -266,7 +266,7 @@ Namespace Renvivik
             ' lockHandle is left unchanged. Per the contract above, a Nothing handle means the
             ' object was not found, and a non-Nothing handle must be followed by PutAndUnlock or
             ' Unlock.
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -357,7 +357,7 @@ Namespace Renvivik
             ' TargetInvocationException.
             retrieveMethod.DynamicInvoke(args)
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -409,7 +409,7 @@ Namespace Renvivik
             ' returned.
             retrieveMethod.DynamicInvoke(args)
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -469,7 +469,7 @@ Namespace Renvivik
             ' method's result is not returned.
             retrieveMethod.DynamicInvoke(args)
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -486,7 +486,7 @@ Namespace Renvivik
 
             retrieveMethod.DynamicInvoke(args)
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -566,7 +566,7 @@ Namespace Renvivik
 
             saveMethod.DynamicInvoke(args)
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 
@@ -574,7 +574,7 @@ Namespace Renvivik
 
             saveMethod.DynamicInvoke(args)
 
-            Return CType(Nothing, T)
+            Return Nothing
 
         End Function
 

@@ -2767,8 +2767,8 @@ Namespace Renvivik
     ''' </summary>
     Public Shared Function GetOverallReadingRate(ByVal completedTestlets As List(Of ITestletState)) As Long
       'get the time in minutes to read the passage
-      Dim overallReadingTime As Long = CType(0, Long)
-      Dim overallReadingWordCount As Long = CType(0, Long)
+      Dim overallReadingTime As Long = 0
+      Dim overallReadingWordCount As Long = 0
       ' Testlets with no read-time list are left out of both sums.
       overallReadingTime = completedTestlets.Where(Function(i) i.PassageReadTimes IsNot Nothing).Sum(Function(i) i.PassageReadTimes.Sum)
       overallReadingWordCount = completedTestlets.Where(Function(i) i.PassageReadTimes IsNot Nothing).Sum(Function(i) i.PassageWordCounts.Sum)
