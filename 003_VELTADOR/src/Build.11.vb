@@ -192,7 +192,6 @@ Partial Public Class Build
 			strTestName = .UserName
 			strExamTitle = .ExamDescription
 
-			'12/2/2013 - defect 98489
 			Dim enabledOpts = .TestOptions
 			Dim enabledOverrides = .TestOverrides
 			strTestOpts = (enabledOpts And 4503599627370495).ToString
@@ -210,7 +209,6 @@ Partial Public Class Build
 				blnDisableReviewQTools = Convert.ToBoolean(Convert.ToInt16(VELTADORUtility.GetAttributeValue(.DocumentElement, "DA", "0")))
 
 				If Not blnDisableReviewQTools Then
-					'Defect 51564
 					blnDisableHighlighting = Convert.ToBoolean(Convert.ToInt16(VELTADORUtility.GetAttributeValue(.DocumentElement, "DH", "0"))) OrElse
 						((configTools And 4) = 4 AndAlso (enabledTools And 4) = 0)
 					blnDisableNotes = Convert.ToBoolean(Convert.ToInt16(VELTADORUtility.GetAttributeValue(.DocumentElement, "DN", "0"))) OrElse
@@ -275,7 +273,6 @@ Partial Public Class Build
 			strPassageName = .PassageName
 			blnIsReview = .IsReview
 
-			'10/23/2008 - defect 60704
 			blnContainsHotSpots = Not blnIsReview AndAlso .ContainsHotspots
 
 			blnExcludeFromParentTiming = .ExcludeFromParentTiming
@@ -466,7 +463,7 @@ Partial Public Class Build
 			If blnReviewGroupForItems Then
 				.Append("function VELTADORElementInitReviewGroupItems() {")
 				.Append(Utility.NewLine())
-				'8/13/2010 - defect 76233 (Review group is not giving skip warning)
+				'Review group is not giving skip warning
 				If blnIsReviewGroupForItems OrElse blnProcessAnswers Then
 					' With no test element, the init call below receives false even when only an
 					' adaptive selection is being processed.
@@ -490,7 +487,6 @@ Partial Public Class Build
 								.Append(Utility.NewLine())
 							End If
 							For Each objItem In objCol
-								'1/10/2014 - defect 76835
 								If Convert.ToBoolean(Convert.ToInt32(objItem.CountMe)) Then
 									.Append("veltador.VELTADORAddReviewGroupItem(decodeURIComponent('")
 									.Append(Utility.EncodeURIComponent(objItem.ItemID))
@@ -532,7 +528,6 @@ Partial Public Class Build
 
 				End If
 
-				'9/5/2014 - defect 102705
 				.Append(sbReviewGroupForItems.ToString)
 				.Append("}")
 				.Append(Utility.NewLine())
@@ -1012,7 +1007,6 @@ Partial Public Class Build
 
 
 				'Item Review Allowed
-				'Defect 16293 - 03/22/2006
 				If Not String.IsNullOrEmpty(strExitMessage) Then
 					.Append("var vExitMessage = decodeURIComponent(""")
 					.Append(Utility.EncodeURIComponent(strExitMessage))
@@ -1199,7 +1193,7 @@ Partial Public Class Build
 			.AppendFormat("var vVisitTime = {0};", intVisitTime)
 			.Append(Utility.NewLine())
 
-			'//07/02/2013 Defect 88043 - Pass the post question timing value from our stored DB values (if any) to JScript, for
+			'//Pass the post question timing value from our stored DB values (if any) to JScript, for
 			'//    use in the calculations that will determine the options with which to call the Timing Process.
 
 			If Not (astrTDConfiguration Is Nothing) AndAlso astrTDConfiguration.Length > 4 AndAlso _

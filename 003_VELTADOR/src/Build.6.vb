@@ -215,7 +215,7 @@ Partial Public Class Build
 					If (vHasLiveApplication = False) AndAlso (vTempItem.ItemType.Equals("LiveApplication", StringComparison.Ordinal)) Then
 						vHasLiveApplication = True
 					End If
-					'VELTADOR-4702 Add hidden fields for the time spent for each Tab
+					'Add hidden fields for the time spent for each Tab
 					'set to 0 to avoid undefined issue with time spent on submit page
 					'newly added tabs/items will still work
 					If (vDisplayInTabs OrElse vDisplayInAccordion) Then

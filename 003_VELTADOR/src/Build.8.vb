@@ -258,7 +258,6 @@ Partial Public Class Build
                     End If
                 End If
 
-                ' To fix bug 87182 & bug 78866
                 ' To get the Annotation property for an item
                 attribute = documentElement.GetAttributeNode("EnableAnnotations")
                 ' The annotation value is a bitmask: 1 enables notes and 2 enables highlighting.
@@ -684,7 +683,6 @@ Partial Public Class Build
                 strItemData = .ItemData
                 strItemStrikeout = .StrikeoutList
 
-                ' To fix bug 87182 & bug 78866
                 ' Check if withinitem view is enabled from test override value in navigator for stem annotation
                 If ((intAnnotationPageEnabled And 1) = 0) AndAlso mobjNavigator.EnableNotesInStems Then
                     intAnnotationPageEnabled += 1
@@ -745,7 +743,6 @@ Partial Public Class Build
             ' HLT 2546 - Force all items of a Case Study to allow highlighting.
             If caseStudyXml IsNot Nothing Then
 
-                ' To fix bug 87182 & bug 78866
                 ' Check if withinitem view is enabled from test override value in navigator for stem highlighting
                 If ((intAnnotationPageEnabled And 2) = 0) AndAlso mobjNavigator.AllowHighlightingInCaseStudies Then
                     intAnnotationPageEnabled += 2
@@ -753,7 +750,6 @@ Partial Public Class Build
 
             End If
 
-            ' To fix bug 87182 & bug 78866
             ' Check for display Items and not in review mode and the pagecaller is for build item
             ' Allow notes on stem
             If mudtPageCaller = EnumPageCaller.EnumBuildItem AndAlso blnGroupedForDisplay Then
@@ -1061,7 +1057,7 @@ Partial Public Class Build
                 Dim promptConst = String.Empty
 
                 'Get the item level prompts as the prompts in the page are based on default indexing
-                'Bug 138157 - Constructed response sequencing and constructed response Table item types use a single 
+                'Constructed response sequencing and constructed response Table item types use a single 
                 '"sequencing" tooltip. Use the table below to select the correct ITS_ItemPromptCodes to map item types 
                 'to tooltips:    Add code to allow tooltips to be translated using the item itemtype.
                 If (mobjNavigator.PresentationOptions And 131072L) = 0 Then

@@ -59,14 +59,14 @@ Partial Public Class Build
 		' steps below.
 		BuildGenerate.ConfigureExhibit(strItemType)
 
-		' Remove STRINGRESOURCE instances. BL-1891
+		' Remove STRINGRESOURCE instances.
 		strItemSrc = ParseStrings(strItemSrc)
 
 		' Remove conditional Html/Presentation elements
 		Utility.ParseConditionalHtmlPresentationTags(strItemSrc, UIStyle, TestOptions, UserAgent, ForPDF, QueryOptions, TestOverrides, DeliveryModes, ConfiguredTools, mobjNavigator)
 		ParseTags(strItemSrc, head, body, bodyAttribute, strItemSolutionCount, blnSetOrigItemType, strItemAnswer)
 
-		' Remove STRINGRESOURCE instances for head. BL-19740
+		' Remove STRINGRESOURCE instances for head.
 		head = ParseStrings(head)
 		Utility.ParseConditionalHtmlPresentationTags(head, UIStyle, TestOptions, UserAgent, ForPDF, QueryOptions, TestOverrides, DeliveryModes, ConfiguredTools, mobjNavigator)
 		Dim conditionalCacheKey As String = Utility.GetConditionalHtmlCacheKeys(TestOptions, UIStyle, UserAgent, QueryOptions, TestOverrides, DeliveryModes, ConfiguredTools)
@@ -105,10 +105,10 @@ Partial Public Class Build
 		strItemBody = strItemSrc.Substring(intStartIndex + 1, (intEndIndex - intStartIndex) - 1)
 	End Sub
 
-	' Ticket 18437: Remove STRINGRESOURCE instances because Word cannot handle them
+	' Remove STRINGRESOURCE instances because Word cannot handle them
 	Private Function ParseStrings(strItemSrc As String) As String
 
-		' Ticket 19802: Optimized String manipulation for better performance
+		' Optimized String manipulation for better performance
 		If strItemSrc IsNot Nothing Then
 
 			Dim strResultSrc As New StringBuilder()
@@ -156,7 +156,7 @@ Partial Public Class Build
 
 	End Function
 
-	' Ticket 18437: Replace %securedlink% codes
+	' Replace %securedlink% codes
 	Friend Function ParseSecuredLinks(strHTML As String, lngResultID As Long) As String
 		Const TAG As String = "%securedlink "
 		Const TAGCLOSING As String = "%"
@@ -204,7 +204,7 @@ Partial Public Class Build
 							.Number1 = VELTADOR.Storage.VELTADORUtility.rndGen.Next
 						End If
 
-						' Minimum factor load BL-9528
+						' Minimum factor load
 						.Factor1 = 0.25
 						.Factor2 = 1.25
 
@@ -216,11 +216,11 @@ Partial Public Class Build
 					.Append("&guid=")
 					.Append(Utility.EncodeHtmlAttribute(strGUID))
 
-					'Ticket 20350 – BL-16257 Improve Security on Extended Assessment iPad App - IPV
+					'Improve Security on Extended Assessment iPad App - IPV
 					.Append("&code=")
 					.Append(Utility.EncodeHtmlAttribute(strCode))
 
-					'BL-10899 - Add Security Links to Assessment iPad App
+					'Add Security Links to Assessment iPad App
 					'Appending Result ID to the security link
 					If lngResultID = 0 Then
 						.Append("/")
@@ -314,7 +314,7 @@ Partial Public Class Build
 #End Region
 
 	Friend Function FixQueryStringData(strHtml As String) As String
-		' Ticket 20154: Encode html at the time the query string data is being inserted and removing the HtmlAttributeEncode()
+		' Encode html at the time the query string data is being inserted and removing the HtmlAttributeEncode()
 		' call from the SecureQueryString class.
 		Dim encodedData As String = SecureQueryString.BuildQueryStringData(Me.ResultID, Me.ProgramID, Me.Language, Me.ValidationGuid, Me.MediaUrlOverride, Me.TestOptions, Me.FormID, Me.Flags, Me.CustomOptions, Me.ErrorUrl, Me.UIStyle, Me.ContainerVersion, Me.Html5Strict, Me.MetaIE, Me.Scrambled, Me.QueryOptions, Me.UsesAdminPassword, Me.TestOverrides, Me.DeliveryModes, Me.ConfiguredTools, Me.ExtendableQueryString)
 		Dim encodedHtml As String = HttpUtility.HtmlAttributeEncode(encodedData)
@@ -325,7 +325,7 @@ Partial Public Class Build
 	End Function
 
 	Private Function GetQueryStringData() As String
-		' Ticket 20154: Return the query string code instead of doing any encoding
+		' Return the query string code instead of doing any encoding
 		Return "%querystringdata%"
 	End Function
 
@@ -433,7 +433,7 @@ Partial Public Class Build
 		mintTooltipCount = objTagHandler.TooltipCount
 		mintImageCount = objTagHandler.ImageCount
 		mstrLinkedSection = objTagHandler.LinkedToSection
-		If objTagHandler.EssayEntryType <> Generate.EssayEntry.None Then  'BL-7418
+		If objTagHandler.EssayEntryType <> Generate.EssayEntry.None Then
 			mblnEssayIsHtml = (objTagHandler.EssayEntryType = Generate.EssayEntry.HTML)
 		End If
 
@@ -442,10 +442,9 @@ Partial Public Class Build
 		If objTagHandler.HasSecuredLinks Then mblnHasSecuredLinks = True
 
 
-		'BL-11846
 		If objTagHandler.SetToReadOnly Then mblnSetToReadOnly = True
 
-		' Ticket 20183 Set a global indicator if the item has any uncachable structures in it
+		' Set a global indicator if the item has any uncachable structures in it
 		If objTagHandler.HasUncachables Then mblnHasUncachables = True
 		If objTagHandler.HasLaTeX Then mblnHasLaTeX = True
 		If objTagHandler.HasMathML Then mblnHasMathML = True
@@ -453,7 +452,7 @@ Partial Public Class Build
 		Me.ZoomImageCount = objTagHandler.ZoomImageCount
 		Me.ZoomImageJavascriptArray = objTagHandler.ZoomImageJavascriptArray
 
-		' Ticket 14615: Resolve ITS Protocol references which were introduced by an essay type response
+		' Resolve ITS Protocol references which were introduced by an essay type response
 		Dim strResults As String = ParseITSProtocol(objTagHandler.ItemBody, Utility.GetConditionalHtmlCacheKeys(TestOptions, UIStyle, UserAgent, QueryOptions, TestOverrides, DeliveryModes, ConfiguredTools))
 		Return strResults
 
@@ -518,7 +517,7 @@ Partial Public Class Build
 
 	End Sub
 
-	Friend Property SetToReadOnly() As Boolean 'BL-8460 special handling.
+	Friend Property SetToReadOnly() As Boolean 'Special handling.
 		Get
 			Return Me.mblnSetToReadOnly
 		End Get
@@ -559,7 +558,7 @@ Partial Public Class Build
 		mintTooltipCount = objTagHandler.TooltipCount
 		mintImageCount = objTagHandler.ImageCount
 
-		If objTagHandler.EssayEntryType <> Generate.EssayEntry.None Then mblnEssayIsHtml = (objTagHandler.EssayEntryType = Generate.EssayEntry.HTML)  'BL-7418
+		If objTagHandler.EssayEntryType <> Generate.EssayEntry.None Then mblnEssayIsHtml = (objTagHandler.EssayEntryType = Generate.EssayEntry.HTML)
 		If objTagHandler.HasSecuredLinks Then mblnHasSecuredLinks = True
 		If objTagHandler.HasHtml5MultimediaTag AndAlso Not BuildGenerate Is Nothing Then BuildGenerate.HasHtml5MultimediaTag = True
 
@@ -587,7 +586,7 @@ Partial Public Class Build
 		Return strResults.ToString
 	End Function
 
-	' Ticket 2499 - resolving frames via ITS Protocol
+	' Resolving frames via ITS Protocol
 	Private Function ParseFrame(strFrameHTML As String, Optional URID As String = "", Optional blnIgnoreURLParse As Boolean = False) As String
 		Dim objParser As New TagParser
 		Dim objTagHandler As New FrameTagHandler

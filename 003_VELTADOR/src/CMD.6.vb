@@ -88,7 +88,7 @@ Partial Public Class CMD
         With mobjNavigator
 
             If (Not Me.IsStart) Then
-                'cr655 re-enabling guid check using result stored guid
+                'Re-enabling guid check using result stored guid
                 If .GuidValidated(True) Then
                     Me.ValidationGuid = .ValidationGuid
                     ' The report page must carry the new token too, or the next request is refused.
@@ -113,9 +113,9 @@ Partial Public Class CMD
                         Dim isTimed As Boolean = .IsTimed
                         .UpdateResult(False, False, False, False, False)
 
-                        'CR548->Ignore Review Delivery Mode check added in the following if block:
+                        'Ignore Review Delivery Mode check added in the following if block:
                         If (hasRetried AndAlso .SpecifiedItemsNavigation AndAlso Not .IgnoreReviewDeliveryMode) Then
-                            'cr650 - new UpdateResult overload was called
+                            'New UpdateResult overload was called
                             'the overload calls the ProcessLogic() method which 
                             'recalculates the test so set the property to false because it
                             'is getting recalculated below.  (case 277165)
@@ -168,7 +168,7 @@ Partial Public Class CMD
                             .ValidationGuid = .ResultValidationGuid
                             Me.ValidationGuid = .ResultValidationGuid
                             mobjBuild.ValidationGuid = .ResultValidationGuid
-                            'cr548-  when two invocations of a score report happen close together, you may get a validation data indicator
+                            'When two invocations of a score report happen close together, you may get a validation data indicator
                             'this code treats the score report command execution as a refresh-refresh the guid then continue as normal
                             'if the guid doesn't validate for some other reason (the timestamp fails or the guid values really don't match because
                             'something did change on the navigator, the close browser command occurs on its own

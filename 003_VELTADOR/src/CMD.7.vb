@@ -40,7 +40,7 @@ Partial Public Class CMD
   ''' <returns>A String containing the Javascript to close the browser window.</returns>
   Private Function ProcessQuitCommand(cmd As String) As String
 
-    ' PS-268 Updated to work on a local navigator instance, rather than mobjButLocal
+    ' Updated to work on a local navigator instance, rather than mobjButLocal
     With Me.mobjNavigator
 
       If Not .GuidValidated(True) Then
@@ -169,7 +169,7 @@ Partial Public Class CMD
   ''' </remarks>
   Private Function ProcessMarkCompleteCommand() As String
 
-    ' PS-268 Updated to work on a local navigator instance, rather than mobjButLocal
+    ' Updated to work on a local navigator instance, rather than mobjButLocal
     With Me.mobjNavigator
 
       ' Mark complete has no 5-minute grace window. Any invalid token closes the window.
@@ -228,7 +228,7 @@ Partial Public Class CMD
   ''' </summary>
   Private Function ProcessMarkReadOnlyCommand() As String
 
-    ' PS-268 Updated to work on a local navigator instance, rather than mobjButLocal
+    ' Updated to work on a local navigator instance, rather than mobjButLocal
     With Me.mobjNavigator
 
       If Not .GuidValidated(True) Then
@@ -473,7 +473,6 @@ Partial Public Class CMD
         ' from the stored result.
         If .GuidValidated(True) Then
 
-          ' BUG 36675
           Me.ValidationGuid = .ValidationGuid
           ' The page built below must carry the new token too, or the next request is refused.
           Me.mobjBuild.ValidationGuid = .ValidationGuid

@@ -198,8 +198,8 @@ Public Class DeliveryOptions
         EnableProtractor = 16777216
         ProctorLedStudentNavigation = 33554432
         ShowRandomOption = 67108864
-        EnableSignalR = 134217728                                   'TES-1971
-        PreventArrowKeysOnOptions = 268435456                       'IO-4918
+        EnableSignalR = 134217728
+        PreventArrowKeysOnOptions = 268435456
         BatteryTestContinue = 536870912
         BatteryTestComplete = 1073741824
     End Enum
@@ -318,9 +318,9 @@ Public Class DeliveryOptions
         ExcludeIncompleteQuestionsWhenScoring = 16777216
         RetrieveComments = 33554432
         UseActualTimeForRestarts = 67108864
-        DisableScoringObserverMode = 134217728			'DE1407
-        IgnoreResettingValidationGuidOnReview = 268435456	'DE7757
-        DoNotCountBackgroundSaveAnswer = 536870912			'AIR-20
+        DisableScoringObserverMode = 134217728
+        IgnoreResettingValidationGuidOnReview = 268435456
+        DoNotCountBackgroundSaveAnswer = 536870912
     End Enum
 #End Region
 
@@ -1448,7 +1448,6 @@ Public Class DeliveryOptions
         End Get
     End Property
 
-    'TES-7592
     Public ReadOnly Property SetCorrectOnNavigation() As Boolean
         Get
             If mlngOptions > 0 Then

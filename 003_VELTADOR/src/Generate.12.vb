@@ -9,7 +9,7 @@ Imports BRIDATOR.Utilities.Extensions
 
 Partial Public Class Generate
 
-    'PPI-5073: Created "Review" Tool
+    'Created "Review" Tool
 
 #Region " Shared "
 
@@ -58,8 +58,6 @@ Partial Public Class Generate
 
 #Region "Active Screen Scripts"
 
-    'BB-1209
-
 #End Region
 
 #Region "Active Screen"
@@ -70,7 +68,7 @@ Partial Public Class Generate
     ''' </summary>
     Private Function CreateScriptForActiveScreen() As String
 
-        'BB-379 Make sure we don't append the base script twice - indicated from item preview
+        'Make sure we don't append the base script twice - indicated from item preview
         'create script handles duplicating for the entrance screen
         If mblnActiveScreenScriptAppended = False AndAlso mudtTarget <> TargetType.EnumPP Then
             ' The flag is set before building, so a nested or repeated call during this build also
@@ -95,7 +93,7 @@ Partial Public Class Generate
             strScript.Append(GetJQXBase())
 
             If blnListBox OrElse blnUpDown Then
-                'PPIX-3959: disabled state should be opaque
+                'Disabled state should be opaque
                 strScript.Append("<style type=""text/css"">")
                 strScript.Append(NewLine)
                 strScript.Append(".jqx-fill-state-disabled { opacity:1 }")
@@ -463,7 +461,7 @@ Partial Public Class Generate
             Case REVIEW_COLUMN_SCORE
                 Return REVIEW_COLUMN_SCORE
             ' All four answer columns share one style class.
-            Case REVIEW_COLUMN_ANSWER, REVIEW_COLUMN_ANSWERINCOMP, REVIEW_COLUMN_ANSWERNUMBER, REVIEW_COLUMN_ANSWERNUMBERINCOMP 'PPIX-708, PPIX-1337
+            Case REVIEW_COLUMN_ANSWER, REVIEW_COLUMN_ANSWERINCOMP, REVIEW_COLUMN_ANSWERNUMBER, REVIEW_COLUMN_ANSWERNUMBERINCOMP
                 Return "ans"
             Case REVIEW_COLUMN_DESCRIPTION
                 Return "desc"
@@ -510,7 +508,7 @@ Partial Public Class Generate
 
 #Region " Stem Sequence "
 
-    'BB-1047 Added setter
+    'Added setter
     Private Sub SetStemSequence()
         Dim strDisplayFor As String
         Dim strSequenceFormat As String
@@ -523,7 +521,7 @@ Partial Public Class Generate
             If mudtTarget = TargetType.EnumPP Then
                 strDisplayFor = GetStyleAttribute("ITSStemSequence", "display-for", "item").ToLowerInvariant()
             Else
-                ' BB-102 - Default to group so not restricted by itemnumbers
+                ' Default to group so not restricted by itemnumbers
                 strDisplayFor = GetStyleAttribute("ITSStemSequence", "display-for", "group").ToLowerInvariant()
             End If
 
@@ -552,7 +550,7 @@ Partial Public Class Generate
                     mudtStemSequence = StemSequenceFormat.EnumNoSequence
 
                 Case Else
-                    ' BB-102 - Default to group so not restricted by itemnumbers
+                    ' Default to group so not restricted by itemnumbers
                     If mudtTarget = TargetType.EnumPP Then
                         mudtStemSequence = StemSequenceFormat.EnumItem
                     Else
@@ -571,7 +569,7 @@ Partial Public Class Generate
 
     End Sub
 
-    'BB-1047 Added private StemNumbering property
+    'Added private StemNumbering property
     Private ReadOnly Property StemNumbering() As Boolean
         Get
             SetStemSequence()

@@ -25,8 +25,6 @@ Partial Public Class Generate
     '-- start setting variables ONLY ONCE at Page Level --
     '-- end setting variables ONLY ONCE at Page Level --
 
-    '-- for issue #369 --
-
     'end of the list to guarantee a match
 
     ' Options Reference class.

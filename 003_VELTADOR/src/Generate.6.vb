@@ -3121,7 +3121,7 @@ Partial Public Class Generate
                         If Not (mblnPageReadOnly) Then
                             If booLanguageBar Then
 
-                                ' from legacy for CCIS-7113
+                                ' from legacy
                                 sbLanguageOptions = New StringBuilder
 
                                 ' Keyboard layout data is written only for editable pages.
@@ -3134,7 +3134,7 @@ Partial Public Class Generate
                                 ' will not work properly if flipEssayLayout just reloads an
                                 ' identical select list.
                                 mstrKeyboardLayoutStart = "flipEssayLayout('R" + mlngItemSequence.ToString() + "', 0);" + Utility.NewLine
-                                ' end of from legacy CCIS-7113
+                                ' end of from legacy
 
                                 For Each strKeyboardLayout In strKeyboardLayouts
 
@@ -3559,7 +3559,7 @@ Partial Public Class Generate
                             cotsHeight = Convert.ToString(params.Item("Height"))
                             cotsWidth = Convert.ToString(params.Item("Width"))
 
-                            ' **** GAP-4170 - added this to add the top level DIV needed for proper layout
+                            ' **** added this to add the top level DIV needed for proper layout
                             builder.Append("<div style=""")
                             If Not String.IsNullOrEmpty(Style) Then
                                 If Style.IndexOf("display", StringComparison.OrdinalIgnoreCase) = -1 Then
@@ -3667,7 +3667,7 @@ Partial Public Class Generate
                                 builder.Append("""")
                             End If
                             builder.Append(" draggable=""false"" ondragstart=""return false;"" unselectable=""on"" onerror=""return VELTADORStaticImageError(this.src);"">")
-                            ' **** GAP-4170 - added this to close the top level DIV needed for proper layout
+                            ' **** added this to close the top level DIV needed for proper layout
                             builder.Append("</div>")
                     End Select
                 End If
@@ -4820,7 +4820,7 @@ Partial Public Class Generate
 
                     If Not String.IsNullOrEmpty(strOptionList) Then
                         builder.Append(Utility.NewLine)
-                        ' no other code needed per INC-1370 we don't want to translate this TO numbers
+                        ' no other code needed; we don't want to translate this TO numbers
                         Dim strOptions() As String = strOptionList.Split("|".ToCharArray())
 
                         ' add a blank option as the first entry

@@ -39,7 +39,6 @@ Partial Public Class Navigator
                 intTimeLeft = -1
             End If
 
-            'TDS-1178
             'Code added to correctly save breaks,exits, restarts
             Select Case StartType
                 ' An exit stores the next CBT start number (e.g. 3 becomes 4) and clears the break
@@ -307,7 +306,7 @@ Partial Public Class Navigator
 
         If (Me.TestOptions And ValueTypes.TestOptions1.ContentAlignmentScoring_4294967296L) = ValueTypes.TestOptions1.ContentAlignmentScoring_4294967296L Then
 
-            'check to see if the test is being reviewed since data not available. (TDS-886)
+            'check to see if the test is being reviewed since data not available.
             Dim blnIsReview As New Boolean
             ' Convert.ToBoolean accepts only "True" or "False" (in any letter case). Any other
             ' attribute text throws a FormatException. In review mode no answers are written.
@@ -573,7 +572,7 @@ Partial Public Class Navigator
                 Dim intFV As Integer = Convert.ToInt32(VELTADORUtility.GetAttributeValue(Me.ResultXml.DocumentElement, "FV", "0"))
                 Dim strFlags As String = VELTADORUtility.GetAttributeValue(Me.ResultXml.DocumentElement, "Flags", "0")
 
-                ' Issue 6563 Address potential numeric overflow attempting to convert a long 
+                ' Address potential numeric overflow attempting to convert a long 
                 ' value that has not yet been migrated to a string value.
                 If ((strFlags IsNot Nothing) AndAlso Utility.IsStringNumeric(strFlags, Nothing)) Then
                     ' A non-numeric or missing Flags value becomes 0 instead of throwing.
@@ -581,7 +580,6 @@ Partial Public Class Navigator
                 Else
                     mlngFlags = 0
                 End If
-                'end issue 6563
 
                 If intFV <> 1 Then
                     'Retrofitting Flags

@@ -649,7 +649,6 @@ Partial Public Class Navigator
         Dim redResultRoot As XmlElement = ResultXml.DocumentElement
 
 
-        'TFS 37391
         If (TestOverrides And CLng(TestOverrideValues.ResetClosedResultClearsReadOnly)) = 0 Then
             ' Read-only marks are removed unless the test override asks to keep them.
             Dim nlReadOnlyElements As XmlNodeList = redResultRoot.SelectNodes("Props/*[@ronly='True']")

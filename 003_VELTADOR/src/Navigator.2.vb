@@ -1419,7 +1419,7 @@ Partial Public Class Navigator
 
 
     ''' <summary>
-    '''   PMR-275325: this property loads the XMLDoc via the ResultXml property which is required prior to
+    '''   This property loads the XMLDoc via the ResultXml property which is required prior to
     '''   accessing XMLDoc for scoring procedures.  This is needed by requirement.
     ''' </summary>
     ''' <value> </value>

@@ -10,14 +10,11 @@ Partial Public Class Navigator
 
 #Region "Private Variables"
 
-    ' TFS 438301
-
 #End Region
 
 #Region "Public Functions"
 
     ''' <param name="candidateDetailId">CandidateDetailId related to candidate and registration (if additional registration were allowed)</param>
-    ''' <remarks>TFS 236941</remarks>
     Public Function Setup(ByVal objXMLInformation As XPathNavigator,
                       ByVal strXMLInformation As String,
                       ByVal objXPathTest As XPathNavigator,
@@ -213,7 +210,6 @@ Partial Public Class Navigator
             objDeliveryOptions.SetDeliveryOptionIntoResult("TG", Convert.ToString(intTestingGrade))
         End If
 
-        ' TFS 586217
         Dim strLearningContentURL As String = objDeliveryOptions.LearningContentURL
         If Not String.IsNullOrEmpty(strLearningContentURL) Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("LCURL", strLearningContentURL)
@@ -224,16 +220,13 @@ Partial Public Class Navigator
         objDeliveryOptions.SetDeliveryOptionIntoResult("RC", Convert.ToString(intRetryCount))
         objDeliveryOptions.SetDeliveryOptionIntoResult("RS", Convert.ToString(intRetryScore))
 
-        ' TFS 537802
         Dim dblStartingAbility As Decimal? = objDeliveryOptions.StartingAbility
         ' The current ability starts out equal to the starting ability.
         If dblStartingAbility.HasValue Then
-            ' TFS 784662
             objDeliveryOptions.SetDeliveryOptionIntoResult("StAbil", Convert.ToString(dblStartingAbility))
             objDeliveryOptions.SetDeliveryOptionIntoResult("CurAbil", Convert.ToString(dblStartingAbility))
         End If
 
-        ' TFS 108250
         If Not String.IsNullOrEmpty(objDeliveryOptions.ReplacementUI) Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("DORUI", objDeliveryOptions.ReplacementUI)
         End If
@@ -252,16 +245,14 @@ Partial Public Class Navigator
             objDeliveryOptions.SetDeliveryOptionIntoResult("ASID", lngActiveSessionID.ToString())
         End If
 
-        ' TFS 795731
         Dim strSessionID As String = strSimulationID
         ' Session id precedence is the active session as "AS-{id}", then the simulation id,
         ' then the cohort id. For example, ActiveSessionID 42 gives "AS-42". The value only
         ' feeds the proctor session name below.
         If lngActiveSessionID > 0 Then
-            ' TFS 795887
             strSessionID = String.Format("AS-{0}", lngActiveSessionID)
         Else
-            ' TFS 973409, if simulationid is not specified, use cohort id
+            ' If simulationid is not specified, use cohort id
             If String.IsNullOrEmpty(strSimulationID) Then
                 strSessionID = objDeliveryOptions.CohortID.ToString()
             End If
@@ -269,19 +260,16 @@ Partial Public Class Navigator
 
         Dim strCompleteStoredProcedureTmp As String = objDeliveryOptions.CompleteStoredProcedure
 
-        ' TFS 587635
         If Not String.IsNullOrEmpty(strCompleteStoredProcedureTmp) Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("CSP", strCompleteStoredProcedureTmp)
         ElseIf Not String.IsNullOrEmpty(strCompleteStoredProcedure) Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("CSP", strCompleteStoredProcedure)
         End If
 
-        ' TFS 161583
         ' Save the proctorStudentIdentifier in the delivery options
         If objDeliveryOptions.ProctorStudentIdentifier.Length > 0 Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("PSI", objDeliveryOptions.ProctorStudentIdentifier)
         ElseIf (lngOptions And &HA000000L) <> 0 Then
-            ' TFS 216183
             objDeliveryOptions.SetDeliveryOptionIntoResult("PSI", objDeliveryOptions.CandidateID.ToString)
         End If
 
@@ -298,19 +286,16 @@ Partial Public Class Navigator
             End If
         End If
 
-        ' TFS 274850
         If ((lngOptions And &HA040000L) <> 0) Then
             ' This line has no HttpContext or empty-setting check. A missing Environment
             ' setting concatenates as an empty string, so the value starts with "-student-".
             objDeliveryOptions.SetDeliveryOptionIntoResult("SMI", ConfigurationManager.AppSettings.Item("Environment") & "-student-" & ProgramID.ToString & "-" & ProctorStudentIdentifier)
         End If
 
-        ' TFS 749579
         If objDeliveryOptions.SetCorrectOnNavigation Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("SCON", "1")
         End If
 
-        ' TFS 235960
         If objDeliveryOptions.EnableTextToSpeech Then
             ' AutoReadAlways wins over AutoReadInitialOnly. Level 1 means text-to-speech is on
             ' without auto-read.
@@ -375,7 +360,6 @@ Partial Public Class Navigator
         End If
 
 
-        ' TFS 155909
         If Not String.IsNullOrEmpty(objDeliveryOptions.SetSelectionGroup) Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("SSG",
                                                         objDeliveryOptions.SetSelectionGroup)
@@ -388,13 +372,11 @@ Partial Public Class Navigator
                                                            Convert.ToString(objDeliveryOptions.SetSelectionDate, CultureInfo.InvariantCulture))
         End If
 
-        ' TFS 188807
         If objDeliveryOptions.SetSelectionEventID <> 0 Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("SSE",
                                                            Convert.ToString(objDeliveryOptions.SetSelectionEventID, CultureInfo.InvariantCulture))
         End If
 
-        ' TFS 558803
         If objDeliveryOptions.SetSelectionInstitutionID <> 0 Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("SSI",
                                                            Convert.ToString(objDeliveryOptions.SetSelectionInstitutionID, CultureInfo.InvariantCulture))
@@ -458,17 +440,14 @@ Partial Public Class Navigator
             objDeliveryOptions.SetDeliveryOptionIntoResult("DG", "1")
         End If
 
-        ' TFS 265351
         If objDeliveryOptions.HideScoreReport Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("HS", "1")
         End If
 
-        ' TFS 940191
         If objDeliveryOptions.ScoreReportRestart.Length > 0 Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("SRR", objDeliveryOptions.ScoreReportRestart)
         End If
 
-        ' TFS 458537
         If objDeliveryOptions.DisableScoreReportTiming.Length > 0 Then
             objDeliveryOptions.SetDeliveryOptionIntoResult("SROT", objDeliveryOptions.DisableScoreReportTiming)
         End If
@@ -483,8 +462,7 @@ Partial Public Class Navigator
         ' stored Flags entry and the caller's ByRef value all agree.
         Flags = lngFlags
         objDeliveryOptions.SetDeliveryOptionIntoResult("Flags", Convert.ToString(lngFlags))
-        objDeliveryOptions.SetDeliveryOptionIntoResult("FV", "1") ' TFS 12402
-        ' TFS 161496
+        objDeliveryOptions.SetDeliveryOptionIntoResult("FV", "1")
         strExternalCenterId = objDeliveryOptions.ExternalCenterID
         strExternalRegistrationId = objDeliveryOptions.ExternalRegistrationID
         lngRegistrationID = objDeliveryOptions.RegistrationID
@@ -493,7 +471,6 @@ Partial Public Class Navigator
         lngCenterUserID = objDeliveryOptions.CenterUserID
         blnCustom = objDeliveryOptions.CustomTest
         lngInstitutionID = objDeliveryOptions.InstitutionID
-        ' TFS 127147
         lngCohortID = objDeliveryOptions.CohortID
         lngUserID = objDeliveryOptions.UserID
         lngOrderProductID = objDeliveryOptions.OrderProductID
@@ -501,7 +478,6 @@ Partial Public Class Navigator
         intDriverId = objDeliveryOptions.DriverID
         lngEventId = objDeliveryOptions.EventID
         lngEventCandidateProductId = objDeliveryOptions.EventCandidateProductID
-        ' TFS 108633
         lngDeliveryModelId = objDeliveryOptions.DeliveryModelID
         lngConfigurableTools = objDeliveryOptions.ConfigurableTools
         lngEnabledTools = objDeliveryOptions.EnabledTools
@@ -524,18 +500,14 @@ Partial Public Class Navigator
         Dim ndsGroups As Xml.XmlNodeList
         ' get the groups that need to be assigned.
         ndsGroups = mobjResultXml.DocumentElement.SelectNodes("Props/Item[@OT=30]")
-        ' TFS 930283
         If ndsGroups.Count > 0 AndAlso Not mobjStorage.GroupQuestionsExist(lngCohortID, lngEventId, lngInstitutionID) Then
             Dim ndGrp As Xml.XmlElement
             For Each ndGrp In ndsGroups
-                ' TFS 879403
                 SetAttributeValue(ndGrp, "Del", Convert.ToString(7))
             Next
         End If
 
-        ' TFS 212550
         If Convert.ToInt32(GetAttributeValue(mobjResultXml.DocumentElement, "Adaptive", "0")) = 1 Then
-            ' TFS 1132531
             AddCandidateEnemies(lngCandidateID, lngFormID)
         End If
 
@@ -545,7 +517,6 @@ Partial Public Class Navigator
             blnScoreReport = True
         End If
 
-        ' TFS 845849
         Dim nlReportingGroups As Xml.XmlNodeList = ResultXml.DocumentElement.SelectNodes("Props/Group[@CGI]")
         Dim lastSeqs As System.Text.StringBuilder = New System.Text.StringBuilder()
         For Each group As Xml.XmlElement In nlReportingGroups
@@ -643,7 +614,6 @@ Partial Public Class Navigator
         Return mlngResultID
     End Function
 
-    ' TFS 607263
     Friend Sub ResetLastLoaded()
         ' This makes the last loaded result the current result again.
         mlngLastLoadedResultID = mlngResultID
@@ -686,7 +656,6 @@ Partial Public Class Navigator
         End While
         ' Navigation may land on a different element than the one requested.
         ndTest = GoToElement(ndTest)
-        ' TFS 11240
         If ndTest IsNot ndResult Then
             ' When navigation moved elsewhere, the current element is set to the test-side
             ' counterpart of where it landed.

@@ -213,7 +213,7 @@ Public Class Item
             'In some rare seneraios during the read operation dataset may contain old data if essay 
             'file record with that item id is not avaliable then reader will return empty dataset 
             'when we are overwriting itemessayid. To avoid such conditions we are skipping null check 
-            'condition after the read operation. Made changes in WS-100133.
+            'condition after the read operation.
             If (mstrItemEssayId.Length = 0 OrElse mblnEssayInDataset = False) Then
                 If GetEssayData() = True Then
                     If mdsEssay.Tables(0).Rows(0).IsNull("ItemEssayId") = False Then
@@ -233,7 +233,6 @@ Public Class Item
 
     Public ReadOnly Property ItemSequence As String
         Get
-            ' Rollback for WS-113084
             If (IsTutorialItem() = True) Then
                 Return "0"
             Else
@@ -889,7 +888,7 @@ Public Class Item
     Public ReadOnly Property IsAdaptive As Boolean
 
         Get
-            'Bug 58231 - Fix for Breaking Check Item, If the Result rather than the Item has the attribute we're adaptive.
+            'Fix for Breaking Check Item, If the Result rather than the Item has the attribute we're adaptive.
             Return (ResultItemElement.GetAttributeNode("Diff") IsNot Nothing)
 
         End Get
@@ -1023,7 +1022,7 @@ Public Class Item
             ' lets the script run.
             strScript = Me.ScoringScript
 
-            ' IndexOf is 10 times faster than Contains.  See WS-27426 for details.
+            ' IndexOf is 10 times faster than Contains.
             ' Scripts must have a function called scoreItem. Come up with different names for everything else.
             If strScript.IndexOf("scoreItem", StringComparison.Ordinal) >= 0 Then
                 Dim objItemScriptVariables As New ItemScriptVariables
@@ -1076,7 +1075,7 @@ Public Class Item
 
             Throw New Exception(objMessage.ToString(), ex)
         Catch ex As Exception
-            ' Fix in for WS-7495: One impossible to repeat event log entry - reason
+            ' One impossible to repeat event log entry - reason
             '                     altering navigator get into an inconsistent state
             '
             Throw
@@ -1115,7 +1114,7 @@ Public Class Item
                 Dim custcopyanswer = mobjItem.GetAttribute("Custom_copyanswer")
 
                 If Not String.IsNullOrEmpty(custcopyanswer) Then
-                    ' Fix for WS-107388 (explicit call to GetEnumerator to avoid .NET Runtime 4 bug)
+                    ' Explicit call to GetEnumerator to avoid .NET Runtime 4 bug
                     If Not mblnAnswerCopied Then
                         Dim itor = mobjItem.OwnerDocument.DocumentElement.SelectNodes("Props/Item[@Name = '" & custcopyanswer & "']").GetEnumerator
 
@@ -1169,7 +1168,7 @@ Public Class Item
             Dim strAnswer As String
             Dim decRawScore As Decimal
 
-            ' WS-30965 Trim off leading and trailing spaces
+            ' Trim off leading and trailing spaces
             If Not UseEssayScoring Then
                 ' Only the types listed next are trimmed and graded here. LiveApplication,
                 ' External and Comment have their own branches, and every other type is stored
@@ -1210,7 +1209,7 @@ Public Class Item
                             Dim rvs As String
                             Select Case ItemType
                                 Case "Programming", "ShortAnswer", "InputText"
-                                    ' WS-118382 Eliminate illegal characters that are escaped in Facets prior to SQL Server insertion
+                                    ' Eliminate illegal characters that are escaped in Facets prior to SQL Server insertion
                                     rvs = New String(strAnswerList.Where(Function(ch) XmlConvert.IsXmlChar(ch)).ToArray())
 
                                 Case Else
@@ -1244,7 +1243,7 @@ Public Class Item
                             If ScoringMethod = ItemScoringMethod.MultiKeyExpression Then
                                 Dim ParsedAnswer = strAnswer
                                 Dim objProgramming As Programming
-                                'Fix for WS-141307 (Selected Options fields are not retaining incorrect selections upon navigation within the test)
+                                'Selected Options fields are not retaining incorrect selections upon navigation within the test
                                 Select Case ItemType
 
                                     Case "MultipleChoice", "PassageSelect", "PassageHighlight", "OptionSelect", "PointClick"
@@ -1355,7 +1354,7 @@ Public Class Item
                         If bolScoreChanged Then Score = decRawScore
 
                     Case "LiveApplication"
-                        'LMS-46990 Set decRawScore from the value returned by the external web service
+                        'Set decRawScore from the value returned by the external web service
 
                         If Not String.IsNullOrWhiteSpace(strAnswerList) Then
 
@@ -1431,7 +1430,7 @@ Public Class Item
 
             Else
                 '===================================================================
-                '// WS-29347: Essay data will now be stored IN THE DATABASE.
+                '// Essay data will now be stored IN THE DATABASE.
                 '===================================================================
                 '// Only save if the answer is not blank
                 If Me.IsEssayFile = False Then
@@ -1455,7 +1454,7 @@ Public Class Item
                         '// the possibility that the itemid might ever point to the current
                         '// item!
                         If mdsEssay IsNot Nothing Then
-                            'Fix for WS-105665 In case of when essay file is found and saved as blank,
+                            'In case of when essay file is found and saved as blank,
                             'need to update the data in essay dataset
                             'in-order to avoid sql error for inserting record twice while running group scoring it is require to reset the dataset along with flag
                             If mblnEssayInDataset = True Then
@@ -1677,7 +1676,7 @@ Public Class Item
 
     Public ReadOnly Property Scenario As String
         Get
-            '//LMS-52087  Coverity Fix 0338:Operands don't affect result (CONSTANT_EXPRESSION_RESULT) 
+            '//Coverity Fix 0338:Operands don't affect result (CONSTANT_EXPRESSION_RESULT) 
             '//Result Attribute is not available for RemoteItem Scenarios.Removed Navigator.ObjectType.objResultScenario
             Return VELTADORUtility.GetAttributeFromInheritedObjectType(ResultItemElement, "Name", Navigator.ObjectType.objScenario)
         End Get
@@ -2253,7 +2252,6 @@ Public Class Item
                         selected = Array.IndexOf(answers, intPos.ToString()) >= 0
                     Else
                         'verify incase randamized option clicked by user is already selected
-                        'ITSDEV-15645
                         selected = answerValue.Equals("1", StringComparison.Ordinal)
                         ' Only the current step comes from answerValue. A "1" adds the option
                         ' to the sorted answer list and writes ans at once, so later steps see
@@ -2408,7 +2406,7 @@ Public Class Item
                 ElseIf Not scoredAllDistractors Then
                     ' If still options available and all answers not keyed yet then check if possible key now!
                     For Each objKey As String In possibleKeys
-                        'Fix for WS-62437 ?Score on Item is not updated according to the answer provided by the student of ITSCASTMONO Test
+                        'Score on Item is not updated according to the answer provided by the student of ITSCASTMONO Test
                         If strAnswers.Equals(objKey, StringComparison.Ordinal) Then
                             ' The whole sorted answer string must equal a remaining
                             ' alternative exactly. Answers "1,3" match key "1,3" but not a key
@@ -2655,7 +2653,7 @@ Public Class Item
         Return False
     End Function
 
-    'WS-32938: If it is not a tutorial item or a survey item or a non-queryable item; count it for reviews and score calculations.
+    'If it is not a tutorial item or a survey item or a non-queryable item; count it for reviews and score calculations.
     Public Function IsQuestion() As Boolean
         If IsQueryable() AndAlso
             Not IsSurveyItem() AndAlso
@@ -2854,7 +2852,7 @@ Public Class Item
 
                     skipCharMatch = False
 
-                    ' WS-33768: 'whitespace tag' (Ignore Spaces) should ignore the quantity of 
+                    ' 'whitespace tag' (Ignore Spaces) should ignore the quantity of 
                     ' spaces supplied by the student, not just the number of spaces
                     ' in the strKey.
                     Select Case currentChar
@@ -2990,7 +2988,6 @@ Public Class Item
                 keyFound = False
 
                 ' First guard against key lists that contain no keys.
-                'Fix for WS-51123
                 ' With the History Tool implementation, DOES Operation could return partially
                 ' constructed atoms where some of the keys are unfilled.
                 If arrKeys(i).Length <> 0 Then
@@ -3006,9 +3003,8 @@ Public Class Item
                     If ScoringMethod = ItemScoringMethod.WeightedAnswer Then
 
                         ' Set up the weightList for the conitinuation criteria.
-                        ' Fix for WS-63865 - (A Quick Fix) to fix the array out of boundary exception when item type is not mentioned in switch case.
+                        ' (A Quick Fix) to fix the array out of boundary exception when item type is not mentioned in switch case.
 
-                        'Fix for WS-48108
                         ' If an additional popup is closed then key list weight variable will be empty.
 
                         Dim weightList = GetScoringList(arrKeyWeights, i, ",")
@@ -3049,10 +3045,9 @@ Public Class Item
                                 Next
 
                             Case "InputText", "InputNumber", "ShortAnswer"
-                                'WS-4137
                                 'do not need to check for judgingcriteria since key cantains them.
                                 If upperResponseList = upperResponses Then
-                                    'WS-3234 - 16162 - Resolved the problem of an incomplete or incorrect answer,
+                                    'Resolved the problem of an incomplete or incorrect answer,
                                     'the problem of scoring was reported but failed to remedy this error. While this
                                     'was the problem at that time, it did not resolve the issue for <appendix> startups
                                     'which involve two definations separated by a comma.
@@ -3215,7 +3210,7 @@ Public Class Item
                 End If
             Next
 
-            'Fix for WS-57142 (lets get rid of key list it is no longer needed)
+            'Lets get rid of key list it is no longer needed
             arrKeys = Nothing
             arrKeyWeights = Nothing
         Else
@@ -3231,7 +3226,7 @@ Public Class Item
             End If
         End If
 
-        'LMS-49064  Weight is a multiplier
+        'Weight is a multiplier
         'Score should be raw score * weight
 
         decScore = decScore * Me.Weight
@@ -3368,7 +3363,6 @@ Public Class Item
                                     ' Check for dash to see if it is a range. (If not, use check from before)
 
                                     If (arrKeyParts(k).IndexOf("-", StringComparison.Ordinal) <> -1) Then
-                                        'Fix for WS-55383 
                                         arrRangeSplit = arrKeyParts(k).Split("-"c)
                                         ' A part containing '-' is an inclusive range: key
                                         ' "1&2-4" accepts "1&3" and rejects "1&5". A bound
@@ -3379,14 +3373,13 @@ Public Class Item
                                             scored = False
                                             Exit For
                                         End If
-                                        'endFix for WS-55383 
 
                                     ElseIf Not arrTempSplit(k).Trim().Equals(arrKeyParts(k).Trim(), StringComparison.Ordinal) Then
                                         ' Compare the individual numbers - numerator then denominator. Use string compare and avoid changing the
                                         ' data type from decimal to int etc. 
                                         ' Note: atimon always returns valid fractions in the respose and end with either "&" or "&integer".
 
-                                        ' Fix for WS-37258 - Atimon won't launch from the Student Master
+                                        ' Atimon won't launch from the Student Master
                                         ' Returned in the score to the Atimon when student master tool clicks the score button
                                         scored = False
                                         Exit For
@@ -3403,7 +3396,6 @@ Public Class Item
                 arrDelimitedKeys = Nothing
             End If
             ' If the answer has been found correct then no need to iterate other keys (and also scored value will be set to false in the other iterations)
-            ' fix for WS-38548
             If scored Then
                 Select Case ScoringMethod
                     Case ItemScoringMethod.Standard
@@ -3434,14 +3426,14 @@ Public Class Item
             End If
         Next
 
-        'Fix for WS-57142 (lets get rid of key list it is no longer needed)
+        'Lets get rid of key list it is no longer needed
         arrKeys = Nothing
-        'Fix for WS-42434 (lets get rid of keyweight array as its no longer needed)
+        'Lets get rid of keyweight array as its no longer needed
         arrKeyWeights = Nothing
 
         ' The remaining logic is the same as in the original logic
 
-        ' LMS-49064  Weight is a multiplier
+        ' Weight is a multiplier
         ' Score should be raw score*weight
 
         decScore = decScore * Me.Weight
@@ -3525,7 +3517,7 @@ Public Class Item
             ' column and text. The engine is disposed in Finally on every path.
             Throw New Exception(objMessage.ToString(), ex)
         Catch ex As Exception
-            ' Fix for WS-7495: One impossible to repeat event log entry - reason
+            ' One impossible to repeat event log entry - reason
             '                  altering navigator get into an inconsistent state
             '
             Throw

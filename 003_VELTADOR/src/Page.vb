@@ -1984,7 +1984,6 @@ Public Class Page
 
         blnReadOnly = IsReadOnly
 
-        'Viewpoint 3.5.1 Skips SPM 5297, 6549 (Dev Task 7026)
         If NavigatorObject.IgnoreReviewDeliveryMode = False AndAlso NavigatorObject.ReviewMode <> Navigator.ReviewNavigationModes.reviewNone Then
             lngDeliveryModes = lngDeliveryModes Or 4
         End If

@@ -441,7 +441,7 @@ Partial Public Class TagHandler
 
                     End If
 
-                    ' SCR #50905. Set these variables here.
+                    ' Set these variables here.
                     ParamList.RemoveAll()
                     mudtCurrentItemPart = VELTADOR.Generate.ItemPartType.EnumNotFound
                     mblnIsOldItemPart = False

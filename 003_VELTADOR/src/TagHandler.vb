@@ -30,7 +30,6 @@ Partial Public Class TagHandler
   Private Const TAGNAME_STYLE As String = "STYLE"
   Private Const TAGNAME_STYLE_END As String = "/STYLE"
 
-  'Bug#10084
   Private Const TAGNAME_DONOTSCRAMBLE As String = "DONOTSCRAMBLE"
   Private Const TAGNAME_DONOTSCRAMBLE_END As String = "/DONOTSCRAMBLE"
 
@@ -288,7 +287,6 @@ Partial Public Class TagHandler
   Private Const TAGNAME_CPIC As String = "CPIC"
   Private Const TAGNAME_CPIC_END As String = "/CPIC"
 
-  'Bug#16302
   Private Const TAGNAME_STRINGRESOURCE As String = "STRINGRESOURCE"
 
   Private Const TAGNAME_IMG As String = "IMG"
@@ -544,7 +542,7 @@ Partial Public Class TagHandler
   Private mblnIgnoreUncachables As Boolean
   Private mblnIgnoreNavigateTags As Boolean
 
-  'BugITS5399 : Splitter Tag should not open a new Window.
+  'Splitter Tag should not open a new Window.
   ' Need a way to turn off parsing if necessary
   Private mblnIgnoreITSProtocolParsing As Boolean
 
@@ -557,7 +555,7 @@ Partial Public Class TagHandler
   'item url
   Private mstrUrid As String = Nothing
 
-  'BugITS4424 : A variable to store if we should show/hide EssayBlocks
+  'A variable to store if we should show/hide EssayBlocks
   Private mblnIgnoreEssayBlock As Boolean = False
 
   'Stores prefill string urid, to automatically add an extension
@@ -1052,7 +1050,7 @@ Partial Public Class TagHandler
           ' assigned. Setting False leaves Scramble as it was and does not turn scrambling back
           ' on.
           If Value Then
-              ' CHANGE BugITS5270+ Sep14,2010.  the issue was notification/bulletins were generated in the subject/body of e-mail bull creation screen
+              ' The issue was notification/bulletins were generated in the subject/body of e-mail bull creation screen
               mobjGenerate.Scramble = False
           End If
       End Set

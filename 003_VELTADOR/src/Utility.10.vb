@@ -16,7 +16,7 @@ Partial Friend Module Utility
     ''' program, form, section name, language, key, passage key, isGroup and forceToPretest.
     ''' </summary>
     Private Sub AddToDynamicTestXml(ByVal storageObject As Storage.IStorage, ByVal testXml As XmlDocument, ByVal parentGroup As XmlElement, ByVal keyToAdd As String, ByVal itemKeyToAddToPassage As String, ByVal isGroup As Boolean, ByVal formId As Int64, ByVal adaptiveSectionIdString As String, ByVal language As String, forceToPretest As Boolean, ByVal scoring As Report)
-        ' Task# 20777 - If the Section has a collection of sequential Individual items we'll build the FrameURIDs we find 
+        ' If the Section has a collection of sequential Individual items we'll build the FrameURIDs we find 
         ' into the testXML so we can cache it if we know it won't change.
         ' This change means the same section can contain both scorable and unscored items.  In other words
         ' a section can contain both scorable and unscored items.
@@ -68,7 +68,7 @@ Partial Friend Module Utility
             itemId = Convert.ToInt64(keyToAdd)
         End If
 
-        ' Task #27802 - This caching code is modified to cache the entire scoring section.
+        ' This caching code is modified to cache the entire scoring section.
         ' We check it for items and then append the item properties or create a new Group or Item.
         ' The Scoring section contains Group, Subgroup, Item, Condition objects.
         ' The Test section contains Group subgroup and item and their Properties (as XmlElements of the same name without attributes).
@@ -79,7 +79,7 @@ Partial Friend Module Utility
             tempXmlDocument.LoadXml(Storage.Resources.GetResource("BlankTest"))
             scoredSectionXml = CType(tempXmlDocument.DocumentElement.SelectSingleNode("Test/Group"), XmlElement)
 
-            ' Task# 18868 - if the banked item count is one, we need to create a group and pass the parent groups randomized and grouped info to the child group
+            ' If the banked item count is one, we need to create a group and pass the parent groups randomized and grouped info to the child group
             Dim selectedData = storageObject.GetAdaptiveSelectedData(formId, adaptiveSectionId, language, groupId, itemId)
 
             ' Exactly one row in table 0 means the section is wrapped in a new group built from
@@ -160,7 +160,7 @@ Partial Friend Module Utility
                     Dim reportingGroupElement = CType(tempXmlDocument.DocumentElement.SelectSingleNode("Report//Group[@Name='" + groupName + "']"), XmlElement)
 
                     If reportingGroupElement Is Nothing Then
-                        ' TFS #374 - to appease the Operational Insight tool need to add group at root level
+                        ' To appease the Operational Insight tool need to add group at root level
                         reportingGroupElement = tempXmlDocument.CreateElement("Group")
                         reportingGroupElement = CType(reporting.AppendChild(reportingGroupElement), XmlElement)
                         ' need to add any attributes for the group here
@@ -181,11 +181,9 @@ Partial Friend Module Utility
                         Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "RawMinScore", Convert.ToString(rowLocal("MinAbility")))
                         Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "RawCutScore", Convert.ToString(rowLocal("CutAbility")))
 
-                        ' Task#24786
                         Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "StartAbility", Convert.ToString(rowLocal("StartAbility")))
                         Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "StartInformation", Convert.ToString(rowLocal("StartInformation")))
 
-                        ' Task# 30746
                         If Not rowLocal.IsNull("Description") Then
                             Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "Description", Convert.ToString(rowLocal("Description")))
                         End If
@@ -221,7 +219,7 @@ Partial Friend Module Utility
                             Case Else ' 1PL adaptive
                                 If Convert.ToString(rowLocal("AdaptiveScale")).Equals("RIT", StringComparison.Ordinal) Then
                                     Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "ScoringType", "5")
-                                Else 'TFS#40061, 76159
+                                Else
                                     Storage.VELTADORUtility.SetPropertyValue(reportingGroupElement, "ScoringType", "6")
                                 End If
                         End Select
@@ -430,7 +428,7 @@ Partial Friend Module Utility
             resultDocumentFragment.InnerXml = itemStringBuilder.ToString()
             props.AppendChild(resultDocumentFragment)
 
-            ' TFS #856 - Need to find the result group associated with the subgroup being expanded
+            ' Need to find the result group associated with the subgroup being expanded
             ' NOTE: This is now the passage group that contians items in the result/groups/<passage>
             resultGroupElement = CType(props.SelectSingleNode("*[@Key='" & keyToAdd & "']"), XmlElement)
 

@@ -399,7 +399,7 @@ Partial Module Utility
         If Not String.IsNullOrEmpty(altText) Then
             Dim modifiedAltText As String
             modifiedAltText = altText
-            'Bug: 107018- Adding the shortcut key informations following the first 20 characters of alt text.
+            'Adding the shortcut key informations following the first 20 characters of alt text.
             'The displaying limit of 20 characters was fixed in UI1.
             If modifiedAltText.Length > 20 Then
                 ' userAgent must not be Nothing once the text exceeds 20 characters; the

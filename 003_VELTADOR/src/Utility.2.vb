@@ -134,7 +134,7 @@ Partial Friend Module Utility
                 ' Set after the attribute loop so it replaces any Name attribute copied from the
                 ' item.
                 VELTADORUtility.SetElementValue(xmlPropertiesElem, "Name", itemName)
-                'Per DE9807, Set the Object Type based on adaptive or generated item
+                'Set the Object Type based on adaptive or generated item
                 If adaptiveItemId <> 0 Then
                     VELTADORUtility.SetElementValue(xmlPropertiesElem, "ObjectType", "4")
                 Else
@@ -262,7 +262,7 @@ Partial Friend Module Utility
                 VELTADORUtility.SetElementValue(xmlPropertiesElem, "KeyWeight1", keyWeights.ToString())
             End If
             VELTADORUtility.SetElementValue(xmlPropertiesElem, "Name", itemName)
-            'Per DE9807, Set the Object Type based on adaptive or generated item
+            'Set the Object Type based on adaptive or generated item
             If adaptiveItemId <> 0 Then
                 VELTADORUtility.SetElementValue(xmlPropertiesElem, "ObjectType", "4")
             Else

@@ -334,7 +334,6 @@ Partial Module Utility
         Return String.Empty
     End Function
 
-    ' SCR #260019
     Public Sub SetSecureBrowserInformation(
             UserAgent As String,
             ByRef SecureBrowserVersion As String,
