@@ -126,7 +126,7 @@ Partial Public Class CMD
                             'answers are automatically cleared in 'UnAppliedAnswers' - if they existed, this check 
                             'would never work.
                             VELTADORUtility.SetCascadingAttribute(.CurrentPage.XMLResultElement, "ronly", "True")
-                            VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(11))
+                            VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(CInt(Navigator.DeliverableOptions.delvOnlyReviewAllowed)))
                         End If
                     Else
 

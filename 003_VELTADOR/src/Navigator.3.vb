@@ -172,8 +172,8 @@ Partial Public Class Navigator
 				mobjCurrentXMLElement = VELTADORUtility.GetTestElement(objResultItem, TestXml, True)
 				' Mark the section's children as deleted, but keep the section itself
 
-				VELTADORUtility.SetCascadingAttribute(objAdaptiveResultSection, "Del", Convert.ToString(6))
-				VELTADORUtility.SetAttributeValue(objAdaptiveResultSection, "Del", Convert.ToString(0))
+				VELTADORUtility.SetCascadingAttribute(objAdaptiveResultSection, "Del", Convert.ToString(CInt(DeliverableOptions.delvNoAIRAdaptiveRestart)))
+				VELTADORUtility.SetAttributeValue(objAdaptiveResultSection, "Del", Convert.ToString(CInt(DeliverableOptions.delvYes)))
 				' Check whether the result is in review
 				Dim blnIsReview As Boolean = Convert.ToBoolean(VELTADORUtility.GetAttributeValue(ResultXml.DocumentElement, "IsReview", "False"))
 				' Outside review, a last child with GFD=2 is restored and navigation continues
@@ -181,7 +181,7 @@ Partial Public Class Navigator
 				' MaxItems check.
 				If Not blnIsReview AndAlso Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "GFD", "0")) = 2 Then
 					' Restore the current item and navigate from it
-					VELTADORUtility.SetCascadingAttribute(objResultItem, "Del", Convert.ToString(0))
+					VELTADORUtility.SetCascadingAttribute(objResultItem, "Del", Convert.ToString(CInt(DeliverableOptions.delvYes)))
 					SetCurrentElementToParent(objAdaptiveResultSection, objResultItem)
 					SetTestCurrent(objResultItem)
 					Navigate(startNavigation, "", EnumReviewToCaller.Normal)
@@ -200,7 +200,7 @@ Partial Public Class Navigator
 
 				' In review, or when the maximum number of items is reached, delete the section and leave review mode
 				If blnIsReview OrElse (maxItems > 0 AndAlso (intNumRestarts >= maxItems)) Then
-					VELTADORUtility.SetAttributeValue(objAdaptiveResultSection, "Del", Convert.ToString(6))
+					VELTADORUtility.SetAttributeValue(objAdaptiveResultSection, "Del", Convert.ToString(CInt(DeliverableOptions.delvNoAIRAdaptiveRestart)))
 					UnsetReviewMode()
 				End If
 				' This runs on every path that reaches here, whether or not the section was
@@ -657,9 +657,9 @@ Partial Public Class Navigator
 			' RNV defaults to 1, so only an explicit 0 marks the group Del=4. When both RNV=0 and
 			' RNO=1 are set, RNV takes precedence.
 			If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objGroup, "RNV", "1")) = 0 Then
-				VELTADORUtility.SetAttributeValue(objGroup, "Del", Convert.ToString(4))
+				VELTADORUtility.SetAttributeValue(objGroup, "Del", Convert.ToString(CInt(DeliverableOptions.delvNoNoNavigation)))
 			ElseIf Convert.ToInt32(VELTADORUtility.GetAttributeValue(objGroup, "RNO", "0")) = 1 Then
-				VELTADORUtility.SetAttributeValue(objGroup, "Del", Convert.ToString(10))
+				VELTADORUtility.SetAttributeValue(objGroup, "Del", Convert.ToString(CInt(DeliverableOptions.delvReviewNavigateOnce)))
 				VELTADORUtility.SetAttributeValue(objGroup, "NRN", "1")
 			End If
 		End If

@@ -503,7 +503,7 @@ Partial Public Class Navigator
         If ndsGroups.Count > 0 AndAlso Not mobjStorage.GroupQuestionsExist(lngCohortID, lngEventId, lngInstitutionID) Then
             Dim ndGrp As Xml.XmlElement
             For Each ndGrp In ndsGroups
-                SetAttributeValue(ndGrp, "Del", Convert.ToString(7))
+                SetAttributeValue(ndGrp, "Del", Convert.ToString(CInt(DeliverableOptions.delvNoCohortQuestions)))
             Next
         End If
 
