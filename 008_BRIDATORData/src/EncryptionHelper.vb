@@ -156,7 +156,7 @@ Public Module EncryptionHelper
         Dim iUpperBound As Integer
         Dim i As Integer
         Dim bytTempArray() As Byte
-        Dim bytBuffer(491) As Byte
+        Dim bytBuffer(KEY_BUFFER_SIZE - 1) As Byte
         Dim rnd As Random
 
         If udt.MajorVer = 1 AndAlso udt.MinorVer >= 1 Then
