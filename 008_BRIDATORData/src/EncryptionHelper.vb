@@ -733,9 +733,7 @@ Public Module EncryptionHelper
     ''' <param name="x">Byte value to convert</param>
     ''' <returns>Two byte string</returns>
     Public Function HexFromByte(ByVal x As Byte) As String
-        Dim tempByte As Byte
-        tempByte = x And Convert.ToByte(255S)
-        Return tempByte.ToString("x").PadLeft(2, "0"c).ToUpperInvariant
+        Return (x And Convert.ToByte(255S)).ToString("x").PadLeft(2, "0"c).ToUpperInvariant
     End Function
 #End Region
 
