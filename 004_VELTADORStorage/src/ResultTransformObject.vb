@@ -27,7 +27,6 @@ Public Class ResultTransformObject
 
 	Private iOverallSequence As Integer = 0
 
-	'DUAL 9889
 	Private reportingGroupCounts As New Dictionary(Of String, Integer)()
 	''' <summary>
 	''' Keyed by reporting group name. Filled only by getElementSequence and read by
@@ -279,7 +278,7 @@ Public Class ResultTransformObject
 		Dim cGroupTotalWeight As Decimal = Nothing
 		Dim bGroupWeighted As Boolean = False
 
-		' TFS# 7770: BA Item Selection Block
+		' BA Item Selection Block
 		Dim blockSelect As Boolean = False
 		Dim blockSelection() As String = Nothing
 		Dim selName As String = String.Empty
@@ -292,7 +291,7 @@ Public Class ResultTransformObject
 
 		If parentElement.MoveNext Then
 
-			' DUAL 9889:  The presence of a non-null value in LimitingReportingGroup will tell
+			' The presence of a non-null value in LimitingReportingGroup will tell
 			' the selection engine to track the reportingGroupCounts for each of the reporting
 			' groups including the current RP in the RPs at this level.
 			limitingReportingGroup = parentElement.Current.GetAttribute("LimitingReportingGroup", "")
@@ -303,7 +302,7 @@ Public Class ResultTransformObject
 			' Under showAllItems both targets stay 0, which later means NumToSelect and
 			' PointsToSelect impose no limit.
 			If Not Me.showAllItems Then
-				' DualTerm #10685: Raw Score Selection
+				' DualTerm: Raw Score Selection
 				tdsNumberToSelect = parentElement.Current.GetAttribute("NumToSelect", "")
 				tdsPointsToSelect = parentElement.Current.GetAttribute("PointsToSelect", "")
 
@@ -326,7 +325,7 @@ Public Class ResultTransformObject
 					Throw New Exception("Both PointsToSelect and NumToSelect were specified. These two properties are mutually exclusive.")
 				End If
 
-				' TFS# 7770 BA Item Selection Block: Possibility that BA will remove status tracking; will 
+				' BA Item Selection Block: Possibility that BA will remove status tracking; will 
 				' need to go another route for determing "lock in"
 				' ignore SB for points selection
 				If (iNumToSelect > 0) AndAlso (mlngCandidateId <> 0) AndAlso (parentElement.Current.GetAttribute("SB", "").Equals("1", StringComparison.Ordinal)) Then
@@ -341,7 +340,7 @@ Public Class ResultTransformObject
 		' not in sequential mode
 		bGlobalRandom = (Me.mxmlMapping Is Nothing OrElse Me.isIncorrectRedeliver) AndAlso (Me.iForceSequential = 0) AndAlso (sSelector.Equals("RANDOM", StringComparison.OrdinalIgnoreCase))
 
-		' TFS# 7770 BA Item Selection Block: Determine the minimum items available 
+		' BA Item Selection Block: Determine the minimum items available 
 		' for randomizing (used later for determining the number sets, items and scenarios to choose)
 		If (bGlobalRandom AndAlso (Not String.IsNullOrEmpty(sSelectionGroups))) Then
 
@@ -394,7 +393,7 @@ Public Class ResultTransformObject
 			ReDim aSeqForcedElements(childElements.Count - 1)
 		End If
 
-		' TFS# 7770 BA Item Selection Block
+		' BA Item Selection Block
 		If (blockSelect) Then
 			' The stored list is comma separated and is sorted so the search below can use
 			' BinarySearch.
@@ -411,7 +410,7 @@ Public Class ResultTransformObject
 			Dim sElementKey As String = childElements.Current.GetAttribute("Key", "")
 			Dim sElementName As String = childElements.Current.GetAttribute("Name", "")
 
-			' Issue #1881: BA Support (3rd party compliance)
+			' BA Support (3rd party compliance)
 			Dim sBAProctor As String = childElements.Current.GetAttribute("PT", "")
 			Dim proctorMode As String = childElements.Current.GetAttribute("ProctorMode", "")
 			Dim isBAProctorMode As Boolean = (Not String.IsNullOrEmpty(sBAProctor)) AndAlso (sBAProctor.Equals("1", StringComparison.Ordinal))
@@ -475,7 +474,7 @@ Public Class ResultTransformObject
 					If (objectTotal = CInt(DeliveryConstants.ObjectTypes.OBJ_ITEM_SET_TOP_LEVEL)) Then
 						aSeqItems(numItems).Key = childElements.Current.GetAttribute("Key", "")
 						aSeqItems(numItems).ObjectType = objectTotal
-						' DUAL-9889 MTS - Handle reporting groups for item sets.
+						' MTS - Handle reporting groups for item sets.
 						aSeqItems(numItems).SelectionWeight = 0
 						aSeqItems(numItems).RawMaxScore = 0
 						If Not Me.isIncorrectRedeliver AndAlso Me.mxmlMapping Is Nothing Then
@@ -486,7 +485,7 @@ Public Class ResultTransformObject
 
 						aSeqItems(numItems).SelectionGroupParent = childElements.Current.GetAttribute("SGP", "")
 
-						' DUAL-9889 MTS - Place the reporting group attribute on the selected object
+						' MTS - Place the reporting group attribute on the selected object
 						aSeqItems(numItems).ReportingGroups = childElements.Current.GetAttribute("RP", "")
 						aSeqItems(numItems).IsBlockedSelection = False
 						numItems += 1
@@ -494,12 +493,12 @@ Public Class ResultTransformObject
 					ElseIf (objectTotal = CInt(DeliveryConstants.ObjectTypes.OBJ_SCENARIO_TOP_LEVEL)) Then
 						aSeqScenarios(numScenarios).Key = childElements.Current.GetAttribute("Key", "")
 						aSeqScenarios(numScenarios).ObjectType = objectTotal
-						' DUAL-9889 MTS - Handle reporting groups for scenarios.
+						' MTS - Handle reporting groups for scenarios.
 						aSeqScenarios(numScenarios).SelectionWeight = 0
 						aSeqScenarios(numScenarios).Sequence = 0
 						aSeqScenarios(numScenarios).RawMaxScore = 0
 						aSeqScenarios(numScenarios).SelectionGroupParent = childElements.Current.GetAttribute("SGP", "")
-						' DUAL-9889 MTS - Place the reporting group attribute on the selected object
+						' MTS - Place the reporting group attribute on the selected object
 						aSeqScenarios(numScenarios).ReportingGroups = childElements.Current.GetAttribute("RP", "")
 						aSeqScenarios(numScenarios).IsBlockedSelection = False
 						numScenarios += 1
@@ -514,7 +513,7 @@ Public Class ResultTransformObject
 					aSeqForcedElements(numAttachedItems).SelectionGroupParent = childElements.Current.GetAttribute("SGP", "")
 					aSeqForcedElements(numAttachedItems).IsBlockedSelection = False
 
-					' DUAL-9889 MTS - Include the reporting groups with the raw item
+					' MTS - Include the reporting groups with the raw item
 					aSeqForcedElements(numAttachedItems).ReportingGroups = childElements.Current.GetAttribute("RP", "")
 
 					' BA Item Assessor
@@ -542,7 +541,7 @@ Public Class ResultTransformObject
 					aSeq(numRandItems).Key = childElements.Current.GetAttribute("Key", "")
 					aSeq(numRandItems).ObjectType = objectTotal
 					aSeq(numRandItems).Enemies = childElements.Current.GetAttribute("Enemies", "")
-					' DUAL-9889 MTS - Configure the RP attribute by tracking in the parent object
+					' MTS - Configure the RP attribute by tracking in the parent object
 					aSeq(numRandItems).ReportingGroups = childElements.Current.GetAttribute("RP", "")
 
 					' BA Item Assessor
@@ -599,7 +598,7 @@ Public Class ResultTransformObject
 					' candidate's stored list are marked. numUnavailable counts them for the
 					' reuse allowance.
 					If (blockSelect) AndAlso (objectTotal <> CInt(DeliveryConstants.ObjectTypes.OBJ_ITEM_SET_TOP_LEVEL)) AndAlso (objectTotal <> CInt(DeliveryConstants.ObjectTypes.OBJ_SCENARIO_TOP_LEVEL)) Then
-						' TFS# 7770 block selection
+						' block selection
 						Dim itemName As String = childElements.Current.GetAttribute("Name", "")
 						aSeq(numRandItems).Name = itemName
 
@@ -660,7 +659,7 @@ Public Class ResultTransformObject
 				iNumToSelect = aSeq.Length + aSeqForcedElements.Length - availableItems
 			End If
 
-			' DUAL-9889 -- If the top level (or Question Pool level) selection already
+			' If the top level (or Question Pool level) selection already
 			' includes being larger than the number to select, do not select more items.
 			If reportingGroupCounts.ContainsKey(limitingReportingGroup) Then
 				' reportingGroupCounts only gains keys from getElementSequence, which drops
@@ -681,7 +680,7 @@ Public Class ResultTransformObject
 			' item can be reused because only 4 unblocked ones exist.
 			Dim numSeqElements As Integer = iNumToSelect + numUnavailable - aSeq.Length
 
-			' TFS 7770: Begin BA item block selection --------
+			' Begin BA item block selection --------
 			Dim sbSelectionName As New StringBuilder()
 
 			If (numSeqElements < 0) Then
@@ -766,7 +765,7 @@ Public Class ResultTransformObject
 					selected = False
 				End If
 
-				' TFS 7770: Begin BA block item selection - This should only occur when blockSelect = True
+				' Begin BA block item selection - This should only occur when blockSelect = True
 				' Scenarios or Item Sets need no special processing for block selection
 				If (selected) AndAlso (blockSelect) Then
 					If (aSeq(randValue).IsBlockedSelection) Then
@@ -796,7 +795,7 @@ Public Class ResultTransformObject
 
 					End If ' If (selected)
 				End If ' If (selected) AndAlso (blockSelect)
-				' TFS 7770: End BA block item selection
+				' End BA block item selection
 
 				' decrement if selection is not selected for any parental limitations
 				If (selectingGroupParent) AndAlso (Not selected) Then
@@ -811,12 +810,12 @@ Public Class ResultTransformObject
 
 					' DualTerm -- Only include items that do not exceed the points to select
 					If (Not isPointsSelection) OrElse (aSeq.Length = 1) OrElse (aSeq(randValue).RawMaxScore <= numToSelectPts) Then
-						' TFS# 13008: Ensure that the number to select value is honored regardless of whether or not the number of available
+						' Ensure that the number to select value is honored regardless of whether or not the number of available
 						' items remaining may be greater than the number that can be obtained if all remaining items are chosen
 						aSeqItems(numItems).Key = aSeq(randValue).Key
 						aSeqItems(numItems).ObjectType = aSeq(randValue).ObjectType
 
-						' DUAL-9889 -- Include the RP data from the child since RP data will be included at the leaf level
+						' Include the RP data from the child since RP data will be included at the leaf level
 						aSeqItems(numItems).ReportingGroups = aSeq(randValue).ReportingGroups
 
 
@@ -861,7 +860,7 @@ Public Class ResultTransformObject
 
 			End While
 
-			' TFS# 13504: Exception thrown if the number to select cannot be met by the items available
+			' Exception thrown if the number to select cannot be met by the items available
 			If (Not isPointsSelection) AndAlso (iNumToSelect > numAttachedItems) Then
 				' A count shortfall throws. In points mode, falling short of the points is not
 				' an error.
@@ -935,7 +934,7 @@ Public Class ResultTransformObject
 			End If
 			' End 10.2 BA ------
 
-			' TFS# 7770 Block selected items to prevent multiple selections
+			' Block selected items to prevent multiple selections
 			If blockSelect AndAlso (sbSelectionName.Length > 0) Then
 				mobjStorage.UpdateBlockedSelections(mlngCandidateId, mlngFormId, mlngEventId, selName, sbSelectionName.ToString())
 			End If ' If (blockSelect) AndAlso (sbSelectionName.Length > 0)

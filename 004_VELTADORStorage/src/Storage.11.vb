@@ -226,7 +226,6 @@ Partial Public Class Storage
                     params(1) = SqlHelper.MakeParam("@Active", SqlDbType.Bit, 0, DBNull.Value)
                 End If
                 Dim s As String
-                ' Bug 12892 - Moved from WriteResultRecord
                 If resultXml IsNot Nothing AndAlso resultXml.DocumentElement.GetAttributeNode("UIRF") IsNot Nothing Then
                     s = resultXml.DocumentElement.GetAttribute("UIRF")
                     If VELTADORUtility.IsStringNumeric(s) Then
@@ -293,7 +292,6 @@ Partial Public Class Storage
                 End If
                 params(14) = SqlHelper.MakeParam("@NumSecondsQuestion", SqlDbType.BigInt, 8, numSecondsQuestion)
                 params(15) = SqlHelper.MakeParam("@NumSecondsTest", SqlDbType.BigInt, 8, numSecondsTest)
-                ' Bug 12892 - Moved from WriteResultRecord
                 If resultXml IsNot Nothing AndAlso resultXml.DocumentElement.GetAttributeNode("UIRI") IsNot Nothing Then
                     s = resultXml.DocumentElement.GetAttribute("UIRI")
                     If VELTADORUtility.IsStringNumeric(s) Then
@@ -470,7 +468,7 @@ Partial Public Class Storage
     End Sub
 
     ''' <summary>
-    ''' Presently Only Dataset Version IDU-9645
+    ''' Presently Only Dataset Version
     ''' </summary>
     Public Overrides Function GetAdaptiveData(ByVal formId As Int64, ByVal language As String, ByVal version As Integer) As DataSet
 
