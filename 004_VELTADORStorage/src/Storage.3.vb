@@ -32,12 +32,12 @@ Partial Public Class Storage
         ' ProgramID|urid|RESOURCE|language with "\" turned into "/" and then upper-cased. For
         ' example, ProgramID 7, urid "items\a.xml" and language "en" give
         ' "7|ITEMS/A.XML|RESOURCE|EN".
-        Dim objMach As Byte()
+        Dim resourceData As Byte()
         Dim xmlDoc As XmlDocument
         Dim objCache As Cache
         Dim reType As TypeInfo.EnumResourceTypes = Nothing
 
-        objMach = Nothing
+        resourceData = Nothing
         objCache = VELTADORUtility.GetCache(Me.IgnoreCache)
         Dim strRefId As String = Nothing
         Dim strResourceString As String = Nothing
@@ -49,7 +49,7 @@ Partial Public Class Storage
             strRefId = strRefId.ToUpperInvariant()
             'See if we already have the file data or some information on how to load it intelligently.
             GetResourceInfoFromCache(strRefId, reType, intVersion)
-            ' A hit on the info entry alone is not enough. If the data entry is gone, objMach
+            ' A hit on the info entry alone is not enough. If the data entry is gone, resourceData
             ' stays Nothing and storage is read below.
             If intVersion > 0 Then
                 'We have data in the cache, may just need to reference it.
@@ -60,13 +60,13 @@ Partial Public Class Storage
                             ' XML is cached as the whole document, but returned as the UTF-16
                             ' bytes of the root element's inner text, the same form the
                             ' storage path returns.
-                            objMach = System.Text.Encoding.Unicode.GetBytes(xmlDoc.DocumentElement.InnerText)
+                            resourceData = System.Text.Encoding.Unicode.GetBytes(xmlDoc.DocumentElement.InnerText)
                         End If
                         Me.ResourceType = reType
                         Me.Version = intVersion
                         Exit Select
                     Case TypeInfo.EnumResourceTypes.rtGraphic, TypeInfo.EnumResourceTypes.rtMedia
-                        objMach = DirectCast(objCache(strRefId), Byte())
+                        resourceData = DirectCast(objCache(strRefId), Byte())
                         Me.ResourceType = reType
                         Me.Version = intVersion
                         Exit Select
@@ -75,7 +75,7 @@ Partial Public Class Storage
                         ' An empty cached string counts as a miss, so empty strings are read
                         ' from storage on every call.
                         If Not String.IsNullOrEmpty(strResourceString) Then
-                            objMach = System.Text.Encoding.Unicode.GetBytes(strResourceString)
+                            resourceData = System.Text.Encoding.Unicode.GetBytes(strResourceString)
                             Me.ResourceType = reType
                             Me.Version = intVersion
                         End If
@@ -89,7 +89,7 @@ Partial Public Class Storage
 
         ' This runs on a cache miss, when there is no cache, or when the cached type matched
         ' none of the cases above.
-        If objMach Is Nothing Then
+        If resourceData Is Nothing Then
             'If it is not a stream, but we can't find the reference in the cache, load it from storage.
             Me.mblnForceLanguageOrBlank = False
             Me.OpenResource(urid, language)
@@ -97,11 +97,11 @@ Partial Public Class Storage
                 Case TypeInfo.EnumResourceTypes.rtElement
                     xmlDoc = Me.ReadElement(False)
                     If Not xmlDoc Is Nothing Then
-                        objMach = System.Text.Encoding.Unicode.GetBytes(xmlDoc.DocumentElement.InnerText)
+                        resourceData = System.Text.Encoding.Unicode.GetBytes(xmlDoc.DocumentElement.InnerText)
                     End If
                     ' XML is cached only when bytes were produced. A missing document is not
                     ' cached, so the next call tries storage again.
-                    If Not objCache Is Nothing AndAlso Not objMach Is Nothing Then
+                    If Not objCache Is Nothing AndAlso Not resourceData Is Nothing Then
                         ' Both entries depend on the resource file and the assembly file, so
                         ' changing either one evicts them. The sliding expiration drops
                         ' entries that are not read within that time.
@@ -117,15 +117,15 @@ Partial Public Class Storage
                     Dim height As Integer = 0
                     Dim width As Integer = 0
                     Dim mediaType As Integer = 0
-                    objMach = Me.ReadMedia(colors, height, width, mediaType, unsecuredCaching)
+                    resourceData = Me.ReadMedia(colors, height, width, mediaType, unsecuredCaching)
                     ' Media is cached only when reType is rtMedia, ReadMedia reported False,
                     ' the security setting is cstAlwaysCacheUnsecured, the data is at most
                     ' MaxMediaSize bytes, and a cache exists. Otherwise every call reads
                     ' storage again.
                     If reType = TypeInfo.EnumResourceTypes.rtMedia AndAlso
                         unsecuredCaching = False AndAlso CachingSecurity = EnumCachingSecurity.High _
-                            AndAlso objMach.Length <= MaxMediaSize AndAlso Not objCache Is Nothing Then
-                        objCache.Insert(strRefId, objMach, New CacheDependency(New String() {Me.GetResourceLocationFromURID(urid), VELTADORUtility.GetAssemblyLocation(Nothing)}), Cache.NoAbsoluteExpiration, TimeSpan.FromMilliseconds(VELTADORUtility.GetSlidingExpiration()))
+                            AndAlso resourceData.Length <= MaxMediaSize AndAlso Not objCache Is Nothing Then
+                        objCache.Insert(strRefId, resourceData, New CacheDependency(New String() {Me.GetResourceLocationFromURID(urid), VELTADORUtility.GetAssemblyLocation(Nothing)}), Cache.NoAbsoluteExpiration, TimeSpan.FromMilliseconds(VELTADORUtility.GetSlidingExpiration()))
                         objCache.Insert(strRefId & "|Info", Convert.ToInt32(Me.ResourceType).ToString & "," & Me.Version, New CacheDependency(New String() {Me.GetResourceLocationFromURID(urid), VELTADORUtility.GetAssemblyLocation(Nothing)}, New String() {strRefId}), Cache.NoAbsoluteExpiration, TimeSpan.FromMilliseconds(VELTADORUtility.GetSlidingExpiration()))
                     End If
                 ' A negative rtString is also treated as a string resource. GetMediaAttribute
@@ -133,7 +133,7 @@ Partial Public Class Storage
                 Case TypeInfo.EnumResourceTypes.rtStringResource, -TypeInfo.EnumResourceTypes.rtStringResource
                     strResourceString = Me.ReadString(unsecuredCaching)
                     ' Encoding.Unicode gives two bytes per character, so "ab" becomes 4 bytes.
-                    objMach = System.Text.Encoding.Unicode.GetBytes(strResourceString)
+                    resourceData = System.Text.Encoding.Unicode.GetBytes(strResourceString)
                     ' A string is cached only when ReadString set unsecuredCaching to False.
                     If unsecuredCaching = False AndAlso Not objCache Is Nothing Then
                         objCache.Insert(strRefId, strResourceString, New CacheDependency(New String() {Me.GetResourceLocationFromURID(urid), VELTADORUtility.GetAssemblyLocation(Nothing)}), Cache.NoAbsoluteExpiration, TimeSpan.FromMilliseconds(VELTADORUtility.GetSlidingExpiration()))
@@ -144,7 +144,7 @@ Partial Public Class Storage
             ' Nothing.
             Me.CloseResource()
         End If
-        Return objMach
+        Return resourceData
     End Function
 
     ''' <summary>
@@ -770,16 +770,16 @@ Partial Public Class Storage
     Public Overrides Function GetAddinProperty(ByVal key As String, ByVal language As String, ByVal resolveUridStrings As Boolean) As String
         ' Nothing is returned when no add-in is loaded or the attribute is absent.
         Dim strVal As String = Nothing
-        Dim objMach As XPathNodeIterator
+        Dim attributeIterator As XPathNodeIterator
         ' In adaptive simulation only "Frameset", matched ignoring case, returns a value,
         ' which is an empty HTML page. Every other key returns Nothing.
         If Not IsAdaptiveSimulation Then
             If Not (mobjAddinPropertyXml Is Nothing) Then
                 ' The key is used as an attribute name in an XPath "@key" on the current node,
                 ' and the match is case-sensitive as the remarks require.
-                objMach = mobjAddinPropertyXml.Select("@" & key)
-                If objMach.MoveNext Then
-                    strVal = objMach.Current.Value
+                attributeIterator = mobjAddinPropertyXml.Select("@" & key)
+                If attributeIterator.MoveNext Then
+                    strVal = attributeIterator.Current.Value
                     ' The "urid:" prefix is matched ignoring case and its 5 characters are
                     ' stripped. For example, "urid:abc" resolves the string "abc".
                     If resolveUridStrings = True AndAlso strVal.StartsWith("urid:", StringComparison.OrdinalIgnoreCase) = True Then

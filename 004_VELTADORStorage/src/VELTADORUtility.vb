@@ -234,13 +234,13 @@ Public Module VELTADORUtility
 
         If intSlash > 0 AndAlso intSlash < URID.Length Then
             ContainerID = URID.Substring(0, intSlash)
-            Dim blah As String = URID.Substring(intSlash + 1)
-            Dim posQuestion As Integer = blah.IndexOf("?", StringComparison.Ordinal)
+            Dim resourceAndQuery As String = URID.Substring(intSlash + 1)
+            Dim posQuestion As Integer = resourceAndQuery.IndexOf("?", StringComparison.Ordinal)
             If posQuestion < 0 Then
-                ResourceID = blah
+                ResourceID = resourceAndQuery
             Else
-                ResourceID = blah.Substring(0, posQuestion)
-                QueryString = blah.Substring(posQuestion + 1)
+                ResourceID = resourceAndQuery.Substring(0, posQuestion)
+                QueryString = resourceAndQuery.Substring(posQuestion + 1)
             End If
             Version = 0
         Else
