@@ -1272,54 +1272,54 @@ Public Class MOS
                 End If
 
 
-                Dim lcReg1 As String
-                Dim lcReg2 As String
-                Dim lcReg3 As String
+                Dim shellMyDocuments As String
+                Dim shellMyPictures As String
+                Dim shellMyVideo As String
 
                 '=== Retrieve the current Shell Folders
                 Using sfreg As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadSubTree)
-                    lcReg1 = CStr(sfreg.GetValue("Personal"))
-                    lcReg2 = CStr(sfreg.GetValue("My Pictures"))
-                    lcReg3 = CStr(sfreg.GetValue("My Video"))
+                    shellMyDocuments = CStr(sfreg.GetValue("Personal"))
+                    shellMyPictures = CStr(sfreg.GetValue("My Pictures"))
+                    shellMyVideo = CStr(sfreg.GetValue("My Video"))
                 End Using
 
 
-                Dim lclsKEY4 As String
-                Dim lclsKEY5 As String
-                Dim lclsKEY6 As String
-                Dim lclsKEY7 As String
-                Dim lcls3DObjects As String
+                Dim userShellMyDocuments As String
+                Dim userShellMyPictures As String
+                Dim userShellMyVideo As String
+                Dim userShellAppData As String
+                Dim userShell3DObjects As String
                 Using sfreg As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadSubTree)
-                    lclsKEY4 = CStr(sfreg.GetValue("Personal"))
-                    lclsKEY5 = CStr(sfreg.GetValue("My Pictures"))
-                    lclsKEY6 = CStr(sfreg.GetValue("My Video"))
-                    lclsKEY7 = CStr(sfreg.GetValue("AppData"))
-                    lcls3DObjects = CStr(sfreg.GetValue("{31C0DD25-9439-4F12-BF41-7FF4EDA38722}"))
+                    userShellMyDocuments = CStr(sfreg.GetValue("Personal"))
+                    userShellMyPictures = CStr(sfreg.GetValue("My Pictures"))
+                    userShellMyVideo = CStr(sfreg.GetValue("My Video"))
+                    userShellAppData = CStr(sfreg.GetValue("AppData"))
+                    userShell3DObjects = CStr(sfreg.GetValue("{31C0DD25-9439-4F12-BF41-7FF4EDA38722}"))
                 End Using
 
                 '=== Retrieve the current Common Shell Folders
-                Dim lclsKEY8 As String
-                Dim lclsKEY9 As String
-                Dim lclsKEY10 As String
+                Dim commonShellDocuments As String
+                Dim commonShellPictures As String
+                Dim commonShellVideo As String
                 Using sfreg As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadSubTree)
-                    lclsKEY8 = CStr(sfreg.GetValue("Common Documents"))
-                    lclsKEY9 = CStr(sfreg.GetValue("CommonPictures"))
-                    lclsKEY10 = CStr(sfreg.GetValue("CommonVideo"))
+                    commonShellDocuments = CStr(sfreg.GetValue("Common Documents"))
+                    commonShellPictures = CStr(sfreg.GetValue("CommonPictures"))
+                    commonShellVideo = CStr(sfreg.GetValue("CommonVideo"))
                 End Using
 
-                Dim lclsKEY11 As String
-                Dim lclsKEY12 As String
-                Dim lclsKEY13 As String
+                Dim commonUserShellDocuments As String
+                Dim commonUserShellPictures As String
+                Dim commonUserShellVideo As String
                 Using sfreg As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadSubTree)
-                    lclsKEY11 = CStr(sfreg.GetValue("Common Documents"))
-                    lclsKEY12 = CStr(sfreg.GetValue("CommonPictures"))
-                    lclsKEY13 = CStr(sfreg.GetValue("CommonVideo"))
+                    commonUserShellDocuments = CStr(sfreg.GetValue("Common Documents"))
+                    commonUserShellPictures = CStr(sfreg.GetValue("CommonPictures"))
+                    commonUserShellVideo = CStr(sfreg.GetValue("CommonVideo"))
                 End Using
 
                 ' Example: an AppData value of "%USERPROFILE%\AppData\Roaming" gives the
                 ' expanded Roaming path plus "\Microsoft". ExpandEnvironmentVariables throws
                 ' on Nothing, and that failure leads to the restore below.
-                _microsoftAppPath = $"{Environment.ExpandEnvironmentVariables(lclsKEY7)}\Microsoft"
+                _microsoftAppPath = $"{Environment.ExpandEnvironmentVariables(userShellAppData)}\Microsoft"
 
                 '=======================================================================================================================
                 '=== Find an unused drive
@@ -1450,8 +1450,8 @@ Public Class MOS
                     ' never saves the redirected path over the real original. The pattern
                     ' repeats below: save the current value, point the value at the
                     ' substituted drive, and keep the original for the restore.
-                    If lcReg1 IsNot Nothing Then
-                        SaveSetting("MOS", "Shell Folders", "Personal", lcReg1)
+                    If shellMyDocuments IsNot Nothing Then
+                        SaveSetting("MOS", "Shell Folders", "Personal", shellMyDocuments)
                     End If
 
                     ' Shell Folders are written both for .DEFAULT and for the current user.
@@ -1463,14 +1463,14 @@ Public Class MOS
                         actionKey.SetValue("Personal", _myDocumentsDirectory, RegistryValueKind.String)
                     End Using
 
-                    _oldMyDocumentsDirectory = lcReg1
+                    _oldMyDocumentsDirectory = shellMyDocuments
 
                 End If
 
                 '=== MyPictures
                 If String.IsNullOrEmpty(_oldMyPicturesDirectory) Then
-                    If lcReg2 IsNot Nothing Then
-                        SaveSetting("MOS", "Shell Folders", "My Pictures", lcReg2)
+                    If shellMyPictures IsNot Nothing Then
+                        SaveSetting("MOS", "Shell Folders", "My Pictures", shellMyPictures)
                     End If
 
                     Using actionKey As RegistryKey = Registry.Users.CreateSubKey(".DEFAULT\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -1481,12 +1481,12 @@ Public Class MOS
                         actionKey.SetValue("My Pictures", _myPicturesDirectory, RegistryValueKind.String)
                     End Using
 
-                    _oldMyPicturesDirectory = lcReg2
+                    _oldMyPicturesDirectory = shellMyPictures
                 End If
 
                 If String.IsNullOrEmpty(_oldMyVideoDirectory) Then
-                    If lcReg3 IsNot Nothing Then
-                        SaveSetting("MOS", "Shell Folders", "My Video", lcReg3)
+                    If shellMyVideo IsNot Nothing Then
+                        SaveSetting("MOS", "Shell Folders", "My Video", shellMyVideo)
                     End If
 
                     Using actionKey As RegistryKey = Registry.Users.CreateSubKey(".DEFAULT\Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -1497,12 +1497,12 @@ Public Class MOS
                         actionKey.SetValue("My Video", _myVideoDirectory, RegistryValueKind.String)
                     End Using
 
-                    _oldMyVideoDirectory = lcReg3
+                    _oldMyVideoDirectory = shellMyVideo
                 End If
 
                 If String.IsNullOrEmpty(_oldCommonDocumentsDirectory) Then
-                    If lclsKEY8 IsNot Nothing Then
-                        SaveSetting("MOS", "Shell Folders", "Common Documents", lclsKEY8)
+                    If commonShellDocuments IsNot Nothing Then
+                        SaveSetting("MOS", "Shell Folders", "Common Documents", commonShellDocuments)
                     End If
 
                     ' The machine-wide common folders are pointed at the same redirected
@@ -1511,37 +1511,37 @@ Public Class MOS
                         actionKey.SetValue("Common Documents", _myDocumentsDirectory, RegistryValueKind.String)
                     End Using
 
-                    _oldCommonDocumentsDirectory = lclsKEY8
+                    _oldCommonDocumentsDirectory = commonShellDocuments
                 End If
 
                 If String.IsNullOrEmpty(_oldCommonPicturesDirectory) Then
-                    If lclsKEY9 IsNot Nothing Then
-                        SaveSetting("MOS", "Shell Folders", "CommonPictures", lclsKEY9)
+                    If commonShellPictures IsNot Nothing Then
+                        SaveSetting("MOS", "Shell Folders", "CommonPictures", commonShellPictures)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         actionKey.SetValue("CommonPictures", _myPicturesDirectory, RegistryValueKind.String)
                     End Using
 
-                    _oldCommonPicturesDirectory = lclsKEY9
+                    _oldCommonPicturesDirectory = commonShellPictures
                 End If
 
                 If String.IsNullOrEmpty(_oldCommonVideoDirectory) Then
-                    If lclsKEY10 IsNot Nothing Then
-                        SaveSetting("MOS", "Shell Folders", "CommonVideo", lclsKEY10)
+                    If commonShellVideo IsNot Nothing Then
+                        SaveSetting("MOS", "Shell Folders", "CommonVideo", commonShellVideo)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         actionKey.SetValue("CommonVideo", _myVideoDirectory, RegistryValueKind.String)
                     End Using
 
-                    _oldCommonVideoDirectory = lclsKEY10
+                    _oldCommonVideoDirectory = commonShellVideo
                 End If
 
                 '=== Set In Progress must always be user, policy based redirection not supported
                 If String.IsNullOrEmpty(_oldUserMyDocumentsDirectory) Then
-                    If lclsKEY4 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "Personal", lclsKEY4)
+                    If userShellMyDocuments IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "Personal", userShellMyDocuments)
                     End If
 
                     Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -1554,12 +1554,12 @@ Public Class MOS
                         actionKey.SetValue("{F42EE2D3-909F-4907-8871-4C22FC0BF756}", _myDocumentsDirectory, RegistryValueKind.ExpandString)
                     End Using
 
-                    _oldUserMyDocumentsDirectory = lclsKEY4
+                    _oldUserMyDocumentsDirectory = userShellMyDocuments
                 End If
 
                 If String.IsNullOrEmpty(_oldUserMyPicturesDirectory) Then
-                    If lclsKEY5 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "My Pictures", lclsKEY5)
+                    If userShellMyPictures IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "My Pictures", userShellMyPictures)
                     End If
 
                     Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -1570,12 +1570,12 @@ Public Class MOS
                         actionKey.SetValue("{0DDD015D-B06C-45D5-8C4C-F59713854639}", _myPicturesDirectory, RegistryValueKind.ExpandString)
                     End Using
 
-                    _oldUserMyPicturesDirectory = lclsKEY5
+                    _oldUserMyPicturesDirectory = userShellMyPictures
                 End If
 
                 If String.IsNullOrEmpty(_oldUserMyVideoDirectory) Then
-                    If lclsKEY6 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "My Video", lclsKEY6)
+                    If userShellMyVideo IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "My Video", userShellMyVideo)
                     End If
 
                     Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
@@ -1586,7 +1586,7 @@ Public Class MOS
                         actionKey.SetValue("{35286A68-3C57-41A1-BBB1-0EAE73D76C95}", _myVideoDirectory, RegistryValueKind.ExpandString)
                     End Using
 
-                    _oldUserMyVideoDirectory = lclsKEY6
+                    _oldUserMyVideoDirectory = userShellMyVideo
                 End If
 
                 If String.IsNullOrEmpty(_oldUser3DObjectsDirectory) Then
@@ -1597,52 +1597,52 @@ Public Class MOS
 
                     ' When no 3D Objects value existed, "DELETE" is kept so the restore
                     ' removes the value instead of writing an empty path.
-                    If Not String.IsNullOrEmpty(lcls3DObjects) Then
-                        _oldUser3DObjectsDirectory = lcls3DObjects
+                    If Not String.IsNullOrEmpty(userShell3DObjects) Then
+                        _oldUser3DObjectsDirectory = userShell3DObjects
                     Else
                         _oldUser3DObjectsDirectory = "DELETE"
                     End If
 
-                    If lcls3DObjects IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "3D Objects", lcls3DObjects)
+                    If userShell3DObjects IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "3D Objects", userShell3DObjects)
                     End If
 
                 End If
 
                 If String.IsNullOrEmpty(_oldUserCommonDocumentsDirectory) Then
-                    If lclsKEY11 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "Common Documents", lclsKEY11)
+                    If commonUserShellDocuments IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "Common Documents", commonUserShellDocuments)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         actionKey.SetValue("Common Documents", _myDocumentsDirectory, RegistryValueKind.ExpandString)
                     End Using
 
-                    _oldUserCommonDocumentsDirectory = lclsKEY11
+                    _oldUserCommonDocumentsDirectory = commonUserShellDocuments
                 End If
 
                 If String.IsNullOrEmpty(_oldUserCommonPicturesDirectory) Then
-                    If lclsKEY12 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "CommonPictures", lclsKEY12)
+                    If commonUserShellPictures IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "CommonPictures", commonUserShellPictures)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         actionKey.SetValue("CommonPictures", _myPicturesDirectory, RegistryValueKind.ExpandString)
                     End Using
 
-                    _oldUserCommonPicturesDirectory = lclsKEY12
+                    _oldUserCommonPicturesDirectory = commonUserShellPictures
                 End If
 
                 If String.IsNullOrEmpty(_oldUserCommonVideoDirectory) Then
-                    If lclsKEY13 IsNot Nothing Then
-                        SaveSetting("MOS", "User Shell Folders", "CommonVideo", lclsKEY13)
+                    If commonUserShellVideo IsNot Nothing Then
+                        SaveSetting("MOS", "User Shell Folders", "CommonVideo", commonUserShellVideo)
                     End If
 
                     Using actionKey As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         actionKey.SetValue("CommonVideo", _myVideoDirectory, RegistryValueKind.ExpandString)
                     End Using
 
-                    _oldUserCommonVideoDirectory = lclsKEY13
+                    _oldUserCommonVideoDirectory = commonUserShellVideo
                 End If
 
                 '=== Explicitly get the Document path from the registry
