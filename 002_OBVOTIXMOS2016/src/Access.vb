@@ -527,7 +527,7 @@ Public Class Access
         _testOverrides = Convert.ToInt64(VELTADOR.Storage.VELTADORUtility.GetAttributeValue(_itemXml.DocumentElement, "Overrides", "0"))
         ' Plain concatenation, so ResultsLocation must already end with a path separator. Example:
         ' "R:\Out\" & "S1" & "-" & "Db" & ".zip" gives "R:\Out\S1-Db.zip".
-        _projectFile = CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResultsLocation & _sessionId & "-" & _projectName & ".zip"
+        _projectFile = _veltadorStorage.ResultsLocation & _sessionId & "-" & _projectName & ".zip"
 
         'If there is a Project file, copy it and then we need all the XML elements to
         'decide whether we need to close open and save the project file with the new
@@ -556,7 +556,7 @@ Public Class Access
                 ' The returned data is ignored. The call is made only so ResourceType reflects
                 ' this resource, which decides the Text versus file handling below.
                 _veltadorStorage.GetResourceData(logicalName, _language, logErrors)
-                If CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
+                If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
                     'If Text flag then add the buffer in the Document List Field of the TokenDictionary
                     MOS.GetDocumentFilenameAndType(documentFilename, documentType)
                     documentType = "Text"
@@ -605,7 +605,7 @@ Public Class Access
 
                 'Create the full path for the document
                 templateFilename = Path.Combine(_documentsDirectory, templateFilename)
-                Dim projectDocument As String = Path.Combine(CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResultsLocation, _sessionId & "-" & templateFilename)
+                Dim projectDocument As String = Path.Combine(_veltadorStorage.ResultsLocation, _sessionId & "-" & templateFilename)
 
                 '************************ ORGANIZATIONAL NOTE *****************************
                 'Notes: I plan to break the following lines from here down up into two
@@ -651,7 +651,7 @@ Public Class Access
                     documentFilename = MOS.GetResourceString(_veltadorStorage, documentFilename.Substring(5), _language, "")
                 End If
 
-                Dim documentProjectFile As String = Path.Combine(CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResultsLocation, _sessionId & "-" & documentFilename)
+                Dim documentProjectFile As String = Path.Combine(_veltadorStorage.ResultsLocation, _sessionId & "-" & documentFilename)
 
                 '************************ ORGANIZATIONAL NOTE *****************************
                 'Notes: This is the second piece of the code I refered to above in the 
@@ -664,7 +664,7 @@ Public Class Access
 
                 'Here is where we handle situations where we have log-able content
                 'If it is a Text flag then add the buffer in the Document List Field of the TokenDictionary
-                If CType(_veltadorStorage, VELTADOR.Storage.IStorage).ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
+                If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
                     MOS.GetDocumentFilenameAndType(documentFilename, documentType)
                     documentType = "Text"
 
