@@ -119,8 +119,7 @@ Public Class AccessScriptInterface
 
 #Region "Scripting Properties and Helpers"
     Public Function RegRead(ByVal keyName As String, ByVal valueName As String, ByVal defaultValue As Object) As Object
-        Dim value As Object = MOS.RegRead(keyName, valueName, defaultValue)
-        Return value
+        Return MOS.RegRead(keyName, valueName, defaultValue)
     End Function
 
     Public Sub RegWrite(ByVal keyName As String, ByVal valueName As String, ByVal value As Object)
@@ -882,8 +881,7 @@ Public Class PowerPointScriptInterface
 
 #Region "Scripting Properties and Helpers"
     Public Function RegRead(ByVal keyName As String, ByVal valueName As String, ByVal defaultValue As Object) As Object
-        Dim value As Object = MOS.RegRead(keyName, valueName, defaultValue)
-        Return value
+        Return MOS.RegRead(keyName, valueName, defaultValue)
     End Function
 
     Public Sub RegWrite(ByVal keyName As String, ByVal valueName As String, ByVal value As Object)
