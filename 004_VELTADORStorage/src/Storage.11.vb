@@ -429,7 +429,6 @@ Partial Public Class Storage
     ''' no row, gives "0".
     ''' </summary>
     Public Overrides Function CheckStatus(ByVal resultId As Long) As String
-        Dim retVal As String
         If Me.ResultsType = IStorage.EnumStorageLocation.slDatabase Then
             Dim params(0) As SqlParameter
 
@@ -439,8 +438,7 @@ Partial Public Class Storage
 
             ' A null dataset, no tables or no rows all fall through to "0".
             If Not ds Is Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
-                retVal = Convert.ToString(ds.Tables(0).Rows(0)(0))
-                Return retVal
+                Return Convert.ToString(ds.Tables(0).Rows(0)(0))
             End If
         End If
         Return ("0")
