@@ -1047,7 +1047,7 @@ Public Class Access
                                     ' Open the Access document
                                     _accessApplication.OpenCurrentDatabase(strDocumentFilename, False)
                                 End Sub,
-                                30000)
+                                MOS._comOpeningTimeout)
             Logging.LogDriver(String.Format("End Opening Database - {0}", strDocumentFilename))
 
             Logging.LogDriver(String.Format("Start Set Warnings - {0}", strDocumentFilename))

@@ -779,7 +779,7 @@ Public Class Excel
 
             Logging.LogDriver($"Start Opening Workbook (Password) - {strDocumentFilename}")
 
-            TryUntilSuccess(Sub() document = _excelApplication.Workbooks.Open(filename, [ReadOnly]:=IsReadOnly, Password:=password, Local:=True), 30000)
+            TryUntilSuccess(Sub() document = _excelApplication.Workbooks.Open(filename, [ReadOnly]:=IsReadOnly, Password:=password, Local:=True), _comOpeningTimeout)
 
             Logging.LogDriver($"End Opening Workbook (Password) - {strDocumentFilename}")
 
@@ -807,7 +807,7 @@ Public Class Excel
             End If
         Else
             Logging.LogDriver($"Start Opening Workbook (No Password) - {filename}")
-            TryUntilSuccess(Sub() document = _excelApplication.Workbooks.Open(filename, [ReadOnly]:=IsReadOnly, Local:=True), 30000)
+            TryUntilSuccess(Sub() document = _excelApplication.Workbooks.Open(filename, [ReadOnly]:=IsReadOnly, Local:=True), _comOpeningTimeout)
             Logging.LogDriver($"End Opening Workbook (No Password)- {filename}")
         End If
 

@@ -362,7 +362,7 @@ Public Class Outlook
     Private Sub OpenOutlookItem(filename As String)
         Logging.LogDriver($"Start OpenDocument - {filename}")
         Dim item As OutlookAPI.MailItem = Nothing
-        TryUntilSuccess(Sub() item = _outlookApplication.Session.OpenSharedItem(filename), 30000)
+        TryUntilSuccess(Sub() item = _outlookApplication.Session.OpenSharedItem(filename), _comOpeningTimeout)
         TryUntilSuccess(Sub() item.Display(), 10000)
         _unclosableDocuments.Add(Path.GetFileName(filename))
         Logging.LogDriver($"End OpenDocument - {filename}")

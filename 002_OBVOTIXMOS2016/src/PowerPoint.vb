@@ -679,7 +679,7 @@ Public Class PowerPoint
 				  viewReadOnly,
 				  MsoTriState.msoFalse,
 				  MsoTriState.msoTrue)
-		  End Sub, 30000)
+		  End Sub, MOS._comOpeningTimeout)
 
 		Logging.LogDriver($"End Opening Presentation - {documentPath}")
 

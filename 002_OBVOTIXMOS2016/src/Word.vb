@@ -376,7 +376,7 @@ Public Class Word
         Dim password As String = If(sessionId.Length > 15, sessionId.Substring(0, 15), sessionId)
 
         TryUntilSuccess(Sub() _wordApplication.Visible = True, 10000)
-        TryUntilSuccess(Sub() document = _wordApplication.Documents.Open(filename, [ReadOnly]:=IsReadOnly, PasswordDocument:=password), 30000)
+        TryUntilSuccess(Sub() document = _wordApplication.Documents.Open(filename, [ReadOnly]:=IsReadOnly, PasswordDocument:=password), _comOpeningTimeout)
 
         If (Not document.HasPassword AndAlso Not IsReadOnly) Then
             TryUntilSuccess(Sub()
