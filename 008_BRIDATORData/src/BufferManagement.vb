@@ -197,177 +197,177 @@ Public Module BufferManagement
                         Case 1
                             Select Case CType(shtOffset, VariantType)
                                 Case Microsoft.VisualBasic.VariantType.Boolean
-                                    Dim BB() As Boolean
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Boolean
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetBoolean(Buffer)
+                                        values(lngCount) = GetBoolean(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Byte
                                     Get_Buffer(Buffer, lngTempDimension(1) + 1, barrFiller)
                                     GetVariant = barrFiller
                                 Case Microsoft.VisualBasic.VariantType.Decimal
-                                    Dim BB() As Decimal
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Decimal
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetCurrency(Buffer)
+                                        values(lngCount) = GetCurrency(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Date
-                                    Dim BB() As Date
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Date
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetDate(Buffer)
+                                        values(lngCount) = GetDate(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Double
-                                    Dim BB() As Double
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Double
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetDouble(Buffer)
+                                        values(lngCount) = GetDouble(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Short
-                                    Dim BB() As Int16
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Int16
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetInteger(Buffer)
+                                        values(lngCount) = GetInteger(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Integer
-                                    Dim BB() As Int32
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Int32
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetLong(Buffer)
+                                        values(lngCount) = GetLong(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Single
-                                    Dim BB() As Single
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As Single
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetSingle(Buffer)
+                                        values(lngCount) = GetSingle(Buffer)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.String
-                                    Dim BB() As String
-                                    ReDim BB(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values() As String
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
-                                        BB(lngCount) = GetString(Buffer, blnUnicode)
+                                        values(lngCount) = GetString(Buffer, blnUnicode)
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                             End Select
                         Case 2
                             Select Case CType(shtOffset, VariantType)
                                 Case Microsoft.VisualBasic.VariantType.Boolean
-                                    Dim BB(,) As Boolean
+                                    Dim values(,) As Boolean
 
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetBoolean(Buffer)
+                                            values(lngCount, lngCount2) = GetBoolean(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Byte
-                                    Dim BB(,) As Byte
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Byte
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetByte(Buffer)
+                                            values(lngCount, lngCount2) = GetByte(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Decimal
-                                    Dim BB(,) As Decimal
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Decimal
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetCurrency(Buffer)
+                                            values(lngCount, lngCount2) = GetCurrency(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Date
-                                    Dim BB(,) As Date
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Date
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetDate(Buffer)
+                                            values(lngCount, lngCount2) = GetDate(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
 
                                 Case Microsoft.VisualBasic.VariantType.Double
-                                    Dim BB(,) As Double
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Double
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetDouble(Buffer)
+                                            values(lngCount, lngCount2) = GetDouble(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Short
-                                    Dim BB(,) As Int16
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Int16
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetInteger(Buffer)
+                                            values(lngCount, lngCount2) = GetInteger(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Integer
-                                    Dim BB(,) As Int32
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Int32
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetLong(Buffer)
+                                            values(lngCount, lngCount2) = GetLong(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Single
-                                    Dim BB(,) As Single
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As Single
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetSingle(Buffer)
+                                            values(lngCount, lngCount2) = GetSingle(Buffer)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.String
-                                    Dim BB(,) As String
-                                    ReDim BB(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    Dim values(,) As String
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
 
-                                            BB(lngCount, lngCount2) = GetString(Buffer, blnUnicode)
+                                            values(lngCount, lngCount2) = GetString(Buffer, blnUnicode)
 
                                         Next
                                     Next
-                                    GetVariant = BB
+                                    GetVariant = values
                             End Select
                     End Select
 
@@ -770,7 +770,7 @@ Public Module BufferManagement
         Dim shtDimensions As Int16
         Dim lngDimensions() As Integer
         Dim lngLBound() As Integer
-        Dim barrStuff() As Byte
+        Dim barrData() As Byte
 
         Dim bolTemp As Boolean
         Dim cbyTemp As Byte
@@ -873,11 +873,11 @@ Public Module BufferManagement
                                     Next
 
                                 Case Microsoft.VisualBasic.VariantType.Byte
-                                    barrStuff = CType(Value, Byte())
+                                    barrData = CType(Value, Byte())
                                     If lngDimensions(1) <> 0 Then
-                                        Put_Buffer(Buffer, lngDimensions(1), barrStuff)
+                                        Put_Buffer(Buffer, lngDimensions(1), barrData)
                                     End If
-                                    barrStuff = Nothing
+                                    barrData = Nothing
 
 
                                 Case Microsoft.VisualBasic.VariantType.Decimal
