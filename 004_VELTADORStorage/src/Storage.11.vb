@@ -572,7 +572,7 @@ Partial Public Class Storage
                 ' The Using blocks dispose the connection and command even if the reader
                 ' throws.
                 Using sqlConn As New SqlConnection(strConn), selectCommand As New SqlCommand
-                    SqlHelper.PrepareCommand(selectCommand, sqlConn, CType(Nothing, SqlTransaction), _
+                    SqlHelper.PrepareCommand(selectCommand, sqlConn, Nothing, _
                         CommandType.StoredProcedure, "dbo.VELTADOR46_0_GetStartGuid", _
                         New SqlParameter() {SqlHelper.MakeParam("@resultId", SqlDbType.BigInt, 8, resultId)})
                     Using reader As SqlDataReader = selectCommand.ExecuteReader
