@@ -443,12 +443,12 @@ Public Class Excel
 
             Dim filePath As String = Path.Combine(_veltadorStorage.ResultsLocation, $"{_sessionId}-{filename}")
             Dim mediaContent As Byte() = Nothing
-            Dim conv As Boolean
+            Dim unsecuredCaching As Boolean
 
             ' A fresh template comes from storage when a reset is asked for or no saved copy
             ' exists. Otherwise the saved copy in ResultsLocation is decrypted and used.
             If (ignoreExistingDocuments OrElse (Not File.Exists(filePath))) Then
-                mediaContent = _veltadorStorage.GetMedia(urid, _language, conv)
+                mediaContent = _veltadorStorage.GetMedia(urid, _language, unsecuredCaching)
 
                 Logging.LogDriver($"Start Creating Template - {filename}")
                 File.WriteAllBytes(filename, mediaContent)
@@ -486,8 +486,8 @@ Public Class Excel
 
                 Dim documentType As String = "Document"
 
-                Dim conv As Boolean
-                _veltadorStorage.GetResourceData(urid, _language, conv)
+                Dim unsecuredCaching As Boolean
+                _veltadorStorage.GetResourceData(urid, _language, unsecuredCaching)
                 If (_veltadorStorage.ResourceType = EnumResourceTypes.rtStringResource) Then
                     GetDocumentFilenameAndType(filename, documentType)
                     documentType = "Text"
@@ -523,10 +523,10 @@ Public Class Excel
                 Dim filePath As String = Path.Combine(_veltadorStorage.ResultsLocation, $"{_sessionId}-{filename}")
 
                 Dim mediaContent As Byte() = Nothing
-                Dim conv As Boolean
+                Dim unsecuredCaching As Boolean
                 Dim documentType As String = "Document"
 
-                mediaContent = _veltadorStorage.GetResourceData(urid, _language, conv)
+                mediaContent = _veltadorStorage.GetResourceData(urid, _language, unsecuredCaching)
                 ' Text resources are decoded as UTF-16 and written out as UTF-8.
                 If (_veltadorStorage.ResourceType = EnumResourceTypes.rtStringResource) Then
                     GetDocumentFilenameAndType(filename, documentType)

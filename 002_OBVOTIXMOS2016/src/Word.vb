@@ -295,9 +295,9 @@ Public Class Word
 
             Dim filePath As String = Path.Combine(_veltadorStorage.ResultsLocation, $"{_sessionId}-{Path.GetFileName(filename)}")
             Dim mediaContent As Byte() = Nothing
-            Dim conv As Boolean
+            Dim unsecuredCaching As Boolean
             If (ignoreExistingDocuments OrElse (Not File.Exists(filePath))) Then
-                mediaContent = _veltadorStorage.GetMedia(urid, _language, conv)
+                mediaContent = _veltadorStorage.GetMedia(urid, _language, unsecuredCaching)
             Else
                 Try
                     mediaContent = Encryption.Decrypt(ReadFileToByteArray(filePath), "AES256", rs_priv)
@@ -317,8 +317,8 @@ Public Class Word
             If (filename.StartsWith("urid:", StringComparison.OrdinalIgnoreCase)) Then filename = GetResourceString(_veltadorStorage, filename.Substring(5), _language, "")
 
             Dim documentType As String = "Document"
-            Dim conv As Boolean
-            Dim mediaContent As Byte() = _veltadorStorage.GetResourceData(urid, _language, conv)
+            Dim unsecuredCaching As Boolean
+            Dim mediaContent As Byte() = _veltadorStorage.GetResourceData(urid, _language, unsecuredCaching)
             Dim isText As Boolean = (_veltadorStorage.ResourceType = EnumResourceTypes.rtStringResource)
             GetDocumentFilenameAndType(filename, documentType)
 
