@@ -552,10 +552,10 @@ Public Class Access
                 End If
 
                 'Here is where we handle situations where we have log-able content
-                Dim logErrors As Boolean
+                Dim unsecuredCaching As Boolean
                 ' The returned data is ignored. The call is made only so ResourceType reflects
                 ' this resource, which decides the Text versus file handling below.
-                _veltadorStorage.GetResourceData(logicalName, _language, logErrors)
+                _veltadorStorage.GetResourceData(logicalName, _language, unsecuredCaching)
                 If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
                     'If Text flag then add the buffer in the Document List Field of the TokenDictionary
                     MOS.GetDocumentFilenameAndType(documentFilename, documentType)
@@ -621,10 +621,10 @@ Public Class Access
                 '********************* END ORGANIZATIONAL NOTE ****************************
 
                 Dim templateBuffer() As Byte = Nothing
-                Dim doubleError As Boolean
+                Dim unsecuredCaching As Boolean
 
                 'Get the Buffer for this resource
-                templateBuffer = _veltadorStorage.GetMedia(logicalName, _language, doubleError)
+                templateBuffer = _veltadorStorage.GetMedia(logicalName, _language, unsecuredCaching)
 
                 'First create the file as Viewer-Word might need it.
                 Logging.LogDriver(String.Format("Start Creating Template - {0}", templateFilename))
@@ -659,8 +659,8 @@ Public Class Access
                 '********************* END ORGANIZATIONAL NOTE ****************************
                 'Get the data
                 Dim documentBuffer() As Byte = Nothing
-                Dim logErrors As Boolean
-                documentBuffer = _veltadorStorage.GetResourceData(strLogicalName, _language, logErrors)
+                Dim unsecuredCaching As Boolean
+                documentBuffer = _veltadorStorage.GetResourceData(strLogicalName, _language, unsecuredCaching)
 
                 'Here is where we handle situations where we have log-able content
                 'If it is a Text flag then add the buffer in the Document List Field of the TokenDictionary

@@ -402,10 +402,10 @@ Public Class MOS
 
     Public Shared Function GetResourceMedia(ByVal veltadorStorage As IStorage, ByVal resourceName As String, ByVal language As String, Optional defaultValue As Byte() = Nothing) As Byte()
         Dim returnResource As Byte()
-        Dim isPrivate As Boolean
+        Dim unsecuredCaching As Boolean
 
         Try
-            returnResource = veltadorStorage.GetMedia(resourceName, language, isPrivate)
+            returnResource = veltadorStorage.GetMedia(resourceName, language, unsecuredCaching)
         Catch
             returnResource = defaultValue
         End Try

@@ -389,9 +389,9 @@ Public Class PowerPoint
 					documentFilename = MOS.GetResourceString(_veltadorStorage, documentFilename.Substring(5), _language, "")
 				End If
 				Dim resourceType As String = "Document"
-				Dim resourceId As Boolean
+				Dim unsecuredCaching As Boolean
 
-				_veltadorStorage.GetResourceData(documentUrid, _language, resourceId)
+				_veltadorStorage.GetResourceData(documentUrid, _language, unsecuredCaching)
 
 				If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
 					MOS.GetDocumentFilenameAndType(documentFilename, resourceType)
@@ -427,12 +427,12 @@ Public Class PowerPoint
 					templateName = MOS.GetResourceString(_veltadorStorage, templateName.Substring(5), _language, "")
 				End If
 				templateName = IO.Path.Combine(documentDirectory, templateName)
-				Dim templateExists As Boolean
+				Dim unsecuredCaching As Boolean
 				Dim templateSavedFilename As String = IO.Path.Combine(_veltadorStorage.ResultsLocation, _sessionId & "-" & templateName)
 				Dim templateData As Byte() = Nothing
 
 				If ignoreExistingDocuments OrElse Not IO.File.Exists(templateSavedFilename) Then
-					templateData = _veltadorStorage.GetMedia(templateUrid, _language, templateExists)
+					templateData = _veltadorStorage.GetMedia(templateUrid, _language, unsecuredCaching)
 					Logging.LogDriver($"Start Creating Template - {templateName}")
 					IO.File.WriteAllBytes(templateName, templateData)
 					Logging.LogDriver($"End Creating Template - {templateName}")
@@ -462,9 +462,9 @@ Public Class PowerPoint
 				Dim documentFilenameOnStorage As String = IO.Path.Combine(_veltadorStorage.ResultsLocation, _sessionId & "-" & documentFilename)
 				Dim documentData As Byte() = Nothing
 				Dim resourceType As String = "Document"
-				Dim resourceId As Boolean
+				Dim unsecuredCaching As Boolean
 
-				documentData = _veltadorStorage.GetResourceData(documentUrid, _language, resourceId)
+				documentData = _veltadorStorage.GetResourceData(documentUrid, _language, unsecuredCaching)
 
 				If _veltadorStorage.ResourceType = BRIDATOR.Data.TypeInfo.EnumResourceTypes.rtStringResource Then
 					MOS.GetDocumentFilenameAndType(documentFilename, resourceType)
