@@ -116,9 +116,7 @@ namespace FACETS
                 }
             }
 
-            String result = scores.ToString();
-
-            return result;
+            return scores.ToString();
 
         }
     }

@@ -78,7 +78,6 @@ namespace BRIDATOR.Configuration
                      
 							if(programConfigPath == null || programConfigPath.Length == 0)
 							{
-                        string dummy = Utilities.BRIDATOR_ROOT_DIR;
 								programConfigPath = Utilities.BRIDATOR_ROOT_DIR + Path.DirectorySeparatorChar + "Program Configuration";
 							}
 						}

@@ -138,17 +138,14 @@ namespace BRIDATOR.Sbrowser.IO
         }
 
         /// <summary>
-        /// Path.Combine with a single argument returns it unchanged, so all three names hold the
-        /// same path. CreateDirectory also creates missing parent folders.
+        /// CreateDirectory also creates missing parent folders.
         /// </summary>
         private static void CreateStorageLocalFolder(string Plocalpath)
         {
-            string syncLocalPackageStoage = Path.Combine(Plocalpath);
-            string localSha1PackageLocation = Path.Combine(syncLocalPackageStoage);
             //create local folder for storing the package
-            if (!Directory.Exists(localSha1PackageLocation))
+            if (!Directory.Exists(Plocalpath))
             {
-                Directory.CreateDirectory(localSha1PackageLocation);
+                Directory.CreateDirectory(Plocalpath);
             }
         }
 

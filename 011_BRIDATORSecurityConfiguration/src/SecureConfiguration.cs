@@ -294,9 +294,8 @@ namespace BRIDATOR.SecurityConfiguration
         /// <returns>boolean true or false.</returns>
         public bool StartSecurity(bool isMainForm, IntPtr windowHandle)
         {
-            bool dllFunctionCall = true;
             InitializeSBSecurity(isMainForm, windowHandle);
-            return dllFunctionCall;
+            return true;
         }
 
          /// <summary>
@@ -308,7 +307,6 @@ namespace BRIDATOR.SecurityConfiguration
         /// <returns>boolean true or false.</returns>
         public bool StartSecurity(bool isMainForm, IntPtr windowHandle, bool allowTaskSwitching)
         {
-            bool dllFunctionCall = true;
             this._isMainForm = isMainForm;
             this._windowHandle = windowHandle;
             this._allowTaskSwitching = Convert.ToInt16(allowTaskSwitching);
@@ -318,7 +316,7 @@ namespace BRIDATOR.SecurityConfiguration
             {
                 SecureSystem();
             }
-            return dllFunctionCall;
+            return true;
         }
 
         /// <summary>
