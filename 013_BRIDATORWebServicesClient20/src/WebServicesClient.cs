@@ -100,7 +100,7 @@ namespace BRIDATOR.WebServices.Client_2_0
                 this._error = true;
                 // 407 is a client-side code set without any request being made. The source
                 // "Client" marks that it did not come from the service.
-                this._errorCode = 407;
+                this._errorCode = (long)ResponseCode.UserNotValid;
                 this._errorDescription = "Not logged in.";
                 this._errorSource = "Client";
                 return false;
