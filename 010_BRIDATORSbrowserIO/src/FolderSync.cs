@@ -473,7 +473,7 @@ namespace BRIDATOR.Sbrowser.IO
         private static string GetFileNameinIOexception(string exception)
         {
             string fileName = string.Empty;
-            string _file = string.Empty;
+            string quotedPath = string.Empty;
 
             // Takes the text between the first pair of single quotes; the start quote is kept in
             // the substring. A quote at index 0 is not accepted and yields an empty name.
@@ -481,9 +481,9 @@ namespace BRIDATOR.Sbrowser.IO
             int endindex = exception.IndexOf("'", startindex + 1);
 
             if (startindex > 0 && endindex > 0)
-                _file = exception.Substring(startindex, endindex - startindex);
+                quotedPath = exception.Substring(startindex, endindex - startindex);
 
-            fileName = Path.GetFileName(_file);
+            fileName = Path.GetFileName(quotedPath);
 
             return fileName;
         }

@@ -63,13 +63,13 @@ namespace BRIDATOR.Sbrowser.IO
             // builds its own list.
             List<Files> fileList = new List<Files>();
             //1. Create Background Worker class
-            BackgroundWorker _bk = new BackgroundWorker();
+            BackgroundWorker worker = new BackgroundWorker();
             //2. Create the DoWork event handler
-            _bk.DoWork += new DoWorkEventHandler(bk_DoWork);
+            worker.DoWork += new DoWorkEventHandler(bk_DoWork);
             // 3. Create theRunWoekerCompletedevent handler
-            _bk.RunWorkerCompleted += new RunWorkerCompletedEventHandler(bk_RunWorkerCompleted);
+            worker.RunWorkerCompleted += new RunWorkerCompletedEventHandler(bk_RunWorkerCompleted);
             // 4. Call theRunWorkerAsync()method to run Worker
-            _bk.RunWorkerAsync(fileList);
+            worker.RunWorkerAsync(fileList);
         }
 
         /// <summary>
@@ -140,12 +140,12 @@ namespace BRIDATOR.Sbrowser.IO
         /// <summary>
         /// CreateDirectory also creates missing parent folders.
         /// </summary>
-        private static void CreateStorageLocalFolder(string Plocalpath)
+        private static void CreateStorageLocalFolder(string localPath)
         {
             //create local folder for storing the package
-            if (!Directory.Exists(Plocalpath))
+            if (!Directory.Exists(localPath))
             {
-                Directory.CreateDirectory(Plocalpath);
+                Directory.CreateDirectory(localPath);
             }
         }
 
@@ -317,34 +317,34 @@ namespace BRIDATOR.Sbrowser.IO
         /// </summary>
         public void SetText(Dictionary<TextCode,string> dicTranslate)
         {
-            foreach (TextCode foreachTextCode in dicTranslate.Keys)
+            foreach (TextCode textCode in dicTranslate.Keys)
             {
-                    string foreachtext = string.Empty;
+                    string translation = string.Empty;
                     // The key comes from the dictionary's own Keys, so this lookup always
                     // succeeds.
-                    dicTranslate.TryGetValue(foreachTextCode, out foreachtext);
-                    switch (foreachTextCode)
+                    dicTranslate.TryGetValue(textCode, out translation);
+                    switch (textCode)
                     {
                         case TextCode.FormText:
-                            this.Text = string.IsNullOrEmpty(foreachtext) ? this.Text : foreachtext;
+                            this.Text = string.IsNullOrEmpty(translation) ? this.Text : translation;
                             break;
                         case TextCode.LoadingText:
-                            this.lblLoading.Text = string.IsNullOrEmpty(foreachtext) ? this.lblLoading.Text : foreachtext;
+                            this.lblLoading.Text = string.IsNullOrEmpty(translation) ? this.lblLoading.Text : translation;
                             break;
                         case TextCode.ModifiedHelptext:
-                            this.lblListHelpText.Text = string.IsNullOrEmpty(foreachtext) ? this.lblListHelpText.Text : foreachtext;
+                            this.lblListHelpText.Text = string.IsNullOrEmpty(translation) ? this.lblListHelpText.Text : translation;
                             break;
                         case TextCode.NoFilesModifiedText:
-                            this.lblNoFilesModifiedText.Text = string.IsNullOrEmpty(foreachtext) ? this.lblNoFilesModifiedText.Text : foreachtext;
+                            this.lblNoFilesModifiedText.Text = string.IsNullOrEmpty(translation) ? this.lblNoFilesModifiedText.Text : translation;
                             break;
                         case TextCode.Refreshbuttontext:
-                            this.BtnRefresh.Text = string.IsNullOrEmpty(foreachtext) ? this.BtnRefresh.Text : foreachtext;
+                            this.BtnRefresh.Text = string.IsNullOrEmpty(translation) ? this.BtnRefresh.Text : translation;
                             break;
                         case TextCode.SelectAllText:
-                            this.chkSelectAll.Text = string.IsNullOrEmpty(foreachtext) ? this.chkSelectAll.Text : foreachtext;
+                            this.chkSelectAll.Text = string.IsNullOrEmpty(translation) ? this.chkSelectAll.Text : translation;
                             break;
                         case TextCode.AlertForFileInUse:
-                            this._alertFileIsInUse = foreachtext;
+                            this._alertFileIsInUse = translation;
                             break;
                     }
             }
