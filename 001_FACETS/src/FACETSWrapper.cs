@@ -87,10 +87,11 @@ namespace FACETS
                 ((IClientChannel)client).Close();
                 facetsServiceFactory.Close();
             }
-            finally
+            catch
             {
                 ((IClientChannel)client).Abort();
                 facetsServiceFactory.Abort();
+                throw;
             }
 
             XmlDocument doc = new XmlDocument();
