@@ -222,7 +222,6 @@ namespace BRIDATOR.WebServices.Client_2_0
         byte[] closing = utf8.GetBytes(files.Count > 0 ? "--" + Environment.NewLine : Environment.NewLine + boundary + "--" + Environment.NewLine);
         Array.Resize(ref data, data.Length + closing.Length);
         Array.Copy(closing, 0, data, curLength, closing.Length);
-        curLength = data.Length;
 
         HttpWebRequest request = (HttpWebRequest)WebRequest.Create(uBuild.Uri);
 
