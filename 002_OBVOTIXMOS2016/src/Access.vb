@@ -346,6 +346,8 @@ Public Class Access
                 CloseOpenDocuments()
                 Logging.LogDriver("End Office-CloseOpenDocuments")
             Else
+                InitializeTerminateScript = _scoringScript
+                InitializeScripting(_variables)
                 ClearFileMonitors()
 
                 ' Close Access
@@ -672,14 +674,14 @@ Public Class Access
                     Logging.LogDriver(String.Format("Start Creating {0} - {1}", documentType, documentFilename))
                     ' Text resources are decoded and written as UTF-16 (Encoding.Unicode), so the
                     ' file carries a UTF-16 byte order mark.
-                    File.WriteAllText(documentFilename, Encoding.Unicode.GetString(documentBuffer), Encoding.Unicode)
+                    If documentBuffer IsNot Nothing Then File.WriteAllText(documentFilename, Encoding.Unicode.GetString(documentBuffer), Encoding.Unicode)
                     Logging.LogDriver(String.Format("End Creating {0} - {1}", documentType, documentFilename))
                 Else
                     'If it is a Buffer then get File name and type as normal
                     MOS.GetDocumentFilenameAndType(documentFilename, documentType)
 
                     Logging.LogDriver(String.Format("Start Creating {0} - {1}", documentType, documentFilename))
-                    File.WriteAllBytes(documentFilename, documentBuffer)
+                    If documentBuffer IsNot Nothing Then File.WriteAllBytes(documentFilename, documentBuffer)
                     Logging.LogDriver(String.Format("End Creating {0} - {1}", documentType, documentFilename))
                 End If
 
