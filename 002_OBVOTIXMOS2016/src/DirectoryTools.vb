@@ -84,7 +84,7 @@ Public NotInheritable Class DirectoryTools
         Dim drives As DataTable = GetAllDrives()
         ' drive must be a bare letter such as "C"; unknown letters and substituted drives both
         ' give False.
-        Dim rows As DataRow() = drives.Select("SUBST = 0 AND DRIVE = '" + drive + "'")
+        Dim rows As DataRow() = drives.Select("SUBST = False AND DRIVE = '" + drive + "'")
         Return rows.Length > 0
 
     End Function
@@ -114,6 +114,7 @@ Public NotInheritable Class DirectoryTools
         process.StartInfo.Arguments = drive & " " & Chr(34) & d.FullName & Chr(34)
         process.Start()
         process.WaitForExit()
+        process.Dispose()
         process = Nothing
     End Sub
 
@@ -126,6 +127,7 @@ Public NotInheritable Class DirectoryTools
         process.StartInfo.Arguments = drive.TrimEnd(":"c) & ": /D "
         process.Start()
         process.WaitForExit()
+        process.Dispose()
         process = Nothing
     End Sub
 
