@@ -190,7 +190,7 @@ Public Class AccessScriptInterface
         ' A null or empty category changes only the totals.
         If Not String.IsNullOrEmpty(Category) Then
             If Me._categories.ContainsKey(Category) Then
-                Me._categories.Item(Category) = Points
+                Me._categories.Item(Category) += Points
             Else
                 Me._categories.Add(Category, Points)
             End If
@@ -945,7 +945,7 @@ Public Class PowerPointScriptInterface
         ' A null or empty category changes only the totals.
         If Not String.IsNullOrEmpty(Category) Then
             If Me._categories.ContainsKey(Category) Then
-                Me._categories.Item(Category) = Points
+                Me._categories.Item(Category) += Points
             Else
                 Me._categories.Add(Category, Points)
             End If
