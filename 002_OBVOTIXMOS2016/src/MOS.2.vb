@@ -163,7 +163,7 @@ Public Class ExcelScriptInterface
         If Not String.IsNullOrEmpty(Category) Then
             If _categories.ContainsKey(Category) Then
 
-                _categories(Category) = Points
+                _categories(Category) += Points
             Else
                 _categories.Add(Category, Points)
             End If

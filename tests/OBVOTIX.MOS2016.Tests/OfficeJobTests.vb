@@ -98,6 +98,22 @@ Public Class OfficeJobTests
         RunTask(excel, "EXCEL", "Budget.xlsx", Script($"{Sheet}.Range(""A1"").Value + {Sheet}.Range(""A2"").Value = 42", $"{Sheet}.Range(""A1"").Value = 0"), AddressOf excel.CloseExcel)
     End Sub
 
+    ''' <summary>
+    ''' Points awarded twice to one category add up there, as they do in the score.
+    ''' </summary>
+    <Fact>
+    Public Sub ScoreAddsUpTheAwardsOfOneCategory()
+        Dim excel As New Excel(Task("Budget.xlsx", ""), "Exam", "Form", "ENU", "S1", False, False, 1, AddressOf EngineCallback, Function(p) 600, True, Date.Now, False)
+        Try
+            excel.InitializeScripting(New Dictionary(Of String, String))
+            Dim score As JObject = JObject.Parse(excel.RunScoreScript(String.Join(vbCrLf, "Function Score()", "  ScriptVariables.Award 1, ""Task""", "  ScriptVariables.Award 2, ""Task""", "End Function"), "Exam"))
+            Assert.Equal(3.0, score("Score").Value(Of Double)())
+            Assert.Equal(3.0, score("Categories").Value(Of Double)("Task"))
+        Finally
+            excel.CloseExcel()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub WordTaskScoresTheDocument()
         Dim storage = Task("Letter.docx", "[Body]" & vbLf & "Dear Sir," & vbLf & "Regards" & vbLf)
