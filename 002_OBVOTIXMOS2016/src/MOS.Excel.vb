@@ -265,6 +265,10 @@ Public Class Excel
                 Logging.LogDriver("End Office-CloseOpenDocuments")
             Else
                 'We were unable to resolve a dialog issue, clean up application
+                InitializeTerminateScript = _scoringScript
+                Logging.LogDriver("Start Office-InitializeScripting")
+                InitializeScripting(_variables)
+                Logging.LogDriver("End Office-InitializeScripting")
                 ClearFileMonitors()
                 Logging.LogDriver("Start Office-ShutdownExcel")
                 ShutdownExcel()
@@ -439,9 +443,9 @@ Public Class Excel
                 filename = GetResourceString(_veltadorStorage, filename.Substring(5), _language, "")
             End If
 
-            filename = Path.Combine(templatesPath, filename)
-
             Dim filePath As String = Path.Combine(_veltadorStorage.ResultsLocation, $"{_sessionId}-{filename}")
+
+            filename = Path.Combine(templatesPath, filename)
             Dim mediaContent As Byte() = Nothing
             Dim unsecuredCaching As Boolean
 
@@ -1142,7 +1146,7 @@ Public Class Excel
 
             Return False
         Finally
-            If _fileMonitor IsNot Nothing Then _fileMonitor.EnableRaisingEvents = False
+            If _fileMonitor IsNot Nothing Then _fileMonitor.EnableRaisingEvents = True
         End Try
 
         Return True
