@@ -534,7 +534,7 @@ Public Class AdaptiveAIR
                         ' and weight, 5 lambda and weight, 6 class/strand counts, 7 strands, 8
                         ' single-strand sets, 9 multi-strand sets (one row per strand), 10 and
                         ' 11 pretest sets.
-                        If (DS.Tables.Count >= 10) Then
+                        If (DS.Tables.Count >= 12) Then
                             Dim GammaCount As Integer = DS.Tables(0).Rows.Count
                             Dim ThetaCount As Integer = DS.Tables(1).Rows.Count
                             Dim ThetakCount As Integer = DS.Tables(2).Rows.Count
@@ -1261,7 +1261,7 @@ Public Class AdaptiveAIR
 
                                 Container.AppendChild(PretestGroup)
 
-                                If LargestSet > Selected.ItemCount Then LargestSet = Selected.ItemCount
+                                If LargestSet < Selected.ItemCount Then LargestSet = Selected.ItemCount
 
                                 SortList.RemoveAt(ItemIndex)
                                 MinCount -= 1
