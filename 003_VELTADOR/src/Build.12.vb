@@ -195,7 +195,7 @@ Partial Public Class Build
     aCodeRanges = strRanges.Split(";".ToCharArray)
     strTest = Code + "|"
     For intLoop = 0 To aCodeRanges.GetUpperBound(0)
-      If aCodeRanges(intLoop).IndexOf(strTest, StringComparison.Ordinal) >= 0 Then
+      If VELTADOR.Storage.VELTADORUtility.TrimNonPrintChar(aCodeRanges(intLoop)).StartsWith(strTest, StringComparison.Ordinal) Then
         strDiagString = VELTADOR.Storage.VELTADORUtility.TrimNonPrintChar(aCodeRanges(intLoop))
         strDiagString = strDiagString.Substring(strTest.Length, strDiagString.Length - strTest.Length)
         Exit For
