@@ -123,7 +123,7 @@ Partial Public Class Build
                 ' Item element, that item's row is highlighted; any other element is matched
                 ' against each item's Parent attribute instead.
                 Dim strReference As String = VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "RE", "")
-                objReviewSegmentElement = mobjNavigator.ResultXml.SelectSingleNode(strReference)
+                objReviewSegmentElement = If(String.IsNullOrEmpty(strReference), Nothing, mobjNavigator.ResultXml.SelectSingleNode(strReference))
                 If objReviewSegmentElement IsNot Nothing Then
                     If objReviewSegmentElement.Name = "Item" Then
                         strCurrentHighlightedItemKey = VELTADORUtility.GetAttributeValue(objReviewSegmentElement, "Key", "")
