@@ -2,6 +2,7 @@
 
 Imports System.IO
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Web
 
 Imports BRIDATOR.BrowserInformation
@@ -313,16 +314,16 @@ Partial Public Class Build
         lintRemainNumberQs = lintPageTotalItems Mod intTotalColumns
 
         ReDim lintNumberQsOfColumns(intColumnNumber)
-        ' Every column before the last gets one extra question whenever any remainder exists, and
-        ' the last column takes what is left. For 10 questions in 3 columns this gives 4, 4 and 2,
-        ' so column 3 spans items 9 to 10.
+        ' Every column before the last gets one extra question, capped by the questions still
+        ' left, whenever any remainder exists, and the last column takes what is left. For 10
+        ' questions in 3 columns this gives 4, 4 and 2, so column 3 spans items 9 to 10.
         For i = 1 To intColumnNumber
             If (i < intTotalColumns) Then
                 ' With fewer questions than columns, every column but the last gets zero. For 2
                 ' questions in 3 columns, columns 1 and 2 are hidden and column 3 shows items 1 to
                 ' 2.
                 If (lintRemainNumberQs > 0 AndAlso lintPageTotalItems >= intTotalColumns) Then
-                    lintNumberQsOfColumns(i) = lintMinNumberQsInColumns + 1
+                    lintNumberQsOfColumns(i) = Math.Min(lintMinNumberQsInColumns + 1, lintPageTotalItems - lintTotalPreviousItems)
                 Else
                     lintNumberQsOfColumns(i) = lintMinNumberQsInColumns
                 End If
@@ -405,8 +406,8 @@ Partial Public Class Build
         lobjFont = Nothing
         lblnIsVertical = False
 
-        If (heightString.IndexOf("px", StringComparison.OrdinalIgnoreCase) >= 0) Then heightString = heightString.Replace("px", "").Trim()
-        If (widthString.IndexOf("px", StringComparison.OrdinalIgnoreCase) >= 0) Then widthString = widthString.Replace("px", "").Trim()
+        If (heightString.IndexOf("px", StringComparison.OrdinalIgnoreCase) >= 0) Then heightString = Regex.Replace(heightString, "px", "", RegexOptions.IgnoreCase).Trim()
+        If (widthString.IndexOf("px", StringComparison.OrdinalIgnoreCase) >= 0) Then widthString = Regex.Replace(widthString, "px", "", RegexOptions.IgnoreCase).Trim()
 
         ' Text that does not parse leaves the size at 0, and System.Drawing.Bitmap accepts only
         ' positive width and height.
@@ -448,6 +449,7 @@ Partial Public Class Build
                                 End If
                                 lobjBrush = New System.Drawing.SolidBrush(lobjColor)
                                 g.FillRectangle(lobjBrush, 0, 0, lintWidth, lintHeight)
+                                lobjBrush.Dispose()
                                 ' The border colour fills the whole image first, then the drawing
                                 ' area shrinks by the border on every side. At 100 by 30 with
                                 ' border 2, the fill and the label use 96 by 26 starting at (2,
@@ -465,6 +467,7 @@ Partial Public Class Build
                     End If
                     lobjBrush = New System.Drawing.SolidBrush(lobjColor)
                     g.FillRectangle(lobjBrush, lintStartX, lintStartY, lintWidth, lintHeight)
+                    lobjBrush.Dispose()
 
                     ' A missing or non-numeric size falls back to 8 points.
                     If (Not IsNumeric(fontSizeString) OrElse Not Single.TryParse(fontSizeString, lsngFontSize)) Then
@@ -516,6 +519,9 @@ Partial Public Class Build
                     End Select
 
                     g.DrawString(label, lobjFont, lobjBrush, posX, posY, System.Drawing.StringFormat.GenericTypographic)
+                    lobjBrush.Dispose()
+                    lobjFont.Dispose()
+                    sf.Dispose()
 
                     If (lblnIsVertical) Then
                         lobjBitmap.RotateFlip(System.Drawing.RotateFlipType.Rotate90FlipNone)
@@ -545,52 +551,52 @@ Partial Public Class Build
 
             If (Not String.IsNullOrEmpty(label)) Then
                 lobjStringBuilder.Append("&Label=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(label))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(label))
             End If
 
             If (Not String.IsNullOrEmpty(colorString)) Then
                 lobjStringBuilder.Append("&Color=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(colorString))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(colorString))
             End If
 
             If (Not String.IsNullOrEmpty(borderString)) Then
                 lobjStringBuilder.Append("&Border=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(borderString))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(borderString))
             End If
 
             If (Not String.IsNullOrEmpty(fontName)) Then
                 lobjStringBuilder.Append("&FontName=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(fontName))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(fontName))
             End If
 
             If (Not String.IsNullOrEmpty(fontSizeString)) Then
                 lobjStringBuilder.Append("&FontSize=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(fontSizeString))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(fontSizeString))
             End If
 
             If (Not String.IsNullOrEmpty(textColorString)) Then
                 lobjStringBuilder.Append("&TextColor=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(textColorString))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(textColorString))
             End If
 
             If (Not String.IsNullOrEmpty(borderColorString)) Then
                 lobjStringBuilder.Append("&BorderColor=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(borderColorString))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(borderColorString))
             End If
 
             If (Not String.IsNullOrEmpty(labelVAlign)) Then
                 lobjStringBuilder.Append("&LabelVAlign=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(labelVAlign))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(labelVAlign))
             End If
 
             If (Not String.IsNullOrEmpty(labelHAlign)) Then
                 lobjStringBuilder.Append("&LabelHAlign=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(labelHAlign))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(labelHAlign))
             End If
 
             If (Not String.IsNullOrEmpty(labelFormat)) Then
                 lobjStringBuilder.Append("&LabelFormat=")
-                lobjStringBuilder.Append(HttpUtility.HtmlAttributeEncode(labelFormat))
+                lobjStringBuilder.Append(HttpUtility.UrlEncode(labelFormat))
             End If
         End If
 
