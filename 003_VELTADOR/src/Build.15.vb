@@ -1348,9 +1348,9 @@ Partial Public Class Build
                                                                 jQueryOnReadyScript.Append(strAnswerValue)
                                                                 jQueryOnReadyScript.Append("-")
                                                                 jQueryOnReadyScript.Append(itemSequence)
-                                                                jQueryOnReadyScript.Append(""").val(")
-                                                                jQueryOnReadyScript.Append(strItemAnswer.Substring(strAnswerValue.Length))
-                                                                jQueryOnReadyScript.Append(");")
+                                                                jQueryOnReadyScript.Append(""").val(decodeURIComponent(""")
+                                                                jQueryOnReadyScript.Append(Utility.EncodeURIComponent(strItemAnswer.Substring(strAnswerValue.Length)))
+                                                                jQueryOnReadyScript.Append("""));")
                                                                 jQueryOnReadyScript.Append(Utility.NewLine)
                                                                 Exit For
                                                             End If
@@ -1629,7 +1629,7 @@ Partial Public Class Build
                                     strAltImg = GetScrambleImgUrl(intImageHeight.ToString, intImageWidth.ToString, "", "White", "2", "Arial", "8", "Black", "Black", "middle", "center", "horizontal")
                                 End If
                             End If
-                            Utility.AppendWithSeparator(msbHeaderVariables, String.Format("altImage:decodeURICompoment(""{0}"")", Utility.EncodeURIComponent(strAltImg)), strSeparator)
+                            Utility.AppendWithSeparator(msbHeaderVariables, String.Format("altImage:decodeURIComponent(""{0}"")", Utility.EncodeURIComponent(strAltImg)), strSeparator)
                             Utility.AppendWithSeparator(msbHeaderVariables, String.Format("altImageOpacity:{0}", VELTADORUtility.GetAttributeValue(elmHighlight, "AltImageOpacity", "0.7")), strSeparator)
                         End If
 
@@ -1684,7 +1684,7 @@ Partial Public Class Build
                                 End If
                             End If
 
-                            Utility.AppendWithSeparator(msbHeaderVariables, String.Format("altImage:decodeURICompoment(""{0}"")", Utility.EncodeURIComponent(strAltImg)), strSeparator)
+                            Utility.AppendWithSeparator(msbHeaderVariables, String.Format("altImage:decodeURIComponent(""{0}"")", Utility.EncodeURIComponent(strAltImg)), strSeparator)
                             Utility.AppendWithSeparator(msbHeaderVariables, String.Format("altImageOpacity:{0}", VELTADORUtility.GetAttributeValue(elmSelect, "AltImageOpacity", "0.7")), strSeparator)
                         End If
                         msbHeaderVariables.Append("};")
@@ -1862,7 +1862,7 @@ Partial Public Class Build
                 '----------------------------------------
                 stbWorkArea.Append("<div class=""ITSListArea"" tabindex=""0"" role=""region"" style=""height:100%;float:left;overflow:hidden;"">")
                 stbWorkArea.Append(Utility.NewLine)
-                stbWorkArea.Append("<div id=""veltadorListAreaHeader""")
+                stbWorkArea.Append("<div id=""veltadorListAreaHeader")
                 stbWorkArea.Append(itemSequence)
                 stbWorkArea.Append(""" role=""heading"" class=""ITSListAreaHeader"" style=""width:100%;"">")
                 stbWorkArea.Append(ScrambleText(VELTADORUtility.GetElementValue(workAreaXml.DocumentElement, "VELTADORListAreaHeading")))
