@@ -51,11 +51,11 @@ Partial Public Class Build
 
 			If Me.mobjNavigator.CurrentPage.AllowMarking = False Then
 				' Removes the mark column from the comma-separated column list when the page does
-				' not allow marking. Index 1 picks the "mark," form; any other index picks
+				' not allow marking. Index 0 picks the "mark," form; any other index picks
 				' ",mark".
 				Dim tmpIndex As Integer = reviewSettings.Columns.IndexOf("mark", StringComparison.Ordinal)
 
-				If tmpIndex = 1 Then
+				If tmpIndex = 0 Then
 					reviewSettings.Columns = reviewSettings.Columns.Replace("mark,", "")
 				Else
 					reviewSettings.Columns = reviewSettings.Columns.Replace(",mark", "")
@@ -65,7 +65,7 @@ Partial Public Class Build
 			If Me.mobjNavigator.CurrentPage.AllowDiagnostics = False Then
 				Dim tmpIndex As Integer = reviewSettings.Columns.IndexOf("diagnostic", StringComparison.Ordinal)
 
-				If tmpIndex = 1 Then
+				If tmpIndex = 0 Then
 					reviewSettings.Columns = reviewSettings.Columns.Replace("diagnostic,", "")
 				Else
 					reviewSettings.Columns = reviewSettings.Columns.Replace(",diagnostic", "")
@@ -140,7 +140,7 @@ Partial Public Class Build
 			' configured. Otherwise both it and its TTS text are set to empty.
 			If String.IsNullOrEmpty(reviewSettings.CompleteGraphic) = False Then
 				reviewSettings.CompleteGraphic = "<img src='" & reviewSettings.CompleteGraphic & "' title='" &
-					DefaultIfNullOrEmpty(.GetAddinProperty("ReviewGraphic-CompleteAlt", mstrLanguage), "Complete") & "' draggable=""false"" ondragstart=""return false;"" unselectable=""on"">"
+					DefaultIfNullOrEmpty(.GetAddinProperty(strReviewMode & "ReviewGraphic-CompleteAlt", mstrLanguage), "Complete") & "' draggable=""false"" ondragstart=""return false;"" unselectable=""on"">"
 				reviewSettings.CompleteGraphicTTS = .GetAddinProperty(strReviewMode & "ReviewGraphic-Complete-TTS", mstrLanguage)
 			Else
 				reviewSettings.CompleteGraphic = ""
