@@ -234,7 +234,8 @@ Partial Public Class Build
             Dim strWidth As String = VELTADORUtility.GetLanguageAttributeValue(xmlItemElement, "ExhibitWidth" & idx.ToString, "", mobjStorage, Language)
             Dim its As String = ParseITSProtocol(String.Format("its://{0}", strExhibit.Replace("\", "/")), strConditionalKeys)
             ' set the link
-            sbHtml.Replace(strExhibitLink, HttpUtility.HtmlAttributeEncode(String.Format("javascript:veltador.ShowPopupExhibit(decodeURIComponent(""{0}""), {1}, decodeURIComponent(""{2}""), ""{3}"", ""{4}"")", PublicUtility.JavascriptEncodeURIComponent(its), intExhibitType, PublicUtility.JavascriptEncodeURIComponent(strExhibitName), strHeight, strWidth)))
+            Dim strReplacement As String = HttpUtility.HtmlAttributeEncode(String.Format("javascript:veltador.ShowPopupExhibit(decodeURIComponent(""{0}""), {1}, decodeURIComponent(""{2}""), ""{3}"", ""{4}"")", PublicUtility.JavascriptEncodeURIComponent(its), intExhibitType, PublicUtility.JavascriptEncodeURIComponent(strExhibitName), strHeight, strWidth))
+            sbHtml = New StringBuilder(Regex.Replace(sbHtml.ToString, Regex.Escape(strExhibitLink) & "(?!\d)", Function(m As Match) strReplacement))
          End If
          idx += 1
          ' Get next
@@ -250,7 +251,7 @@ Partial Public Class Build
    Public Shared Function RemoveWhiteSpaceFromStylesheets(body As String) As String
       ' Drops element names before an id, so "div#main" becomes "#main".
       body = Regex.Replace(body, "[a-zA-Z]+#", "#")
-      body = Regex.Replace(body, "[\n\r]+\s*", String.Empty)
+      body = Regex.Replace(body, "[\n\r]+\s*", " ")
       body = Regex.Replace(body, "\s+", " ")
       ' Removes a single space beside punctuation, so "color : red ;" becomes "color:red;".
       body = Regex.Replace(body, "\s?([: ,;{}])\s?", "$1")
