@@ -339,7 +339,7 @@ Partial Public Class Build
 
 					vbBuildWork.Append(vMarkScript)
 
-					If vDisplayInTabs OrElse vDisplayInAccordion Then
+					If vDisplayInTabs OrElse vDisplayInAccordion OrElse (vTempItem.IsVisible = False) Then
 						vbBuildWork.Append("</div>")
 						vbBuildWork.Append(Utility.NewLine)
 					End If
@@ -1313,7 +1313,17 @@ Partial Public Class Build
 					'done with the itdpagetab div
 					Curr_sb.Append("</div>")
 
+				Case 1
+
+					If (vDisplayInTabs OrElse vDisplayInAccordion) Then
+						Curr_sb.Append("</div>")
+					End If
+
 				Case 2
+
+					If (vDisplayInTabs OrElse vDisplayInAccordion) Then
+						Curr_sb.Append("</div>")
+					End If
 
 					Curr_sb.Append(strExhibits)
 			End Select
