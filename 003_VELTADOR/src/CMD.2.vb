@@ -933,7 +933,7 @@ Partial Public Class CMD
 
         Set(ByVal value As String)
             If value IsNot Nothing AndAlso Utility.IsStringNumeric(value, Nothing) Then
-                CachingSecurity = CType(Convert.ToInt32(value), IStorage.EnumCachingSecurity)
+                StringCachingSecurity = CType(Convert.ToInt32(value), IStorage.EnumCachingSecurity)
             Else
                 CachingSecurity = CType(0, IStorage.EnumCachingSecurity)
             End If
@@ -1335,7 +1335,7 @@ Partial Public Class CMD
             Storage.AdminPassword = ContainerPassword
         ElseIf Not IsStart AndAlso UsesAdminPassword Then
             ' When Storage holds no password, the cached one is used. If the cache has no
-            ' entry either, the password stays unset for this request.
+            ' entry either, the password is reloaded from the result.
             If (Not Storage.IsAdminPasswordSet) Then
                 Dim objCache As Cache = HttpContext.Current.Cache
                 If objCache IsNot Nothing Then
@@ -1347,12 +1347,13 @@ Partial Public Class CMD
                         Storage.AdminPassword = strAdminPassword
                     End If
                 End If
-            Else
+            End If
+            If (Not Storage.IsAdminPasswordSet) Then
 
                 ' Set the Admin Password from the Result
                 CreateNavigator(checkBackgroundSave)
 
-                ' With a password already on Storage, it is reloaded from the result's FAP
+                ' With no password on Storage or in the cache, it is reloaded from the result's FAP
                 ' attribute. A missing attribute yields an empty password, which is then
                 ' applied and cached as is.
                 Dim strAdminPassword As String = VELTADORUtility.GetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "FAP", "")
