@@ -307,7 +307,7 @@ Partial Public Class CMD
                         Else
                             [end] = begin
                         End If
-                        If (begin >= 0) AndAlso ([end] >= 0) AndAlso (([end]) < answer.Length) Then
+                        If (begin >= 0) AndAlso ([end] >= begin) AndAlso (([end]) < answer.Length) Then
                             ' The examinee's current positions are dropped before the scan, so
                             ' they never count as unanswered here.
                             answer = answer.Remove(begin, ([end] - begin) + 1)
