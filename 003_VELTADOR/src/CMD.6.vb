@@ -621,7 +621,6 @@ NO_INVALID_GUID_PROCESSING:
 #Region "ProcessString"
     Public Function ProcessString() As String
         Dim result As String = String.Empty
-        Dim currentNavigator As Navigator = Nothing
         If (mobjBuild Is Nothing) Then
 
             'create new empty navigator
@@ -633,7 +632,7 @@ NO_INVALID_GUID_PROCESSING:
                 .UserAgent = Me.UserAgent
                 .StorageObject = Me.Storage
                 .Language = Me.Language
-                .NavigatorObject = currentNavigator
+                .NavigatorObject = mobjNavigator
                 .IgnoreITSProtocolParsing = IgnoreITSProtocolParsing
                 .IgnoreCache = IgnoreCache
                 .TestOptions = TestOptions
