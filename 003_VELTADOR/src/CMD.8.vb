@@ -494,7 +494,7 @@ Partial Public Class CMD
         ' real age can be up to about one second more than measured.
         Dim nwhole As Double = Math.Round(timeDiff.TotalSeconds, 0, MidpointRounding.AwayFromZero)
 
-        If nwhole < 10 Then
+        If nwhole >= 0 AndAlso nwhole < 10 Then
             Return True
         End If
 
