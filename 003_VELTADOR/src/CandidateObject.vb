@@ -401,7 +401,7 @@ Public Class CandidateObject
             ' Today's month and day are placed in the birth year. If that falls before the birth
             ' date, this year's birthday is still ahead and one is subtracted. For a birthday
             ' later in the year than today and 24 calendar years apart, the result is 24 - 1 = 23.
-            Dim SimpleBirthday As DateTime = New DateTime(dob.Year, DateTime.Now.Month, DateTime.Now.Day)
+            Dim SimpleBirthday As DateTime = New DateTime(dob.Year, DateTime.Now.Month, Math.Min(DateTime.Now.Day, DateTime.DaysInMonth(dob.Year, DateTime.Now.Month)))
 
             If SimpleBirthday.Date < dob.Date Then
                 Return DateTime.Now.Year - dob.Year - 1
