@@ -6,16 +6,19 @@ Public Class CaseInsensitiveEqualityComparer : Implements System.Collections.IEq
 
     ' A CaseInsensitiveComparer compares two objects.
     Dim myComparer As System.Collections.CaseInsensitiveComparer
+    Dim myCompareInfo As System.Globalization.CompareInfo
 
     ' Initializes a new instance of the CaseInsensitiveEqualityComparer class
     ' using CultureInfo.InvariantCulture.
     Public Sub New()
         ' Initialize a CaseInsensitiveComparer using CultureInfo.InvariantCulture.
         Me.myComparer = System.Collections.CaseInsensitiveComparer.DefaultInvariant
+        Me.myCompareInfo = System.Globalization.CultureInfo.InvariantCulture.CompareInfo
     End Sub
 
     Public Sub New(ByVal myCulture As Globalization.CultureInfo)
         Me.myComparer = New CaseInsensitiveComparer(myCulture)
+        Me.myCompareInfo = myCulture.CompareInfo
 
     End Sub
 
@@ -35,8 +38,12 @@ Public Class CaseInsensitiveEqualityComparer : Implements System.Collections.IEq
     Public Overloads Function GetHashCode(ByVal obj As Object) As Integer _
        Implements System.Collections.IEqualityComparer.GetHashCode
 
-        ' Lowercasing with invariant rules makes "Key" and "KEY" hash alike. obj must not be
-        ' Nothing.
+        ' Strings hash by the comparer culture's sort key, ignoring case, so "Key" and "KEY"
+        ' hash alike. obj must not be Nothing.
+        Dim s As String = TryCast(obj, String)
+        If s IsNot Nothing Then
+            Return Me.myCompareInfo.GetSortKey(s, System.Globalization.CompareOptions.IgnoreCase).GetHashCode()
+        End If
         Return obj.ToString.ToLowerInvariant.GetHashCode()
     End Function
 
