@@ -31,7 +31,7 @@ Public Class ConditionalResultLoad
                 Dim objNavigator As Navigator = NavigatorObject
 
                 If Not objNavigator Is Nothing Then
-                    ReplacementUI = objNavigator.ReplacementUI
+                    Me.ReplacementUI = objNavigator.ReplacementUI
                 End If
 
             End If
