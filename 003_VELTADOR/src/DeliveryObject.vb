@@ -229,7 +229,7 @@ Imports BRIDATOR.Utilities
 
 			Dim tempOverallSeq As Integer = Convert.ToInt32(objUser.getOverallSequence())
 			If tempOverallSeq > intOverallSeq Then
-				VELTADORUtility.SetAttributeValue(ResultXml.DocumentElement, "LastOverallSeq", tempOverallSeq.ToString())
+				VELTADORUtility.SetAttributeValue(ResultXml.DocumentElement, "OverallLastSeq", tempOverallSeq.ToString())
 			End If
 
 			' Only the children of the output's Props are merged. The output's own root and
