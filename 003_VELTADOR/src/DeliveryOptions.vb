@@ -75,6 +75,7 @@ Public Class DeliveryOptions
 
         Dim objNodes As XPathNodeIterator
 
+        mdblVersion = 0.0
         objNodes = mobjXMLInformation.Select(VELTADORUtility.GetXPathExpression("Version_XPR", "@Version", mobjXMLInformation))
         If objNodes.MoveNext = True Then
             ' With no @Version attribute, the version stays 0.0, and the properties below read
@@ -124,6 +125,8 @@ Public Class DeliveryOptions
 
         ' Tools take no forced bits. Each value is taken as it stands when its element is
         ' present.
+        mlngConfigurableTools = 0
+        mlngEnabledTools = 0
         objNodes = mobjXMLInformation.Select(VELTADORUtility.GetXPathExpression("ConfigurableTools_XPR", "ConfigurableTools", mobjXMLInformation))
         If objNodes.MoveNext Then
             mlngConfigurableTools = Convert.ToInt64(objNodes.Current.Value)
