@@ -359,6 +359,7 @@ Option Explicit On
 
             ' Items must be rebuilt for the new group.
             mcolItems = Nothing
+            mdvCurrent = Nothing
 
         End Set
     End Property
