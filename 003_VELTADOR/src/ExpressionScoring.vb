@@ -173,7 +173,13 @@ Public Class ExpressionScoring
             If sAnsExpression.IndexOf("NOTIN", StringComparison.OrdinalIgnoreCase) >= 0 Then
                 Return count_notin(sUserAns, sAnsExpression) * sngWeight
             ElseIf sAnsExpression.IndexOf("ONLY", StringComparison.OrdinalIgnoreCase) >= 0 Then
-                Return count_notin(sUserAns, sAnsExpression) * sngWeight
+                Dim sAnsTrueExp = sAnsExpression.Substring(0, sAnsExpression.IndexOf("AND ONLY", StringComparison.Ordinal) - 1)
+                Dim sAnsOnlyExp = sAnsExpression.Substring(sAnsExpression.IndexOf("AND ONLY", StringComparison.Ordinal))
+                If eval_exp(sUserAns, sAnsTrueExp) AndAlso count_only(sUserAns, sAnsOnlyExp) Then
+                    Return 1 * sngWeight
+                Else
+                    Return 0
+                End If
             Else
                 If eval_exp(sUserAns, sAnsExpression) Then
                     Return 1 * sngWeight
@@ -373,7 +379,7 @@ Public Class ExpressionScoring
             If sUserAns.Length <= 1 Then Exit While
             iEndList = sUserAns.IndexOf(",", 2, StringComparison.Ordinal)
             If iEndList > 0 Then
-                SearchAnswer = sUserAns.Substring(0, iEndList - 1).Trim & ","
+                SearchAnswer = sUserAns.Substring(0, iEndList).Trim & ","
                 sUserAns = sUserAns.Substring(iEndList + 0)
             Else
                 SearchAnswer = sUserAns.Trim
@@ -409,7 +415,7 @@ Public Class ExpressionScoring
         Try
 
             ae = ae.ToUpperInvariant().Trim()
-            ua = ua.Trim()
+            ua = ua.ToUpperInvariant().Trim()
 
             blnContinue = True
             If blnContinue Then
@@ -549,8 +555,8 @@ Public Class ExpressionScoring
             If blnContinue Then
 
                 iOrdinal = ae.IndexOf("(", StringComparison.Ordinal)
-                If iOrdinal > 0 Then
-                    sFirstPart = ae.Substring(0, iOrdinal - 1).Trim()
+                If iOrdinal >= 0 Then
+                    sFirstPart = ae.Substring(0, iOrdinal).Trim()
 
                     iTrueCount = 1
                     iFalseCount = iOrdinal
@@ -588,7 +594,7 @@ Public Class ExpressionScoring
 
                 iOrdinal = ae.IndexOf(" AND ", StringComparison.Ordinal)
                 If iOrdinal > 0 Then
-                    intqCount = CountAnswersInExpression(ft, ae.Substring(0, iOrdinal) + CountAnswersInExpression(ft, ae.Substring(iOrdinal + Len(" AND "))).ToString())
+                    intqCount = CountAnswersInExpression(ft, ae.Substring(0, iOrdinal)) + CountAnswersInExpression(ft, ae.Substring(iOrdinal + Len(" AND ")))
                     blnContinue = False
                 End If
 
@@ -626,7 +632,7 @@ Public Class ExpressionScoring
                 Else
                     If ae = ".PARENS." Then
                         Return 0
-                    ElseIf ft.Substring(CInt(ae.Trim())) = 0 Then
+                    ElseIf (ft & " ").IndexOf(" " & ae.Trim() & " ", StringComparison.Ordinal) = -1 Then
                         intqCount = CountAnswersInExpression + 1
                         ft &= " " & ae.Trim()
                     End If

@@ -30,6 +30,16 @@ Public Class ScoringTests
     End Sub
 
     <Fact>
+    Public Sub NotInKeyTakesNothingForResponsesInItsList()
+        Assert.Equal(1D, New ExpressionScoring("A AND C;NOTIN(A,C)", "1;-1", "A,C").ScoreAnswer())
+    End Sub
+
+    <Fact>
+    Public Sub KeyCountsEachAnswerItNamesOnce()
+        Assert.Equal(3, New ExpressionScoring("(A OR B) AND C;NOT A", "1", "").CountAnswers())
+    End Sub
+
+    <Fact>
     Public Sub AbilityLiesBetweenTheDifficultiesOfMixedResponses()
         Dim responses As New AdaptiveItemResponseCollection()
         responses.Add(New AdaptiveItemResponse(New Logit(-1D), True), False)
