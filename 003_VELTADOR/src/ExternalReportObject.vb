@@ -159,6 +159,7 @@ Public Class ExternalReportObject
 				mblnSelected = False
 			Else
 				mstrKey = ""
+				mdvCurrent = Nothing
 				mblnSelected = True
 			End If
 
