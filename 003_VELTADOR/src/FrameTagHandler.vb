@@ -247,9 +247,9 @@ Public Class FrameTagHandler : Implements ITagHandler
 #End Region
 
     Public Sub BeginDocument() Implements ITagHandler.BeginDocument
-        ' Only the buffer is reset here. The conditional flag keeps any value left from an
-        ' earlier document.
+        ' The buffer and the conditional flag are reset for each document.
         mstrFrameHTML = New System.Text.StringBuilder
+        mblnConditionalPreventsProcessing = False
     End Sub
 
     'Percent-encodes the characters that are not valid inside a URL written into markup or script
