@@ -6,6 +6,8 @@ Imports BRIDATOR.Utilities
 Partial Public Class Generate
 #Region "ScriptCreation"
 
+    Private mblnExternalScriptAppended As Boolean
+
 
 
     ''' <summary>
@@ -522,15 +524,14 @@ Partial Public Class Generate
 
     Private Function CreateScriptForExternal() As String
 
-        ' This shares mblnLiveApplicationScriptAppended with CreateScriptForLiveApplication. On
-        ' one page only the first of the two to run writes its script tag, and the other returns
-        ' empty.
-        If mblnLiveApplicationScriptAppended OrElse mudtTarget = TargetType.EnumPP Then
+        ' This keeps its own flag, separate from CreateScriptForLiveApplication, so both can
+        ' write their script tags on one page.
+        If mblnExternalScriptAppended OrElse mudtTarget = TargetType.EnumPP Then
             Return String.Empty
         End If
 
         ' Set script appended flag
-        mblnLiveApplicationScriptAppended = True
+        mblnExternalScriptAppended = True
 
         Dim sbScript As New StringBuilder
         sbScript.Append(CreateScriptVariables)
@@ -544,8 +545,8 @@ Partial Public Class Generate
 
     Private Function CreateScriptForLiveApplication() As String
 
-        ' Same flag as CreateScriptForExternal, so whichever of the two runs first on a page is
-        ' the only one that emits a script.
+        ' Its flag is separate from CreateScriptForExternal, so each of the two emits its own
+        ' script once per page.
         If mblnLiveApplicationScriptAppended OrElse mudtTarget = TargetType.EnumPP Then
             Return String.Empty
         End If
