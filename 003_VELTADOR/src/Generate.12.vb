@@ -731,8 +731,8 @@ Partial Public Class Generate
         Get
             If Not mblnMCOptionMarkerDeselectSet Then
                 mblnMCOptionMarkerDeselect = False
-                ' Turned on when the value contains "on" anywhere, not only when it equals "on".
-                If GetStyleAttribute("ITSMCOptionMarker", "deselect", "").ToLowerInvariant().IndexOf("on", StringComparison.Ordinal) >= 0 Then mblnMCOptionMarkerDeselect = True
+                ' Turned on only when the value equals "on", ignoring case.
+                If GetStyleAttribute("ITSMCOptionMarker", "deselect", "").ToLowerInvariant().Equals("on", StringComparison.Ordinal) Then mblnMCOptionMarkerDeselect = True
                 mblnMCOptionMarkerDeselectSet = True
             End If
             Return mblnMCOptionMarkerDeselect
