@@ -584,11 +584,13 @@ Partial Public Class Generate
                                         Convert.ToChar(28), Convert.ToChar(29), Convert.ToChar(30), Convert.ToChar(31), " "c}
         Dim nIndex As Integer
         Dim ch As Char
+        Dim arControlChar(31) As Char
+        Array.Copy(arNonPrintChar, arControlChar, 32)
 
         ' This strips characters 0 to 31 and spaces from both ends.
         strInputString = strInputString.Trim(arNonPrintChar)
         Do
-            nIndex = strInputString.IndexOfAny(arNonPrintChar)
+            nIndex = strInputString.IndexOfAny(arControlChar)
             If nIndex <> -1 Then
                 ch = strInputString(nIndex)
                 strInputString = strInputString.Replace(ch, " "c)
