@@ -289,7 +289,7 @@ Partial Public Class Generate
 
         RaiseEvent GetImageUrl(audioFile, src)
 
-        html.Append("<div class=""ITSIWIcons ITSAudioFileButton"" tabindex=""0""><div style=""displaynone;""><audio src=""")
+        html.Append("<div class=""ITSIWIcons ITSAudioFileButton"" tabindex=""0""><div style=""display:none;""><audio src=""")
         html.Append(src)
         html.Append("""></audio></div></div>")
 
