@@ -1934,7 +1934,7 @@ Partial Public Class Generate
                                 End If
                             End If
                         Else
-                            If mblnDomc OrElse mblnIsMCRow Then
+                            If mblnDomc Then
                                 builder.Append("<div class=""ITSDOMCOptionRandomLabel"">" + label + "</div>")
                             Else
                                 If mblnIsMCRow = False Then
@@ -2812,13 +2812,13 @@ Partial Public Class Generate
                         Dim applicationPath As String = If(System.Web.HttpRuntime.AppDomainAppPath, AppDomain.CurrentDomain.BaseDirectory)
 
                         ' First try the browser language
-                        If (tinymceLanguageFileInBrowserLanguage.Length > 0) AndAlso (File.Exists(Path.Combine(applicationPath, String.Format("scripts/tinymce/langs/{0}.js", currentBrowserLanguage).Replace("/", Path.DirectorySeparatorChar)))) Then
+                        If (currentBrowserLanguage.Length > 0) AndAlso (File.Exists(Path.Combine(applicationPath, String.Format("scripts/tinymce/langs/{0}.js", currentBrowserLanguage).Replace("/", Path.DirectorySeparatorChar)))) Then
                             ' With a longer culture name, langs/es.js is tried first and
                             ' langs/es-MX.js second; whichever exists first is used.
                             tinymceLanguageFile = currentBrowserLanguage
                         End If
                         ' Then try the test language
-                        If String.IsNullOrEmpty(tinymceLanguageFile) AndAlso (currentBrowserLanguage.Length > 0) AndAlso (File.Exists(Path.Combine(applicationPath, String.Format("scripts/tinymce/langs/{0}.js", tinymceLanguageFileInBrowserLanguage).Replace("/", Path.DirectorySeparatorChar)))) Then
+                        If String.IsNullOrEmpty(tinymceLanguageFile) AndAlso (tinymceLanguageFileInBrowserLanguage.Length > 0) AndAlso (File.Exists(Path.Combine(applicationPath, String.Format("scripts/tinymce/langs/{0}.js", tinymceLanguageFileInBrowserLanguage).Replace("/", Path.DirectorySeparatorChar)))) Then
                             tinymceLanguageFile = tinymceLanguageFileInBrowserLanguage
                         End If
                         ' *****************************************************************************************************************************************
@@ -4674,7 +4674,7 @@ Partial Public Class Generate
                         ' Read-only fields get a ReadOnly class suffix and an ROA prefix, so R5_2
                         ' becomes ROA5_2.
                         strAnswerClass = $"{strAnswerClass}ReadOnly"
-                        strAnswerElementID = $"{strAnswerElementID.Insert(1, "OA")} readonly"
+                        strAnswerElementID = strAnswerElementID.Insert(1, "OA")
                     End If
 
                     ' Openning answer tag
@@ -4814,6 +4814,9 @@ Partial Public Class Generate
 
                     If mblnPageReadOnly Then
                         builder.Append(" disabled")
+                    End If
+                    If booReadOnly Then
+                        builder.Append(" readonly")
                     End If
 
                     builder.Append(">") ' close the input element or select element
