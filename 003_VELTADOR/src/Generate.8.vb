@@ -590,7 +590,7 @@ Partial Public Class Generate
             Return mblnHasAudioFile
         End Get
         Set(value As Boolean)
-            mblnHasAudioFile = True
+            mblnHasAudioFile = value
         End Set
     End Property
 
@@ -617,7 +617,7 @@ Partial Public Class Generate
             Return mblnHasHtml5MultimediaTag OrElse HasAudioFile
         End Get
         Set(value As Boolean)
-            mblnHasHtml5MultimediaTag = True
+            mblnHasHtml5MultimediaTag = value
         End Set
     End Property
 
