@@ -80,7 +80,7 @@ Partial Public Class Generate
         ' Every other key is copied through as an attribute, in the order KeyValue holds them. A
         ' key with an empty value becomes a bare attribute: "controls" with no value gives "
         ' controls", while "src" with "a.mp3" gives " src="a.mp3"".
-        For lIndex As Integer = 0 To lKeyCount
+        For lIndex As Integer = 1 To lKeyCount
 
             'Retrieve the name and the value.
             Dim strName As String = params.Key(lIndex)
