@@ -66,7 +66,7 @@ Partial Public Class Navigator
             End If
 
             'If the event form has an administrative password set, make sure to use that for the session storage
-            Dim adminPassword As String = VELTADORUtility.GetAttributeValue(mobjResultXml.DocumentElement, "FAP", "")
+            Dim adminPassword As String = If(mobjResultXml Is Nothing, "", VELTADORUtility.GetAttributeValue(mobjResultXml.DocumentElement, "FAP", ""))
             ' A password already set on storage is kept. FAP only fills it in when none is set.
             If Not String.IsNullOrEmpty(adminPassword) AndAlso Not mobjStorage.IsAdminPasswordSet Then
                 mobjStorage.AdminPassword = adminPassword
@@ -695,8 +695,8 @@ Partial Public Class Navigator
                 ElseIf minQuestions = 0 AndAlso maxQuestions > 0 Then
                     totalQuestions += maxQuestions
 
-                ElseIf totalIRTDelivered > minQuestions Then
-                    If totalIRTDelivered < maxQuestions OrElse maxQuestions = 0 Then
+                ElseIf totalIRTDelivered >= minQuestions Then
+                    If totalIRTDelivered <= maxQuestions OrElse maxQuestions = 0 Then
                         totalQuestions += totalIRTDelivered
                     End If
                 End If
