@@ -528,7 +528,7 @@ Partial Public Class Navigator
         End Get
         Set(ByVal lngTools As Long)
             mlngConfiguredTools = lngTools
-            mblnConfiguredToolsSet = False
+            mblnConfiguredToolsSet = True
         End Set
     End Property
 
@@ -733,7 +733,7 @@ Partial Public Class Navigator
                     .Append("<Code Code='")
                     .Append(VELTADORUtility.TrimNonPrintChar(arrCodeValues.GetValue(0).ToString))
                     .Append("' Description='")
-                    .Append(arrCodeValues.GetValue(1).ToString)
+                    .Append(System.Security.SecurityElement.Escape(arrCodeValues.GetValue(1).ToString))
                     .Append("' Count='")
                     .Append(intCodeCount)
                     .Append("'/>")
@@ -744,7 +744,7 @@ Partial Public Class Navigator
                 .Append("<Code Code='")
                 .Append(VELTADORUtility.TrimNonPrintChar(arrCodeValues.GetValue(0).ToString))
                 .Append("' Description='")
-                .Append(arrCodeValues.GetValue(1).ToString)
+                .Append(System.Security.SecurityElement.Escape(arrCodeValues.GetValue(1).ToString))
                 .Append("' Count='")
                 .Append(intTotalQuestions - intTotalCodeCount)
                 .Append("'/>")
