@@ -718,6 +718,8 @@ Partial Public Class Navigator
 
         RemoveResultGroupsAndAnalysis()
 
+        Return True
+
     End Function
 
     Private Function NewRescore(ByVal forceCompletion As Boolean, _

@@ -86,6 +86,19 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub ACompletedResultIsReopenedByResetClosedResult()
+        Using d As New Delivery()
+            d.Start()
+            d.Send("SCOREREPORT", "Q1")
+            Dim nav As Navigator = d.OpenNavigator()
+            Assert.True(nav.IsComplete)
+
+            Assert.True(nav.ResetClosedResult())
+            Assert.False(nav.IsComplete)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ItemsAreScoredByKeyExpressionAndScriptAsEngineScoreExamReadsThem()
         Using d As New Delivery()
             AnswerToQ3(d, "blue")
