@@ -382,7 +382,7 @@ Partial Public Class Navigator
 
                                                     Dim lstCustomScores As List(Of CustomScores) = JsonConvert.DeserializeObject(Of List(Of CustomScores))(strAnswer)
                                                     Dim itemNode As XmlElement
-                                                    For Each customScore As CustomScores In lstCustomScores
+                                                    For Each customScore As CustomScores In If(lstCustomScores, New List(Of CustomScores))
                                                         itemNode = Nothing
                                                         For Each candidateNode As XmlElement In ResultXml.DocumentElement.SelectNodes("Props/Item")
                                                             If String.Equals(candidateNode.GetAttribute("Name"), customScore.ItemName, StringComparison.Ordinal) Then
@@ -395,9 +395,7 @@ Partial Public Class Navigator
                                                             questionItem.Answer = customScore.Answer
                                                             questionItem.IsComplete = customScore.Complete
                                                             questionItem.Score = customScore.Score
-                                                            If questionItem.Score >= questionItem.CutScore Then
-                                                                questionItem.IsCorrect = True
-                                                            End If
+                                                            questionItem.IsCorrect = (questionItem.Score >= questionItem.CutScore)
                                                         Else
                                                             Throw New Exception(String.Format("Item ""{0}"" not found in the result, but was passed down as delivered.", customScore.ItemName))
                                                         End If
