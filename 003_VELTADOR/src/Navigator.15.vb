@@ -385,7 +385,7 @@ Partial Public Class Navigator
                 If Convert.ToInt32(GetAttributeValue(objElement, "EFPT", "0")) = 0 Then
                     ' Ancestors are updated, and possibly marked timed out, before this element's
                     ' own timeout flags are set.
-                    UpdateTimeRemaining(GetParentElement(objElement), lngAmount, etaTimeoutAction)
+                    UpdateTimeRemaining(GetParentElement(objElement), lngAmount, etaTimeoutAction, readOnlyPrefix)
                 End If
                 If lngTemp = 0 Then
                     'Set TO="1" to indicate this object has timed out
