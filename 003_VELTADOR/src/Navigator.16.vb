@@ -172,8 +172,8 @@ Partial Public Class Navigator
                             sbResponse = New StringBuilder()
                         End If
 
-                        ' Empty entries are dropped, so "A,,C" yields two values, and for a matrix
-                        ' these get levels 1 and 2.
+                        ' Empty entries are dropped, so "A,,C" yields two values. A matrix answer
+                        ' is split again below so that each value keeps its row position.
                         astrAnswer = oItem.Answer.Split(",".ToCharArray(),
                             StringSplitOptions.RemoveEmptyEntries)
 
@@ -210,17 +210,23 @@ Partial Public Class Navigator
                                 Case "MATRIX"
                                     Dim iUpperBound As Integer
 
+                                    astrAnswer = oItem.Answer.Split(",".ToCharArray(),
+                                        StringSplitOptions.None)
+
                                     iUpperBound = astrAnswer.GetUpperBound(0)
 
                                     sProcessedItemIDs.Add(oItem.ItemID)
 
                                     ' Matrix levels are 1-based: the first value gets level 1.
+                                    ' Unanswered rows write nothing but keep their level.
                                     For iCounter As Integer = 0 To iUpperBound
-                                        ' build result record
-                                        Me.BuildSurveyXML(sbResponse,
-                                            oItem.ItemID, Convert.ToInt16(iCounter + 1),
-                                            astrAnswer(iCounter), "",
-                                            poXMLPage.SurveyName)
+                                        If astrAnswer(iCounter).Length Then
+                                            ' build result record
+                                            Me.BuildSurveyXML(sbResponse,
+                                                oItem.ItemID, Convert.ToInt16(iCounter + 1),
+                                                astrAnswer(iCounter), "",
+                                                poXMLPage.SurveyName)
+                                        End If
                                     Next iCounter
 
                             End Select
