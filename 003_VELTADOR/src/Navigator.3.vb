@@ -220,7 +220,11 @@ Partial Public Class Navigator
 		' Props.
 		If objResultElement.Name.Equals("Group", StringComparison.Ordinal) Then
 			Dim nodes As XmlNodeList = ResultXml.SelectNodes("Result/Props/*[@Parent='" & VELTADORUtility.GetAttributeValue(objResultElement, "Key", "") & "']")
+			Dim children As New List(Of XmlElement)
 			For Each objResult As XmlElement In nodes
+				children.Add(objResult)
+			Next
+			For Each objResult As XmlElement In children
 				RemoveResultElement(objResult)
 			Next
 		End If
