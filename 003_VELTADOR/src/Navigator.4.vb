@@ -34,8 +34,8 @@ Partial Public Class Navigator
 
         objElement = GoToElement(objElement)
 
+        objNewCurrent = mobjResultXml.DocumentElement
         If Not objElement Is Nothing Then
-            objNewCurrent = mobjResultXml.DocumentElement
             UnsetReviewMode()
         End If
 
