@@ -198,7 +198,7 @@ Partial Public Class Navigator
                 Dim objDO As New DeliveryObject(objGroup, resultGroup, Me.ResultXml, Me.TestXml, Me.TestOptions, Me.TestOverrides, Me.FormID, Me.EventID)
                 Dim objDOParent As DeliveryObject = objDO.Parent
 
-                If objDO IsNot Nothing Then
+                If objDOParent IsNot Nothing Then
                     'call AddNext on the group object to get all items and pass the document of
                     ' incorrect items so that those items may be selected from the test set.
                     objNewSectionResult = objDOParent.addNext(objDO, objDoc)
