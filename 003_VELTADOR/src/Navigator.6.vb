@@ -131,7 +131,7 @@ Partial Public Class Navigator
                     ' Check whether this is a subgroup and if the navigation is being checked
                     If objElement.Name.Equals("Group", StringComparison.Ordinal) AndAlso _
                         Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "GFD", "0")) <> 2 Then
-                        If Not blnCheckOnly Then RemoveCurrent(objGroup)
+                        If Not blnCheckOnly Then RemoveCurrent(objElement)
                         ' Is there somethhing in the subgroup besides read-only items before
                         ' the current one ?
                         objResultElement = MoveNext(objElement, blnSkipReadOnly, blnCheckOnly, True)
