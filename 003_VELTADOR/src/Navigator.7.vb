@@ -579,7 +579,7 @@ Partial Public Class Navigator
                                 ' but not '|B|'. [last()] takes the last such item in document
                                 ' order, and LNI keeps an XPath to it.
                                 Dim lastItemNeeded As XmlElement = DirectCast(.SelectSingleNode($"Props/Item[contains('|{String.Join("|", mstrReviewItems)}|', concat('|', @Name, '|'))][last()]"), XmlElement)
-                                .SetAttribute("LNI", $"Result/Props/{lastItemNeeded.Name}[@Key = '{lastItemNeeded.GetAttribute("Key")}']")
+                                If lastItemNeeded IsNot Nothing Then .SetAttribute("LNI", $"Result/Props/{lastItemNeeded.Name}[@Key = '{lastItemNeeded.GetAttribute("Key")}']")
                                 objCurrentNode = DirectCast(.SelectSingleNode("Props/Group[not(@Parent)]"), XmlElement)
                                 mblnCompareItemList = True
                         End Select
