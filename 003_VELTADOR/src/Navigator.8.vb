@@ -658,6 +658,10 @@ Partial Public Class Navigator
 					objTestProperties.SelectSingleNode("Props/Item[@Name = " & ToXPathLiteral(strName) & "]"),
 					XmlElement)
 
+				If objVisitProperties Is Nothing Then
+					Throw New Exception("Unable to find item with name '" & strName & "'.")
+				End If
+
 				objItem.ItemElement = objVisitProperties
 				objItem.ResultItemElement = VELTADOR.Storage.VELTADORUtility.GetResultElement(objItem.ItemElement, ResultXml, True)
 
@@ -665,12 +669,16 @@ Partial Public Class Navigator
 				objVisitItem = DirectCast(objItemElement.SelectSingleNode("Answer"), XmlElement)
 				If objVisitItem IsNot Nothing Then
 					strAnswer = objVisitItem.InnerText
+				Else
+					strAnswer = String.Empty
 				End If
 
 				' Handle the diangostic
 				objVisitItem = DirectCast(objItemElement.SelectSingleNode("DiagnosticCode"), XmlElement)
 				If objVisitItem IsNot Nothing Then
 					strDiagnostic = objVisitItem.InnerText
+				Else
+					strDiagnostic = Nothing
 				End If
 
 				If strAnswer.Length <> 0 Then

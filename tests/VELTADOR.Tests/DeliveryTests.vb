@@ -122,6 +122,19 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub ItemDataLeavesAnItemWithoutAnAnswerUnanswered()
+        Using d As New Delivery()
+            d.Start()
+            Dim nav As Navigator = d.OpenNavigator()
+
+            nav.SetItemData("<ItemData><Item Name='Q1'><Answer>2</Answer></Item><Item Name='Q3'/></ItemData>")
+
+            Assert.Equal("2", ResultItem(nav, "Q1").GetAttribute("ans"))
+            Assert.Equal("", ResultItem(nav, "Q3").GetAttribute("ans"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ScoreReportOfTheFinishedResultShowsTheFormScoreAndTheEssayAndExternalReports()
         Using d As New Delivery()
             AnswerToQ3(d, "")
