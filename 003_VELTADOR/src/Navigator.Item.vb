@@ -41,6 +41,8 @@ Public Class Item
             ' Clearing mstrItemType makes ItemType re-read the new element. The essay fields
             ' are reset so the essay row is fetched again for the new item.
             mstrItemType = Nothing
+            mstrIWItemType = ""
+            mstrIWItemDescription = ""
 
             'Reset essay dataset related variables.
             mblnEssayInDataset = False
@@ -377,7 +379,7 @@ Public Class Item
     Public ReadOnly Property SkipOnReview As Boolean
         Get
             Dim value = VELTADORUtility.GetAttributeValue(ResultItemElement, "SOR", "0")
-            Return (Convert.ToBoolean(value))
+            Return (value.Equals("1", StringComparison.Ordinal) OrElse (Not value.Equals("0", StringComparison.Ordinal) AndAlso Convert.ToBoolean(value)))
         End Get
     End Property
 
@@ -1372,9 +1374,9 @@ Public Class Item
 
                                 If NavigatorObject.RetryCount > 0 Then
                                     If (decRawScore >= CutScore) OrElse CType(WeakNavigator.Target, Navigator).SetCorrectOnNavigation Then
-                                        VELTADORUtility.SetAttributeValue(ResultItemElement, "AttemptCorrect", "True")
+                                        IsAttemptCorrect = True
                                     Else
-                                        VELTADORUtility.SetAttributeValue(ResultItemElement, "AttemptCorrect", "False")
+                                        IsAttemptCorrect = False
                                     End If
 
                                     If NumRetries > 0 Then
