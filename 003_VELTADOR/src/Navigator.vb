@@ -929,18 +929,16 @@ Partial Public Class Navigator
 
         'Retrieve Restart Instruction saved from Navigator/Feedback/List or default to LeaveCompleteAndSetReadOnly (2)
         'If this has already been set then use what was passed in
+        ' A non-None stored SRR wins over the value set here; otherwise the value set on this
+        ' Navigator is kept, and with nothing set a completed or pending-review result gets
+        ' LeaveCompleteAndSetReadOnly. A non-numeric SRR throws FormatException.
+        Dim eri As EnumRestartInstruction = CType(Convert.ToInt32(VELTADORUtility.GetAttributeValue(mobjResultXml.DocumentElement, "SRR", "0")), EnumRestartInstruction)
         If menumRestartInstruction <> EnumRestartInstruction.None Then
-          ' The SRR attribute is only consulted when a restart instruction has already been set on
-          ' this Navigator. A non-None stored value wins over it; otherwise the value set here is
-          ' kept. A non-numeric SRR throws FormatException.
-          Dim eri As EnumRestartInstruction = CType(Convert.ToInt32(VELTADORUtility.GetAttributeValue(mobjResultXml.DocumentElement, "SRR", "0")), EnumRestartInstruction)
           ' Inside a Get, assigning to the property name sets the return value and does not run
           ' the Set. Every path of this getter therefore leaves menumRestartInstruction unchanged.
           RestartInstruction = If(eri <> EnumRestartInstruction.None, eri, menumRestartInstruction)
         Else
-          ' With nothing set on this Navigator, a completed or pending-review result gets
-          ' LeaveCompleteAndSetReadOnly and SRR is not read at all.
-          RestartInstruction = EnumRestartInstruction.LeaveCompleteAndSetReadOnly
+          RestartInstruction = If(eri <> EnumRestartInstruction.None, eri, EnumRestartInstruction.LeaveCompleteAndSetReadOnly)
         End If
       Else
         ' A result that is in the Normal review state and not complete never reports a restart
