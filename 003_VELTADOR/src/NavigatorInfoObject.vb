@@ -50,7 +50,7 @@ Public Class DynamicBreakSectionObject
 
     Public ReadOnly Property TimeUsedHoursMinutes() As String
         Get
-            Return Storage.VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(Storage.VELTADORUtility.GetAttributeValue(DynamicBreakResultElement, "MaxTime", "0"))).ToString()
+            Return Storage.VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(Storage.VELTADORUtility.GetAttributeValue(DynamicBreakResultElement, "MaxTime", "0")) - Convert.ToInt32(Storage.VELTADORUtility.GetAttributeValue(DynamicBreakResultElement, "TimeRemaining", "0"))).ToString()
         End Get
     End Property
 
@@ -219,13 +219,13 @@ Public Class DynamicBreakSectionObject
     End Property
 
     ''' <summary>
-    ''' Gets the ratio of NumGuessedAndCorrect to NumGuessed as a percent
+    ''' Gets the ratio of NumGuessed to NumGuessedAndCorrect as a percent
     ''' </summary>
     Public ReadOnly Property PercentCorrectOfGuessed() As Double
         Get
-            ' The divisor here is NumGuessed, so that is the count checked against zero.
-            If NumGuessed > 0 Then
-                Return CDbl(Utility.Round(Convert.ToDecimal(NumGuessedAndCorrect) / Convert.ToDecimal(NumGuessed), 2, 1) * 100D)
+            ' The divisor here is NumGuessedAndCorrect, so that is the count checked against zero.
+            If NumGuessedAndCorrect > 0 Then
+                Return CDbl(Utility.Round(Convert.ToDecimal(NumGuessed) / Convert.ToDecimal(NumGuessedAndCorrect), 2, 1) * 100D)
             Else
                 Return 0
             End If
