@@ -78,6 +78,8 @@ Public Class Page
     Private Sub ResetPage()
         'reinitializes some button info that may change between pages. BEWARE!
         mblnGotReviewGroup = False
+        mobjXMLResultElement = Nothing
+        mblnContainsQuestions = False
         mintTotalQuestions = 0
         mintTotalTutSvyQuestions = 0
         mintTotalCompleted = 0
@@ -214,6 +216,7 @@ Public Class Page
             ' that.
             Dim itemBuilder As New StringBuilder(",")
             mstrCurrentItems = ""
+            mstrCurrentIWItemDescriptions = ""
             mstrCurrentItemKeys = ""
 
             If mobjXMLElement IsNot Nothing Then
@@ -1413,8 +1416,8 @@ Public Class Page
 
                         Dim blnIsQuestion As Boolean = objItem.IsQuestion
 
-                        ' This flag is only ever set to True here. Nothing in this class sets it
-                        ' back to False.
+                        ' This flag is only ever set to True here. ResetPage sets it back to
+                        ' False for each new page.
                         If Not mblnContainsQuestions Then
 
                             If blnIsQuestion Then
