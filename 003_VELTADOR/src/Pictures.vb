@@ -83,10 +83,10 @@ Public Class Pictures
 				Dim ratioHeight As Single
 				Dim scaledWidth As Integer
 				Dim scaledHeight As Integer
-				' Only the longer source side is fitted to the box, and the other follows the
-				' ratio. Example: 400x200 into 100x100 gives a ratio of 0.25 and a 100x50
+				' Only the side with the smaller box-to-source ratio is fitted to the box, and the
+				' other follows the ratio. Example: 400x200 into 100x100 gives a ratio of 0.25 and a 100x50
 				' picture.
-				If originalImage.Width > originalImage.Height Then
+				If CSng(width) / CSng(originalImage.Width) <= CSng(height) / CSng(originalImage.Height) Then
 
 
 					scaledWidth = width
