@@ -251,11 +251,11 @@ Public Class PublicUtility
     End Function
 
     Public Shared Sub ProcessNavigatorProperties(propertiesXml As String, veltadorNavigator As Navigator)
-        ' Only Nothing is screened here. An empty string reaches the parser, fails, and is
-        ' absorbed by the catch below.
+        ' Only Nothing is screened here. An empty string reaches the parser, fails, and the
+        ' error is passed on to the caller by the catch below.
         If propertiesXml IsNot Nothing Then
             ' Any failure, including malformed XML or an empty string, ends processing
-            ' silently. Values applied before the failing element stay on the navigator, and
+            ' and reaches the caller. Values applied before the failing element stay on the navigator, and
             ' the later ones, including the variables, are skipped.
             Try
                 Dim properties As XPathNavigator = New XPathDocument(New StringReader(propertiesXml)).CreateNavigator()
@@ -326,6 +326,7 @@ Public Class PublicUtility
                 ProcessPropertyVariables(properties, veltadorNavigator.ResultXml)
             Catch e As Exception
                 ' Shameful Catch...
+                Throw
             End Try
         End If
     End Sub
@@ -571,8 +572,8 @@ Public Class PublicUtility
                             phu = phu.Substring(0, phu.Length - (8 - 1))
                         End If
 
-                        If phu.StartsWith("http:", StringComparison.Ordinal) Then
-                            VELTADORUtility.SetAttributeValue(.Nav.ResultXml.DocumentElement, "PHU", phu.Substring("http:".Length))
+                        If phu.StartsWith("http:", StringComparison.Ordinal) OrElse phu.StartsWith("https:", StringComparison.Ordinal) Then
+                            VELTADORUtility.SetAttributeValue(.Nav.ResultXml.DocumentElement, "PHU", phu.Substring(phu.IndexOf(":"c) + 1))
                             ' save off the original url with the protocol
                             VELTADORUtility.SetAttributeValue(.Nav.ResultXml.DocumentElement, "PHUA", phu)
                         Else
@@ -619,14 +620,15 @@ Public Class PublicUtility
                     End If
                 Catch e As Exception
                     ' Shameful Catch...
+                    Throw
                 End Try
             End With
         End If
     End Sub
 
     Public Shared Function GetRemoteServer(propertiesXml As String) As String
-        ' Only Nothing is screened here. Unlike the Process methods, errors from an empty
-        ' string or malformed XML are not caught and reach the caller.
+        ' Only Nothing is screened here. As in the Process methods, errors from an empty
+        ' string or malformed XML reach the caller.
         If propertiesXml IsNot Nothing Then
             Dim properties As XPathNavigator = New XPathDocument(New StringReader(propertiesXml)).CreateNavigator()
             Dim nodes As XPathNodeIterator = properties.Select("Properties")
