@@ -227,7 +227,7 @@ Namespace Renvivik
           ' compared against the expected value summed next.
           numberCorrect += (correctInteger * logOfProbability) + ((1 - correctInteger) * logOfComplement)
           cumulativeExpected += (probability * logOfProbability) + (complement * logOfComplement)
-          cumulativeUnbiasedVariance += ((probability * logOfProbability ^ 2) / complement)
+          cumulativeUnbiasedVariance += (probability * complement * (logOfProbability - logOfComplement) ^ 2)
           cumulativeResidual += (correctInteger - probability) ^ 2
           cumulativeVariance += probability * complement
           Interlocked.Increment(i)
