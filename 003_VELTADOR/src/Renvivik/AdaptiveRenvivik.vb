@@ -390,7 +390,7 @@ Public Class AdaptiveRenvivik
 			entireTestError = itemResponses.StandardError
 		End If
 
-		If Not itemResponses.CanCalculateAbility AndAlso testletItemResponses.Count > 0 Then
+		If Not testletItemResponses.CanCalculateAbility AndAlso testletItemResponses.Count > 0 Then
 			Dim specAbility As SpeculativeAbility = New SpeculativeAbility(testletItemResponses)
 			testletAbility = specAbility.Proficiency
 			testletError = specAbility.StandardError
