@@ -217,15 +217,16 @@ Namespace Renvivik
             End If
 
             ' This throws NullReferenceException if StartingPoints is Nothing. A missing grade is
-            ' clamped by comparing gradeLevel values with those of minGrade and maxGrade. For
-            ' example, starting points for grade 3 (proficiency -1.0) and grade 5 (proficiency
-            ' 0.5) give minGrade 3 and maxGrade 5. Grade 2 then gets grade 3's point, grade 7 gets
-            ' grade 5's, and grade 4 throws.
+            ' clamped to the numerically lowest or highest grade that has a starting point. For
+            ' example, with starting points for grades 3 and 5 only, grade 2 gets grade 3's point,
+            ' grade 7 gets grade 5's, and grade 4 throws.
             If Not StartingPoints.ContainsKey(gradeLevel) Then
-                If gradeLevel.gradeLevel < minGrade.gradeLevel Then
-                    Return StartingPoints(minGrade)
-                ElseIf gradeLevel.gradeLevel > maxGrade.gradeLevel Then
-                    Return StartingPoints(maxGrade)
+                Dim lowestGrade As GradeLevel = StartingPoints.Keys.OrderBy(Function(g) g.gradeLevel).First()
+                Dim highestGrade As GradeLevel = StartingPoints.Keys.OrderBy(Function(g) g.gradeLevel).Last()
+                If gradeLevel.gradeLevel < lowestGrade.gradeLevel Then
+                    Return StartingPoints(lowestGrade)
+                ElseIf gradeLevel.gradeLevel > highestGrade.gradeLevel Then
+                    Return StartingPoints(highestGrade)
                 Else
                     Throw New Exception("Tried to retrieve a starting point for grade " & gradeLevel.ToString & ", test """ & Me.Name & """ but no starting point exists")
 
