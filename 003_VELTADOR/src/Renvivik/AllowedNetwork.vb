@@ -61,7 +61,9 @@ Namespace Renvivik
         End Function
 
         Public Overloads Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return Me.NetworkId.Equals(obj)
+            Dim other As AllowedNetwork = TryCast(obj, AllowedNetwork)
+            If other Is Nothing Then Return False
+            Return Me.Equals(other)
         End Function
 
         Public Overrides Function GetHashCode() As Integer
