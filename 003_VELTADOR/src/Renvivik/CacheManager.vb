@@ -352,10 +352,11 @@ Namespace Renvivik
         ''' <remarks></remarks>
         Public Shared Function Load(Of T As ICacheObject)(ByVal context As CacheContext, ByVal cacheId As String, ByVal retrieveMethod As [Delegate], ByVal ParamArray args() As Object) As T
 
-            ' The retrieve method runs on every call and its return value is not used. Callers
-            ' receive the default of T, and exceptions from the delegate arrive wrapped in
-            ' TargetInvocationException.
-            retrieveMethod.DynamicInvoke(args)
+            ' The retrieve method runs on every call and its return value is returned when it is a
+            ' T. Otherwise callers receive the default of T, and exceptions from the delegate arrive
+            ' wrapped in TargetInvocationException.
+            Dim retrieved As Object = retrieveMethod.DynamicInvoke(args)
+            If TypeOf retrieved Is T Then Return DirectCast(retrieved, T)
 
             Return Nothing
 
@@ -405,9 +406,10 @@ Namespace Renvivik
         ''' <remarks></remarks>
         Public Shared Function Load(Of T As ICacheObject)(ByVal cacheId As String, ByVal retrieveMethod As [Delegate], ByVal ParamArray args() As Object) As T
 
-            ' As in the context overload, the retrieve method always runs and its result is not
-            ' returned.
-            retrieveMethod.DynamicInvoke(args)
+            ' As in the context overload, the retrieve method always runs and its result is
+            ' returned when it is a T.
+            Dim retrieved As Object = retrieveMethod.DynamicInvoke(args)
+            If TypeOf retrieved Is T Then Return DirectCast(retrieved, T)
 
             Return Nothing
 
@@ -466,8 +468,9 @@ Namespace Renvivik
         Public Shared Function Reload(Of T As ICacheObject)(ByVal context As CacheContext, ByVal cacheId As String, ByVal retrieveMethod As [Delegate], ByVal ParamArray args() As Object) As T
 
             ' Every Reload call runs the retrieve method, so each one reaches storage. The
-            ' method's result is not returned.
-            retrieveMethod.DynamicInvoke(args)
+            ' method's result is returned when it is a T.
+            Dim retrieved As Object = retrieveMethod.DynamicInvoke(args)
+            If TypeOf retrieved Is T Then Return DirectCast(retrieved, T)
 
             Return Nothing
 
@@ -484,7 +487,8 @@ Namespace Renvivik
         ''' <remarks></remarks>
         Public Shared Function Reload(Of T As ICacheObject)(ByVal cacheId As String, ByVal retrieveMethod As [Delegate], ByVal ParamArray args() As Object) As T
 
-            retrieveMethod.DynamicInvoke(args)
+            Dim retrieved As Object = retrieveMethod.DynamicInvoke(args)
+            If TypeOf retrieved Is T Then Return DirectCast(retrieved, T)
 
             Return Nothing
 
