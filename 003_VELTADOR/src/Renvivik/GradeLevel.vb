@@ -458,15 +458,15 @@ Namespace Renvivik
 #Region "IComparable Implementation"
 
         ''' <summary>
-        ''' Returns 1 if this object is less than grade; otherwise 0.
+        ''' Returns -1 if this object is less than grade, 1 if it is greater; otherwise 0.
         ''' </summary>
         ''' <param name="grade"></param>
         Public Function CompareTo(grade As GradeLevel) As Integer Implements IComparable(Of GradeLevel).CompareTo
             'https://www.dotnetperls.com/icomparable
             If Me < grade Then
-                Return 1
-            ElseIf grade > Me Then
                 Return -1
+            ElseIf Me > grade Then
+                Return 1
             Else
                 Return 0
             End If
