@@ -245,8 +245,8 @@ Namespace Renvivik
 #End Region
 
     Public Sub CopyTo(objectToCopyTo As Object)
-      CType(objectToCopyTo, ItemPool).AdjustedMaximumDifficulty = AdjustedMaximumDifficulty
-      CType(objectToCopyTo, ItemPool).AdjustedMinimumDifficulty = AdjustedMinimumDifficulty
+      CType(objectToCopyTo, ItemPool)._adjustedMaximumDifficulty = _adjustedMaximumDifficulty
+      CType(objectToCopyTo, ItemPool)._adjustedMinimumDifficulty = _adjustedMinimumDifficulty
       ' IsContentViewer is copied before AddItems, because its setter throws once the target holds
       ' items.
       CType(objectToCopyTo, ItemPool).IsContentViewer = IsContentViewer
@@ -260,8 +260,8 @@ Namespace Renvivik
       ' The initializer sets IsContentViewer before AddItems runs, which the setter requires.
       ' Items and passages are added to the new pool's own lists.
       Dim pool = New ItemPool() With {
-        .AdjustedMaximumDifficulty = AdjustedMaximumDifficulty,
-        .AdjustedMinimumDifficulty = AdjustedMinimumDifficulty,
+        ._adjustedMaximumDifficulty = _adjustedMaximumDifficulty,
+        ._adjustedMinimumDifficulty = _adjustedMinimumDifficulty,
         .IsContentViewer = IsContentViewer,
         .UICulture = UICulture,
         .UnitId = UnitId
