@@ -208,17 +208,20 @@ Namespace Renvivik
       Dim comparedTo As Logit = TryCast(obj, Logit)
       If comparedTo IsNot Nothing Then
         ' Two meaningless logits are equal to each other.
-        If _isMeaningless AndAlso comparedTo._isMeaningless Then
-          Return True
+        If _isMeaningless OrElse comparedTo._isMeaningless Then
+          Return _isMeaningless AndAlso comparedTo._isMeaningless
         Else
           Return baseValue.Equals(comparedTo.baseValue)
         End If
       ElseIf TypeOf obj Is Decimal Then
-        Return Equals(New Logit(CDec(obj)))
+        Dim decimalValue As Decimal = CDec(obj)
+        Return decimalValue >= MinBaseValue AndAlso decimalValue <= MaxBaseValue AndAlso Equals(New Logit(decimalValue))
       ElseIf TypeOf obj Is Single Then
-        Return Equals(New Logit(CSng(obj)))
+        Dim singleValue As Single = CSng(obj)
+        Return singleValue >= MinBaseValue AndAlso singleValue <= MaxBaseValue AndAlso Equals(New Logit(singleValue))
       ElseIf TypeOf obj Is Double Then
-        Return Equals(New Logit(CDbl(obj)))
+        Dim doubleValue As Double = CDbl(obj)
+        Return doubleValue >= MinBaseValue AndAlso doubleValue <= MaxBaseValue AndAlso Equals(New Logit(doubleValue))
       End If
 
       Return False
