@@ -80,6 +80,7 @@ Namespace Renvivik
                 Throw New Exception(String.Format("Parameter {0} may not be null.", NameOf(scaledScore)))
             End If
             If normPeriodList Is Nothing Then Return Nothing
+            If Not ContainsKey(gradeLevel) Then Return Nothing
 
             ' The highest id is searched first, so the latest period with a qualifying row wins.
             ' The caller's list is not reordered.
