@@ -55,4 +55,15 @@ Public Class ScoringTests
         Assert.Equal(2D, responses.MaximumDifficulty.ToDecimal())
     End Sub
 
+    ''' <summary>An autumn test falls in the norm period that runs from August to the end of March.</summary>
+    <Fact>
+    Public Sub AnAutumnTestFindsTheNormPeriodThatCrossesTheYearEnd()
+        Dim periods As New NormPeriodCollection()
+        periods.Add(New NormPeriod(1, 8, 1, 3, 31, New Date(2024, 1, 1), New Date(2025, 12, 31)))
+        periods.Add(New NormPeriod(2, 4, 1, 7, 31, New Date(2024, 1, 1), New Date(2025, 12, 31)))
+        Dim startedAt As New Date(2024, 10, 15, 9, 0, 0)
+
+        Assert.Equal(1, periods.Find(startedAt, startedAt.AddHours(1)).Id)
+    End Sub
+
 End Class

@@ -81,20 +81,18 @@ Public Class NormPeriod
         End If
 
         ' Seasonal range crosses new year boundary
-        If (_startMonth <> 12 OrElse testStartAt.Month <> 12) Then
-            If (testStartAt.Month > _endMonth) Then
-                Return False
-            End If
-            If (testEndAt.Month > _endMonth) Then
-                Return False
-            End If
+        If (testStartAt.Month > _endMonth AndAlso (_startMonth <= _endMonth OrElse testStartAt.Month < _startMonth)) Then
+            Return False
+        End If
+        If (testEndAt.Month > _endMonth AndAlso (_startMonth <= _endMonth OrElse testEndAt.Month < _startMonth)) Then
+            Return False
         End If
 
         ' Lower-month checks apply only when the window lies inside one calendar year.
-        If (testStartAt.Month < _startMonth AndAlso _startMonth < _endMonth) Then
+        If (testStartAt.Month < _startMonth AndAlso _startMonth <= _endMonth) Then
             Return False
         End If
-        If (testEndAt.Month < _startMonth AndAlso _startMonth < _endMonth) Then
+        If (testEndAt.Month < _startMonth AndAlso _startMonth <= _endMonth) Then
             Return False
         End If
 
