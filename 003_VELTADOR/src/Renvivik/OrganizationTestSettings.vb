@@ -55,9 +55,13 @@ Namespace Renvivik
                 'Base Time is Believed to be daylight time at TimeZoneOffset
                 'Convert Time to UTC
                 'Add Offset to mirror to Standard Time
-                Dim adjustedTime As DateTime = time.ToUniversalTime.Add(TimeSpan.FromHours(CDbl(Me.AccessTimes(time.DayOfWeek).TimeZoneOffset)))
+                Dim offsetEntry As AllowedHour = Nothing
+                If Not Me.AccessTimes.TryGetValue(time.DayOfWeek, offsetEntry) Then offsetEntry = Me.AccessTimes.Values.First()
+                Dim adjustedTime As DateTime = time.ToUniversalTime.Add(TimeSpan.FromHours(CDbl(offsetEntry.TimeZoneOffset)))
 
-                If Me.AccessTimes(adjustedTime.DayOfWeek).ObservesDst Then
+                Dim dstEntry As AllowedHour = Nothing
+                If Not Me.AccessTimes.TryGetValue(adjustedTime.DayOfWeek, dstEntry) Then dstEntry = offsetEntry
+                If dstEntry.ObservesDst Then
                     ' The daylight check uses the server's own time zone on the unshifted time,
                     ' not the organization's zone.
                     If TimeZone.CurrentTimeZone.IsDaylightSavingTime(time) Then
@@ -66,7 +70,8 @@ Namespace Renvivik
                     End If
                 End If
 
-                isAllowed = Me.AccessTimes(adjustedTime.DayOfWeek).IsWithinRange(adjustedTime)
+                Dim dayEntry As AllowedHour = Nothing
+                isAllowed = Me.AccessTimes.TryGetValue(adjustedTime.DayOfWeek, dayEntry) AndAlso dayEntry.IsWithinRange(adjustedTime)
             End If
 
             Return isAllowed
