@@ -159,6 +159,7 @@ Namespace Renvivik
                 DirectCast(o, StudentSettings).CustomerId = CustomerId
                 DirectCast(o, StudentSettings).StudentId = StudentId
                 DirectCast(o, StudentSettings).OrganizationId = OrganizationId
+                DirectCast(o, StudentSettings).TutorialAreasSeen = New List(Of Integer)(TutorialAreasSeen)
 
                 ' Fresh dictionaries are created so that source and target stop sharing
                 ' accommodation lists. Later additions on either side stay separate.
@@ -188,7 +189,7 @@ Namespace Renvivik
         ''' </summary>
         Public Function Clone() As Object Implements ICloneable.Clone
 
-            Dim clonedObject As New StudentSettings With {.ActualGradeLevel = ActualGradeLevel, .CustomerId = CustomerId, .StudentId = StudentId, .OrganizationId = OrganizationId}
+            Dim clonedObject As New StudentSettings With {.ActualGradeLevel = ActualGradeLevel, .CustomerId = CustomerId, .StudentId = StudentId, .OrganizationId = OrganizationId, .TutorialAreasSeen = New List(Of Integer)(TutorialAreasSeen)}
 
             For Each areaId In _accommodations.Keys
 
