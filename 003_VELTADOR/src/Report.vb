@@ -932,6 +932,7 @@ Public Class Report
         If Not mblnSettingUpReportingGroups Then
 
             mblnSettingUpReportingGroups = True
+            Try
 
             ' Data is fetched only for this call and dropped afterwards, unless it was supplied
             ' through SetReportingData or built from XML.
@@ -945,7 +946,9 @@ Public Class Report
                 mbytReportingData = Nothing
             End If
 
+            Finally
             mblnSettingUpReportingGroups = False
+            End Try
 
         End If
 
@@ -960,6 +963,7 @@ Public Class Report
         If Not mblnReportingGroupsSetup AndAlso Not mblnSettingUpReportingGroups Then
 
             mblnSettingUpReportingGroups = True
+            Try
 
             If Not mblnReportingData Then
                 mbytReportingData = GetReportingData()
@@ -973,7 +977,9 @@ Public Class Report
 
             mblnReportingGroupsSetup = True
 
+            Finally
             mblnSettingUpReportingGroups = False
+            End Try
 
         End If
 
@@ -1754,7 +1760,7 @@ Public Class Report
             End With
         Next
         If blnMasteryGroupsChecked Then
-            If blnCriticalFailed Then
+            If blnCriticalFailed AndAlso lngFormGroupIndex >= 0 Then
                 rgtGroups(lngFormGroupIndex).Pass = False
             End If
         End If
@@ -1763,7 +1769,11 @@ Public Class Report
             ' The form group's RG element carries the %PF% placeholder because its pass flag can
             ' still change after all groups are graded: the mastery check above may force it to
             ' fail. The placeholder becomes 1 for pass and 0 for fail.
-            strXML = strResultGroups.Replace("%PF%", Math.Abs(Convert.ToInt32(rgtGroups(lngFormGroupIndex).Pass)).ToString)
+            If lngFormGroupIndex >= 0 Then
+                strXML = strResultGroups.Replace("%PF%", Math.Abs(Convert.ToInt32(rgtGroups(lngFormGroupIndex).Pass)).ToString)
+            Else
+                strXML = strResultGroups
+            End If
         Else
             strXML = String.Empty
         End If
@@ -1834,6 +1844,7 @@ Public Class Report
                                 End If
                             End If
                         Case 11  ' Averages all "universally" scorable items.
+                            If .TotalScorable = 0 Then Exit Select
                             If .CalculateRawMaxScore Then
                                 ' Raw score and maximum were accumulated as weighted sums per
                                 ' item, so dividing by TotalScorable gives the mean. Example:
@@ -2124,7 +2135,7 @@ Public Class Report
                                 .Append(" PF=""%PF%""")
                             End If
                             If Not String.IsNullOrEmpty(rgtGroups(intGroupIndex).Percentile) Then
-                                .AppendFormat(" PCT=""{0}""", rgtGroups(intGroupIndex).Percentile)
+                                .AppendFormat(" PCT=""{0}""", Utility.EncodeXmlAttibute(rgtGroups(intGroupIndex).Percentile))
                             End If
                             If Not String.IsNullOrEmpty(rgtGroups(intGroupIndex).LetterGrade) Then
                                 .AppendFormat(" LG=""{0}""", Utility.EncodeXmlAttibute(rgtGroups(intGroupIndex).LetterGrade))
@@ -2599,7 +2610,7 @@ Public Class Report
             rptItemData.Difficulty = _
             Convert.ToDecimal(VELTADORUtility.GetAttributeValue(itemElement, "Diff", "0"), CultureInfo.InvariantCulture)
             rptItemData.Discrimination = _
-            Convert.ToDecimal(VELTADORUtility.GetAttributeValue(itemElement, "Dscrm", Convert.ToString(0.5875440658049353701527614571D)), CultureInfo.InvariantCulture)
+            Convert.ToDecimal(VELTADORUtility.GetAttributeValue(itemElement, "Dscrm", Convert.ToString(0.5875440658049353701527614571D, CultureInfo.InvariantCulture)), CultureInfo.InvariantCulture)
             rptItemData.GuessProbability = _
             Convert.ToDecimal(VELTADORUtility.GetAttributeValue(itemElement, "Guess", Convert.ToString(0D)), CultureInfo.InvariantCulture)
 
@@ -2866,8 +2877,22 @@ Public Class Report
         mlngNumGroups = intNumGroups
         If mlngNumGroups > 0 Then
             ' Sorting moves existing groups. When any group was added, the parent indexes stored
-            ' on items are recomputed below.
+            ' on items are recomputed below. The groups' own parent, child and form indexes are
+            ' mapped to the new positions by ReportID here.
+            Dim strOldReportIDs(mlngNumGroups) As String
+            For i As Integer = 0 To mlngNumGroups
+                strOldReportIDs(i) = mrgtGroups(i).ReportID
+            Next
             Array.Sort(mrgtGroups, 1, mlngNumGroups, New ReportingGroupSort)
+            For i As Integer = 0 To mlngNumGroups
+                With mrgtGroups(i)
+                    If .ParentIndex > 0 Then .ParentIndex = GetGroupIndex(strOldReportIDs(.ParentIndex), mlngNumGroups, mrgtGroups)
+                    For j As Integer = 1 To .NumChildren
+                        If .ChildIndex(j) > 0 Then .ChildIndex(j) = GetGroupIndex(strOldReportIDs(.ChildIndex(j)), mlngNumGroups, mrgtGroups)
+                    Next
+                End With
+            Next
+            If mintGroupType0Index > 0 Then mintGroupType0Index = GetGroupIndex(strOldReportIDs(mintGroupType0Index), mlngNumGroups, mrgtGroups)
         End If
 
         'Add the items and their parents
@@ -3040,14 +3065,14 @@ Public Class Report
 
                         strBandValue = strBand(0)
                         If Not strBandValue Is Nothing AndAlso strBandValue.Trim.Length <> 0 Then
-                            dblTestLow = Convert.ToDouble(strBandValue)
+                            dblTestLow = Convert.ToDouble(strBandValue, CultureInfo.InvariantCulture)
                         Else
                             dblTestLow = -1.0E+307
                         End If
 
                         strBandValue = strBand(1)
                         If Not strBandValue Is Nothing AndAlso strBandValue.Trim.Length <> 0 Then
-                            dblTestHigh = Convert.ToDouble(strBandValue)
+                            dblTestHigh = Convert.ToDouble(strBandValue, CultureInfo.InvariantCulture)
                         Else
                             dblTestHigh = 1.0E+308
                         End If
@@ -3231,8 +3256,8 @@ Public Class Report
                     ' MinScore and CutScore fall back to the raw values, and a missing MaxScore
                     ' falls back to 0, which grading replaces with the raw maximum.
                     If .ScalingMethod <> 0 Then
-                        .ScaledMinScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "MinScore", .RawMinScore.ToString), CultureInfo.InvariantCulture)
-                        .ScaledCutScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "CutScore", .RawCutScore.ToString), CultureInfo.InvariantCulture)
+                        .ScaledMinScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "MinScore", .RawMinScore.ToString(CultureInfo.InvariantCulture)), CultureInfo.InvariantCulture)
+                        .ScaledCutScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "CutScore", .RawCutScore.ToString(CultureInfo.InvariantCulture)), CultureInfo.InvariantCulture)
                         .ScaledMaxScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "MaxScore", "0"), CultureInfo.InvariantCulture)
 
                     Else
@@ -3495,8 +3520,8 @@ Public Class Report
                         .CalculateRawMaxScore = False
                     End If
                     If .ScalingMethod <> 0 Then
-                        .ScaledMinScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "MinScore", .RawMinScore.ToString), CultureInfo.InvariantCulture)
-                        .ScaledCutScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "CutScore", .RawCutScore.ToString), CultureInfo.InvariantCulture)
+                        .ScaledMinScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "MinScore", .RawMinScore.ToString(CultureInfo.InvariantCulture)), CultureInfo.InvariantCulture)
+                        .ScaledCutScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "CutScore", .RawCutScore.ToString(CultureInfo.InvariantCulture)), CultureInfo.InvariantCulture)
                         .ScaledMaxScore = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(objItem, "MaxScore", "0"), CultureInfo.InvariantCulture)
 
                     Else
