@@ -69,11 +69,12 @@ Public Class ReportObject
                             ' Set the test XML
                             objItem.TestXml = TestXml
 
-                            ' Set the key which will switch the item to the right one.
-                            objItem.ItemID = objItem.Name
-
                             ' Find the equivalent Test element, whether in this form or a linked one.
-                            objItem.ItemElement = GetTestElement(objItemElementResult, TestXml, True)
+                            Dim objItemElementTest = GetTestElement(objItemElementResult, TestXml, True)
+
+                            ' The item's Name is its ID. It is set before the element, as a new ID clears the selection.
+                            objItem.ItemID = GetAttributeValue(objItemElementTest, "Name", "")
+                            objItem.ItemElement = objItemElementTest
 
                             ' Add the item to the collection
                             mcolItems.Add(objItem)

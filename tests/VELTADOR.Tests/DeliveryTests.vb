@@ -165,6 +165,19 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub ReportItemsAreTheGroupsItemsByName()
+        Using d As New Delivery("SAMPLE/FORMB")
+            d.Start()
+            Dim nav As Navigator = d.OpenNavigator()
+            nav.ScoreTestAndSetCompleteFlag(False)
+
+            Dim names = From i As ItemObject In nav.ScriptingObject.Report("G1").Items Select i.ItemID
+
+            Assert.Equal({"Q1", "Q2"}, names.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MediaRequestReturnsTheFileBytesWithItsType()
         Using d As New Delivery()
             d.Start()
