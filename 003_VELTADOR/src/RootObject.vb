@@ -127,10 +127,9 @@ Public Class RootObject
     Get
       Me.SelectRoot()
       If (Me.mobjRoot IsNot Nothing) Then
-        ' The default here is an empty string, and Convert.ToInt32 throws FormatException on an
-        ' empty string, so TimeRemaining must already exist on the result element.
+        ' A missing TimeRemaining attribute on the result element counts as 0, giving zero time.
         Return Storage.VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(Storage.VELTADORUtility.GetAttributeValue(
-          Storage.VELTADORUtility.GetResultElement(Me.mobjRoot, Me.mobjXMLResult, True), "TimeRemaining", ""))).ToString()
+          Storage.VELTADORUtility.GetResultElement(Me.mobjRoot, Me.mobjXMLResult, True), "TimeRemaining", "0"))).ToString()
       Else
         Return String.Empty
       End If
