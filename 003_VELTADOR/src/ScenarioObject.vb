@@ -149,9 +149,11 @@ Public Class ScenarioObject
     ' Get the next scenarios seq, for the last scenario this will be Empty.
     Public ReadOnly Property NextSequence As String
         Get
-            ' Sequence must be numeric here; an empty string makes Convert.ToInt32 throw. For
+            ' An empty Sequence gives an empty value; otherwise it must be numeric. For
             ' example, with 5 scenarios, sequence 3 gives "4" and sequence 5 gives "".
-            Dim Seq As Integer = Convert.ToInt32(Sequence)
+            Dim strSeq As String = Sequence
+            If String.IsNullOrEmpty(strSeq) Then Return ("")
+            Dim Seq As Integer = Convert.ToInt32(strSeq)
             If ScenarioCount > Seq Then
                 Return Convert.ToString(Seq + 1)
             End If
