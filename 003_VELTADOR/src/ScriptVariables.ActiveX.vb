@@ -365,7 +365,7 @@ Public Class ScriptVariables
           Dim dateValue As DateTime = DateTime.MinValue
           If DateTime.TryParse(date_answered, CultureInfo.InvariantCulture,
                                DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal, dateValue) Then
-            dateValue.AddMinutes(nSecondsToUtc)
+            dateValue = dateValue.AddMinutes(nSecondsToUtc)
             date_answered = dateValue.ToString("d", culture)
           End If
         End If
@@ -1162,7 +1162,7 @@ Public Class ScriptVariables
               urlBase = urlBase.Replace("?", "&")
             End If
 
-            isurl = String.Format(urlBase, isurl, ProgramID, ResultID, HttpUtility.HtmlAttributeEncode(ItemName))
+            isurl = String.Format(urlBase, isurl, ProgramID, ResultID, HttpUtility.UrlEncode(ItemName))
 
             Using wc As Net.WebClient = New Net.WebClient()
               jsonString = wc.DownloadString(isurl)
