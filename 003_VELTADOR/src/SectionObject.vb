@@ -117,6 +117,7 @@ Public Class SectionObject
     Public ReadOnly Property CaseStudyCount() As Integer
         Get
             Dim caseStudyList As KeyValue = New KeyValue()
+            SelectSection()
             CountCaseStudies(mobjSelect, caseStudyList)
             Return caseStudyList.Count
         End Get
@@ -564,8 +565,8 @@ Public Class SectionObject
     Private Sub SetAbility()
         Dim dblDummy As Decimal
 
+        SelectSection()
         If Not mblnAbilitySet Then
-            SelectSection()
             mdblAbility = 0
             If (mobjSelect Is Nothing = False) Then
                 Dim scale As String = VELTADORUtility.GetAttributeValue(mobjSelect, "AdaptiveScale", "RIT")
@@ -641,6 +642,7 @@ Public Class SectionObject
 
     Public ReadOnly Property NumIncorrect() As Integer
         Get
+            InitializeSection()
             Return (mrgtGroup.TotalIncorrect)
         End Get
     End Property

@@ -178,6 +178,15 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub SectionCountsCaseStudiesOnFirstRead()
+        Using d As New Delivery()
+            d.Start()
+
+            Assert.Equal(0, d.OpenNavigator().ScriptingObject.Section("S1").CaseStudyCount)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MediaRequestReturnsTheFileBytesWithItsType()
         Using d As New Delivery()
             d.Start()
