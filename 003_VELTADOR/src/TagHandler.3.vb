@@ -247,6 +247,7 @@ Partial Public Class TagHandler
                                 End If
                             Next
                         Next
+                        If intMaxNumAnswers > alAnswerOption.Count Then intMaxNumAnswers = alAnswerOption.Count
 
                         ' When more options must be shown than the two limits allow, the limits
                         ' are raised one slot at a time. With 3 distractors and 1 answer, each
@@ -310,7 +311,7 @@ Partial Public Class TagHandler
                         If udtItemPartInfo.NoRandom Then
                             ' is it in the replacement sequence list
                             Dim intIdx As Integer = alTempReplacements.BinarySearch(udtItemPartInfo.Sequence)
-                            If intIdx >= 0 Then
+                            If intIdx >= 0 AndAlso intIdx < alSequenceList.Count Then
                                 ' found.
                                 ' new sequence number.
                                 udtItemPartInfo.NewSequence = Convert.ToInt32(alSequenceList(intIdx))
@@ -326,6 +327,11 @@ Partial Public Class TagHandler
 
                                 ' update the random option.
                                 aOrder(udtItemPartInfo.NewSequence - 1) = udtItemPartInfo.Sequence.ToString()
+                            ElseIf intIdx >= 0 Then
+                                ' No display slot is left, so this option is hidden and consumes the last placeholder.
+                                udtItemPartInfo.NewSequence = 0
+                                udtItemPartInfo.ReplaceSequence = Convert.ToInt32(alTempReplacements(alTempReplacements.Count - 1))
+                                alTempReplacements.RemoveAt(alTempReplacements.Count - 1)
                             End If
 
                             ' update the info in the option item list.
