@@ -67,6 +67,8 @@ Partial Public Class TagHandler
                         Exit Sub
                     End If
 
+                    ' This handles Essay prior to 2012/10/01: the button's Caption is resolved before it is written.
+                    If mudtCurrentItemPart = Generate.ItemPartType.EnumEssayButton Then UpdateEssayTextParam("Caption")
                     ' Don't parse the params list, as they are just param values
                     AppendToBody(mobjGenerate.ItemPart(mudtCurrentItemPart, ParamList))
                     ' Cleared so these params are not carried into the next item part.

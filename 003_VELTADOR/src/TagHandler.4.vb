@@ -385,11 +385,6 @@ Partial Public Class TagHandler
 
                         AdjustEssayParamList()
 
-                    ElseIf mudtCurrentItemPart <> VELTADOR.Generate.ItemPartType.EnumEssayButton AndAlso strTagname.Equals(TAGNAME_ESSAYBUTTON, StringComparison.OrdinalIgnoreCase) Then
-
-                        ' This handles Essay prior to 2012/10/01
-                        UpdateEssayTextParam("Caption")
-
                     End If
 
                     ' With mblnIgnoreEssayBlock set, the five essay-family parts produce no
@@ -691,9 +686,10 @@ Partial Public Class TagHandler
                                 AppendToBody(mobjGenerate.ItemPart(mudtCurrentItemPart, ParamList))
                                 AppendToBody(mobjGenerate.ClosingTag(VELTADOR.Generate.ClosingTagType.EnumItemPartTag))
                                 mudtCurLoc = VELTADOR.TagHandler.CursorLocation.EnumBody
-                            ElseIf Not mblnOldItemPartStartGenerated Then
-                                If mudtCurrentItemPart = VELTADOR.Generate.ItemPartType.EnumComment OrElse
-                                 mudtCurrentItemPart = VELTADOR.Generate.ItemPartType.EnumOptionInput Then
+                            Else
+                                If Not mblnOldItemPartStartGenerated AndAlso
+                                 (mudtCurrentItemPart = VELTADOR.Generate.ItemPartType.EnumComment OrElse
+                                 mudtCurrentItemPart = VELTADOR.Generate.ItemPartType.EnumOptionInput) Then
 
                                     ' Generate the old Item Part start here
                                     GenerateOldItemPartStart()
