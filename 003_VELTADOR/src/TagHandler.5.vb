@@ -190,13 +190,6 @@ Partial Public Class TagHandler : Implements ITagHandler
             .ZoomImageJavascriptArray = Me.ZoomImageJavascriptArray
             .DoNotScramble = mblnDoNotScramble
 
-            ' Once mblnSetCorrectAnswer is True, later nested parses leave mstrItemAnswer and
-            ' the flag as they are.
-            If Not mblnSetCorrectAnswer Then
-                mblnSetCorrectAnswer = .CorrectAnswerSet
-                mstrItemAnswer = .ItemAnswer
-            End If
-
             ' ForceNormalParse clears both cachable flags so that the nested parse handles all
             ' of its content, whatever cachable mode this handler is in. Without it, the
             ' nested parse copies this handler's mode.
@@ -214,6 +207,13 @@ Partial Public Class TagHandler : Implements ITagHandler
         objParser.TagHandler = objHandler
         objParser.ParseData = strSrc
         objParser.Start()
+
+        ' Once mblnSetCorrectAnswer is True, later nested parses leave mstrItemAnswer and
+        ' the flag as they are.
+        If Not mblnSetCorrectAnswer Then
+            mblnSetCorrectAnswer = objVELTADORHandler.CorrectAnswerSet
+            mstrItemAnswer = objVELTADORHandler.ItemAnswer
+        End If
 
         ' EnumNotSpecified from a nested parse keeps the value that is already stored. Only a
         ' parse that names an entry type replaces it.
