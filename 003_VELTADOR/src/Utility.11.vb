@@ -433,7 +433,7 @@ Partial Module Utility
         ' build never reuses old tags.
         cacheKey = Reflection.Assembly.GetExecutingAssembly.GetName().Version.ToString() + "_" + scriptPath.Replace("/", "_")
 
-        If cache IsNot Nothing Then
+        If cache IsNot Nothing AndAlso Not ignoreCache Then
             value = cache.Item(cacheKey)
             If value IsNot Nothing Then
                 html.Append(Convert.ToString(value))
