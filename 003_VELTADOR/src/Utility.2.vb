@@ -171,7 +171,7 @@ Partial Friend Module Utility
                     Dim observedRID As XmlElement = xmlItemUpdate.CreateElement("Item")
                     VELTADORUtility.SetAttributeValue(observedRID, "AdaptiveItemID", Convert.ToString(adaptiveItemId))
                     VELTADORUtility.SetAttributeValue(observedRID, "ResourceID", resourceID)
-                    VELTADORUtility.SetAttributeValue(observedRID, "Version", storageObject.Version.ToString())
+                    VELTADORUtility.SetAttributeValue(observedRID, "Version", resourceVersion.ToString())
                     VELTADORUtility.SetElementValue(observedRID, "ItemXML", xmlItemDocFrag.InnerXml)
                     xmlItemUpdate.DocumentElement.AppendChild(observedRID)
                 End If
@@ -315,6 +315,9 @@ Partial Friend Module Utility
                 xmlItemDocFrag = BuildAdaptiveItemXml(testXml, itemName, urid, adaptiveItemId, adaptiveData, storageObject, _
                                                       languageCode, xmlItemUpdateDoc)
                 Dim xmlItemElem As XmlElement = DirectCast(xmlItemDocFrag.SelectSingleNode("Item"), XmlElement)
+                If xmlItemElem Is Nothing Then
+                    Continue For
+                End If
                 VELTADORUtility.SetPropertyValue(xmlItemElem, "AdaptiveItemID", Convert.ToString(adaptiveItem("AdaptiveItemID")))
                 VELTADORUtility.SetPropertyValue(xmlItemElem, "InitSeq", initSeq.ToString())
                 If Not adaptiveItem.IsNull("AdaptiveStrandID") Then
