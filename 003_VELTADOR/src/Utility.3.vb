@@ -30,7 +30,7 @@ Partial Friend Module Utility
                                               ByVal LanguageCode As String, ByRef ReportingData As Byte(),
                                               ByRef FromCache As Boolean) As XmlDocument
         ' Two result-set shapes are handled. A single table holds XML that was already built:
-        ' column 0 is the document and column 1 holds optional reporting bytes. Seven or more
+        ' column 0 is the document and column 1 holds optional reporting bytes. Eight or more
         ' tables hold raw adaptive data, read by index: 0 sections, 2 strands, 3 reporting group
         ' items, 4 reporting groups, 5 scales, 6 score interpretations, 7 section subitems. Any
         ' other shape, or Nothing, returns Nothing with FromCache False.
@@ -52,7 +52,7 @@ Partial Friend Module Utility
                     ReportingData = CType(dsAdaptive.Tables(0).Rows(0)(1), Byte())
                 End If
                 FromCache = True
-            ElseIf (dsAdaptive.Tables.Count >= 7) Then
+            ElseIf (dsAdaptive.Tables.Count >= 8) Then
                 Dim builder As System.Text.StringBuilder
                 Dim objTestFragment As XmlDocumentFragment
                 'Look to see if we want to expand the simulation BEFORE updating the XML DOM
@@ -90,9 +90,8 @@ Partial Friend Module Utility
                     End If
                     If (objGroup Is Nothing) Then
                         ' Falls back to the first adaptive group not yet marked AdaptiveBuilt. The
-                        ' marker is set once the section's properties are copied, so when objGroup
-                        ' is still the group found in the document, each section row claims the
-                        ' next unbuilt group in document order.
+                        ' marker is set on the group found in the document, so each section row
+                        ' claims the next unbuilt group in document order.
                         objGroup = CType(objTestXml.SelectSingleNode("VELTADOR/Test//Group[Properties/Adaptive=1 and not(Properties/AdaptiveBuilt)]"), XmlElement)
                     End If
                     If (objGroup IsNot Nothing) Then
@@ -129,6 +128,8 @@ Partial Friend Module Utility
                             End If
                             ' From here on, the section's properties and subsections go to the new
                             ' selection group.
+                            objGroup.AppendChild(objSelectionGroup)
+                            VELTADORUtility.SetPropertyValue(objGroup, "AdaptiveBuilt", "1")
                             objGroup = objSelectionGroup
                         End If
                         'AdaptiveSectionSelection (Now transform this to a "Set")
