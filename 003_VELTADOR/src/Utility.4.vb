@@ -138,7 +138,9 @@ Partial Module Utility
 							VELTADORUtility.SetPropertyValue(selectionGroupElement, "ScalingOption", "0")
 						End If
 						' From here on, the column properties and the AdaptiveBuilt marker are
-						' set on the new selection element, not on the matched group.
+						' set on the new selection element, which is added under the matched group.
+						VELTADORUtility.SetPropertyValue(groupElement, "AdaptiveBuilt", "1")
+						groupElement.AppendChild(selectionGroupElement)
 						groupElement = selectionGroupElement
 					End If
 
@@ -356,7 +358,7 @@ Partial Module Utility
 						End If
 
 						' set score information as appropriate
-						If Not rowReportSections.IsNull("ScoreIntID") Then
+						If Not rowReportSections.IsNull("ScoreIntID") AndAlso dsAdaptiveData.Tables.Count > 4 Then
 
 							' Each score row always has seven comma-separated fields:
 							' LookupMinScore, LookupMaxScore, Pass, LetterGrade, Percentile,
@@ -451,7 +453,7 @@ Partial Module Utility
 
 			' check if there are adaptive items to generate.  should happen if we are creating
 			' the ability information for a consortium test for the first time
-			If dsAdaptiveData.Tables(5).Rows.Count > 0 Then
+			If dsAdaptiveData.Tables.Count > 5 AndAlso dsAdaptiveData.Tables(5).Rows.Count > 0 Then
 				' Every row in table 5 is resolved through storage and written back in a
 				' single UpdateAdaptiveItems call.
 				adaptiveItemListXml = New XmlDocument()
