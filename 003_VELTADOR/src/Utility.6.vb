@@ -968,6 +968,8 @@ Partial Module Utility
 
         Loop While Math.Abs(LastValue - EstimateAbilityNewtonRaphson) >= 0.001 AndAlso loops < divisor
 
+        standardError = iterationStandardError
+
     End Function
 
 
