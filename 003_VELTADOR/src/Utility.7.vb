@@ -216,10 +216,14 @@ Partial Module Utility
                         Case "3PLNR"
                             'Use bounded Newton/Raphson for the interim ability with the 3PL Newton Raphson algorithm.
 
-                            Dim minNRAbility As Decimal = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(testGroup, "StartAbility", "-0.5"), CultureInfo.InvariantCulture)
+                            Dim minNRAbility As Decimal = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(testGroup, "StartAbility", If(convertFromRIT, LogitToRIT(-0.5D), -0.5D).ToString()))
                             ' The previous Ability on the result is the Newton-Raphson start.
                             ' StartAbility (or -0.5) serves as the window center.
-                            Dim nrStartingAbility As Decimal = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(resultGroup, "Ability", minNRAbility.ToString(CultureInfo.InvariantCulture)), CultureInfo.InvariantCulture)
+                            Dim nrStartingAbility As Decimal = Convert.ToDecimal(VELTADORUtility.GetAttributeValue(resultGroup, "Ability", minNRAbility.ToString()))
+                            If convertFromRIT Then
+                                minNRAbility = RITToLogit(minNRAbility)
+                                nrStartingAbility = RITToLogit(nrStartingAbility)
+                            End If
 
                             ' Steps capped at 1.0, at most 10 iterations, tolerance 0.001, and
                             ' the window widens by 0.45 per item.
