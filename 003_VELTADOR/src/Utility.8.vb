@@ -208,9 +208,9 @@ Partial Friend Module Utility
                '"pptm": "application/vnd.ms-powerpoint.presentation.macroEnabled.12",
                Case "pptm"
                   Return "application/vnd.ms-powerpoint.presentation.macroEnabled.12"
-               '"potm": "application/vnd.ms-powerpoint.presentation.macroEnabled.12",
+               '"potm": "application/vnd.ms-powerpoint.template.macroEnabled.12",
                Case "potm"
-                  Return "application/vnd.ms-powerpoint.presentation.macroEnabled.12"
+                  Return "application/vnd.ms-powerpoint.template.macroEnabled.12"
                '"ppsm": "application/vnd.ms-powerpoint.slideshow.macroEnabled.12",
                Case "ppsm"
                   Return "application/vnd.ms-powerpoint.slideshow.macroEnabled.12"
