@@ -480,6 +480,7 @@ Partial Module Utility
                         intItemsToAdd = objAllItems.Count
                         objPretestBackupList = Nothing
                         intCurrentItemToAdd = 0
+                        If blnRandom Then neededKids = New ArrayList(Enumerable.Range(0, intItemsToAdd).ToArray())
                     End If
                 End If
             Loop
