@@ -47,6 +47,7 @@ Public Class ItemObject
         End Get
         Set(ByVal value As System.Xml.XmlElement)
             mobjSelect = value
+            mcolClassifications = Nothing
             ' Marks the element as selected so SelectItem keeps this element instead of replacing
             ' it with a lookup by key. A later change of key or test document discards it.
             mblnSelected = true
@@ -419,6 +420,7 @@ Public Class ItemObject
 
     Public ReadOnly Property DateAnswered() As String
         Get
+            SelectItem()
             ' The answer date is parsed as UTC with the invariant culture. Then the UTCO minutes
             ' from the result root are added, and the date is shown as a short date in the culture
             ' for Language, which defaults to ENU.
