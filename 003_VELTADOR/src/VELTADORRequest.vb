@@ -824,7 +824,7 @@ Public Class VELTADORRequest
                            End If
                            strKey = ("R" + index.ToString()) & "_" & idx.ToString()
 
-                           If Not ItemType.Equals("inputfraction", StringComparison.Ordinal) Then
+                           If Not ItemType.Equals("inputfraction", StringComparison.OrdinalIgnoreCase) Then
                                Dim strType As String = "" & mobjFormVars(("AT" + index.ToString()) & "_" & idx.ToString())
                                Dim strNumber As String = "" & mobjFormVars(strKey)
                                If Not String.IsNullOrEmpty(strNumber) Then

@@ -70,6 +70,13 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub AFractionAnswerIsReadFromItsNumeratorAndDenominator()
+        Dim request As New VELTADORRequest(0) With {.FormVars = New NameValueCollection From {{"AnswerCountR1", "1"}, {"R1_1N", "3"}, {"R1_1D", "4"}}}
+
+        Assert.Equal("3&4", request.ItemAnswer(1, "InputFraction"))
+    End Sub
+
+    <Fact>
     Public Sub ACompletedResultRestartsAsComplete()
         Using d As New Delivery()
             d.Start()
