@@ -522,7 +522,7 @@ Public Class ResultTransformObject
 					Dim rawMaxScore As String = childElements.Current.GetAttribute("RawMaxScore", "")
 
 					If (VELTADORUtility.IsStringNumeric(rawMaxScore)) Then
-						aSeq(numRandItems).RawMaxScore = Convert.ToDecimal(rawMaxScore, CultureInfo.InvariantCulture)
+						aSeqForcedElements(numAttachedItems).RawMaxScore = Convert.ToDecimal(rawMaxScore, CultureInfo.InvariantCulture)
 					End If ' If (IsStringNumeric(rawMaxScore))
 
 					' Increment the selection attempts and selections of the parent group
@@ -918,7 +918,7 @@ Public Class ResultTransformObject
 
 				For i As Integer = 0 To numSelected - 1
 
-					randInt = VELTADORUtility.rndGen.Next(0, seqArray.Length)
+					randInt = VELTADORUtility.rndGen.Next(i, seqArray.Length)
 					temp = seqArray(i)
 					seqArray(i) = seqArray(randInt)
 					seqArray(randInt) = temp
