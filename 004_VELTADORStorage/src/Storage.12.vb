@@ -203,7 +203,13 @@ Partial Public Class Storage
                                                 ' and the method returns 0.
                                                 If bytesRead > 0 Then
 
-                                                    replaceFile(tempFileName, fileName, True)
+                                                    If Not replaceFile(tempFileName, fileName, True) Then
+                                                        bytesRead = 0
+                                                    End If
+
+                                                Else
+
+                                                    File.Delete(tempFileName)
 
                                                 End If
 
@@ -661,7 +667,7 @@ Partial Public Class Storage
         parameters(6) = SqlHelper.MakeParam("@SelectionName", SqlDbType.VarChar)
 
         ' An empty or missing selectionName sends NULL with room for 50 characters. A given
-        ' name is sent InputOutput, sized to its own length.
+        ' name is sent InputOutput, sized to its own length or 50, whichever is larger.
         If String.IsNullOrEmpty(selectionName) Then
 
             parameters(6).Size = 50
@@ -670,7 +676,7 @@ Partial Public Class Storage
         Else
 
             parameters(6).Direction = ParameterDirection.InputOutput
-            parameters(6).Size = selectionName.Length
+            parameters(6).Size = Math.Max(selectionName.Length, 50)
             parameters(6).Value = selectionName
 
         End If
