@@ -62,7 +62,7 @@ Partial Public Class Storage
         If Not eventId = 0 Then
             sqlParameters(1) = MakeParam("@EventID", SqlDbType.BigInt, 8, eventId)
         Else
-            sqlParameters(1) = MakeParam("@EventID", SqlDbType.BigInt, 8, eventId)
+            sqlParameters(1) = MakeParam("@EventID", SqlDbType.BigInt, 8, DBNull.Value)
         End If
 
         If Not institutionId = 0 Then
@@ -502,7 +502,7 @@ Partial Public Class Storage
                 SqlHelper.ExecuteNonQuery(ResultsLocation, CommandType.StoredProcedure, "dbo.VELTADOR_Proctor_GetMessageServer_04", parameters)
                 If parameters(5).Value IsNot Nothing AndAlso Not parameters(5).Value Is DBNull.Value Then
                     externalHost = Convert.ToString(parameters(5).Value)
-                    If parameters(6).Value Is Nothing Then
+                    If parameters(6).Value Is Nothing OrElse parameters(6).Value Is DBNull.Value Then
                         internalHost = externalHost
                     End If
                 End If
