@@ -304,6 +304,12 @@ Partial Public Class Storage
 				Throw New System.Security.SecurityException("An admin password is required for this file and was not specified.")
 			End If
 
+			' If the length of the string is zero, there is no header and it is not cached
+			If mlngLength = 0 Then
+				cache = False
+				Exit Sub
+			End If
+
 			' Position the file pointer
 			mobjFile.Seek(mlngOffset, SeekOrigin.Begin)
 
