@@ -565,7 +565,7 @@ Partial Public Class Storage
 
                                     If Not objReader.IsDBNull(intDynamicReportDataLocation) Then
                                         intLength = CType(objReader.GetBytes(intDynamicReportDataLocation, 0, Nothing, 0, 0), Integer)
-                                        dynamicReportData = New Byte(intLength) {}
+                                        dynamicReportData = New Byte(intLength - 1) {}
                                         If objReader.GetBytes(intDynamicReportDataLocation, 0, dynamicReportData, 0, intLength) <> intLength Then
                                             Throw New Exception("resultId: " & resultId.ToString & " Storage.GetResult - Invalid dynamic test data.")
                                         End If
