@@ -42,8 +42,8 @@ Partial Public Class Storage
                 'Pictures Are NOT stored in the Picture Table in the database
                 'So, I should _never_ get a result
                 'If I _do_ get a result, just use the first one
-                If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count = 1 Then
-                    ' Only a result of exactly one row is used. Zero or several rows leave the
+                If ds IsNot Nothing AndAlso ds.Tables.Count > 0 AndAlso ds.Tables(0).Rows.Count > 0 Then
+                    ' Only the first row is used. Zero rows leave the
                     ' return value Nothing and pictureFormat unchanged.
                     Dim dr As System.Data.DataRow = ds.Tables(0).Rows(0)
                     pictureFormat = Convert.ToString(dr("PictureFormat"))
@@ -357,6 +357,7 @@ Partial Public Class Storage
                 SqlHelper.ExecuteNonQuery(ResultsLocation, CommandType.StoredProcedure, "dbo.VELTADOR_ClearResultGroupsAndDiagnostics", Params)
 
         End Select
+        Return True
     End Function
 #End Region
 
@@ -680,8 +681,8 @@ Partial Public Class Storage
                             Dim itemList2 = "," + itemList + ","
 
                             For Each comment As CommentData In comments
-                                ' A Nothing itemList keeps every comment for the result.
-                                If itemList Is Nothing OrElse itemList2.Contains("," & comment.ItemName & ",") Then
+                                ' A Nothing or empty itemList keeps every comment for the result.
+                                If String.IsNullOrEmpty(itemList) OrElse itemList2.Contains("," & comment.ItemName & ",") Then
                                     Dim dr As DataRow = dt.NewRow()
                                     dr("ResultID") = comment.ResultID
                                     dr("ItemName") = comment.ItemName
