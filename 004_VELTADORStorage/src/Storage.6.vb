@@ -159,9 +159,9 @@ Partial Public Class Storage
                                 ' text saved by SaveEssayData under the same name makes
                                 ' FromBase64String throw a FormatException.
                                 r.Item("File") = Convert.FromBase64String(resultsDocument.DocumentElement.InnerText)
-                                ' Length counts the Base64 characters of the body, not the decoded
-                                ' bytes: a 3-byte file gives 4.
-                                r.Item("Length") = resultsDocument.DocumentElement.InnerText.Length
+                                ' Length counts the decoded bytes of the body, not the Base64
+                                ' characters: a 3-byte file gives 3.
+                                r.Item("Length") = DirectCast(r.Item("File"), Byte()).LongLength
 
                                 r.Item("Scored") = Convert.ToBoolean(Convert.ToInt32(VELTADORUtility.GetAttributeValue(resultsDocument.DocumentElement, "Scored", "0")))
                                 r.Item("Error") = Convert.ToBoolean(Convert.ToInt32(VELTADORUtility.GetAttributeValue(resultsDocument.DocumentElement, "Error", "0")))
