@@ -110,8 +110,8 @@ Partial Public Class Storage
                 objParams(1) = SqlHelper.MakeParam("@StartErrorCode", SqlDbType.Int, 4, startError.errorCode)
                 objParams(2) = SqlHelper.MakeParam("@ErrorLine", SqlDbType.Int, 4, startError.errorLine)
                 ' Parameter sizes follow the actual string lengths.
-                objParams(3) = SqlHelper.MakeParam("@ErrorUrl", SqlDbType.VarChar, startError.errorUrl.Length, startError.errorUrl)
-                objParams(4) = SqlHelper.MakeParam("@ErrorMsg", SqlDbType.VarChar, startError.errorMsg.Length, startError.errorMsg)
+                objParams(3) = SqlHelper.MakeParam("@ErrorUrl", SqlDbType.VarChar, If(startError.errorUrl, String.Empty).Length, If(CObj(startError.errorUrl), DBNull.Value))
+                objParams(4) = SqlHelper.MakeParam("@ErrorMsg", SqlDbType.VarChar, If(startError.errorMsg, String.Empty).Length, If(CObj(startError.errorMsg), DBNull.Value))
                 SqlHelper.ExecuteNonQuery(ResultsLocation, CommandType.StoredProcedure, "dbo.VELTADOR_Result_UpdateStartError_01", objParams)
         End Select
         ' The base implementation runs after either branch and for every other storage type.
