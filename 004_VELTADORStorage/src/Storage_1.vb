@@ -205,7 +205,7 @@ Partial Public Class Storage
                 End If
 
                 ' Add in virtual machine detection
-                If agentString.IndexOf(" VM;", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                If Not String.IsNullOrEmpty(agentString) AndAlso agentString.IndexOf(" VM;", StringComparison.OrdinalIgnoreCase) >= 0 Then
                     VELTADORUtility.SetAttributeValue(start, "VirtualMachine", "1")
                 Else
                     VELTADORUtility.SetAttributeValue(start, "VirtualMachine", "0")

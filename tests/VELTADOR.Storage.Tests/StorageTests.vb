@@ -205,6 +205,19 @@ Public Class StorageTests
         Assert.Equal(3, saveCounter)
     End Sub
 
+    Private Shared Sub SaveStart(store As Storage, agentString As String)
+        Dim result As New XmlDocument()
+        result.LoadXml("<Result />")
+        store.SaveStartRecord(42, 1S, "IE", "11", "Windows", "1024x768", 32S, "ENU", "", "", "", 0L, result, "", 1, "GUID-1", Date.MinValue, "1", agentString, 0, 0L)
+    End Sub
+
+    <Fact>
+    Public Sub StartIsRecordedWithoutAnAgentString()
+        SaveStart(NewStorage(), Nothing)
+
+        Assert.True(IO.File.Exists(Path.Combine(folder, "42.starts")))
+    End Sub
+
     <Fact>
     Public Sub CommentsAreSavedAndReadBackPerItem()
         Dim store As Storage = NewStorage()
