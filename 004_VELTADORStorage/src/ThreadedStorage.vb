@@ -238,8 +238,9 @@ Public Class ThreadedStorage
         End With
         ' Writes to the local machine's Application log under the VELTADOR source. If that source
         ' is not registered, WriteEntry tries to create it, which needs administrative rights.
-        Dim elog As New EventLog("Application", ".", "VELTADOR")
-        elog.WriteEntry(Message & ": " & details.ToString, EntryType, EventID)
+        Using elog As New EventLog("Application", ".", "VELTADOR")
+            elog.WriteEntry(Message & ": " & details.ToString, EntryType, EventID)
+        End Using
 
         details = Nothing
 
