@@ -1574,7 +1574,7 @@ Public Module VELTADORUtility
 
         ' Accepts anything NumberStyles.Any allows, such as signs, group separators, currency
         ' symbols and exponents.
-        Return Double.TryParse(strValue, NumberStyles.Any, Nothing, dblTestValue)
+        Return Double.TryParse(strValue, NumberStyles.Any, CultureInfo.InvariantCulture, dblTestValue)
     End Function
 
     ' Compresses a string
@@ -1725,10 +1725,13 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
-                resultFile.Write(secureResultByteArray, 0, secureResultByteArray.Length)
-            End Using
-            flMutex.ReleaseMutex()
+            Try
+                Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
+                    resultFile.Write(secureResultByteArray, 0, secureResultByteArray.Length)
+                End Using
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
     End Sub
 
@@ -1891,6 +1894,7 @@ Public Module VELTADORUtility
     ''' </summary>
     Friend Sub SaveSecureStringFile(ByVal data As String, ByVal path As String)
         Dim compressedData As Byte() = VELTADORUtility.GetSecureByteArray(data)
+        If compressedData Is Nothing Then Return
 
         Using flMutex As New Mutex(False, GetMutexName(path))
             If Not flMutex.WaitOne() Then

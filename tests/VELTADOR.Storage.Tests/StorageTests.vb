@@ -219,6 +219,38 @@ Public Class StorageTests
     End Sub
 
     <Fact>
+    Public Sub ResultFileIsFreeAfterAFailedWrite()
+        Dim store As Storage = NewStorage()
+        store.ResultsLocation = Path.Combine(folder, "later")
+        Dim failed As New Threading.ManualResetEvent(False), done As New Threading.ManualResetEvent(False)
+        ' The failing writer's thread lives on, as a pooled thread would, while a second start writes.
+        Dim writer As New Threading.Thread(Sub()
+                                               Try
+                                                   SaveStart(store, "Mozilla")
+                                               Catch ex As IOException
+                                               End Try
+                                               failed.Set()
+                                               done.WaitOne()
+                                           End Sub) With {.IsBackground = True}
+        writer.Start()
+        failed.WaitOne()
+        Directory.CreateDirectory(Path.Combine(folder, "later"))
+        Dim second As New Threading.Thread(Sub()
+                                               Try
+                                                   SaveStart(store, "Mozilla")
+                                               Catch ex As Exception
+                                               End Try
+                                           End Sub) With {.IsBackground = True}
+        second.Start()
+        Try
+            Assert.True(second.Join(5000))
+        Finally
+            done.Set()
+        End Try
+        Assert.True(IO.File.Exists(Path.Combine(folder, "later", "42.result")))
+    End Sub
+
+    <Fact>
     Public Sub CommentsAreSavedAndReadBackPerItem()
         Dim store As Storage = NewStorage()
         store.SaveComment(42, "Q1", "1001", "Option B is ambiguous", "GUID-1")
