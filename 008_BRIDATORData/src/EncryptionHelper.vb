@@ -642,7 +642,7 @@ Public Module EncryptionHelper
         Dim x As StringBuilder = New StringBuilder
 
         For i = 0 To strData.Length - 1
-            x.Append(HexFromByte(Convert.ToByte(Convert.ToInt16(strData.Chars(i)) And 255)))
+            x.Append(HexFromByte(Convert.ToByte(Convert.ToInt32(strData.Chars(i)) And 255)))
         Next
 
         HexFromString = x.ToString()
@@ -719,7 +719,7 @@ Public Module EncryptionHelper
     Public Function GetHexByte(ByVal sInputHex As String, ByVal iIndex As Integer) As Byte
         Dim iPos As Integer = 2 * iIndex
 
-        If iPos > sInputHex.Length Or iPos <= 0 Then
+        If iPos + 2 > sInputHex.Length Or iPos < 0 Then
             Return 0
         End If
 
