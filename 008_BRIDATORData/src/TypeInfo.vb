@@ -398,6 +398,9 @@ Public Module TypeInfo
         typValue.NumberAddIns = BufferManagement.GetInteger(typBuffer)
 
         If Version = 101 AndAlso typValue.ObjectType = 2 AndAlso typValue.TestObjectID < 1879048192 Then
+            If typValue.TestObjectID >= 1000000 Then
+                typValue.TestObjectID = typValue.TestObjectID - 1000000
+            End If
             typValue.TestObjectID = typValue.TestObjectID + 1879048192
         End If
 
@@ -535,7 +538,7 @@ Public Module TypeInfo
     Public Sub Put_TypeResourceEntry(typBuffer As ManagedBuffer, udt As TypeResourceEntry)
         With udt
             BufferManagement.PutFixedLengthString(typBuffer, .ResourceID.PadRight(64).Substring(0, 64), False)
-            BufferManagement.PutFixedLengthString(typBuffer, .Buffer.PadRight(56).Substring(0, 56), False)
+            BufferManagement.PutFixedLengthString(typBuffer, If(.Buffer, String.Empty).PadRight(56).Substring(0, 56), False)
             BufferManagement.PutFixedLengthString(typBuffer, .Version.PadRight(8).Substring(0, 8), False)
             BufferManagement.PutFixedLengthString(typBuffer, .LanguageCode.PadRight(3).Substring(0, 3), False)
             BufferManagement.PutInteger(typBuffer, .ResourceType)
