@@ -236,6 +236,8 @@ Public Class Word
             ClearFileMonitors()
             CloseOpenDocuments()
         ElseIf (_resetDocuments) Then
+            InitializeTerminateScript = _scoringScript
+            InitializeScripting(_variables)
             ClearFileMonitors()
             ShutdownWord()
         Else
