@@ -227,6 +227,8 @@ Public Class Outlook
             ClearFileMonitors()
             CloseOpenDocuments()
         ElseIf (_resetDocuments) Then
+            InitializeTerminateScript = _scoringScript
+            InitializeScripting(_variables)
             ClearFileMonitors()
             ShutdownOutlook()
         Else
