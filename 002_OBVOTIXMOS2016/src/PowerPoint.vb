@@ -232,6 +232,8 @@ Public Class PowerPoint
 				CloseOpenDocuments()
 				Logging.LogDriver("End Office-CloseOpenDocuments")
 			Else
+				InitializeTerminateScript = _scoringScript
+				InitializeScripting(_variables)
 				ClearFileMonitors()
 				Logging.LogDriver("Start Office-ShutdownPowerPoint")
 				ShutdownPowerPoint()
