@@ -567,7 +567,7 @@ Public Class Word
             ShowOfficeRecoveryDialog(_engineCallback)
             Return (RecoveryLevel = RecoveryLevels.Force)
         Finally
-            If _fileMonitor IsNot Nothing Then _fileMonitor.EnableRaisingEvents = False
+            If _fileMonitor IsNot Nothing Then _fileMonitor.EnableRaisingEvents = True
         End Try
         Return True
     End Function
