@@ -533,7 +533,7 @@ Public Class Outlook
             ShowOfficeRecoveryDialog(_engineCallback)
             Return (RecoveryLevel = RecoveryLevels.Force)
         Finally
-            If _fileMonitor IsNot Nothing Then _fileMonitor.EnableRaisingEvents = False
+            If _fileMonitor IsNot Nothing Then _fileMonitor.EnableRaisingEvents = True
         End Try
         Return True
     End Function
