@@ -198,16 +198,15 @@ Public Class WordScriptInterface
 	End Function
 
 	''' <summary>
-	''' Score and raw score both add up every award. A category keeps only the points from its
-	''' latest award, so Award(2, "A") then Award(3, "A") leaves the category at 3 and the
-	''' totals at 5.
+	''' Score, raw score and the award's category all add up every award, so Award(2, "A") then
+	''' Award(3, "A") leaves the category and the totals at 5.
 	''' </summary>
 	Public Sub Award(Points As Double, Optional Category As String = "")
 		_score += Points
 		_rawScore += Points
 		If Not String.IsNullOrEmpty(Category) Then
 			If _categories.ContainsKey(Category) Then
-				_categories(Category) = Points
+				_categories(Category) += Points
 			Else
 				_categories.Add(Category, Points)
 			End If
