@@ -130,15 +130,15 @@ Public Class OutlookScriptInterface
         Return Newtonsoft.Json.JsonConvert.SerializeObject(New ScoreReturn() With {.RawScore = _rawScore, .Score = _score, .Categories = _categories})
     End Function
     ''' <summary>
-    ''' Points add to both Score and RawScore, but a category keeps only the last Points given.
-    ''' Example: Award(2, "A") then Award(3, "A") leaves Score 5 and A = 3.
+    ''' Points add to Score, RawScore and the category given.
+    ''' Example: Award(2, "A") then Award(3, "A") leaves Score 5 and A = 5.
     ''' </summary>
     Public Sub Award(Points As Double, Optional Category As String = "")
         _score += Points
         _rawScore += Points
         If String.IsNullOrEmpty(Category) = False Then
             If _categories.ContainsKey(Category) Then
-                _categories(Category) = Points
+                _categories(Category) += Points
             Else
                 _categories.Add(Category, Points)
             End If
