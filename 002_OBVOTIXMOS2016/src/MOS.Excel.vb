@@ -536,12 +536,12 @@ Public Class Excel
                     GetDocumentFilenameAndType(filename, documentType)
                     documentType = "Text"
                     Logging.LogDriver($"Start Creating {documentType} - {filename}")
-                    File.WriteAllText(filename, Encoding.Unicode.GetString(mediaContent), Encoding.UTF8)
+                    If mediaContent IsNot Nothing Then File.WriteAllText(filename, Encoding.Unicode.GetString(mediaContent), Encoding.UTF8)
                     Logging.LogDriver($"End Creating {documentType} - {filename}")
                 Else
                     GetDocumentFilenameAndType(filename, documentType)
                     Logging.LogDriver($"Start Creating {documentType} - {filename}")
-                    File.WriteAllBytes(filename, mediaContent)
+                    If mediaContent IsNot Nothing Then File.WriteAllBytes(filename, mediaContent)
                     Logging.LogDriver($"End Creating {documentType} - {filename}")
                 End If
 
