@@ -472,12 +472,12 @@ Public Class PowerPoint
 					MOS.GetDocumentFilenameAndType(documentFilename, resourceType)
 					resourceType = "Text"
 					Logging.LogDriver($"Start Creating {resourceType} - {documentFilename}")
-					System.IO.File.WriteAllText(documentFilename, System.Text.Encoding.Unicode.GetString(documentData), System.Text.Encoding.UTF8)
+					If documentData IsNot Nothing Then System.IO.File.WriteAllText(documentFilename, System.Text.Encoding.Unicode.GetString(documentData), System.Text.Encoding.UTF8)
 					Logging.LogDriver($"End Creating {resourceType} - {documentFilename}")
 				Else
 					MOS.GetDocumentFilenameAndType(documentFilename, resourceType)
 					Logging.LogDriver($"Start Creating {resourceType} - {documentFilename}")
-					IO.File.WriteAllBytes(documentFilename, documentData)
+					If documentData IsNot Nothing Then IO.File.WriteAllBytes(documentFilename, documentData)
 					Logging.LogDriver($"End Creating {resourceType} - {documentFilename}")
 				End If
 
