@@ -430,7 +430,7 @@ Public Class PowerPoint
 				End If
 				templateName = IO.Path.Combine(documentDirectory, templateName)
 				Dim unsecuredCaching As Boolean
-				Dim templateSavedFilename As String = IO.Path.Combine(_veltadorStorage.ResultsLocation, _sessionId & "-" & templateName)
+				Dim templateSavedFilename As String = IO.Path.Combine(_veltadorStorage.ResultsLocation, _sessionId & "-" & IO.Path.GetFileName(templateName))
 				Dim templateData As Byte() = Nothing
 
 				If ignoreExistingDocuments OrElse Not IO.File.Exists(templateSavedFilename) Then
