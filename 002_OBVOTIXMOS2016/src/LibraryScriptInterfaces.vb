@@ -159,8 +159,7 @@ Public Class AccessScriptInterface
     End Property
 
     Public Function ToPoints(ByVal str As String) As Double
-        Dim points As Double = 0
-        Return points
+        Return 0.0
     End Function
 
     ''' <summary>
@@ -917,8 +916,7 @@ Public Class PowerPointScriptInterface
     End Property
 
     Public Function ToPoints(ByVal str As String) As Double
-        Dim points As Double = 0
-        Return points
+        Return 0.0
     End Function
 
     ''' <summary>
