@@ -1,5 +1,6 @@
 Imports VELTADOR.Storage
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.IO
 Imports System.Drawing
@@ -264,10 +265,10 @@ Partial Public Class TagHandler
 
         ' Parse out the 'px' off the height and width strings
         If heightString.IndexOf("px", StringComparison.OrdinalIgnoreCase) >= 0 Then
-            heightString = heightString.Replace("px", "").Trim
+            heightString = Regex.Replace(heightString, "px", "", RegexOptions.IgnoreCase).Trim
         End If
         If widthString.IndexOf("px", StringComparison.OrdinalIgnoreCase) >= 0 Then
-            widthString = widthString.Replace("px", "").Trim
+            widthString = Regex.Replace(widthString, "px", "", RegexOptions.IgnoreCase).Trim
         End If
         ' Try to convert the height and width strings
         If Not Int32.TryParse(heightString, imgHeight) Then imgHeight = 0
@@ -423,7 +424,7 @@ Partial Public Class TagHandler
                         strBuilder.Append(strDelimeter)
                         strBuilder.Append(.AttributeName(intIdx))
                         strBuilder.Append("=")
-                        strBuilder.Append(HttpUtility.HtmlAttributeEncode(.AttributeValue(intIdx)))
+                        strBuilder.Append(HttpUtility.UrlEncode(.AttributeValue(intIdx)))
                         strDelimeter = "&"
                     End If
                 Next
