@@ -140,7 +140,7 @@ Partial Public Class Build
                                       Optional ByVal role As String = "") As String
     Dim lngWidth, lngHeight As Integer
     Dim title As String = ""
-        Dim couroleL As String = ""
+        Dim roleAttribute As String = ""
 
         If Not String.IsNullOrEmpty(strImgIconURID) Then
             ' A value that already holds an img tag is returned unchanged.
@@ -155,10 +155,10 @@ Partial Public Class Build
                 End If
 
                 If Not String.IsNullOrEmpty(role) Then
-                    couroleL = " role=" & """" & Regex.Replace(role, "<.*?>", String.Empty) & """"
+                    roleAttribute = " role=" & """" & Regex.Replace(role, "<.*?>", String.Empty) & """"
                 End If
 
-                Return "<img src=" & """" & strImgIconURID & """" & " class=" & """" & className & """" & " width=" & """" & lngWidth.ToString & """" & " height=" & """" & lngHeight.ToString & """" & " border=" & """" & "0" & """" & title & couroleL & " draggable=""false"" ondragstart=""return false;"" unselectable=""on"">"
+                Return "<img src=" & """" & strImgIconURID & """" & " class=" & """" & className & """" & " width=" & """" & lngWidth.ToString & """" & " height=" & """" & lngHeight.ToString & """" & " border=" & """" & "0" & """" & title & roleAttribute & " draggable=""false"" ondragstart=""return false;"" unselectable=""on"">"
             Else
                 Return strImgIconURID
             End If
