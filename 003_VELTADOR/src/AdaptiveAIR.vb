@@ -1557,14 +1557,14 @@ Public Class AdaptiveAIR
             If InitialItemSets.Count > 0 Then
                 Dim selector As Integer = rndGen.Next(0, InitialItemSets.Count)
                 Dim selected As ItemSet = CType(InitialItemSets(selector), ItemSet)
-                Dim kas As String = Convert.ToString(selected.Key)
+                Dim keyAsString As String = Convert.ToString(selected.Key)
 
                 If NewResult IsNot Nothing Then
                     If Not returnedPretest Then
                         If Not String.IsNullOrEmpty(ExcludeKeys) Then
-                            SetElementValue(excludeElement, "Keys", ExcludeKeys & "," & kas)
+                            SetElementValue(excludeElement, "Keys", ExcludeKeys & "," & keyAsString)
                         Else
-                            SetElementValue(excludeElement, "Keys", kas)
+                            SetElementValue(excludeElement, "Keys", keyAsString)
                         End If
                     Else
                         SetElementValue(excludeElement, "Keys", ExcludeKeys)
@@ -1604,7 +1604,7 @@ Public Class AdaptiveAIR
                         Next
                     End If
                 Else
-                    Throw New Exception("Selected a group or item with an internal key of " & kas & ", but no item(s) were available.")
+                    Throw New Exception("Selected a group or item with an internal key of " & keyAsString & ", but no item(s) were available.")
                 End If
             End If
         Else
