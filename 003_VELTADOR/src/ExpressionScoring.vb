@@ -403,8 +403,8 @@ Public Class ExpressionScoring
     Private Function eval_exp(ByRef ua As String, ByRef ae As String) As Boolean
 
         Dim blnContinue As Boolean
-        Dim iTrueCount As Integer
-        Dim iFalseCount As Integer
+        Dim iDepth As Integer
+        Dim iClose As Integer
         Dim iOrdinal As Integer
         Dim iOrdinal2 As Integer
         Dim sFirstPart As String
@@ -428,19 +428,19 @@ Public Class ExpressionScoring
                 If iOrdinal >= 0 Then
                     sFirstPart = ae.Substring(0, iOrdinal).Trim()
 
-                    iTrueCount = 1
-                    iFalseCount = iOrdinal
-                    Do While iTrueCount > 0
-                        iFalseCount += 1
-                        If ae.Substring(iFalseCount, 1).Equals("(", StringComparison.Ordinal) Then
-                            iTrueCount += 1
-                        ElseIf ae.Substring(iFalseCount, 1).Equals(")", StringComparison.Ordinal) Then
-                            iTrueCount -= 1
+                    iDepth = 1
+                    iClose = iOrdinal
+                    Do While iDepth > 0
+                        iClose += 1
+                        If ae.Substring(iClose, 1).Equals("(", StringComparison.Ordinal) Then
+                            iDepth += 1
+                        ElseIf ae.Substring(iClose, 1).Equals(")", StringComparison.Ordinal) Then
+                            iDepth -= 1
                         End If
                     Loop
 
-                    sLastPart = ae.Substring(iFalseCount + 1).Trim()
-                    If eval_exp(ua, ae.Substring(iOrdinal + 1, iFalseCount - iOrdinal - 1)) Then
+                    sLastPart = ae.Substring(iClose + 1).Trim()
+                    If eval_exp(ua, ae.Substring(iOrdinal + 1, iClose - iOrdinal - 1)) Then
                         ' The .TRUE. and .FALSE. placeholders survive upper-casing and trimming
                         ' and are resolved further down.
                         blnResult = eval_exp(ua, sFirstPart & " .TRUE. " & sLastPart)
@@ -540,8 +540,8 @@ Public Class ExpressionScoring
     Private Function CountAnswersInExpression(ByRef ft As String, ae As String) As Integer
 
         Dim blnContinue As Boolean
-        Dim iTrueCount As Integer
-        Dim iFalseCount As Integer
+        Dim iDepth As Integer
+        Dim iClose As Integer
         Dim iOrdinal As Integer
         Dim sFirstPart As String
         Dim sLastPart As String
@@ -558,22 +558,22 @@ Public Class ExpressionScoring
                 If iOrdinal >= 0 Then
                     sFirstPart = ae.Substring(0, iOrdinal).Trim()
 
-                    iTrueCount = 1
-                    iFalseCount = iOrdinal
-                    Do While iTrueCount > 0
-                        iFalseCount = iFalseCount + 1
-                        If ae.Substring(iFalseCount, 1).Equals("(", StringComparison.Ordinal) Then
-                            iTrueCount = iTrueCount + 1
-                        ElseIf ae.Substring(iFalseCount, 1).Equals(")", StringComparison.Ordinal) Then
-                            iTrueCount = iTrueCount - 1
+                    iDepth = 1
+                    iClose = iOrdinal
+                    Do While iDepth > 0
+                        iClose = iClose + 1
+                        If ae.Substring(iClose, 1).Equals("(", StringComparison.Ordinal) Then
+                            iDepth = iDepth + 1
+                        ElseIf ae.Substring(iClose, 1).Equals(")", StringComparison.Ordinal) Then
+                            iDepth = iDepth - 1
                         End If
                     Loop
 
-                    sLastPart = Trim(ae.Substring(iFalseCount + 1))
+                    sLastPart = Trim(ae.Substring(iClose + 1))
 
                     ' The group is counted and then replaced by .PARENS., which counts as 0
                     ' further down.
-                    intqCount = CountAnswersInExpression(ft, ae.Substring(iOrdinal + 1, iFalseCount - iOrdinal - 1)) + CountAnswersInExpression(ft, sFirstPart & " .PARENS. " & sLastPart)
+                    intqCount = CountAnswersInExpression(ft, ae.Substring(iOrdinal + 1, iClose - iOrdinal - 1)) + CountAnswersInExpression(ft, sFirstPart & " .PARENS. " & sLastPart)
                     blnContinue = False
 
                 End If
