@@ -406,10 +406,8 @@ Public Class ExpressionScoring
         Dim iDepth As Integer
         Dim iClose As Integer
         Dim iOrdinal As Integer
-        Dim iOrdinal2 As Integer
         Dim sFirstPart As String
         Dim sLastPart As String
-        Dim sExpression As String
         Dim blnResult As Boolean = False
 
         Try
@@ -633,7 +631,7 @@ Public Class ExpressionScoring
                     If ae = ".PARENS." Then
                         Return 0
                     ElseIf (ft & " ").IndexOf(" " & ae.Trim() & " ", StringComparison.Ordinal) = -1 Then
-                        intqCount = CountAnswersInExpression + 1
+                        intqCount = 1
                         ft &= " " & ae.Trim()
                     End If
                 End If
