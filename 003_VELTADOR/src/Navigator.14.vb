@@ -500,8 +500,10 @@ Partial Public Class Navigator
                                                         Case "ESSAY", "COMMENT", "ESSAYSELECT", "LAB"
                                                             BuildSurveyXML(objSurveyXML, .ItemID, 0, "", .Answer, mobjCurrentPage.SurveyName)
                                                         Case "MATRIX"
+                                                            ' Unanswered rows write nothing but keep their level.
+                                                            aryAnswers = .Answer.Split(",".ToCharArray())
                                                             For k As Integer = 0 To aryAnswers.GetUpperBound(0)
-                                                                BuildSurveyXML(objSurveyXML, .ItemID, Convert.ToInt16(k + 1), aryAnswers(k), "", mobjCurrentPage.SurveyName)
+                                                                If aryAnswers(k).Length <> 0 Then BuildSurveyXML(objSurveyXML, .ItemID, Convert.ToInt16(k + 1), aryAnswers(k), "", mobjCurrentPage.SurveyName)
                                                             Next
                                                     End Select
                                                 End If
