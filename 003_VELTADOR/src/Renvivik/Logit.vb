@@ -271,6 +271,7 @@ Namespace Renvivik
 
     Public Overloads Function Equals(otherValue As Logit) As Boolean
       If otherValue Is Nothing Then Return False
+      If _isMeaningless OrElse otherValue._isMeaningless Then Return _isMeaningless AndAlso otherValue._isMeaningless
       Return baseValue.Equals(otherValue.baseValue)
     End Function
 
