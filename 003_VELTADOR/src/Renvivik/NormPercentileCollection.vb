@@ -45,8 +45,8 @@ Namespace Renvivik
                 Throw New Exception(String.Format("Parameter {0} may not be null.", NameOf(scaledScore)))
             End If
 
-            ' Indexing by a grade that was never added throws KeyNotFoundException rather than
-            ' returning PercentileNotFound.
+            If Not ContainsKey(gradeLevel) Then Return PercentileNotFound
+
             Dim percentile = (From normPercentile In Me(gradeLevel)
                 Where normPercentile.NormPeriodId = normPeriodId
                 Where normPercentile.AreaId = areaId
