@@ -507,14 +507,13 @@ Public Class SectionObject
     End Property
 
     ''' <summary>
-    ''' The default here is empty, not "0". A missing TimeRemaining attribute therefore reaches
-    ''' Convert.ToInt32 as "" and raises FormatException instead of reading as zero.
+    ''' A missing TimeRemaining attribute reads as zero.
     ''' </summary>
     Public ReadOnly Property TimeRemaining() As String
         Get
             SelectSection()
             If (mobjSelect Is Nothing = False) Then
-                Return VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(VELTADORUtility.GetAttributeValue(VELTADORUtility.GetResultElement(mobjSelect, mobjXMLResult, True), "TimeRemaining", ""))).ToString()
+                Return VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(VELTADORUtility.GetAttributeValue(VELTADORUtility.GetResultElement(mobjSelect, mobjXMLResult, True), "TimeRemaining", "0"))).ToString()
             Else
                 Return String.Empty
             End If
@@ -522,14 +521,13 @@ Public Class SectionObject
     End Property
 
     ''' <summary>
-    ''' As with TimeRemaining, a missing CTR attribute raises FormatException rather than
-    ''' reading as zero.
+    ''' As with TimeRemaining, a missing CTR attribute reads as zero.
     ''' </summary>
     Public ReadOnly Property CommentTimeRemaining() As String
         Get
             SelectSection()
             If (mobjSelect Is Nothing = False) Then
-                Return VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(VELTADORUtility.GetAttributeValue(VELTADORUtility.GetResultElement(mobjSelect, mobjXMLResult, True), "CTR", ""))).ToString()
+                Return VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(VELTADORUtility.GetAttributeValue(VELTADORUtility.GetResultElement(mobjSelect, mobjXMLResult, True), "CTR", "0"))).ToString()
             Else
                 Return String.Empty
             End If
