@@ -408,9 +408,8 @@ Imports BRIDATOR.Utilities
 	Public ReadOnly Property TimeRemaining() As String
 		Get
 			If Not Me.DeliveryElement Is Nothing Then
-				' There is no numeric fallback here. The attribute must be present and hold an
-				' integer for the conversion to succeed.
-				TimeRemaining = VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(VELTADORUtility.GetAttributeValue(DeliveryElement, "TimeRemaining", ""))).ToString()
+				' A missing TimeRemaining attribute reads as zero.
+				TimeRemaining = VELTADORUtility.GetTimeFromMilliseconds(Convert.ToInt32(VELTADORUtility.GetAttributeValue(DeliveryElement, "TimeRemaining", "0"))).ToString()
 			Else
 				TimeRemaining = String.Empty
 			End If
