@@ -358,14 +358,14 @@ Public Class ScriptVariables
         If Not String.IsNullOrEmpty(date_answered) Then
 
           ' UTCO defaults to 0 when the result has no such attribute.
-          Dim nSecondsToUtc As Integer = Convert.ToInt32(GetAttributeValue(Me.mobjResultXml.DocumentElement, "UTCO", "0"))
+          Dim nMinutesToUtc As Integer = Convert.ToInt32(GetAttributeValue(Me.mobjResultXml.DocumentElement, "UTCO", "0"))
           Dim culture As CultureInfo = Utility.GetCultureInfoByThreeLetterWindowsLanguageName(
             GetAttributeValue(Me.mobjResultXml.DocumentElement, "Language", "ENU"))
 
           Dim dateValue As DateTime = DateTime.MinValue
           If DateTime.TryParse(date_answered, CultureInfo.InvariantCulture,
                                DateTimeStyles.AdjustToUniversal Or DateTimeStyles.AssumeUniversal, dateValue) Then
-            dateValue = dateValue.AddMinutes(nSecondsToUtc)
+            dateValue = dateValue.AddMinutes(nMinutesToUtc)
             date_answered = dateValue.ToString("d", culture)
           End If
         End If
