@@ -601,7 +601,7 @@ Partial Module Utility
 
         cacheKey = Reflection.Assembly.GetExecutingAssembly.GetName().Version.ToString() + "_" + cssPath.Replace("/", "_")
 
-        If cache IsNot Nothing Then
+        If cache IsNot Nothing AndAlso Not ignoreCache Then
             value = cache.Item(cacheKey)
             If value IsNot Nothing Then
                 html.Append(Convert.ToString(value))
