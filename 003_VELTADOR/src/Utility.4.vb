@@ -75,11 +75,11 @@ Partial Module Utility
 				' group, so the loop below can claim a separate group per row. Keys come from
 				' the row number, so three rows give the copies keys 3 and 4.
 				If dsAdaptiveData.Tables(0).Rows.Count > 1 Then
-					Dim adaptiveSelectionGoroup As XmlElement = DirectCast(objTestXml.SelectSingleNode("VELTADOR/Test//Group[Properties/Adaptive=1 and not(Item)]"), XmlElement)
+					Dim adaptiveSelectionGroup As XmlElement = DirectCast(objTestXml.SelectSingleNode("VELTADOR/Test//Group[Properties/Adaptive=1 and not(Item)]"), XmlElement)
 					For i As Integer = 2 To dsAdaptiveData.Tables(0).Rows.Count
-						Dim tempGroup As XmlElement = DirectCast(adaptiveSelectionGoroup.Clone(), XmlElement)
+						Dim tempGroup As XmlElement = DirectCast(adaptiveSelectionGroup.Clone(), XmlElement)
 						VELTADORUtility.SetAttributeValue(tempGroup, "Key", (i + 1).ToString())
-						adaptiveSelectionGoroup.ParentNode.AppendChild(tempGroup)
+						adaptiveSelectionGroup.ParentNode.AppendChild(tempGroup)
 					Next
 				End If
 			End If
