@@ -843,17 +843,17 @@ Public Class VELTADORRequest
                                End If
 
                                Dim strNumerator As String = "" & mobjFormVars(strKey & "N")
-                               Dim strJastifyNumerator As String = "" & mobjFormVars(("AT" + index.ToString()) & "_" & idx.ToString() & "N")
+                               Dim strNumeratorType As String = "" & mobjFormVars(("AT" + index.ToString()) & "_" & idx.ToString() & "N")
                                Dim strDenominator As String = "" & mobjFormVars(strKey & "D")
-                               Dim strJastifyDenominator As String = "" & mobjFormVars(("AT" + index.ToString()) & "_" & idx.ToString() & "D")
+                               Dim strDenominatorType As String = "" & mobjFormVars(("AT" + index.ToString()) & "_" & idx.ToString() & "D")
 
                                If (Not String.IsNullOrEmpty(strNumerator)) OrElse (Not String.IsNullOrEmpty(strDenominator)) Then
                                    bolFoundAnswer = True
                                End If
 
-                               sb.Append(FixInputNumber(strNumerator, strJastifyNumerator).Replace(",", "%2C"))
+                               sb.Append(FixInputNumber(strNumerator, strNumeratorType).Replace(",", "%2C"))
                                sb.Append("&")
-                               sb.Append(FixInputNumber(strDenominator, strJastifyDenominator).Replace(",", "%2C"))
+                               sb.Append(FixInputNumber(strDenominator, strDenominatorType).Replace(",", "%2C"))
                            End If
                        Next
 
