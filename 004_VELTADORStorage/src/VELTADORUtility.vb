@@ -1665,14 +1665,16 @@ Public Module VELTADORUtility
                     Throw New Exception("Mutex wasn't acquired!")
                 End If
 
-                ' FileMode.Create truncates any existing file. Writers allow concurrent readers
-                ' with FileShare.Read and readers open with FileShare.ReadWrite, so it is the
-                ' mutex, not the share mode, that orders reads against writes on one path.
-                Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
-                    resultFile.Write(compressedDataSetXML, 0, compressedDataSetXML.Length)
-                End Using
-
-                flMutex.ReleaseMutex()
+                Try
+                    ' FileMode.Create truncates any existing file. Writers allow concurrent readers
+                    ' with FileShare.Read and readers open with FileShare.ReadWrite, so it is the
+                    ' mutex, not the share mode, that orders reads against writes on one path.
+                    Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
+                        resultFile.Write(compressedDataSetXML, 0, compressedDataSetXML.Length)
+                    End Using
+                Finally
+                    flMutex.ReleaseMutex()
+                End Try
             End Using
         End If
     End Sub
@@ -1689,17 +1691,20 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            If File.Exists(path) Then
-                Using resultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
-                    ' A zero-length file gives a zero-length array, which the checks below treat
-                    ' as no data.
-                    Dim intFileSize As Integer = CInt(resultFile.Length)
-                    resultFile.Seek(0, SeekOrigin.Begin)
-                    ReDim compressedDataSetXML(intFileSize - 1)
-                    resultFile.Read(compressedDataSetXML, 0, intFileSize)
-                End Using
-            End If
-            flMutex.ReleaseMutex()
+            Try
+                If File.Exists(path) Then
+                    Using resultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
+                        ' A zero-length file gives a zero-length array, which the checks below treat
+                        ' as no data.
+                        Dim intFileSize As Integer = CInt(resultFile.Length)
+                        resultFile.Seek(0, SeekOrigin.Begin)
+                        ReDim compressedDataSetXML(intFileSize - 1)
+                        resultFile.Read(compressedDataSetXML, 0, intFileSize)
+                    End Using
+                End If
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
         If Not compressedDataSetXML Is Nothing Then
@@ -1742,9 +1747,11 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            File.Delete(path)
-
-            flMutex.ReleaseMutex()
+            Try
+                File.Delete(path)
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
     End Sub
@@ -1759,16 +1766,19 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            If File.Exists(path) Then
-                ' Read the text from the Result file
-                Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
-                    Dim intFileSize As Integer = CInt(objResultFile.Length)
-                    objResultFile.Seek(0, SeekOrigin.Begin)
-                    ReDim bytResult(intFileSize - 1)
-                    objResultFile.Read(bytResult, 0, intFileSize)
-                End Using
-            End If
-            flMutex.ReleaseMutex()
+            Try
+                If File.Exists(path) Then
+                    ' Read the text from the Result file
+                    Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
+                        Dim intFileSize As Integer = CInt(objResultFile.Length)
+                        objResultFile.Seek(0, SeekOrigin.Begin)
+                        ReDim bytResult(intFileSize - 1)
+                        objResultFile.Read(bytResult, 0, intFileSize)
+                    End Using
+                End If
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
         Return GetXMLFromSecureResultFileByteArray(bytResult)
@@ -1790,12 +1800,14 @@ Public Module VELTADORUtility
                     Throw New Exception("Mutex wasn't acquired!")
                 End If
 
-                ' Write the bytes to disk
-                Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
-                    resultFile.Write(bytResult, 0, bytResult.Length)
-                End Using
-
-                flMutex.ReleaseMutex()
+                Try
+                    ' Write the bytes to disk
+                    Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
+                        resultFile.Write(bytResult, 0, bytResult.Length)
+                    End Using
+                Finally
+                    flMutex.ReleaseMutex()
+                End Try
             End Using
         End If
     End Sub
@@ -1812,16 +1824,19 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            If File.Exists(path) Then
-                ' Read the text from the Result file
-                Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
-                    Dim intFileSize As Integer = CInt(objResultFile.Length)
-                    objResultFile.Seek(0, SeekOrigin.Begin)
-                    ReDim bytResult(intFileSize - 1)
-                    objResultFile.Read(bytResult, 0, intFileSize)
-                End Using
-            End If
-            flMutex.ReleaseMutex()
+            Try
+                If File.Exists(path) Then
+                    ' Read the text from the Result file
+                    Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
+                        Dim intFileSize As Integer = CInt(objResultFile.Length)
+                        objResultFile.Seek(0, SeekOrigin.Begin)
+                        ReDim bytResult(intFileSize - 1)
+                        objResultFile.Read(bytResult, 0, intFileSize)
+                    End Using
+                End If
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
         If bytResult Is Nothing OrElse bytResult.Length <= 0 Then
@@ -1857,16 +1872,19 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            If File.Exists(path) Then
-                ' Read the text from the Result file
-                Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
-                    Dim intFileSize As Integer = CInt(objResultFile.Length)
-                    objResultFile.Seek(0, SeekOrigin.Begin)
-                    ReDim bytResult(intFileSize - 1)
-                    objResultFile.Read(bytResult, 0, intFileSize)
-                End Using
-            End If
-            flMutex.ReleaseMutex()
+            Try
+                If File.Exists(path) Then
+                    ' Read the text from the Result file
+                    Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
+                        Dim intFileSize As Integer = CInt(objResultFile.Length)
+                        objResultFile.Seek(0, SeekOrigin.Begin)
+                        ReDim bytResult(intFileSize - 1)
+                        objResultFile.Read(bytResult, 0, intFileSize)
+                    End Using
+                End If
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
         Return GetSecureResultFileByteArrayString(bytResult)
@@ -1901,11 +1919,13 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
-                resultFile.Write(compressedData, 0, compressedData.Length)
-            End Using
-
-            flMutex.ReleaseMutex()
+            Try
+                Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
+                    resultFile.Write(compressedData, 0, compressedData.Length)
+                End Using
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
     End Sub
@@ -1923,12 +1943,14 @@ Public Module VELTADORUtility
                     Throw New Exception("Mutex wasn't acquired!")
                 End If
 
-                ' Write the bytes to disk
-                Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
-                    resultFile.Write(bytData, 0, bytData.Length)
-                End Using
-
-                flMutex.ReleaseMutex()
+                Try
+                    ' Write the bytes to disk
+                    Using resultFile As New FileStream(path, FileMode.Create, FileSystemRights.Write, FileShare.Read, 8, FileOptions.RandomAccess)
+                        resultFile.Write(bytData, 0, bytData.Length)
+                    End Using
+                Finally
+                    flMutex.ReleaseMutex()
+                End Try
             End Using
         End If
     End Sub
@@ -1944,16 +1966,19 @@ Public Module VELTADORUtility
                 Throw New Exception("Mutex wasn't acquired!")
             End If
 
-            If File.Exists(path) Then
-                ' Read the text from the Result file
-                Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
-                    Dim intFileSize As Integer = CInt(objResultFile.Length)
-                    objResultFile.Seek(0, SeekOrigin.Begin)
-                    ReDim bytData(intFileSize - 1)
-                    objResultFile.Read(bytData, 0, intFileSize)
-                End Using
-            End If
-            flMutex.ReleaseMutex()
+            Try
+                If File.Exists(path) Then
+                    ' Read the text from the Result file
+                    Using objResultFile As New FileStream(path, FileMode.Open, FileSystemRights.Read, FileShare.ReadWrite, 8, FileOptions.RandomAccess)
+                        Dim intFileSize As Integer = CInt(objResultFile.Length)
+                        objResultFile.Seek(0, SeekOrigin.Begin)
+                        ReDim bytData(intFileSize - 1)
+                        objResultFile.Read(bytData, 0, intFileSize)
+                    End Using
+                End If
+            Finally
+                flMutex.ReleaseMutex()
+            End Try
         End Using
 
         If bytData Is Nothing OrElse bytData.Length <= 0 Then
