@@ -906,6 +906,9 @@ namespace OBVOTIX.ITS {
 
 		internal static void SaveSecureStringFile(string data, string path) {
 			byte[] bytes = GetSecureByteArray(data);
+			if (bytes == null) {
+				return;
+			}
 			using (Mutex mutex = new Mutex(false, GetMutexName(path))) {
 				if (!mutex.WaitOne()) {
 					throw new Exception("Mutex wasn't acquired!");
@@ -913,10 +916,13 @@ namespace OBVOTIX.ITS {
 				SecurityIdentifier securityIdentifier = new SecurityIdentifier(WellKnownSidType.WorldSid, null);
 				FileSecurity fileSecurity = new FileSecurity();
 				fileSecurity.AddAccessRule(new FileSystemAccessRule(securityIdentifier, FileSystemRights.FullControl, AccessControlType.Allow));
-				using (FileStream objFileStream = new FileStream(path, System.IO.FileMode.Create, FileSystemRights.Write, System.IO.FileShare.Read, 8, System.IO.FileOptions.RandomAccess, fileSecurity)) {
-					objFileStream.Write(bytes, 0, bytes.Length);
+				try {
+					using (FileStream objFileStream = new FileStream(path, System.IO.FileMode.Create, FileSystemRights.Write, System.IO.FileShare.Read, 8, System.IO.FileOptions.RandomAccess, fileSecurity)) {
+						objFileStream.Write(bytes, 0, bytes.Length);
+					}
+				} finally {
+					mutex.ReleaseMutex();
 				}
-				mutex.ReleaseMutex();
 			}
 		}
 
@@ -938,15 +944,18 @@ namespace OBVOTIX.ITS {
 				if (!mutex.WaitOne()) {
 					throw new Exception("Mutex wasn't acquired!");
 				}
-				if (local::File.Exists(path)) {
-					using (FileStream objFileStream = new FileStream(path, System.IO.FileMode.Open, FileSystemRights.Read, System.IO.FileShare.ReadWrite, 8, System.IO.FileOptions.RandomAccess)) {
-						int intLength = Convert.ToInt32(objFileStream.Length);
-						objFileStream.Seek(0, SeekOrigin.Begin);
-						bytResult = new byte[intLength];
-						objFileStream.Read(bytResult, 0, intLength);
+				try {
+					if (local::File.Exists(path)) {
+						using (FileStream objFileStream = new FileStream(path, System.IO.FileMode.Open, FileSystemRights.Read, System.IO.FileShare.ReadWrite, 8, System.IO.FileOptions.RandomAccess)) {
+							int intLength = Convert.ToInt32(objFileStream.Length);
+							objFileStream.Seek(0, SeekOrigin.Begin);
+							bytResult = new byte[intLength];
+							objFileStream.Read(bytResult, 0, intLength);
+						}
 					}
+				} finally {
+					mutex.ReleaseMutex();
 				}
-				mutex.ReleaseMutex();
 			}
 			return GetSecureResultFileByteArrayString(bytResult);
 		}
