@@ -30,14 +30,18 @@ namespace BRIDATOR.Exception
         {
             // A new EventLog bound to the given log, machine and source is created on every call;
             // the source, log and machine are passed through unchecked.
-            var eveLog = new EventLog(logName, machineName, sourceName);
-            eveLog.WriteEntry(message, entryType, eventID, category, rawData);
+            using (var eveLog = new EventLog(logName, machineName, sourceName))
+            {
+                eveLog.WriteEntry(message, entryType, eventID, category, rawData);
+            }
         }
 
         public static void Log(string message, string sourceName, string logName, string machineName, EventLogEntryType entryType, Int32 eventID)
         {
-            var eveLog = new EventLog(logName, machineName, sourceName);
-            eveLog.WriteEntry(message, entryType, eventID);
+            using (var eveLog = new EventLog(logName, machineName, sourceName))
+            {
+                eveLog.WriteEntry(message, entryType, eventID);
+            }
         }
 
         public static void Log(System.Exception ex, string referenceOrTitle, string sourceName, string logName, string machineName, EventLogEntryType entryType, Int32 eventID)
