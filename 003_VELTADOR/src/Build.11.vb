@@ -119,7 +119,6 @@ Partial Public Class Build
 
 		Dim enumReviewMode As Navigator.ReviewNavigationModes
 
-		'12/6/2012 - defects 76240,76183,76180
 		Dim enabledTools As Long = 0
 		Dim configTools As Long = 0
 
@@ -331,7 +330,6 @@ Partial Public Class Build
 			'12/29/2009 - fix for mixed mc options and custom instructions
 			If blnCountMe Then
 
-				'8/7/08 - defects 52442 & 49353
 				If blnReviewGroupForItems Then
 					For Each objItem In colPageItems
 						If Convert.ToBoolean(Convert.ToInt32(objItem.CountMe)) Then
@@ -897,7 +895,7 @@ Partial Public Class Build
 			.Append("];")
 			.Append(Utility.NewLine)
 
-			'//Dev 11846 - Adding hotspot info for new and legacy hotspots
+			'//Adding hotspot info for new and legacy hotspots
 			If blnContainsHotSpots Then
 				sbClickRegions.Append(");")
 				sbClickPoints.Append(");")
@@ -1310,7 +1308,6 @@ Partial Public Class Build
 			.Append("';")
 			.Append(Utility.NewLine)
 
-			'24819
 			.Append("var vScenarioSequence = '")
 			.Append(HttpUtility.JavaScriptStringEncode(strScenarioSequence))
 			.Append("';")
@@ -1513,7 +1510,6 @@ Partial Public Class Build
 				.Append(Utility.NewLine)
 			End If
 
-			'28054
 			Dim objGuid As Guid
 			' A new GUID is made on every build. vCode is generated from the item ID, the
 			' language, this GUID and the result ID, so both values change on every render.

@@ -376,7 +376,7 @@ Partial Public Class Build
 
 		End Select
 
-		'4328: Showing the add annotations on instructions
+		'Showing the add annotations on instructions
 		If ((mintEnableAnnotations <> EnumEnableAnnotation.None) AndAlso (BuildGenerate.InstructionCount > 0)) Then
 			Dim _intindex As Integer
 			' Instruction annotation ids run from itminstruction1 to itminstructionN.
@@ -400,7 +400,7 @@ Partial Public Class Build
 		ElseIf vDisplayInTabs OrElse (intExhibitCount > 0 AndAlso vExhibitPosition = 0) Then
 			sbExhibit.Append(Utility.CreateDynamicScriptTag("scripts/Tabs.js", IgnoreCache))
 			sbExhibit.Append(Utility.NewLine)
-			'sc2385, adding in the mobile support for tabs
+			'adding in the mobile support for tabs
 			sbExhibit.Append(Utility.CreateDynamicCSSTag("styles/Tabs.css", False, "screen"))
 			sbExhibit.Append(Utility.NewLine)
 		End If

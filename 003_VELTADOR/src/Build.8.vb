@@ -740,7 +740,7 @@ Partial Public Class Build
                 intAnnotationPageEnabled += 2
             End If
 
-            ' HLT 2546 - Force all items of a Case Study to allow highlighting.
+            ' Force all items of a Case Study to allow highlighting.
             If caseStudyXml IsNot Nothing Then
 
                 ' Check if withinitem view is enabled from test override value in navigator for stem highlighting

@@ -82,7 +82,6 @@ Partial Public Class Build
 
 	End Sub
 
-	'Added for 19802
 	Private Sub ParseReviewItem(strItemSrc As String, ByRef strItemHead As String, ByRef strItemBody As String)
 		' Tags are searched in a lowercased copy so any case matches. The indexes are then used on
 		' the original text.
