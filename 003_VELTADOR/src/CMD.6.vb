@@ -118,10 +118,10 @@ Partial Public Class CMD
                             'New UpdateResult overload was called
                             'the overload calls the ProcessLogic() method which 
                             'recalculates the test so set the property to false because it
-                            'is getting recalculated below.  (case 277165)
+                            'is getting recalculated below.
                             .ProcessMarkReadOnlyCommand = False
 
-                            'case 274730 - score any tests with successive umarking of read only rather than
+                            'score any tests with successive umarking of read only rather than
                             'checking to see if the last item didn't have answers (when marking an item read only
                             'answers are automatically cleared in 'UnAppliedAnswers' - if they existed, this check 
                             'would never work.
@@ -754,7 +754,7 @@ NO_INVALID_GUID_PROCESSING:
                 ''       which is not necessarily the current page
                 ''       hence the call to restart will always call a nav to Next
                 ''
-                ''  For case 277154: in order for the first page to be rendered, MoveToFirstItem
+                ''  in order for the first page to be rendered, MoveToFirstItem
                 ''     cannot be called, but instead the call to .Restart() internally calls
                 ''     MoveToPageInsideAdaptiveSection to move the navigation pointer
                 ''     to the current page.

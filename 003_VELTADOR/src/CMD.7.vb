@@ -11,17 +11,17 @@ Partial Public Class CMD
 
   'JavaScript Error Tracking
 
-  ' WinCBT 22825 - explicitly track if we did this or not
+  ' explicitly track if we did this or not
 
-  ' WinCBT 38262: Track Security Exceptions
+  ' Track Security Exceptions
 
-  ' 84862 - Track Validation Guid mismatches
+  ' Track Validation Guid mismatches
 
 #End Region
 
 #Region "NavigationCommand Constants"
 
-  ' WinCBT 55935 Use AUTOREFRESH on timers that fire in conjunction with javascript flags.
+  ' Use AUTOREFRESH on timers that fire in conjunction with javascript flags.
 
 #End Region
 
@@ -74,7 +74,7 @@ Partial Public Class CMD
       ' if we have no current items we are sitting at the Review page
       Dim UpdateResultWorked As Boolean = True
 
-      ' WinCBT 63717 - As per RT, we should now be calling ReadOnly Update for QUIT
+      ' As per RT, we should now be calling ReadOnly Update for QUIT
 #Region "Old Quit Updates"
 
       ' Editable pages, comment mode and completed tests take a full update unless the test runs
@@ -82,7 +82,7 @@ Partial Public Class CMD
       If Not .CurrentPageIsReadOnly OrElse .CommentMode OrElse .IsComplete Then
         'Do not call UpdateReadOnlyResult if in special proctor mark as readonly mode
 
-        ' WinCBT 96400: Changed this from a regular update if not read-only, to a read-only update if not testmode readonly review.
+        ' Changed this from a regular update if not read-only, to a read-only update if not testmode readonly review.
 
         If .TestMode = Navigator.EnumTestMode.etmReadOnlyReview Then
           UpdateResultWorked = .UpdateReadOnlyResult(False, False, False, False)
@@ -109,9 +109,9 @@ Partial Public Class CMD
 
       ElseIf UpdateResultWorked Then
 
-        ' WinCBT 23159 - Removed the calls to oResCache.LogTime stuff.
+        ' Removed the calls to oResCache.LogTime stuff.
 
-        ' WinCBT 30840 if we are not forced complete then set the tests stupid time
+        ' if we are not forced complete then set the tests stupid time
         Dim status As String = Nothing
 
         Dim quitForced As Boolean = False
@@ -149,7 +149,7 @@ Partial Public Class CMD
 
     End With
 
-    ' WinCBT 34746 - Was setting start error to 0, no longer needed.
+    ' Was setting start error to 0, no longer needed.
     Return Me.GetCloseBrowserScript(cmd)
 
   End Function
@@ -165,7 +165,6 @@ Partial Public Class CMD
   ''' <remarks>
   ''' This is essentially QUIT, without closing the test configured.  It was created to handle WSE.
   ''' Essentially, WSE wants to do a final save without being complete.  
-  ''' WinCBT 36239
   ''' </remarks>
   Private Function ProcessMarkCompleteCommand() As String
 
@@ -187,11 +186,11 @@ Partial Public Class CMD
       ' if we have no current items we are sitting at the Review page
       Dim UpdateResultWorked As Boolean = True
 
-      ' WinCBT 63717 - As per RT, we should now be calling ReadOnly Update for QUIT
+      ' As per RT, we should now be calling ReadOnly Update for QUIT
 
       If Not .CurrentPageIsReadOnly OrElse .IsComplete Then
 
-        ' WinCBT 96400: Changed this from a regular update if not read-only, to a read-only update if not testmode readonly review.
+        ' Changed this from a regular update if not read-only, to a read-only update if not testmode readonly review.
 
         If .TestMode = Navigator.EnumTestMode.etmReadOnlyReview Then
           UpdateResultWorked = .UpdateReadOnlyResult(False, False, False, False)
@@ -317,7 +316,6 @@ Partial Public Class CMD
 
             End If
 
-            ' WinCBT 31811 And WinCBT 55935
             If strCommand.Equals(COMMAND_AUTOREFRESH, StringComparison.Ordinal) Then
 
               ' The resource date comes from the TemplateUrid attribute when it is present and
@@ -332,13 +330,12 @@ Partial Public Class CMD
                 resDateTime = Me.Storage.GetResourceDateTimeFromURID(templateUrid)
               End If
 
-              ' WinCBT 9871
               Dim remainingMinutes As Integer = -1
               If Me.mobjNavigator.IsTimed Then
                 ' TimeRemaining is in milliseconds, and the two integer divisions below turn it
                 ' into whole minutes, rounding down. For example, 150000 ms \ 60 = 2500, then \
                 ' 1000 = 2 minutes, while 59999 ms gives 0. An untimed test keeps -1.
-                remainingMinutes = Me.mobjNavigator.TimeRemaining ' WinCBT 38801, we have milliseconds, but we need the number of minutes
+                remainingMinutes = Me.mobjNavigator.TimeRemaining ' we have milliseconds, but we need the number of minutes
                 remainingMinutes = remainingMinutes \ 60
                 remainingMinutes = remainingMinutes \ 1000
               End If
@@ -427,7 +424,7 @@ Partial Public Class CMD
       Return retValue
 
     Catch ex As Exception
-      ' WinCBT 38262: Track Security Exceptions
+      ' Track Security Exceptions
       If mobjNavigator.SecurityViolation Then
         ' The flag is set before rethrowing so the caller can report a security exception. Throw
         ' keeps the original stack trace.
@@ -479,10 +476,10 @@ Partial Public Class CMD
 
           ' if we are in ReadOnlyReview and the Result.RestartInstruction is UpdateReadOnly OR if we are still in complete mode
           ' and the current item is readonly AND we are in a commentMode then do the update else dont
-          ' WinCBT 41191 - adding in check for complete close
+          ' adding in check for complete close
           If Not .CurrentPageIsReadOnly OrElse .CommentMode OrElse .IsComplete Then
 
-            ' WinCBT 42814 - Ouch. We are in here when running with exit algorithm enabled.  As we are tracking change events
+            ' Ouch. We are in here when running with exit algorithm enabled.  As we are tracking change events
             ' for exit algorithm performance improvements, this needs to be changed to track when we are dealing with checkbox
             ' elements in browsers that dont support onChange  BUT the checkboxQuery code needs to run in order to set the exit
             ' algorithm performance improvements.
@@ -528,7 +525,7 @@ Partial Public Class CMD
               VELTADOR.Storage.VELTADORUtility.SetAttributeValue(.CurrentPage.XMLResultElement, "Del", Convert.ToString(CInt(Navigator.DeliverableOptions.delvOnlyReviewAllowed)))
             End If
 
-            ' WinCBT 52014: Let Irregularity (DKT) have priority over Audio Capture (WSE)
+            ' Let Irregularity (DKT) have priority over Audio Capture (WSE)
 
             If .TriggeredIrregularityId <> 0 Then
 
@@ -537,7 +534,7 @@ Partial Public Class CMD
               strCommand = COMMAND_QUIT
 
             Else
-              ' WinCBT 51436: With Audio Capture, we only reload if the page was requiring audio capture.
+              ' With Audio Capture, we only reload if the page was requiring audio capture.
 
               Select Case .AudioCaptureRequiredFlagTriggered
 
@@ -568,7 +565,7 @@ Partial Public Class CMD
 
                 ' ForceReload reloads on every command and never clears the flag here.
                 Case Navigator.AudioCaptureFlag.ForceReload
-                  ' WinCBT 51436: With audio capture, if we stop training and start the test for a normal (no document locking)
+                  ' With audio capture, if we stop training and start the test for a normal (no document locking)
                   ' test, then the reload functionality does not work as it checks that the enabled state has changed.
                   ' But for WSE and RPL, we need to reload with every page.
                   strCommand = COMMAND_RELOAD
@@ -590,7 +587,7 @@ Partial Public Class CMD
           End If
 
           'Move Navigation code after update result 
-          ' WinCBT 57430 setting csim results to 4 should only occur when 
+          ' setting csim results to 4 should only occur when 
           ' you navigate, not when you quit.
 
           If String.Compare(strCommand, COMMAND_SWAPCONTENTLANGUAGE, StringComparison.OrdinalIgnoreCase) = 0 OrElse
@@ -600,7 +597,7 @@ Partial Public Class CMD
 
           Else
 
-            ' WinCBT 41831 - reset the RGFI back to nothing before moving away from a current page to avoid fat fingered RF reviewing results.
+            ' reset the RGFI back to nothing before moving away from a current page to avoid fat fingered RF reviewing results.
             If String.Compare(strCommand, COMMAND_REFRESH, StringComparison.OrdinalIgnoreCase) = 0 Then
               VELTADORUtility.SetAttributeValue(.ResultXml.DocumentElement, "RGFI", "")
             End If
@@ -615,11 +612,11 @@ Partial Public Class CMD
             ' When the session is complete, the current item moves to the last item instead of
             ' navigating, and later steps handle what follows it.
             ElseIf .SessionComplete Then
-              '57667/53682:VELTADOR-While Using QUIT From Review Screen JS Error Displayed And Subsequent CarryOver Question Displayed
+              'While Using QUIT From Review Screen JS Error Displayed And Subsequent CarryOver Question Displayed
               'So the Question That Would Carryover Is DIsplayed To The Candidate. This Is Happening When The Candidate Is At The 
               'End ( Last Question) Of The Test And Clicks The Quit Button . So The NavigatorSub NavigateToLastCarryoverItem Is
               'Going To Be Called, Let Me Know If You Find Out Any Othe Issue. 
-              ' WinCBT 58713 we should just set the current item to be the last item and let the rest of the logic
+              ' we should just set the current item to be the last item and let the rest of the logic
               ' handle the literally last element insertion.
               .MoveToLastItem()
             ElseIf String.Compare(strCommand, COMMAND_NAVIGATEANDQUIT, StringComparison.OrdinalIgnoreCase) = 0 Then
@@ -654,17 +651,17 @@ Partial Public Class CMD
 
           Else
 
-            ' WinCBT 23159 - Removed the calls to oResCache.LogTime. stuff.
+            ' Removed the calls to oResCache.LogTime. stuff.
 
-            ' WinCBT 30840: Only build an item if we are not in a completeclose situation
+            ' Only build an item if we are not in a completeclose situation
             If Not wasCompleteClose AndAlso .CurrentPage.Items IsNot Nothing AndAlso .CurrentPage.Items.Count > 0 Then
 
               ' deliveryType is set only in this branch and is read again further down in the same
               ' branch. Object types 8 and 16 end the test in continue mode.
               deliveryType = CType(.CurrentPage.Items(1), Item).ObjectType
 
-              ' WinCBT 23378 - if the deliveryMode is a subtest then complete the navigator.
-              ' WinCBT 23961 only do this in continue mode
+              ' if the deliveryMode is a subtest then complete the navigator.
+              ' only do this in continue mode
               If .TestMode = Navigator.EnumTestMode.etmContinue Then
                 If (deliveryType = 16) OrElse (deliveryType = 8) Then
                   .IsComplete = True
@@ -672,7 +669,7 @@ Partial Public Class CMD
               End If
 
               ' Build the item now
-              ' WinCBT 30219 - Check for critical sections
+              ' Check for critical sections
               If .CriticalSectionFailed AndAlso .CriticalFailureMessage.Length > 0 Then
 
                 retVal = GetAutoRefreshScript(.CriticalFailureMessage)
@@ -688,10 +685,10 @@ Partial Public Class CMD
 
                   Case COMMAND_NAVIGATEANDQUIT
 
-                    ' WinCBT 30219 - Create close script for Navigate And Quit Commands
+                    ' Create close script for Navigate And Quit Commands
                     retVal = GetCloseBrowserScript(COMMAND_NAVIGATEANDQUIT)
 
-                    ' WinCBT 30219 - Only do the final save if this was not a critical section failure
+                    ' Only do the final save if this was not a critical section failure
                     Me.mblnLocalFinalSave = True
 
                   Case COMMAND_SWAPCONTENTLANGUAGE
@@ -751,12 +748,12 @@ Partial Public Class CMD
 
               End If
 
-              ' WinCBT 23961 - onyly do these actions in continue mode
+              ' onyly do these actions in continue mode
               If .TestMode = Navigator.EnumTestMode.etmContinue Then
                 ' Test-ending object types score the test and return early, so none of the saves
                 ' below run for this request.
                 If (deliveryType = 16) OrElse (deliveryType = 8) Then
-                  ' WinCBT 23819 treat this as we just scored the item as we are just finishing a test
+                  ' treat this as we just scored the item as we are just finishing a test
                   If .CompleteClose = False Then
                     .ScoreTestAndSetCompleteFlag(False)
                   Else
@@ -792,7 +789,7 @@ Partial Public Class CMD
                 End If
               Else
 
-                ' WinCBT 53814 - Handle Save more inline with inline calls for other requests.
+                ' Handle Save more inline with inline calls for other requests.
 
                 Dim templateUrid As String = VELTADOR.Storage.VELTADORUtility.GetAttributeValue(Me.mobjNavigator.TestXml.DocumentElement, "TemplateUrid", "")
                 Dim templateSpecified As Boolean = Not String.IsNullOrEmpty(templateUrid)
@@ -804,12 +801,11 @@ Partial Public Class CMD
                   resDateTime = Me.Storage.GetResourceDateTimeFromURID(templateUrid)
                 End If
 
-                ' WinCBT 9871
                 Dim remainingMinutes As Integer = -1
                 If Me.mobjNavigator.IsTimed Then
                   ' Milliseconds become whole minutes by two integer divisions, so 150000 ms gives
                   ' 2 and anything under 60000 ms gives 0. An untimed test records -1.
-                  remainingMinutes = Me.mobjNavigator.TimeRemaining ' WinCBT 38801, we have milliseconds, but we need the number of minutes
+                  remainingMinutes = Me.mobjNavigator.TimeRemaining ' we have milliseconds, but we need the number of minutes
                   remainingMinutes = remainingMinutes \ 60
                   remainingMinutes = remainingMinutes \ 1000
                 End If
@@ -918,7 +914,7 @@ Partial Public Class CMD
       Return retVal
 
     Catch ex As Exception
-      ' WinCBT 38262: Track Security Exceptions
+      ' Track Security Exceptions
       If mobjNavigator.SecurityViolation Then
         ' This records a security violation before rethrowing. Throw keeps the original exception
         ' and stack trace.
@@ -938,7 +934,6 @@ Partial Public Class CMD
   ''' to handle this response accurately.
   ''' </summary>
   ''' <returns>String with the result of the js call.</returns>
-  ''' <remarks>WinCBT 22825</remarks>
   Private Function ProcessDomcCommand() As String
 
     Dim retVal As String
@@ -967,7 +962,7 @@ Partial Public Class CMD
             Case .CompleteClose
               retVal = "0"
 
-              ' WinCBT 30219 - Handle SessionComplete flag
+              ' Handle SessionComplete flag
             Case .SessionComplete
               retVal = "0"
 
@@ -1006,7 +1001,7 @@ Partial Public Class CMD
       Return retVal
 
     Catch ex As Exception
-      ' WinCBT 38262: Track Security Exceptions
+      ' Track Security Exceptions
       If mobjNavigator.SecurityViolation Then
         ' This records a security violation before rethrowing. Throw keeps the original exception
         ' and stack trace.
@@ -1027,9 +1022,6 @@ Partial Public Class CMD
   ''' changes in content of visible controls since the last request was rendered.
   ''' </summary>
   ''' <returns>A String containing the Javascript required to handle this call.</returns>
-  ''' <remarks>
-  ''' WinCBT 27750
-  ''' </remarks>
   Private Function ProcessScorePreviewCommand() As String
 
     ' Need to update result so the answer is correct.
@@ -1085,9 +1077,9 @@ Partial Public Class CMD
   ''' </param>
   ''' <returns>A String representing the skin for the result.</returns>
   ''' <remarks>
-  ''' WinCBT 44307 - Allow for show original comparison in preview results.  This should only work
+  ''' Allow for show original comparison in preview results.  This should only work
   ''' for VELTADOR and shouldnt get wired into the Browser Integration stuff.
-  ''' WinCBT 45957 - Removed domains and passed in resultID to LogoutResult
+  ''' Removed domains and passed in resultID to LogoutResult
   ''' </remarks>
   Private Function ProcessItemReviewCommand(updateResult As Boolean) As String
 
@@ -1132,7 +1124,7 @@ Partial Public Class CMD
             .DatabaseSaveCounter = -1
             .ResetCurrentElement(ClientElement)
 
-            .Save("", True, 99, "", False, False, True, Nothing, "", False) ' WinCBT 45922 - Need to hit the database as well, not just update Storage object.
+            .Save("", True, 99, "", False, False, True, Nothing, "", False) ' Need to hit the database as well, not just update Storage object.
 
           Else
             .ResetCurrentElement(ClientElement)
@@ -1183,22 +1175,18 @@ Partial Public Class CMD
   ''' Process a GetItem reques, returns the current item.
   ''' </summary>
   ''' <returns>String containing the item.</returns>
-  ''' <remarks>
-  ''' WinCBT 28319
-  ''' </remarks>
   Private Function ProcessItemCommand() As String
 
-    ' WinCBT 45433 now tracking if we have set the flag for html being delivered and only want to build once
+    ' now tracking if we have set the flag for html being delivered and only want to build once
     Dim blnItemHTMLUsed As Boolean = mobjNavigator.ItemHtmlUsed
 
     ' Don't build the item now, if it was already built and cached.
-    ' WinCBT 37505 - Make sure we don't build the item more than once
+    ' Make sure we don't build the item more than once
     Dim mstrItem As String = mobjNavigator.CachedItem
 
     ' The repeat check comes before the cache, so a second GetItem gets the used-item script even
     ' when a cached item exists.
     If blnItemHTMLUsed Then
-      ' WinCBT 57061
       With mobjNavigator
         Utility.LogError(.ProgramID, 6001, "GetItem called more than once", "GetItem was called more than once for result id " & .ResultID.ToString)
       End With
@@ -1206,10 +1194,10 @@ Partial Public Class CMD
     ElseIf mstrItem.Length Then
       Return mstrItem
     ElseIf mobjNavigator.CurrentPage.IsReview Then
-      ' WinCBT 58363 - Implement the ability of LEP to request an item review via the engines normal item rendering process.
+      ' Implement the ability of LEP to request an item review via the engines normal item rendering process.
       Return mobjBuild.BuildReview()
     Else
-      ' WinCBT 45433 - added call to BuildSimulationHTML so that we can determine if we need to actually do this or not
+      ' added call to BuildSimulationHTML so that we can determine if we need to actually do this or not
       Return mobjBuild.BuildItem()
 
     End If
@@ -1225,9 +1213,6 @@ Partial Public Class CMD
   ''' </summary>
   ''' <param name="strCommand">String indicating which command to run.</param>
   ''' <returns>A string containing the result of the skin build.</returns>
-  ''' <remarks>
-  ''' WinCBT 28401
-  ''' </remarks>
   Private Function ProcessScoreDialogCommand(ByVal strCommand As String) As String
 
     ' Upper-casing makes the match ignore case. Any other command returns an empty string.
@@ -1253,7 +1238,7 @@ Partial Public Class CMD
   ''' <returns>String containing the text to display.</returns>
   ''' <remarks>
   ''' 1/31/2007 WCAIRO Moved for Non-com compatability
-  ''' 32765 - new delegated classes for Build and Storage
+  ''' new delegated classes for Build and Storage
   ''' </remarks>
   Private Function ProcessDisplayCommand() As String
 
@@ -1292,17 +1277,17 @@ Partial Public Class CMD
   ''' <returns>String containing the instruction.</returns>
   ''' <remarks>
   ''' 1/31/2007 WCAIRO Moved for Non-com compatability
-  ''' 32765 - new delegated classes for Build and Storage
+  ''' new delegated classes for Build and Storage
   ''' </remarks>
   Private Function ProcessInstructionCommand() As String
 
     'since we are not in the Navigator we do not need to create one and because
     'this is not an ZItem URID we can use the generic Build.GetItemSource method
     'if we continue to create a Data Services object, we should destroy it
-    '32765 Build no longer creates a Data Services by default
+    'Build no longer creates a Data Services by default
     'but we still need one to pass to GetItemSource
     ' 04/04/07 - WCAIRO: use ItemLocalize.GetItemSourceFromURID instead of Build.GetItemSource
-    ' 32765 - new delegated classes for Build and Storage
+    ' new delegated classes for Build and Storage
     Return mobjBuild.BuildInstructions(Me.URID)
 
   End Function
@@ -1317,17 +1302,17 @@ Partial Public Class CMD
   ''' <returns>String containing the simulation.</returns>
   ''' <remarks>
   ''' 1/31/2007 WCAIRO Moved for Non-com compatability
-  ''' 32765 - new delegated classes for Build and Storage
+  ''' new delegated classes for Build and Storage
   ''' </remarks>
   Private Function ProcessSimulationCommand() As String
 
     'since we are not in the Navigator we do not need to create one and because
     'this is not an ZItem URID we can use the generic Build.GetItemSource method
     'if we continue to create a Data Services object, we should destroy it
-    '32765 Build no longer creates a Data Services by default
+    'Build no longer creates a Data Services by default
     'but we still need one to pass to GetItemSource
     ' 04/04/07 - WCAIRO: use ItemLocalize.GetItemSourceFromURID instead of Build.GetItemSource
-    ' 32765 - new delegated classes for Build and Storage
+    ' new delegated classes for Build and Storage
     Return mobjBuild.BuildSimulation(Me.URID)
 
   End Function
@@ -1342,7 +1327,7 @@ Partial Public Class CMD
   ''' <returns>String containind the Frame.</returns>
   ''' <remarks>
   ''' 1/31/2007 WCAIRO Moved for Non-com compatability
-  ''' 32765 - new delegated classes for Build and Storage
+  ''' new delegated classes for Build and Storage
   ''' </remarks>
   Private Function ProcessFrameCommand() As String
 
@@ -1351,10 +1336,10 @@ Partial Public Class CMD
     'since we are not in the Navigator we do not need to create one and because
     'this is not an ZItem URID we can use the generic Build.GetItemSource method
     'if we continue to create a Data Services object, we should destroy it
-    '32765 Build no longer creates a Data Services by default
+    'Build no longer creates a Data Services by default
     'but we still need one to pass to GetItemSource
     ' 04/04/07 - WCAIRO: use ItemLocalize.GetItemSourceFromURID instead of Build.GetItemSource
-    ' 32765 - new delegated classes for Build and Storage
+    ' new delegated classes for Build and Storage
 
     ' the Service must use a frame here to avoid having to reload the item every time the user moves
     retVal = mobjBuild.BuildFrame(Me.URID)
@@ -1381,7 +1366,7 @@ Partial Public Class CMD
   ''' <returns>String containing the Skin.</returns>
   ''' <remarks>
   ''' 1/31/2007 WCAIRO Moved for Non-com compatability
-  ''' 32765 - new delegated classes for Build and Storage
+  ''' new delegated classes for Build and Storage
   ''' </remarks>
   Private Function ProcessSkinCommand() As String
 
@@ -1401,7 +1386,7 @@ Partial Public Class CMD
   ''' <returns>A string containing the JS or HTML required to accurately handle this request.</returns>
   ''' <remarks>Used by Gateway Services and can redirect the User from the normal flow.</remarks>
   Private Function ProcessGoToKeyCommand(ByVal ItemID As String) As String
-    ' WinCBT 51954 - Setting views only parameter to False
+    ' Setting views only parameter to False
     Return ProcessGoToCommand(ItemID, False, False, String.Empty, True)
 
   End Function
@@ -1414,7 +1399,7 @@ Partial Public Class CMD
   ''' <returns>A string containing the JS or HTML required to accurately handle this request.</returns>
   ''' <remarks>Used by Gateway Services and can redirect the User from the normal flow.</remarks>
   Private Function ProcessGoToKeyCommand(ByVal ItemID As String, ByVal ViewOnlySuppressErrors As Boolean) As String
-    ' WinCBT 51954 - Setting views only parameter to False
+    ' Setting views only parameter to False
     Return ProcessGoToCommand(ItemID, ViewOnlySuppressErrors, False, String.Empty, True)
   End Function
 
@@ -1429,7 +1414,7 @@ Partial Public Class CMD
   Private Function ProcessGoToKeyCommand(ByVal ItemID As String,
                                          ByVal ViewOnlySuppressErrors As Boolean,
                                          ByVal InReviewMode As Boolean) As String
-    ' WinCBT 51954 - Setting views only parameter to False
+    ' Setting views only parameter to False
     Return ProcessGoToCommand(ItemID, ViewOnlySuppressErrors, InReviewMode, String.Empty, True)
   End Function
 
@@ -1446,7 +1431,7 @@ Partial Public Class CMD
                                          ByVal ViewOnlySuppressErrors As Boolean,
                                          ByVal InReviewMode As Boolean,
                                          ByVal ReviewModeNavigationCommand As String) As String
-    ' WinCBT 51954 - Setting views only parameter to False
+    ' Setting views only parameter to False
     Return ProcessGoToCommand(ItemID, ViewOnlySuppressErrors, InReviewMode, ReviewModeNavigationCommand, True)
   End Function
 
@@ -1458,7 +1443,7 @@ Partial Public Class CMD
   ''' <remarks>Called by the THREDDS web portal and can redirect the User from the normal flow.</remarks>
   Private Function ProcessGoToCommand(ByVal ItemID As String, Optional idIsKey As Boolean = False) As String
 
-    ' WinCBT 51954 - Setting works only parameter to False
+    ' Setting works only parameter to False
     Return ProcessGoToCommand(ItemID, False, False, String.Empty, idIsKey)
 
   End Function
@@ -1472,7 +1457,7 @@ Partial Public Class CMD
   ''' <remarks>Called by the THREDDS web portal and can redirect the User from the normal flow.</remarks>
   Private Function ProcessGoToCommand(ByVal ItemID As String, ByVal ViewOnlySuppressErrors As Boolean, Optional idIsKey As Boolean = False) As String
 
-    ' WinCBT 51954 - Setting works only parameter to False
+    ' Setting works only parameter to False
     Return ProcessGoToCommand(ItemID, ViewOnlySuppressErrors, False, String.Empty, idIsKey)
 
   End Function
@@ -1488,7 +1473,7 @@ Partial Public Class CMD
   Private Function ProcessGoToCommand(ByVal ItemID As String, ByVal ViewOnlySuppressErrors As Boolean,
                                        ByVal InReviewMode As Boolean, Optional idIsKey As Boolean = False) As String
 
-    ' WinCBT 51954 - Setting works only parameter to False
+    ' Setting works only parameter to False
     Return ProcessGoToCommand(ItemID, ViewOnlySuppressErrors, InReviewMode, String.Empty, idIsKey)
 
   End Function
