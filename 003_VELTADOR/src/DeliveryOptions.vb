@@ -1233,7 +1233,7 @@ Public Class DeliveryOptions
         End Get
     End Property
 
-    ' 032287 - we added a property for screen reader
+    ' we added a property for screen reader
     Public ReadOnly Property EnableHighlighting() As Boolean
         Get
             Dim objNodes As XPathNodeIterator
@@ -1352,7 +1352,7 @@ Public Class DeliveryOptions
         End Get
     End Property
 
-    '228694 - Adding ASI 3.0 PCM functionality
+    'Adding ASI 3.0 PCM functionality
     Public ReadOnly Property MultimediaChipmunk() As Boolean
         Get
             ' No version check here. Under the unversioned layout, the bit still comes from
@@ -1390,7 +1390,6 @@ Public Class DeliveryOptions
         End Get
     End Property
 
-    ' 148508
     Public ReadOnly Property EnableRubies() As Boolean
         Get
             If mlngOptions > 0 Then

@@ -773,7 +773,6 @@ Partial Public Class Generate
                     ' *      SHOW STATISTICS for percentages
                     ' *****************************************************************************************************************************************
                     ' the user of the script can add options to the <ItemPart Action="OptionList" for displaying the statistics
-                    ' new logic with GAP 3000 piece 2 work pulled in and combined with ALT-1
                     ' Created Div Statistic structure
                     If mblnShowStats Then
                         ' The meter text and tooltip come from style attributes passed through

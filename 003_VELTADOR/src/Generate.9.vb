@@ -391,7 +391,6 @@ Partial Public Class Generate
             ' before it writes text and "</td>". Both checks have to change together, or the row
             ' gets a cell that is never closed or a stray "</td>".
             If (strClassName.Equals("cor", StringComparison.Ordinal) = True AndAlso TestIsComplete = True) OrElse strClassName.Equals("cor", StringComparison.Ordinal) = False Then
-                ''PVCS0002
                 ''Only insert the correct column if it's a completion review
                 stbRowHeader.Append("<td class=""")
                 stbRowHeader.Append(strClassName)
@@ -516,7 +515,6 @@ Partial Public Class Generate
                     End If
 
                 Case REVIEW_COLUMN_CORRECT
-                    ''PVCS002
                     ''Only insert the correct column if it's a completion review
                     If TestIsComplete = True Then
                         If Not String.IsNullOrEmpty(mreviewConfiguration.CorrectHeader) Then
