@@ -1055,7 +1055,7 @@ Partial Public Class Build
                                     '----------------------------------------
                                     'Render targets on work area
                                     '----------------------------------------
-                                    Dim strInitalValue As String = VELTADORUtility.GetAttributeValue(ctl, "InitialValue")
+                                    Dim strInitialValue As String = VELTADORUtility.GetAttributeValue(ctl, "InitialValue")
                                     Dim strMin As String = VELTADORUtility.GetElementValue(elmGroup, "Min")
                                     Dim strMax As String = VELTADORUtility.GetElementValue(elmGroup, "Max")
                                     Select Case strControlType
@@ -1125,7 +1125,7 @@ Partial Public Class Build
                                             stbWorkArea.Append(""" answerValue=""")
                                             stbWorkArea.Append(HttpUtility.HtmlAttributeEncode(strAnswerValue))
 
-                                            If Not String.IsNullOrEmpty(strInitalValue) Then
+                                            If Not String.IsNullOrEmpty(strInitialValue) Then
                                                 stbWorkArea.Append(""" initialValue=""")
                                                 stbWorkArea.Append("%initialValue%")
                                             End If
@@ -1134,8 +1134,8 @@ Partial Public Class Build
                                             Dim selectedAnswers As String() = itemAnswers
 
                                             If (selectedAnswers Is Nothing OrElse selectedAnswers.Length = 0) Then
-                                                If (String.IsNullOrEmpty(strInitalValue) = False) Then
-                                                    selectedAnswers = strInitalValue.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                                                If (String.IsNullOrEmpty(strInitialValue) = False) Then
+                                                    selectedAnswers = strInitialValue.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                                                     For index As Integer = 0 To selectedAnswers.Length - 1
                                                         selectedAnswers(index) = strAnswerValue + selectedAnswers(index)
                                                     Next
@@ -1175,7 +1175,7 @@ Partial Public Class Build
                                                     stbWorkArea.Replace("%initialValue%", "")
                                                     stbWorkArea.Replace("%hiddenOptionSelected%", " selected")
                                                 Else
-                                                    stbWorkArea.Replace("%initialValue%", strInitalValue)
+                                                    stbWorkArea.Replace("%initialValue%", strInitialValue)
                                                     stbWorkArea.Replace("%hiddenOptionSelected%", "")
                                                 End If
                                             End If
@@ -1194,13 +1194,13 @@ Partial Public Class Build
                                             mintWorkAreaItemAnswerCount += 1
                                             stbWorkArea.Append("<div answerValue=""")
                                             stbWorkArea.Append(HttpUtility.HtmlAttributeEncode(strAnswerValue))
-                                            If (strControlType.Equals("UpDown", StringComparison.Ordinal) AndAlso Not String.IsNullOrEmpty(strInitalValue)) Then
+                                            If (strControlType.Equals("UpDown", StringComparison.Ordinal) AndAlso Not String.IsNullOrEmpty(strInitialValue)) Then
                                                 stbWorkArea.Append(""" value=""")
-                                                stbWorkArea.Append(strInitalValue)
+                                                stbWorkArea.Append(strInitialValue)
                                             End If
-                                            If Not String.IsNullOrEmpty(strInitalValue) Then
+                                            If Not String.IsNullOrEmpty(strInitialValue) Then
                                                 stbWorkArea.Append(""" initialValue=""")
-                                                stbWorkArea.Append(strInitalValue)
+                                                stbWorkArea.Append(strInitialValue)
                                             End If
                                             stbWorkArea.Append(""" group=""")
                                             stbWorkArea.Append(HttpUtility.HtmlAttributeEncode(strGroupNumber))
@@ -1277,8 +1277,8 @@ Partial Public Class Build
                                                     Dim selectedAnswers As String() = itemAnswers
 
                                                     If (selectedAnswers Is Nothing OrElse selectedAnswers.Length = 0) Then
-                                                        If (String.IsNullOrEmpty(strInitalValue) = False) Then
-                                                            selectedAnswers = strInitalValue.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
+                                                        If (String.IsNullOrEmpty(strInitialValue) = False) Then
+                                                            selectedAnswers = strInitialValue.Split(",".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                                                             For index As Integer = 0 To selectedAnswers.Length - 1
                                                                 selectedAnswers(index) = strAnswerValue + selectedAnswers(index)
                                                             Next
@@ -1387,7 +1387,7 @@ Partial Public Class Build
                                             stbWorkArea.Append(""" value=""")
                                             stbWorkArea.Append(HttpUtility.HtmlAttributeEncode(strAnswerValue))
                                             stbWorkArea.Append(""" initialValue=""")
-                                            stbWorkArea.Append(strInitalValue)
+                                            stbWorkArea.Append(strInitialValue)
                                             stbWorkArea.Append(""""c) 'We close this below
 
                                             If Not String.IsNullOrEmpty(strAltText) Then
@@ -1403,7 +1403,7 @@ Partial Public Class Build
                                             'with the input option types (checkboxes, radiobuttons), need to add the "checked" property if: in itemAnswers is specified and contains current value OR
                                             '  itemAnswers not specified and Initial value is '1'
                                             If ((Not itemAnswers Is Nothing) AndAlso (itemAnswers.Length > 0) AndAlso (Array.IndexOf(itemAnswers, strAnswerValue) >= 0)) OrElse _
-                                                    ((itemAnswers Is Nothing OrElse itemAnswers.Length = 0) AndAlso (strInitalValue = "1")) _
+                                                    ((itemAnswers Is Nothing OrElse itemAnswers.Length = 0) AndAlso (strInitialValue = "1")) _
                                                     Then
                                                 stbWorkArea.Append(" checked")
                                             End If
@@ -1432,7 +1432,7 @@ Partial Public Class Build
                                             stbWorkArea.Append(""" value=""")
                                             stbWorkArea.Append(HttpUtility.HtmlAttributeEncode(strAnswerValue))
                                             stbWorkArea.Append(""" initialValue=""")
-                                            stbWorkArea.Append(strInitalValue)
+                                            stbWorkArea.Append(strInitialValue)
                                             If Not String.IsNullOrEmpty(strAltText) Then
                                                 stbWorkArea.Append(""""c + " title=""")
                                                 stbWorkArea.Append(HttpUtility.HtmlAttributeEncode(strAltText))
@@ -1444,7 +1444,7 @@ Partial Public Class Build
                                             'with the input option types (checkboxes, radiobuttons), need to add the "checked" property if: in itemAnswers is specified and contains current value OR
                                             '  itemAnswers not specified and Initial value is '1'
                                             If (Not itemAnswers Is Nothing) AndAlso (itemAnswers.Length > 0) AndAlso (Array.IndexOf(itemAnswers, strAnswerValue) >= 0) OrElse _
-                                                    ((itemAnswers Is Nothing OrElse itemAnswers.Length = 0) AndAlso strInitalValue = "1") Then
+                                                    ((itemAnswers Is Nothing OrElse itemAnswers.Length = 0) AndAlso strInitialValue = "1") Then
                                                 stbWorkArea.Append(" checked")
                                             End If
 

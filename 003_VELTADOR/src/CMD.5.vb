@@ -153,12 +153,12 @@ Partial Public Class CMD
                     mobjNavigator.MetaIE = MetaIE
                 End If
 
-                Dim NormaizeCSSAttr As XmlAttribute = mobjNavigator.ResultXml.DocumentElement.GetAttributeNode("NormalizeCSS")
+                Dim NormalizeCSSAttr As XmlAttribute = mobjNavigator.ResultXml.DocumentElement.GetAttributeNode("NormalizeCSS")
 
-                If NormaizeCSSAttr IsNot Nothing Then
+                If NormalizeCSSAttr IsNot Nothing Then
                     ' Only "1" enables NormalizeCSS. Any other value present disables it, and an
                     ' absent attribute leaves it unchanged.
-                    If NormaizeCSSAttr.Value.Equals("1", StringComparison.Ordinal) Then NormalizeCSS = True Else NormalizeCSS = False
+                    If NormalizeCSSAttr.Value.Equals("1", StringComparison.Ordinal) Then NormalizeCSS = True Else NormalizeCSS = False
                 End If
 
                 VELTADOR.Storage.VELTADORUtility.SetAttributeValue(mobjNavigator.ResultXml.DocumentElement, "UICat", UICategory)

@@ -413,12 +413,12 @@ Public Class FrameTagHandler : Implements ITagHandler
                 AppendToFrame(">")
 
             Case TAGNAME_FRAMESET
-                Dim intAttributeCountFramset As Integer = mobjParser.AttributeCount
+                Dim intAttributeCountFrameset As Integer = mobjParser.AttributeCount
                 Dim blnFoundOnLoadAttributeForFramesets As Boolean = False
 
                 AppendToFrame("<FRAMESET")
 
-                For i = 1 To intAttributeCountFramset
+                For i = 1 To intAttributeCountFrameset
                     AppendToFrame(" ")
                     If String.Compare(mobjParser.AttributeName(i), "ONLOAD", StringComparison.OrdinalIgnoreCase) <> 0 Then
                         AppendToFrame(mobjParser.AttributeHTML(i))
