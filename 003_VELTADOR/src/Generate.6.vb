@@ -4600,7 +4600,7 @@ Partial Public Class Generate
                 builder.Append(intAnswerID)
                 builder.Append("' type='hidden' ")
                 builder.Append(" value='")
-                If Convert.ToBoolean(blnIsCurrentAnswerNegative) Then
+                If blnIsCurrentAnswerNegative Then
                     builder.Append("true")
                 Else
                     builder.Append("false")
@@ -4614,7 +4614,7 @@ Partial Public Class Generate
                 builder.Append("<div style='visibility:")
 
                 ' The sign div is left open for the content that follows.
-                If Convert.ToBoolean(blnIsCurrentAnswerNegative) Then
+                If blnIsCurrentAnswerNegative Then
                     builder.Append("visible")
                 Else
                     builder.Append("hidden")
