@@ -174,7 +174,7 @@ Partial Public Class Build
 			intOverallTotalItems = Convert.ToInt32(VELTADORUtility.GetAttributeValue(CType(.ResultXml.DocumentElement.SelectSingleNode("Props/Group[not(@Parent)]"), System.Xml.XmlElement), "OverallLastSeq", "0"))
 
 			enumReviewMode = .CurrentMode
-			blnIsReviewMode = enumReviewMode <> 0
+			blnIsReviewMode = enumReviewMode <> Navigator.ReviewNavigationModes.reviewNone
 
 			blnReviewed = .Reviewed
 			blnProcessAnswers = .IsNewAdaptiveSelection
@@ -736,7 +736,7 @@ Partial Public Class Build
 
 				'Changing lngcurrentitem number to correspond to the question being viewed, not always simply the j loop incrementor
 				If mlngCurrentItem = 0 AndAlso Not blnIsReview AndAlso intPageTotal > 1 AndAlso _
-					(objItem.ObjectType = Item.EnumITSItem.matrix OrElse ((blnDisplayInTabs OrElse blnDisplayInAccordion) AndAlso enumReviewMode = 0)) Then
+					(objItem.ObjectType = Item.EnumITSItem.matrix OrElse ((blnDisplayInTabs OrElse blnDisplayInAccordion) AndAlso enumReviewMode = Navigator.ReviewNavigationModes.reviewNone)) Then
 					If blnIsAnswerLock Then
 						'This is where we get the current item for the Answer Lock Test, resume from last saved lock.
 						If objItem.AnswerLockSequence >= 1 AndAlso (Not objItem.IsReadOnly OrElse objItem.AnswerLockSequence = objItem.AnswerLockCount) Then

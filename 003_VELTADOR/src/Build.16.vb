@@ -96,7 +96,7 @@ Partial Public Class Build
             ' When CachingSecurity is 0 and the media is not secure, the key is not encoded. It is
             ' wrapped in a "%securedlink key%" token instead, and mblnHasSecuredLinks records that
             ' the page holds such a token.
-            If lngCachingSecurity <> 0 OrElse blnSecure Then
+            If lngCachingSecurity <> VELTADOR.Storage.IStorage.EnumCachingSecurity.High OrElse blnSecure Then
                 If Not strURL.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
                     strKey = HttpUtility.UrlEncode(strKey)
                 Else

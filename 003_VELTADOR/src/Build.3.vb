@@ -155,7 +155,7 @@ Partial Public Class Build
         ' TestMode 0 takes read-only and solution settings from the page, and results only appear
         ' once the navigator is complete. Any other mode forces read-only with solutions and
         ' results shown.
-        If mobjNavigator.TestMode = 0 Then
+        If mobjNavigator.TestMode = Navigator.EnumTestMode.etmNormal Then
           blnIsReadOnly = .IsReadOnly
           blnAllowSolution = .AllowSolution
           blnDisplaySolutionInPreviewMode = False
