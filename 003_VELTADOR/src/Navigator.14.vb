@@ -259,7 +259,7 @@ Partial Public Class Navigator
                                     If Not blnIsDomcSubmit Then
                                         blnIsEssayRequested = False
 
-                                        If Not .Domc() Then '8499
+                                        If Not .Domc() Then
                                             blnIsItemComplete = False
                                             blnOverrideIsComplete = False
 
@@ -526,20 +526,17 @@ Partial Public Class Navigator
                                             End If
 
                                             SetAttributeValue(objIrregularity, "Item", objItem.ItemID)
-                                            '00077
                                             If mobjRequest.CountTimeSpent = 0 Then
                                                 SetAttributeValue(objIrregularity, "Time", Convert.ToString(lngTimeSpent \ objPage.TotalQuestions))
                                             Else
                                                 SetAttributeValue(objIrregularity, "Time", mobjRequest.TimeSpent(n).ToString())
                                             End If
 
-                                            '00087 RandomOptionOrder 
                                             If Not String.IsNullOrEmpty(objItem.RandomOptionOrder) Then
                                                 SetAttributeValue(objIrregularity, "Answer", Utility.ConvertResponseToRandomOptionResponse(objItem.Answer, objItem.RandomOptionOrder))
                                             Else
                                                 SetAttributeValue(objIrregularity, "Answer", objItem.Answer)
                                             End If
-                                            'End 00087 RandomOptionOrder
 
                                             Select Case objItem.IsCorrect
                                                 Case True

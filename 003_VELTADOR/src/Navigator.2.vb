@@ -1677,7 +1677,6 @@ Partial Public Class Navigator
     Public ReadOnly Property CurrentPageHasRetries As Boolean
         Get
             InternalLoad()
-            'PMR 408423;
             If Me.RetryCount > 0 Then
                 Return ElementHasRetries(mobjCurrentXMLElement)
             Else

@@ -268,7 +268,7 @@ Partial Public Class Navigator
         'now move to that question
         objCurrentElement = GoToElement(objCurrentElement)
 
-        ' MR 19582 -- Added for Review Mode
+        ' Added for Review Mode
         If Not objCurrentElement Is Nothing AndAlso Convert.ToBoolean(objPlayerElement.GetAttribute("IsReview")) Then
             UnsetReviewMode()
         End If
@@ -544,7 +544,7 @@ Partial Public Class Navigator
             ' HideScoreReport on every call, with its side effect.
             If HideScoreReport Then
                 If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) = 8 Then
-                    'MR 14331 score report should be hidden until test is completed
+                    'score report should be hidden until test is completed
                     Return False
                 End If
             End If

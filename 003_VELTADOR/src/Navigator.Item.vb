@@ -497,7 +497,7 @@ Public Class Item
             Dim [overrides] As Int64 = 0
 
             If (NumRetries = 0) Then
-                ' Case 26952 - if we 'Set Correct' on a timed-out item, treat the item as complete.
+                ' if we 'Set Correct' on a timed-out item, treat the item as complete.
 
                 If (WeakNavigator IsNot Nothing AndAlso WeakNavigator.IsAlive) Then
                     [overrides] = CType(WeakNavigator.Target, Navigator).TestOverrides

@@ -793,7 +793,6 @@ Public Class ScriptVariables
     End Get
   End Property
 
-  ' Added to jobs 0356 and 0357.
   Public Sub [StartString](ByVal strName As String)
     Try
       If mcolStringBuilders Is Nothing Then
@@ -1566,7 +1565,7 @@ Public Class ScriptVariables
       End If
       SetAttributeValue(objNewVariableElement, "Value", Value)
 
-      ' PR 30717 - set attribute to indicate we want to send this to the server during the next save.
+      ' set attribute to indicate we want to send this to the server during the next save.
       SetAttributeValue(objNewVariableElement, "Send", "1")
 
     End Set

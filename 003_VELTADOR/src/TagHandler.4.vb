@@ -9,7 +9,6 @@ Partial Public Class TagHandler
 
         ' Check to see if we are in ICE mode. If so we need to remove all the extra
         ' tags that were picked up when we were processing a localized table.
-        ' Story where we perform this check: 88946 (J0009093).
         If mudtTarget <> VELTADOR.Generate.TargetType.EnumXML Then
             ' VB Select Case never falls through, so an end tag that matches a Case with an empty
             ' body is swallowed and writes nothing. Matching depends on the Case constants being
@@ -231,7 +230,6 @@ Partial Public Class TagHandler
 
                     If mblnCommentFlag Then Exit Sub
 
-                    ' >>>> $Workitem:64724 <<<<
                     ' If we're currently in an HTML5 media tag (audio/video), then it's a source tag 
                     '   pass the entire tag through.
                     ' If we're not in an HTML5 media tag, then it's an item part tag -- 
@@ -456,7 +454,6 @@ Partial Public Class TagHandler
 
                 Case VELTADOR.TagHandler.TAGNAME_MATH_END
                     If mblnCommentFlag Then Exit Sub
-                    ' >>>> $Workitem:126944 <<<<
                     mblnInMathMLTags = False
                     ' The MathML end tag itself is copied through.
                     AppendToBody(strHTML)
