@@ -841,7 +841,7 @@ Partial Public Class Navigator
                 End If
             Else
                 ' Only real items count: OT 4, and not tutorial, survey, PT or US items.
-                If inAttemptableParent_current AndAlso Not skipItems_current AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "OT", "0")) = 4) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "Tut", "0")) = 0) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "Svy", "0")) = 0) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "PT", "0")) = 0) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "US", "0")) = 0) Then
+                If inAttemptableParent_current AndAlso Not skipItems_current AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "OT", "0")) = ObjectType.objItem) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "Tut", "0")) = 0) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "Svy", "0")) = 0) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "PT", "0")) = 0) AndAlso (Convert.ToInt32(VELTADORUtility.GetAttributeValue(childNode, "US", "0")) = 0) Then
                     'only count attempts of items within our attemptable set
 
                     intTotalQuestions += 1

@@ -1654,7 +1654,7 @@ Partial Public Class Navigator
             If objElement.Name.Equals("Item", StringComparison.Ordinal) Then
                 Dim objResultElement As XmlElement = VELTADORUtility.GetResultElement(objElement, Me.ResultXml, True)
 
-                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "OT", "0")) = 4 AndAlso
+                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "OT", "0")) = ObjectType.objItem AndAlso
                    Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultElement, "Retries", "0")) > 0 Then
                     Return True
                 End If

@@ -39,7 +39,7 @@ Partial Public Class Navigator
 				Dim objResultItem As XmlElement = VELTADORUtility.GetResultElement(objElement, ResultXml, True)
 				' An item is incomplete only when OT is 4 and Complete is 0 or missing. Items of
 				' any other OT always count as complete here.
-				If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "OT", "0")) = 4 AndAlso Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "Complete", "0")) = 0 Then
+				If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "OT", "0")) = ObjectType.objItem AndAlso Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "Complete", "0")) = 0 Then
 					Return False
 				End If
 			Else
@@ -74,7 +74,7 @@ Partial Public Class Navigator
 		If (Not objElement Is Nothing) Then
 			If objElement.Name.Equals("Item", StringComparison.Ordinal) Then
 				Dim objResultItem As XmlElement = VELTADORUtility.GetResultElement(objElement, ResultXml, True)
-				If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "OT", "0")) = 4 AndAlso VELTADORUtility.GetAttributeValue(objResultItem, "ans", "").Length > 0 Then
+				If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objResultItem, "OT", "0")) = ObjectType.objItem AndAlso VELTADORUtility.GetAttributeValue(objResultItem, "ans", "").Length > 0 Then
 					Return False
 				End If
 			Else

@@ -341,7 +341,7 @@ Partial Public Class Navigator
                     End If
                 Else
                     ' question
-                    If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objSibling, "OT", "0")) = 4 Then
+                    If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objSibling, "OT", "0")) = ObjectType.objItem Then
                         If IsElementNavigatable(objSibling) Then
                             objTemp = objSibling
                             objMoveTo = objSibling
@@ -543,7 +543,7 @@ Partial Public Class Navigator
             ' The score report (OT 8) is refused whether it is a group or an item. This reads
             ' HideScoreReport on every call, with its side effect.
             If HideScoreReport Then
-                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) = 8 Then
+                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) = ObjectType.Item_ScoreReport Then
                     'score report should be hidden until test is completed
                     Return False
                 End If
@@ -688,14 +688,14 @@ Partial Public Class Navigator
                     Case ReviewNavigationModes.reviewMarked
                         If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "Marked", "0")) <> 1 _
                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                       OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                       OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
                         Return blnValid
                     Case ReviewNavigationModes.reviewForComment
                         If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                       OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                       OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -704,7 +704,7 @@ Partial Public Class Navigator
 
                         If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "Comark", "0")) <> 1 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -713,7 +713,7 @@ Partial Public Class Navigator
                     Case ReviewNavigationModes.reviewIncomplete
                         If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "Complete", "0")) <> 0 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -724,7 +724,7 @@ Partial Public Class Navigator
                         ' review modes.
                         If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objElement, "Correct", "0")) <> 0 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -732,7 +732,7 @@ Partial Public Class Navigator
                     Case ReviewNavigationModes.reviewCorrect
                         If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objElement, "Correct", "0")) <> 1 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -740,7 +740,7 @@ Partial Public Class Navigator
                     Case ReviewNavigationModes.reviewComplete
                         If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "Complete", "0")) <> 1 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -749,7 +749,7 @@ Partial Public Class Navigator
                         If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objElement, "Correct", "0")) <> 1 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "Marked", "0")) <> 1 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 
@@ -758,7 +758,7 @@ Partial Public Class Navigator
                         If Convert.ToDouble(VELTADORUtility.GetAttributeValue(objElement, "Correct", "0")) <> 0 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "Marked", "0")) <> 1 _
                         OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "SOR", "0")) <> 0 _
-                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> 4 Then
+                        OrElse Convert.ToInt32(VELTADORUtility.GetAttributeValue(objElement, "OT", "0")) <> ObjectType.objItem Then
                             Return False
                         End If
 

@@ -290,7 +290,7 @@ Partial Public Class Navigator
                         objParentNode = VELTADORUtility.GetParentElement(objGroupNode)
                         If objParentNode IsNot Nothing Then
                             If objGroupNode.Name.Equals("Group", StringComparison.Ordinal) Then
-                                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objGroupNode, "OT", "0")) = 2 Then
+                                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objGroupNode, "OT", "0")) = ObjectType.Section Then
                                     SetCurrentElementToParent(objSectionStartNode, Nothing)
                                     objCurrentNode = MoveNext(objGroupNode, False, False, False)
                                     If Not objCurrentNode Is Nothing Then
@@ -327,7 +327,7 @@ Partial Public Class Navigator
                         objParentNode = VELTADORUtility.GetParentElement(objGroupNode)
                         If objParentNode IsNot Nothing Then
                             If objGroupNode.Name.Equals("Group", StringComparison.Ordinal) Then
-                                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objGroupNode, "OT", "0")) = 2 Then
+                                If Convert.ToInt32(VELTADORUtility.GetAttributeValue(objGroupNode, "OT", "0")) = ObjectType.Section Then
                                     UnsetReviewMode()
                                     objCurrentNode = MoveNext(objParentNode, False, False, False)
                                     RemoveCurrentElementToChild(objGroupNode)
@@ -488,7 +488,7 @@ Partial Public Class Navigator
                 If Not mblnIsReview _
                         AndAlso String.IsNullOrEmpty(strTarget) _
                         AndAlso rtcReviewCaller = EnumReviewToCaller.Normal _
-                        AndAlso Convert.ToInt32(VELTADORUtility.GetAttributeValue(objCurrentNode, "OT", "0")) = 8 Then
+                        AndAlso Convert.ToInt32(VELTADORUtility.GetAttributeValue(objCurrentNode, "OT", "0")) = ObjectType.Item_ScoreReport Then
                     rtcReviewCaller = EnumReviewToCaller.Delivery
                     strTarget = VELTADORUtility.GetAttributeValue(CType(Me.TestXml.DocumentElement.SelectSingleNode("Props/Group[not(@Parent)]"), XmlElement), "Name", "")
                 End If
