@@ -617,13 +617,13 @@ Public Class AssessmentEngine
             End Select
         End If
 
-        Dim iest As AdaptiveItemStruct
-        For Each iest In pool
+        Dim candidate As AdaptiveItemStruct
+        For Each candidate In pool
             ' If in a passage (or starting point passage) - Find the item based on being in a passage only.
             ' As soon as we find the end of a passage based on max number of shown items in that passage or an answered item causing
             ' a drop/increase in profiency or exhaust all passage items, we end the passage - completely out. Otherwise new proficiency could be within range of
             ' the current passage rather than the next one.
-            If session.State.CurrentTestlet.CurrentPassage IsNot Nothing AndAlso iest.PassageId <> session.State.CurrentTestlet.CurrentPassage.Id Then
+            If session.State.CurrentTestlet.CurrentPassage IsNot Nothing AndAlso candidate.PassageId <> session.State.CurrentTestlet.CurrentPassage.Id Then
                 eliminatedOutsideOfPassage+=1
                 Continue For
             End If
@@ -636,19 +636,19 @@ Public Class AssessmentEngine
             ' C. Even if the student starts off with the wrong answer, it saves processing - it won't get us out of range - that's enough to decide to come back with a non-cheat question.
             Interlocked.Increment(possibleCandidates)
 
-            If requireAudio AndAlso Not iest.AudioEnabled Then
+            If requireAudio AndAlso Not candidate.AudioEnabled Then
                 eliminatedByAudio+=1
                 Continue For
             End If
 
-            If requireSpecificGrade AndAlso Math.Abs(iest.Grade.Value - session.ActualGradeLevel.Value) > maxGradeRange Then
+            If requireSpecificGrade AndAlso Math.Abs(candidate.Grade.Value - session.ActualGradeLevel.Value) > maxGradeRange Then
                 eliminatedByGrade+=1
                 Continue For
             End If
 
             ' An item farther than the best so far is dropped before the costlier checks. Ties
             ' pass, and bestDistance only moves with accepted items, so no better item is lost.
-            distance = searchProficiency.CalculateDistance(iest.Difficulty)
+            distance = searchProficiency.CalculateDistance(candidate.Difficulty)
             ' Distance fit so far? Ok
             If distance > bestDistance Then
                 eliminatedByDistance+=1
@@ -656,20 +656,20 @@ Public Class AssessmentEngine
             End If
 
             ' Is it already seen this testlet or test? If so, skip to next item.
-            If session.State.CurrentTestItems.Contains(iest.Id) Then
+            If session.State.CurrentTestItems.Contains(candidate.Id) Then
                 eliminatedByAlreadySeen+=1
                 Continue For
             End If
 
             ' Eliminate if the skill associated with the item is not viewable by the current user.
-            If Not skills.IsViewable(iest.AdaptiveSkillId) Then
+            If Not skills.IsViewable(candidate.AdaptiveSkillId) Then
                 eliminatedByNotViewable+=1
                 Continue For
             End If
 
             ' Eliminate if the skill associated with the item is not assigned to the correct standards/CAG.
             ' If ShowOnlySkillsInStandard is true, then anything not in standard must be eliminated (e.g. Depth of Knowledge questions)
-            If Not skills.IsInStandards(iest.AdaptiveSkillId) Then
+            If Not skills.IsInStandards(candidate.AdaptiveSkillId) Then
                 If (session.ShowOnlySkillsInStandard) Then ' If we must only show skills in standard, toss this one out and continue
                     eliminatedBySkillsNotInStandards+=1
                     Continue For
@@ -690,7 +690,7 @@ Public Class AssessmentEngine
 
             ' **** COMPLETION RATES / DIFFERENCES ****
             ' If we have answered this question in a [re]Test before, shift distance by an appropriately large amount.
-            If session.State.PastTestItems.Contains(iest.Id) Then
+            If session.State.PastTestItems.Contains(candidate.Id) Then
                 ' Shifts are added after the hard filters, and each is checked again against the
                 ' best distance so far.
                 distance += CSng(parameters.ItemFindParameters.ItemInPastTestShift.ToDecimal())
@@ -701,8 +701,8 @@ Public Class AssessmentEngine
             End If
 
             ' Shift distance based on exposure control if it has been exceeded in the last time window.
-            If Not iest.ExposureShift = 0 Then
-                distance += CSng(parameters.ItemFindParameters.HeavyItemUsageShift.ToDecimal() * iest.ExposureShift)
+            If Not candidate.ExposureShift = 0 Then
+                distance += CSng(parameters.ItemFindParameters.HeavyItemUsageShift.ToDecimal() * candidate.ExposureShift)
                 If distance > bestDistance Then
                     eliminatedByExposureControl+=1
                     Continue For
@@ -722,11 +722,11 @@ Public Class AssessmentEngine
                 ' A strictly closer item replaces the whole candidate list; Logit.AreEqual treats
                 ' near-equal distances as ties.
                 foundItems.Clear()
-                foundItems.Add(iest)
+                foundItems.Add(candidate)
                 bestDistance = distance
             ElseIf Logit.AreEqual(New Logit(distance), New Logit(bestDistance)) Then
                 ' 8. Item is tied for best so far. Add to best candidate list.
-                foundItems.Add(iest)
+                foundItems.Add(candidate)
             End If
         Next
 

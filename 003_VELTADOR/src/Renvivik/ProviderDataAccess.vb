@@ -2220,44 +2220,44 @@ Namespace Renvivik
         command.ExecuteNonQuery()
 
 
-        Dim atadp As New AdaptiveTestletParameters
-        atadp.AdaptiveTestletId = testletId
+        Dim testletParameters As New AdaptiveTestletParameters
+        testletParameters.AdaptiveTestletId = testletId
 
         tempFloat = Convert.ToSingle(Convert.ToDecimal(VELTADORUtility.GetAttributeValue(_testGroup, "StdError", "0"), System.Globalization.CultureInfo.InvariantCulture))
         If tempFloat > 0.0F Then
-          atadp.DesiredStandardError = New StandardError(tempFloat)
+          testletParameters.DesiredStandardError = New StandardError(tempFloat)
         Else
-          atadp.DesiredStandardError = StandardError.Meaningless
+          testletParameters.DesiredStandardError = StandardError.Meaningless
         End If
 
         tempFloat = CType(GetOutput(command, "@DesiredTestStandardError"), Single)
         If tempFloat > 0.0F Then
-          atadp.DesiredTestStandardError = New StandardError(tempFloat)
+          testletParameters.DesiredTestStandardError = New StandardError(tempFloat)
         Else
-          atadp.DesiredTestStandardError = StandardError.Meaningless
+          testletParameters.DesiredTestStandardError = StandardError.Meaningless
         End If
 
-        atadp.ItemPoolId = CType(GetOutput(command, "@AdaptiveItemPoolId"), Integer)
-        atadp.EasierItems = CType(GetOutput(command, "@EasierItems"), Integer)
-        atadp.MaxNumberOfItems = CType(GetOutput(command, "@MaximumNumberOfItems"), Integer)
-        atadp.MinNumberOfItems = CType(GetOutput(command, "@MinimumNumberOfItems"), Integer)
-        atadp.MinNumberOfPassageItems = CType(GetOutput(command, "@MinimumNumberOfPassageItems"), Integer)
-        atadp.MaxNumberOfPassageItems = CType(GetOutput(command, "@MaximumNumberOfPassageItems"), Integer)
-        atadp.RandomItems = CType(GetOutput(command, "@RandomItems"), Integer)
-        atadp.TimeLimit = CType(GetOutput(command, "@TimeLimit"), Integer)
-        atadp.TrialItemProbability = CType(GetOutput(command, "@TrialItemProbability"), Decimal)
-        atadp.ExistingPassageTrialItemProbability = CType(GetOutput(command, "@ExistingPassageTrialItemProbability"), Decimal)
-        atadp.MaxExistingPassageTrialItems = CType(GetOutput(command, "@MaximumExistingPassageTrialItems"), Integer)
-        atadp.MaxTrialItems = CType(GetOutput(command, "@MaximumTrialItems"), Integer)
+        testletParameters.ItemPoolId = CType(GetOutput(command, "@AdaptiveItemPoolId"), Integer)
+        testletParameters.EasierItems = CType(GetOutput(command, "@EasierItems"), Integer)
+        testletParameters.MaxNumberOfItems = CType(GetOutput(command, "@MaximumNumberOfItems"), Integer)
+        testletParameters.MinNumberOfItems = CType(GetOutput(command, "@MinimumNumberOfItems"), Integer)
+        testletParameters.MinNumberOfPassageItems = CType(GetOutput(command, "@MinimumNumberOfPassageItems"), Integer)
+        testletParameters.MaxNumberOfPassageItems = CType(GetOutput(command, "@MaximumNumberOfPassageItems"), Integer)
+        testletParameters.RandomItems = CType(GetOutput(command, "@RandomItems"), Integer)
+        testletParameters.TimeLimit = CType(GetOutput(command, "@TimeLimit"), Integer)
+        testletParameters.TrialItemProbability = CType(GetOutput(command, "@TrialItemProbability"), Decimal)
+        testletParameters.ExistingPassageTrialItemProbability = CType(GetOutput(command, "@ExistingPassageTrialItemProbability"), Decimal)
+        testletParameters.MaxExistingPassageTrialItems = CType(GetOutput(command, "@MaximumExistingPassageTrialItems"), Integer)
+        testletParameters.MaxTrialItems = CType(GetOutput(command, "@MaximumTrialItems"), Integer)
 
-        atadp.EasierProficiencyShift = New Logit(CType(GetOutput(command, "@EasierProficiencyShift"), Single))
-        atadp.ProficiencyRandomRadius = New Logit(CType(GetOutput(command, "@ProficiencyRandomRadius"), Single))
-        atadp.ProficiencyShiftWhenCorrect = New Logit(CType(GetOutput(command, "@ProficiencyShiftWhenCorrect"), Single))
-        atadp.ProficiencyShiftWhenIncorrect = New Logit(CType(GetOutput(command, "@ProficiencyShiftWhenIncorrect"), Single))
-        atadp.PassageInPastTestShift = New Logit(CType(GetOutput(command, "@PassageInPastTestShift"), Single))
-        atadp.MinFirstTestAudioItems = CType(GetOutput(command, "@MinFirstTestAudioItems"), Integer)
-        atadp.MinFirstTestGradeRestrictedItems = CType(GetOutput(command, "@MinFirstTestGradeRestrictedItems"), Integer)
-        atadp.MaxFirstTestGradeRange = CType(GetOutput(command, "@MaxFirstTestGradeRange"), Integer)
+        testletParameters.EasierProficiencyShift = New Logit(CType(GetOutput(command, "@EasierProficiencyShift"), Single))
+        testletParameters.ProficiencyRandomRadius = New Logit(CType(GetOutput(command, "@ProficiencyRandomRadius"), Single))
+        testletParameters.ProficiencyShiftWhenCorrect = New Logit(CType(GetOutput(command, "@ProficiencyShiftWhenCorrect"), Single))
+        testletParameters.ProficiencyShiftWhenIncorrect = New Logit(CType(GetOutput(command, "@ProficiencyShiftWhenIncorrect"), Single))
+        testletParameters.PassageInPastTestShift = New Logit(CType(GetOutput(command, "@PassageInPastTestShift"), Single))
+        testletParameters.MinFirstTestAudioItems = CType(GetOutput(command, "@MinFirstTestAudioItems"), Integer)
+        testletParameters.MinFirstTestGradeRestrictedItems = CType(GetOutput(command, "@MinFirstTestGradeRestrictedItems"), Integer)
+        testletParameters.MaxFirstTestGradeRange = CType(GetOutput(command, "@MaxFirstTestGradeRange"), Integer)
 
         Dim itemParams As New ItemFindParameters
         itemParams.HeavyItemUsageShift = New Logit(CType(GetOutput(command, "@HeavyItemUsageShift"), Single))
@@ -2265,13 +2265,13 @@ Namespace Renvivik
         itemParams.MaximumPassageSearchRange = New Logit(CType(GetOutput(command, "@MaximumPassageSearchRange"), Single))
         itemParams.NotInStandardsShift = New Logit(CType(GetOutput(command, "@NotInStandardsShift"), Single))
         itemParams.MaximumSearchRange = New Logit(CType(GetOutput(command, "@MaximumSearchRange"), Single))
-        atadp.ItemFindParameters = itemParams
+        testletParameters.ItemFindParameters = itemParams
 
-        atadp.UnitId = CType(GetOutput(command, "@UnitId"), Integer)
-        atadp.UnitAbbreviation = CType(GetOutput(command, "@UnitAbbreviation"), String)
-        atadp.SearchByPassage = GetOutputBool(command, "@SearchByPassage", False)
+        testletParameters.UnitId = CType(GetOutput(command, "@UnitId"), Integer)
+        testletParameters.UnitAbbreviation = CType(GetOutput(command, "@UnitAbbreviation"), String)
+        testletParameters.SearchByPassage = GetOutputBool(command, "@SearchByPassage", False)
 
-        Return atadp
+        Return testletParameters
 
       Catch oSqlEx As Data.SqlClient.SqlException
         Throw New Exception("Sql exception retrieving testlet parameters from database for testletId=" + testletId.ToString(), oSqlEx)
