@@ -1028,7 +1028,7 @@ Public Class Item
             ' Scripts must have a function called scoreItem. Come up with different names for everything else.
             If strScript.IndexOf("scoreItem", StringComparison.Ordinal) >= 0 Then
                 Dim objItemScriptVariables As New ItemScriptVariables
-                Dim objJSPolySyllabicFill As String
+                Dim strJSPolyfill As String
                 ' A weak reference, so the script global does not keep this item alive.
                 objItemScriptVariables.VELTADORItemObject = New WeakReference(Me)
 
@@ -1037,10 +1037,10 @@ Public Class Item
                 objScriptEngine.SetGlobalItem("ItemScriptVariables", objItemScriptVariables)
                 ' Because the polyfill is prepended, Line in a script error counts from the
                 ' start of the polyfill, not from the item script.
-                objJSPolySyllabicFill = Storage.Resources.GetResource("JavascriptPolyfill")
+                strJSPolyfill = Storage.Resources.GetResource("JavascriptPolyfill")
 
                 ' Prepend the polyfill to the script itself.
-                objScriptEngine.Parse(objJSPolySyllabicFill & NewLine & strScript).CallMethod("scoreItem")
+                objScriptEngine.Parse(strJSPolyfill & NewLine & strScript).CallMethod("scoreItem")
             End If
         Catch ex As ScriptException
             Dim objMessage As StringBuilder
