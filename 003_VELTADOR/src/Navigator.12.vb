@@ -537,9 +537,9 @@ Partial Public Class Navigator
         ' The first section with the given name that also has a result element is used. If none
         ' matches, objNextSection stays Nothing.
         While objAllNodes.MoveNext
-            Dim objCurrentSectionTestElmenet As XmlElement = CType(objAllNodes.Current, XmlElement)
-            If Not objCurrentSectionTestElmenet Is Nothing Then
-                objNextSection = VELTADORUtility.GetResultElement(objCurrentSectionTestElmenet, Me.ResultXml, True)
+            Dim objCurrentSectionTestElement As XmlElement = CType(objAllNodes.Current, XmlElement)
+            If Not objCurrentSectionTestElement Is Nothing Then
+                objNextSection = VELTADORUtility.GetResultElement(objCurrentSectionTestElement, Me.ResultXml, True)
                 If Not objNextSection Is Nothing Then
                     Exit While
                 End If

@@ -3950,7 +3950,7 @@ Public Class Report
     ByRef dblScaledScore As Decimal, _
     ByRef dblScaledCutScore As Decimal, _
     ByRef dblPercentCorrect As Decimal, _
-    ByRef dblPrecentCutScore As Decimal, _
+    ByRef dblPercentCutScore As Decimal, _
     ByRef blnPass As Boolean, _
     ByRef lngMethod As Integer _
     )
@@ -3966,7 +3966,7 @@ Public Class Report
             Case 3
                 blnPass = False
             Case 4
-                blnPass = dblPercentCorrect >= dblPrecentCutScore
+                blnPass = dblPercentCorrect >= dblPercentCutScore
         End Select
 
     End Sub

@@ -143,8 +143,8 @@ Public Class RootObject
   ''' <returns>First question number in the group or 0 if no calculator questions in the group</returns>
   Private Function FirstQuestionNumber(ByVal parentGroup As XmlElement) As Integer
     'Loop through all child elements of the Group
-    Dim chidrenParentGroup As XmlNodeList = Storage.VELTADORUtility.GetChildren(parentGroup)
-    Dim childEnumerator As IEnumerator = chidrenParentGroup.GetEnumerator()
+    Dim childrenOfParentGroup As XmlNodeList = Storage.VELTADORUtility.GetChildren(parentGroup)
+    Dim childEnumerator As IEnumerator = childrenOfParentGroup.GetEnumerator()
     Dim questionNumber As Integer = 0
 
     While (childEnumerator.MoveNext())
