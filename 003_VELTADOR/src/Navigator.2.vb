@@ -742,8 +742,7 @@ Partial Public Class Navigator
     Public ReadOnly Property ProctorFrameURID As String
         Get
             Dim root As XmlElement = CType(Me.TestXml.SelectSingleNode("Result/Props/Group[not(@Parent)]"), XmlElement)
-            Dim value As String = VELTADORUtility.GetAttributeValue(root, "ProctorFrameURID", "")
-            Return value
+            Return VELTADORUtility.GetAttributeValue(root, "ProctorFrameURID", "")
         End Get
     End Property
 

@@ -863,8 +863,7 @@ Partial Module Utility
 
     Public Function LogitToRIT(ByVal Logit As Decimal) As Decimal
         ' Example: logit -1.5 gives RIT 185.
-        Dim MILP As Decimal = (Logit * 10) + 200
-        Return MILP
+        Return (Logit * 10) + 200
     End Function
     ''' <summary>
     ''' Create an array of AdaptiveItemData objects that represent all items that could be asked to the student
