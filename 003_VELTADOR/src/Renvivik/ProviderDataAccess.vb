@@ -3247,7 +3247,7 @@ Namespace Renvivik
           'Set the next testlet according to the testlet of the response.
           If testletResponse.AdaptiveTestletId <> testletId Then
             Dim testDef As AdaptiveTestDefinition = DirectCast(context.LoadTestDefinition(session.AdaptiveTestDefinitionId), AdaptiveTestDefinition)
-            Dim next1 As NextTestlet = testDef.GetNextTestlet(testletId)
+            Dim nextTestlet As NextTestlet = testDef.GetNextTestlet(testletId)
             Dim sp As Logit = Logit.Meaningless
             If (Not session.State.EntireTest.CanCalculateAbility) AndAlso session.State.EntireTest.Count > 0 Then
               sp = New SpeculativeAbility(session.State.EntireTest).Proficiency
@@ -3260,7 +3260,7 @@ Namespace Renvivik
             If sp.IsMeaningless Then
               sp = session.State.SearchProficiency
             End If
-            session.State.SearchProficiency = sp + next1.ProficiencyShift
+            session.State.SearchProficiency = sp + nextTestlet.ProficiencyShift
             session.State.SetNextTestlet(testletResponse.AdaptiveTestletId)
             pool = context.LoadItemPool(context.LoadTestletParameters(testletResponse.AdaptiveTestletId).ItemPoolId)
             session.State.SearchProficiency = pool.AdjustProficiency(session.State.SearchProficiency)
