@@ -123,7 +123,7 @@ Partial Public Class Storage
     ''' the resulting file. Returns 0 when no row comes back, Data is NULL, the BLOB is empty or
     ''' reading fails.
     ''' </summary>
-    Private Shared Function WriteTempContainer(connectionString As String, programId As Long, conatinerName As String, _
+    Private Shared Function WriteTempContainer(connectionString As String, programId As Long, containerName As String, _
                                                 fileName As String) As Long
         Dim bytesRead As Long = 0
         Dim containerDateTime As DateTime
@@ -136,7 +136,7 @@ Partial Public Class Storage
                 'Prepare the command by associating it with the connection and command text
                 SqlHelper.PrepareCommand(command, connection, Nothing, CommandType.StoredProcedure, "dbo.VELTADOR51_0_GetContainer", _
                                 New SqlParameter() {SqlHelper.MakeParam("@ProgramID", SqlDbType.BigInt, 8, programId), _
-                                SqlHelper.MakeParam("@ContainerName", SqlDbType.VarChar, conatinerName.Length, conatinerName)})
+                                SqlHelper.MakeParam("@ContainerName", SqlDbType.VarChar, containerName.Length, containerName)})
 
                 'Writting out the BLOB to the file system
                 Using reader As SqlDataReader = command.ExecuteReader(CommandBehavior.SequentialAccess)
