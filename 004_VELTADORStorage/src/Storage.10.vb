@@ -560,8 +560,8 @@ Partial Public Class Storage
                 If Not containerXml Is Nothing Then
                     ' The container document is sent as plain text, while resultXml and
                     ' dynamicTestXml are sent as compressed bytes.
-                    Dim str1 As String = containerXml.OuterXml
-                    prmArray(74) = SqlHelper.MakeParam("@ContainerXML", SqlDbType.VarChar, str1.Length, str1)
+                    Dim containerXmlString As String = containerXml.OuterXml
+                    prmArray(74) = SqlHelper.MakeParam("@ContainerXML", SqlDbType.VarChar, containerXmlString.Length, containerXmlString)
                 Else
                     prmArray(74) = SqlHelper.MakeParam("@ContainerXML", SqlDbType.VarChar, 0, DBNull.Value)
                 End If
