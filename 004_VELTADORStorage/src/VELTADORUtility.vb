@@ -1713,9 +1713,9 @@ Public Module VELTADORUtility
             If compressedDataSetXML.Length > 0 Then
                 ' Decrypt and decompress the data set XML 
                 ' Load and return the uncompressed data set XML
-                Using debitFileStream As New MemoryStream(BRIDATOR.Data.Compression.Decompress(BRIDATOR.Data.Encryption.Decrypt(compressedDataSetXML, "Blowfish", rs_priv), "GZip"))
-                    debitFileStream.Position = 0
-                    resultDataSet.ReadXml(debitFileStream, XmlReadMode.ReadSchema)
+                Using dataSetStream As New MemoryStream(BRIDATOR.Data.Compression.Decompress(BRIDATOR.Data.Encryption.Decrypt(compressedDataSetXML, "Blowfish", rs_priv), "GZip"))
+                    dataSetStream.Position = 0
+                    resultDataSet.ReadXml(dataSetStream, XmlReadMode.ReadSchema)
                 End Using
             End If
         End If
