@@ -480,7 +480,7 @@ Public Module VELTADORUtility
             If objPropertyNode Is Nothing Then
                 objPropertiesNode = CType(objElement.SelectSingleNode("Properties"), XmlElement)
                 If objPropertiesNode Is Nothing Then
-                    objPropertiesNode = CType(objElement.OwnerDocument.CreateElement("Properties"), XmlElement)
+                    objPropertiesNode = objElement.OwnerDocument.CreateElement("Properties")
 
                     objPropertiesNode = CType(objElement.AppendChild(objPropertiesNode), XmlElement)
                 End If
