@@ -123,7 +123,6 @@ Partial Public Class Storage
 
         Dim succeeded As Boolean
         Dim resultCounter As XmlElement
-        Dim saveError As New StringBuilder
         Dim compressedXML As Byte()
 
         'ResultXML may get passed in as a blank string if background saving. That's OK, we'll let SaveBackgroundData update the record.
@@ -551,14 +550,12 @@ Partial Public Class Storage
     Public Overrides Function GetStartGuid(ByVal resultId As Long) As String
 
         Dim retValue As String = ""
-        Dim theProduct As New XmlDocument()
         Dim newGuid As Guid
 
         Select Case Me.ResultsType
             Case IStorage.EnumStorageLocation.slFiles
                 Dim resultCounter As XmlElement = CType(VELTADORUtility.GetSecureResultXmlFile(ResultsLocation & ResultsPrefix & resultId.ToString & ".result").DocumentElement.SelectSingleNode("Local"), XmlElement)
                 newGuid = New Guid()
-                newGuid = newGuid
                 ' A stored StartGuid that does not parse as a GUID makes the constructor
                 ' throw.
                 newGuid = New Guid(VELTADORUtility.GetAttributeValue(resultCounter, "StartGuid", newGuid.ToString))

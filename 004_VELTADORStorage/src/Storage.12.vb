@@ -763,7 +763,6 @@ Partial Public Class Storage
     Public Overrides Sub UpdateBlockedSelections(candidateId As Long, formId As Long, eventId As Long,
                                                     groupName As String, selectionList As String)
 
-        Dim retVal As New StringBuilder()
 
         Dim parameters(4) As SqlClient.SqlParameter
 

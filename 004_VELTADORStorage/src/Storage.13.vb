@@ -52,7 +52,6 @@ Partial Public Class Storage
     End Function
 
     Public Overrides Function GroupQuestionsExist(ByVal cohortId As Int64, ByVal eventId As Int64, ByVal institutionId As Int64) As Boolean
-        Dim questionList As New StringBuilder
         Dim groupQuestions As Boolean
 
         Dim sqlParameters(3) As SqlParameter
@@ -222,7 +221,6 @@ Partial Public Class Storage
                 ' The answer "xml" that indicates whether this result is valid or not, is always in the .result file.
                 ' Determine whether a check is necessary to see if the .result file has just been updated while the user was logged in for this result, and therefore might have invalidated the wrong login.
                 Dim backgroundSaveCounter As Integer = 0
-                Dim backgroundValidationGuid As String = String.Empty
                 If xDocBackground IsNot Nothing Then
                     backgroundSaveCounter = Convert.ToInt32(VELTADORUtility.GetAttributeValue(xDocBackground.DocumentElement, "SaveCounter", "0"))
                     ' The background copy only counts as newer when it carries the same

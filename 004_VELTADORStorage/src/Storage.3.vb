@@ -407,7 +407,6 @@ Partial Public Class Storage
 
             Case IStorage.EnumStorageLocation.slDatabase
                 Dim strProc As String
-                Dim xmlByte As Byte() = Nothing
 
                 ' The procedure returns up to three result sets in this order: the result row,
                 ' the annotation rows, then the modification rows. The second set is stepped
@@ -857,7 +856,6 @@ Partial Public Class Storage
         Dim sqlParams As SqlParameter() = New SqlParameter(1) {}
         Select Case Me.ResultsType
             Case IStorage.EnumStorageLocation.slDatabase
-                Dim objXml As New System.Data.SqlTypes.SqlXml
                 sqlParams(0) = SqlHelper.MakeParam("@ResultId", SqlDbType.BigInt, 8, resultId)
                 sqlParams(1) = SqlHelper.MakeParam("@ResultAnswerXml", SqlDbType.Xml, answersXml.Length, answersXml)
                 SqlHelper.ExecuteNonQuery(Me.ResultsLocation, CommandType.StoredProcedure, "VELTADOR_ResultAnswers_Initialize_04", sqlParams)
