@@ -456,14 +456,14 @@ Public Class ExcelScriptInterface
 
         ' A weekday outside 0..6 (Sunday = 0) skips the search, and only addDays is applied.
         If (wkDay >= 0 AndAlso wkDay <= 6) Then
-            Dim calcDate As DayOfWeek = CType(wkDay, DayOfWeek)
+            Dim dow As DayOfWeek = CType(wkDay, DayOfWeek)
 
             ' The loop advances at least one day. Example: the exam starts on a Monday and
             ' wkDay is 1, so the result is the next Monday, 7 days later. With addDays = 2, it
             ' becomes that Wednesday.
             Do
                 dt = dt.AddDays(1)
-            Loop Until (dt.DayOfWeek = calcDate)
+            Loop Until (dt.DayOfWeek = dow)
         End If
 
         dt = dt.AddDays(addDays)
