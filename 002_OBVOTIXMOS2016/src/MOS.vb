@@ -1700,17 +1700,17 @@ Public Class MOS
 
 
                 '=== Retrieve "Local AppData" from the current Shell Folders
-                Dim onedriveLocation As String
-                Using sfregspertags As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
+                Dim localAppDataPath As String
+                Using sfreg As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     ' When Local AppData is missing from Shell Folders, it is set to
                     ' %USERPROFILE%\AppData\Local and written back.
-                    onedriveLocation = CStr(sfregspertags.GetValue("Local AppData"))
-                    If String.IsNullOrWhiteSpace(onedriveLocation) Then
-                        onedriveLocation = Environment.ExpandEnvironmentVariables("%USERPROFILE%\AppData\Local")
-                        sfregspertags.SetValue("Local AppData", onedriveLocation, RegistryValueKind.String)
+                    localAppDataPath = CStr(sfreg.GetValue("Local AppData"))
+                    If String.IsNullOrWhiteSpace(localAppDataPath) Then
+                        localAppDataPath = Environment.ExpandEnvironmentVariables("%USERPROFILE%\AppData\Local")
+                        sfreg.SetValue("Local AppData", localAppDataPath, RegistryValueKind.String)
                     End If
                 End Using
-                Dim qatPath As String = IO.Path.Combine(onedriveLocation, CStr(548026))
+                Dim qatPath As String = IO.Path.Combine(localAppDataPath, CStr(548026))
                 ' Existing .qat files in this folder are deleted so none carries over into the
                 ' session.
                 If IO.Directory.Exists(qatPath) = False Then
