@@ -248,7 +248,6 @@ Public Class Access
         Dim primaryScreen As System.Windows.Forms.Screen = System.Windows.Forms.Screen.PrimaryScreen
 
         ' We are just going to bring the application to top
-        Dim fraction As Decimal = Math.Abs(Percentage) / 100
         Dim screen As Rectangle = primaryScreen.Bounds
         ' The callback receives the signed value. Only the absolute value is stored, so -50 is
         ' stored as 50.
@@ -1013,7 +1012,6 @@ Public Class Access
         Logging.LogDriver(String.Format("Start OpenDocument - {0}", strDocumentFilename))
 
         ' Open the document
-        Dim strResourcePath As String = String.Empty        ' Resource path string 
 
         Logging.LogDriver(String.Format("Start Ensure Access is Visible - {0}", strDocumentFilename))
         MOS.TryUntilSuccess(Sub()

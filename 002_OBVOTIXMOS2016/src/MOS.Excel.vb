@@ -196,7 +196,6 @@ Public Class Excel
         End If
 
         Dim primaryScreen As Screen = Screen.PrimaryScreen
-        Dim applicationPercentage As Decimal = Math.Abs(Percentage) / 100.0@
         Dim screenBounds As System.Drawing.Rectangle = primaryScreen.Bounds
         Dim newHeight As Integer = _getApplicationHeightCallback.Invoke(Percentage)
 

@@ -1325,7 +1325,6 @@ Public Class MOS
                 '=== Find an unused drive
 
                 Dim newDrives As New StringCollection
-                Dim endEnumeratorLimit As Integer
 
                 '=== Loop through the alphabet and return uppercase letters D-Y
                 For enumerator As Int16 = Convert.ToInt16("D"c) To Convert.ToInt16("Z"c) - 1

@@ -166,7 +166,6 @@ Public Class PowerPoint
 		End If
 
 		Dim primaryMonitorArea As Drawing.Rectangle = Screen.PrimaryScreen.Bounds
-		Dim actualPercentage As Decimal = Math.Abs(Percentage) / 100
 		Dim newHeight As Integer = _getApplicationHeightCallback.Invoke(Percentage)
 
 		WinAPI.MoveSizeWindow(
@@ -661,7 +660,6 @@ Public Class PowerPoint
 
 		Logging.LogDriver($"Start OpenDocument - {strDocumentFilename}")
 
-		Dim contentProfile As String = String.Empty
 
 		'Open the document.
 		Dim powerpointDocument As Microsoft.Office.Interop.PowerPoint.Presentation = Nothing
