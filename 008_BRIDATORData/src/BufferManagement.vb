@@ -139,23 +139,23 @@ Public Module BufferManagement
         Buffer.lngNextPos += 2
 
         Select Case shtVT
-            Case CType(11, Int16) 'bool
+            Case Microsoft.VisualBasic.VariantType.Boolean 'bool
                 GetVariant = GetBoolean(Buffer)
-            Case CType(17, Int16) 'Byte
+            Case Microsoft.VisualBasic.VariantType.Byte 'Byte
                 GetVariant = GetByte(Buffer)
-            Case CType(14, Int16) 'Decimal
+            Case Microsoft.VisualBasic.VariantType.Decimal 'Decimal
                 GetVariant = GetCurrency(Buffer)
-            Case CType(7, Int16) 'Date
+            Case Microsoft.VisualBasic.VariantType.Date 'Date
                 GetVariant = GetDate(Buffer)
-            Case CType(5, Int16) 'double
+            Case Microsoft.VisualBasic.VariantType.Double 'double
                 GetVariant = GetDouble(Buffer)
-            Case CType(2, Int16) 'Short
+            Case Microsoft.VisualBasic.VariantType.Short 'Short
                 GetVariant = GetInteger(Buffer)
-            Case CType(3, Int16) 'Integer
+            Case Microsoft.VisualBasic.VariantType.Integer 'Integer
                 GetVariant = GetLong(Buffer)
-            Case CType(4, Int16) 'Single
+            Case Microsoft.VisualBasic.VariantType.Single 'Single
                 GetVariant = GetSingle(Buffer)
-            Case CType(8, Int16) 'string
+            Case Microsoft.VisualBasic.VariantType.String 'string
                 GetVariant = GetString(Buffer, blnUnicode)
             Case CType(32766, Int16)    'Raw Byte Array uses this, so handle it like string
                 GetVariant = Encoding.Unicode.GetString(CType(GetVariant(Buffer, blnUnicode), Byte()))
