@@ -18,9 +18,8 @@ Namespace Renvivik
         Private _AdaptiveTestDefinitionId As Integer
         Private _AdaptiveSectionId As Integer
         ''' <summary>
-        ''' These hold the grades whose starting points have the lowest and highest
-        ''' InitialProficiency, not the numerically lowest and highest grades. Only AddStartingPoint
-        ''' maintains them.
+        ''' These hold the numerically lowest and highest grades that have a starting point. Only
+        ''' AddStartingPoint maintains them.
         ''' </summary>
         Private minGrade As GradeLevel = Nothing
         Private maxGrade As GradeLevel = Nothing
@@ -146,13 +145,11 @@ Namespace Renvivik
             StartingPoints.Add(gradeLevel, tsp)
 
 
-            ' The comparisons are strict, so when InitialProficiency ties, the grade added earlier
-            ' is kept.
-            If StartingPoints(gradeLevel).InitialProficiency < StartingPoints(minGrade).InitialProficiency Then
+            If gradeLevel.gradeLevel < minGrade.gradeLevel Then
                 minGrade = gradeLevel
             End If
 
-            If StartingPoints(gradeLevel).InitialProficiency > StartingPoints(maxGrade).InitialProficiency Then
+            If gradeLevel.gradeLevel > maxGrade.gradeLevel Then
                 maxGrade = gradeLevel
             End If
 
@@ -221,12 +218,10 @@ Namespace Renvivik
             ' example, with starting points for grades 3 and 5 only, grade 2 gets grade 3's point,
             ' grade 7 gets grade 5's, and grade 4 throws.
             If Not StartingPoints.ContainsKey(gradeLevel) Then
-                Dim lowestGrade As GradeLevel = StartingPoints.Keys.OrderBy(Function(g) g.gradeLevel).First()
-                Dim highestGrade As GradeLevel = StartingPoints.Keys.OrderBy(Function(g) g.gradeLevel).Last()
-                If gradeLevel.gradeLevel < lowestGrade.gradeLevel Then
-                    Return StartingPoints(lowestGrade)
-                ElseIf gradeLevel.gradeLevel > highestGrade.gradeLevel Then
-                    Return StartingPoints(highestGrade)
+                If gradeLevel.gradeLevel < minGrade.gradeLevel Then
+                    Return StartingPoints(minGrade)
+                ElseIf gradeLevel.gradeLevel > maxGrade.gradeLevel Then
+                    Return StartingPoints(maxGrade)
                 Else
                     Throw New Exception("Tried to retrieve a starting point for grade " & gradeLevel.ToString & ", test """ & Me.Name & """ but no starting point exists")
 
