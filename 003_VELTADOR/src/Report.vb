@@ -934,20 +934,20 @@ Public Class Report
             mblnSettingUpReportingGroups = True
             Try
 
-            ' Data is fetched only for this call and dropped afterwards, unless it was supplied
-            ' through SetReportingData or built from XML.
-            If Not mblnReportingGroupsSetup AndAlso Not mblnReportingData Then
-                mbytReportingData = GetReportingData()
-            End If
+                ' Data is fetched only for this call and dropped afterwards, unless it was supplied
+                ' through SetReportingData or built from XML.
+                If Not mblnReportingGroupsSetup AndAlso Not mblnReportingData Then
+                    mbytReportingData = GetReportingData()
+                End If
 
-            ScoreReportingGroups()
+                ScoreReportingGroups()
 
-            If Not mblnReportingGroupsSetup AndAlso Not mblnReportingData Then
-                mbytReportingData = Nothing
-            End If
+                If Not mblnReportingGroupsSetup AndAlso Not mblnReportingData Then
+                    mbytReportingData = Nothing
+                End If
 
             Finally
-            mblnSettingUpReportingGroups = False
+                mblnSettingUpReportingGroups = False
             End Try
 
         End If
@@ -965,20 +965,20 @@ Public Class Report
             mblnSettingUpReportingGroups = True
             Try
 
-            If Not mblnReportingData Then
-                mbytReportingData = GetReportingData()
-            End If
+                If Not mblnReportingData Then
+                    mbytReportingData = GetReportingData()
+                End If
 
-            GetScoredReportingGroups()
+                GetScoredReportingGroups()
 
-            If Not mblnReportingData Then
-                mbytReportingData = Nothing
-            End If
+                If Not mblnReportingData Then
+                    mbytReportingData = Nothing
+                End If
 
-            mblnReportingGroupsSetup = True
+                mblnReportingGroupsSetup = True
 
             Finally
-            mblnSettingUpReportingGroups = False
+                mblnSettingUpReportingGroups = False
             End Try
 
         End If
