@@ -220,7 +220,7 @@ Partial Public Class Navigator
                                     ' Matrix levels are 1-based: the first value gets level 1.
                                     ' Unanswered rows write nothing but keep their level.
                                     For iCounter As Integer = 0 To iUpperBound
-                                        If astrAnswer(iCounter).Length Then
+                                        If astrAnswer(iCounter).Length <> 0 Then
                                             ' build result record
                                             Me.BuildSurveyXML(sbResponse,
                                                 oItem.ItemID, Convert.ToInt16(iCounter + 1),
