@@ -165,12 +165,20 @@ namespace OBVOTIX.Driver.Tests
         public Form Dialog(string caption) =>
             WaitFor(() => Application.OpenForms.Cast<Form>().ToArray().FirstOrDefault(f => f.Text == caption && f.Visible), 30);
 
-        /// <summary>Presses the keys in a dialog of the program, as the user would.</summary>
+        /// <summary>
+        /// Presses the keys in a dialog of the program, as the user would; again while the dialog stays
+        /// up, as keys that come before the dialog has taken the focus go to the window under it.
+        /// </summary>
         public void Answer(Form dialog, params string[] keysyms)
         {
             IntPtr handle = (IntPtr)dialog.Invoke((Func<IntPtr>)(() => dialog.Handle));
-            XInput.Activate(handle);
-            XInput.Press(handle, keysyms);
+            for (int press = 0; press < 3 && !dialog.IsDisposed && dialog.Visible; press++)
+            {
+                XInput.Activate(handle);
+                XInput.Press(handle, keysyms);
+                for (int wait = 0; wait < 30 && !dialog.IsDisposed && dialog.Visible; wait++)
+                    Thread.Sleep(100);
+            }
             Thread.Sleep(500);
         }
 
