@@ -198,7 +198,7 @@ Public Module BufferManagement
                             Select Case CType(shtOffset, VariantType)
                                 Case Microsoft.VisualBasic.VariantType.Boolean
                                     Dim values() As Boolean
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetBoolean(Buffer)
                                     Next
@@ -208,49 +208,49 @@ Public Module BufferManagement
                                     GetVariant = barrFiller
                                 Case Microsoft.VisualBasic.VariantType.Decimal
                                     Dim values() As Decimal
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetCurrency(Buffer)
                                     Next
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Date
                                     Dim values() As Date
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetDate(Buffer)
                                     Next
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Double
                                     Dim values() As Double
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetDouble(Buffer)
                                     Next
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Short
                                     Dim values() As Int16
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetInteger(Buffer)
                                     Next
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Integer
                                     Dim values() As Int32
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetLong(Buffer)
                                     Next
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Single
                                     Dim values() As Single
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetSingle(Buffer)
                                     Next
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.String
                                     Dim values() As String
-                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(1) + lngTempDimension(1))
                                     For lngCount = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         values(lngCount) = GetString(Buffer, blnUnicode)
                                     Next

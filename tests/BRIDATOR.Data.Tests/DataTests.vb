@@ -29,6 +29,15 @@ Public Class DataTests
         Assert.Equal(42S, BufferManagement.GetVariant(buffer))
     End Sub
 
+    <Fact>
+    Public Sub ArraysWrittenAsVariantsAreReadBack()
+        Dim buffer As ManagedBuffer = BufferManagement.OpenBuffer(Nothing)
+        BufferManagement.PutVariant(buffer, New Integer() {7, 8, 9})
+
+        buffer = BufferManagement.OpenBuffer(BufferManagement.GetBuffer(buffer))
+        Assert.Equal(New Integer() {7, 8, 9}, CType(BufferManagement.GetVariant(buffer), Integer()))
+    End Sub
+
     ''' <summary>
     ''' A 512-byte standard header as a container starts: signature, file type, version,
     ''' checksum, key count and the key/value variants.
