@@ -298,10 +298,9 @@ Public MustInherit Class IStorage
          ' database connection string. This lets GetResourceLocation concatenate the file name
          ' directly.
          If Not String.IsNullOrEmpty(Value) Then
-            ' This test is case-sensitive, unlike the one in ResultsLocation. Only the exact
-            ' upper-case text "INITIAL CATALOG" keeps the value unchanged, and a value such as
-            ' "Initial Catalog=x" gets "\" appended.
-            If Value.IndexOf("INITIAL CATALOG", StringComparison.Ordinal) = -1 Then
+            ' As in ResultsLocation, "Initial Catalog" or "Database=" in any case keeps the value
+            ' unchanged.
+            If Value.IndexOf("INITIAL CATALOG", StringComparison.OrdinalIgnoreCase) = -1 AndAlso Value.IndexOf("DATABASE=", StringComparison.OrdinalIgnoreCase) = -1 Then
                ' Chars(Length - 1) cannot go out of range here because the empty case was excluded
                ' above.
                If Value.Chars(Value.Length - 1) <> "\"c Then

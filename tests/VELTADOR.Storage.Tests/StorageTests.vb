@@ -205,6 +205,16 @@ Public Class StorageTests
         Assert.Equal(3, saveCounter)
     End Sub
 
+    <Theory>
+    <InlineData("Data Source=db;Initial Catalog=Content")>
+    <InlineData("Server=db;Database=Content")>
+    Public Sub ResourcesConnectionStringIsKeptAsGiven(connectionString As String)
+        Dim store As Storage = NewStorage()
+        store.ResourcesLocation = connectionString
+
+        Assert.Equal(connectionString, store.ResourcesLocation)
+    End Sub
+
     Private Shared Sub SaveStart(store As Storage, agentString As String)
         Dim result As New XmlDocument()
         result.LoadXml("<Result />")
