@@ -127,7 +127,8 @@ Partial Public Class Storage
 
         'ResultXML may get passed in as a blank string if background saving. That's OK, we'll let SaveBackgroundData update the record.
         'Don't set the Active flag if background saving. That's only done when we can assure the client it can refresh during announcements.
-        resultCounter = DirectCast(resultXml.DocumentElement.SelectSingleNode("Local"), XmlElement)
+        ' A blank document (no root) gets a Local element of its own that is stored nowhere.
+        resultCounter = If(resultXml.DocumentElement Is Nothing, resultXml.CreateElement("Local"), DirectCast(resultXml.DocumentElement.SelectSingleNode("Local"), XmlElement))
         If resultCounter Is Nothing Then
             resultCounter = resultXml.CreateElement("Local")
             resultXml.DocumentElement.AppendChild(resultCounter)
@@ -182,8 +183,9 @@ Partial Public Class Storage
                 End If
 
                 ' The path is plain concatenation, so ResultsLocation must already end with a
-                ' separator. Example: "Results\", "R" and 42 give "Results\R42.result".
-                VELTADORUtility.SaveSecureResultXmlFile(resultXml, ResultsLocation & ResultsPrefix & resultId.ToString & ".result")
+                ' separator. Example: "Results\", "R" and 42 give "Results\R42.result". A blank
+                ' document leaves the result file as it is.
+                If resultXml.DocumentElement IsNot Nothing Then VELTADORUtility.SaveSecureResultXmlFile(resultXml, ResultsLocation & ResultsPrefix & resultId.ToString & ".result")
                 ' The .dyntest and .dynreport files are written only when data is supplied.
                 ' Without data, any file from an earlier save is left untouched.
                 If (Not (dynamicTestXml) Is Nothing) Then
@@ -215,7 +217,7 @@ Partial Public Class Storage
                 If Not String.IsNullOrEmpty(ut) AndAlso VELTADORUtility.IsStringNumeric(ut) Then
                     utc = Convert.ToInt32(ut)
                 End If
-                compressedXML = VELTADORUtility.GetResultXMLByteArray(resultXml, Me.CompressionMethod)
+                If resultXml.DocumentElement IsNot Nothing Then compressedXML = VELTADORUtility.GetResultXMLByteArray(resultXml, Me.CompressionMethod)
 
                 params(0) = SqlHelper.MakeParam("@ResultID", SqlDbType.BigInt, 8, resultId)
                 ' When setInactiveFlag is false, @Active is sent as NULL rather than 1.
@@ -225,7 +227,7 @@ Partial Public Class Storage
                     params(1) = SqlHelper.MakeParam("@Active", SqlDbType.Bit, 0, DBNull.Value)
                 End If
                 Dim s As String
-                If resultXml IsNot Nothing AndAlso resultXml.DocumentElement.GetAttributeNode("UIRF") IsNot Nothing Then
+                If resultXml IsNot Nothing AndAlso resultXml.DocumentElement IsNot Nothing AndAlso resultXml.DocumentElement.GetAttributeNode("UIRF") IsNot Nothing Then
                     s = resultXml.DocumentElement.GetAttribute("UIRF")
                     If VELTADORUtility.IsStringNumeric(s) Then
                         params(2) = SqlHelper.MakeParam("@UseInReportsFlag", SqlDbType.Bit, 1, Convert.ToInt16(s))
@@ -235,7 +237,12 @@ Partial Public Class Storage
                 Else
                     params(2) = SqlHelper.MakeParam("@UseInReportsFlag", SqlDbType.Bit, 1, 1)
                 End If
-                params(3) = SqlHelper.MakeParam("@ResultXML", SqlDbType.Image, compressedXML.Length, compressedXML)
+                ' A blank document sends @ResultXML as NULL.
+                If compressedXML Is Nothing Then
+                    params(3) = SqlHelper.MakeParam("@ResultXML", SqlDbType.Image, 0, DBNull.Value)
+                Else
+                    params(3) = SqlHelper.MakeParam("@ResultXML", SqlDbType.Image, compressedXML.Length, compressedXML)
+                End If
                 ' compressedXML is cleared because the same variable is reused for the dynamic
                 ' test XML below.
                 compressedXML = Nothing
@@ -291,7 +298,7 @@ Partial Public Class Storage
                 End If
                 params(14) = SqlHelper.MakeParam("@NumSecondsQuestion", SqlDbType.BigInt, 8, numSecondsQuestion)
                 params(15) = SqlHelper.MakeParam("@NumSecondsTest", SqlDbType.BigInt, 8, numSecondsTest)
-                If resultXml IsNot Nothing AndAlso resultXml.DocumentElement.GetAttributeNode("UIRI") IsNot Nothing Then
+                If resultXml IsNot Nothing AndAlso resultXml.DocumentElement IsNot Nothing AndAlso resultXml.DocumentElement.GetAttributeNode("UIRI") IsNot Nothing Then
                     s = resultXml.DocumentElement.GetAttribute("UIRI")
                     If VELTADORUtility.IsStringNumeric(s) Then
                         params(16) = SqlHelper.MakeParam("@UseInReportIssues", SqlDbType.BigInt, 8, Convert.ToInt16(s))

@@ -215,6 +215,23 @@ Public Class StorageTests
         Assert.Equal(connectionString, store.ResourcesLocation)
     End Sub
 
+    ''' <summary>A background save completes with a blank document and leaves the stored result to SaveBackgroundData.</summary>
+    <Fact>
+    Public Sub BlankResultCompletesWithoutWritingTheResult()
+        Assert.True(NewStorage().CompleteResult(42, New XmlDocument(), False, "GUID-1", False, "", "Q1", True, Nothing, Nothing, "", 0L, 5L, 5L, False, False, 0D, 0D, False, 0S, 3, 1, 1))
+        Assert.False(IO.File.Exists(Path.Combine(folder, "42.result")))
+
+        Using database As New SqlServer.StandIn.SqlServer()
+            database.AddProcedure("dbo.VELTADOR_Result_Complete_10")
+            Dim store As Storage = NewStorage()
+            store.ResultsType = IStorage.EnumStorageLocation.slDatabase
+            store.ResultsLocation = database.ConnectionString
+
+            Assert.True(store.CompleteResult(42, New XmlDocument(), False, "", False, "", "Q1", True, Nothing, Nothing, "", 0L, 5L, 5L, False, False, 0D, 0D, False, 0S, 3, 1, 1))
+            Assert.Equal(DBNull.Value, database.LastCall("VELTADOR_Result_Complete_10")("ResultXML"))
+        End Using
+    End Sub
+
     Private Shared Sub SaveStart(store As Storage, agentString As String)
         Dim result As New XmlDocument()
         result.LoadXml("<Result />")
