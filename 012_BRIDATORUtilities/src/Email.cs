@@ -1500,7 +1500,7 @@ public class Email
     /// <param name="Type">The type of the email</param>
     /// <param name="Options">New options for the template</param>
     /// <param name="UserID">The current user</param>
-    /// <returns></returns>
+    /// <returns>The number of rows changed, or -1 when the update fails</returns>
     public static int UpdateEmailTemplate(long EmailTemplateID,
         string FromEmail, string FromDescription, string HTMLMessage,
         string TextMessage, string Subject, int Type, long Options, string BCCEMail, long UserID)
@@ -1563,13 +1563,13 @@ public class Email
             }
             spParameters[9] = SqlHelper.MakeParam("@iUserID", SqlDbType.BigInt, 8, UserID);
 
-            // Returns the row count from ExecuteNonQuery; the catch below sets 1 on any exception.
+            // Returns the row count from ExecuteNonQuery; the catch below sets -1 on any exception.
             iRet = SqlHelper.ExecuteNonQuery(BRIDATOR.Configuration.Utilities.GetMainConnectionString(),
                 CommandType.StoredProcedure, "Email10_0_updEmailTemplate", spParameters);
         }
         catch
         {
-            iRet = 1;
+            iRet = -1;
         }
 
         return iRet;

@@ -19,6 +19,13 @@ namespace BRIDATOR.Utilities.Tests
         }
 
         [Fact]
+        public void UpdateEmailTemplate_ThatFails_IsNotReportedAsOneRowChanged()
+        {
+            // The tests set no main connection string, so the update cannot reach a database.
+            Assert.Equal(-1, Email.UpdateEmailTemplate(5, "exams@example.org", "Exams", "<p>Hi</p>", "Hi", "Hello", 1, 0, "", 7));
+        }
+
+        [Fact]
         public void Round_RoundsHalfAwayFromZero()
         {
             Assert.Equal(1.3, BRIDATORMath.Round(1.25, 1), 10);
