@@ -261,7 +261,7 @@ Public Module BufferManagement
                                 Case Microsoft.VisualBasic.VariantType.Boolean
                                     Dim values(,) As Boolean
 
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -273,7 +273,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Byte
                                     Dim values(,) As Byte
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -285,7 +285,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Decimal
                                     Dim values(,) As Decimal
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -297,7 +297,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Date
                                     Dim values(,) As Date
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -310,7 +310,7 @@ Public Module BufferManagement
 
                                 Case Microsoft.VisualBasic.VariantType.Double
                                     Dim values(,) As Double
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -322,7 +322,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Short
                                     Dim values(,) As Int16
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -334,7 +334,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Integer
                                     Dim values(,) As Int32
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -346,7 +346,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.Single
                                     Dim values(,) As Single
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)
@@ -358,7 +358,7 @@ Public Module BufferManagement
                                     GetVariant = values
                                 Case Microsoft.VisualBasic.VariantType.String
                                     Dim values(,) As String
-                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2) - 1, lngDimensionLength(1) + lngTempDimension(1) - 1)
+                                    ReDim values(lngDimensionLength(2) + lngTempDimension(2), lngDimensionLength(1) + lngTempDimension(1))
 
                                     For lngCount2 = lngDimensionLength(1) To lngDimensionLength(1) + lngTempDimension(1)
                                         For lngCount = lngDimensionLength(2) To lngDimensionLength(2) + lngTempDimension(2)

@@ -31,11 +31,16 @@ Public Class DataTests
 
     <Fact>
     Public Sub ArraysWrittenAsVariantsAreReadBack()
+        Dim grid(,) As Integer = {{1, 2, 3}, {4, 5, 6}}
         Dim buffer As ManagedBuffer = BufferManagement.OpenBuffer(Nothing)
         BufferManagement.PutVariant(buffer, New Integer() {7, 8, 9})
+        BufferManagement.PutVariant(buffer, grid)
 
         buffer = BufferManagement.OpenBuffer(BufferManagement.GetBuffer(buffer))
         Assert.Equal(New Integer() {7, 8, 9}, CType(BufferManagement.GetVariant(buffer), Integer()))
+        Dim back(,) As Integer = CType(BufferManagement.GetVariant(buffer), Integer(,))
+        Assert.Equal(grid, back)
+        Assert.Equal(6, back(1, 2))
     End Sub
 
     ''' <summary>
