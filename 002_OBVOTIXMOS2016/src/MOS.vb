@@ -1936,8 +1936,8 @@ Public Class MOS
 
                 Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     If actionKey IsNot Nothing Then
-                        actionKey.SetValue("Personal", _oldUserMyDocumentsDirectory, RegistryValueKind.String)
-                        actionKey.SetValue("{F42EE2D3-909F-4907-8871-4C22FC0BF756}", _oldUserMyDocumentsDirectory, RegistryValueKind.String)
+                        actionKey.SetValue("Personal", _oldUserMyDocumentsDirectory, RegistryValueKind.ExpandString)
+                        actionKey.SetValue("{F42EE2D3-909F-4907-8871-4C22FC0BF756}", _oldUserMyDocumentsDirectory, RegistryValueKind.ExpandString)
                     End If
                 End Using
 
@@ -1957,8 +1957,8 @@ Public Class MOS
 
                 Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     If actionKey IsNot Nothing Then
-                        actionKey.SetValue("My Pictures", _oldUserMyPicturesDirectory, RegistryValueKind.String)
-                        actionKey.SetValue("{0DDD015D-B06C-45D5-8C4C-F59713854639}", _oldUserMyPicturesDirectory, RegistryValueKind.String)
+                        actionKey.SetValue("My Pictures", _oldUserMyPicturesDirectory, RegistryValueKind.ExpandString)
+                        actionKey.SetValue("{0DDD015D-B06C-45D5-8C4C-F59713854639}", _oldUserMyPicturesDirectory, RegistryValueKind.ExpandString)
                     End If
                 End Using
 
@@ -1978,8 +1978,8 @@ Public Class MOS
 
                 Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                     If actionKey IsNot Nothing Then
-                        actionKey.SetValue("My Video", _oldUserMyVideoDirectory, RegistryValueKind.String)
-                        actionKey.SetValue("{35286A68-3C57-41A1-BBB1-0EAE73D76C95}", _oldUserMyVideoDirectory, RegistryValueKind.String)
+                        actionKey.SetValue("My Video", _oldUserMyVideoDirectory, RegistryValueKind.ExpandString)
+                        actionKey.SetValue("{35286A68-3C57-41A1-BBB1-0EAE73D76C95}", _oldUserMyVideoDirectory, RegistryValueKind.ExpandString)
                     End If
                 End Using
 
@@ -2001,7 +2001,7 @@ Public Class MOS
                 If _oldUser3DObjectsDirectory.Equals("DELETE") = False Then
                     Using actionKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders\", RegistryKeyPermissionCheck.ReadWriteSubTree)
                         If actionKey IsNot Nothing Then
-                            actionKey.SetValue("{31C0DD25-9439-4F12-BF41-7FF4EDA38722}", _oldUser3DObjectsDirectory, RegistryValueKind.String)
+                            actionKey.SetValue("{31C0DD25-9439-4F12-BF41-7FF4EDA38722}", _oldUser3DObjectsDirectory, RegistryValueKind.ExpandString)
                         End If
                     End Using
                 Else

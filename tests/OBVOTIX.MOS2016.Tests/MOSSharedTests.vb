@@ -46,6 +46,24 @@ Public Class MOSSharedTests
     End Sub
 
     ''' <summary>
+    ''' A Documents folder left on the substituted drive goes back under the profile, in the
+    ''' %USERPROFILE% form that the User Shell Folders value expands.
+    ''' </summary>
+    <Fact>
+    Public Sub RestoreDocumentRegistryMovesADocumentsFolderOnTheDriveBackUnderTheProfile()
+        Using shellFolders As RegistryKey = Registry.CurrentUser.OpenSubKey(OfficeMachine.UserShellFolders, True)
+            shellFolders.SetValue("Personal", $"Q:{IO.Path.DirectorySeparatorChar}Documents", RegistryValueKind.ExpandString)
+        End Using
+
+        MOS.SetupDocumentRegistry(New ExamStorage(), "ENU", "S1", Nothing, 1, "Exam", "Form", "excel.exe", Nothing, False)
+        MOS.RestoreDocumentRegistry(Nothing, "ENU", "S1", 1, "Exam", "Form")
+
+        Using shellFolders As RegistryKey = Registry.CurrentUser.OpenSubKey(OfficeMachine.UserShellFolders)
+            Assert.Equal(Environment.ExpandEnvironmentVariables($"%USERPROFILE%{IO.Path.DirectorySeparatorChar}Documents"), shellFolders.GetValue("Personal"))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' An Office call that fails because the application is busy is tried again; once its time
     ''' is spent the engine is told to hide the transition screen, once, and the call gets one
     ''' more spell.
