@@ -1147,6 +1147,10 @@ Public Class MOS
             _oldCommonPicturesDirectory = GetSetting("MOS", "Shell Folders", "CommonPictures", "")
             _oldCommonVideoDirectory = GetSetting("MOS", "Shell Folders", "CommonVideo", "")
 
+            _oldUserCommonDocumentsDirectory = GetSetting("MOS", "User Shell Folders", "Common Documents", "")
+            _oldUserCommonPicturesDirectory = GetSetting("MOS", "User Shell Folders", "CommonPictures", "")
+            _oldUserCommonVideoDirectory = GetSetting("MOS", "User Shell Folders", "CommonVideo", "")
+
             _registryRestoreString = GetSetting("MOS", "Registry", "Restore", "")
 
             Using sfreg As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Explorer\Shell Folders\", RegistryKeyPermissionCheck.ReadSubTree)

@@ -46,6 +46,27 @@ Public Class MOSSharedTests
     End Sub
 
     ''' <summary>
+    ''' The machine-wide common Documents folder of an unfinished session is put back too, from
+    ''' the settings that outlive the process that redirected it.
+    ''' </summary>
+    <Fact>
+    Public Sub ForceRegistryRestorePutsBackTheCommonDocumentsFolderOfAnUnfinishedSession()
+        Const CommonUserShellFolders As String = "Software\Microsoft\Windows\CurrentVersion\Explorer\User Shell Folders"
+        Using shellFolders As RegistryKey = Registry.LocalMachine.CreateSubKey(CommonUserShellFolders)
+            shellFolders.SetValue("Common Documents", "%USERPROFILE%\Public Documents", RegistryValueKind.ExpandString)
+        End Using
+        Dim excel As New Excel(New ExamStorage() With {.ResultsLocation = Environment.CurrentDirectory & "\"}, "Exam", "Form", "ENU", "S1", False, False, 1, Nothing, Function(p) 600, False, Date.Now, False)
+        ' The engine's next start is a new process, which knows the originals only from the settings.
+        MOS._oldUserCommonDocumentsDirectory = Nothing
+
+        MOS.ForceRegistryRestore()
+
+        Using shellFolders As RegistryKey = Registry.LocalMachine.OpenSubKey(CommonUserShellFolders)
+            Assert.Equal(Environment.ExpandEnvironmentVariables("%USERPROFILE%\Public Documents"), shellFolders.GetValue("Common Documents"))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' A Documents folder left on the substituted drive goes back under the profile, in the
     ''' %USERPROFILE% form that the User Shell Folders value expands.
     ''' </summary>
