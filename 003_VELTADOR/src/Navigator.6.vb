@@ -431,14 +431,12 @@ Partial Public Class Navigator
                                 Case Review.enuWorkRemaining.wrvwNoMoreQuestionsMarkedForComment
                                     Select Case mreviewMode
                                         ' Outside review mode, backing onto a group whose
-                                        ' comment-marked questions are done lands on its review
-                                        ' screen.
+                                        ' comment-marked questions are done descends into it,
+                                        ' as moving forward passes it by.
                                         Case ReviewNavigationModes.reviewNone
-                                            'We can go into Review mode
-                                            MovePrevious = objFoundElement
-                                            blnToReview = True
-                                            blnSetReview = True
-                                            mblnTargetIsReview = True
+                                            'remove the group if we are not just checking
+                                            If Not blnCheckOnly Then RemoveCurrent(objFoundElement)
+                                            MovePrevious = MovePrevious(objFoundElement, blnCheckOnly, True)
                                         Case Else
                                             If CommentMode AndAlso mreviewMode <> ReviewNavigationModes.reviewNone Then
                                                 'we can go into Review mode

@@ -57,6 +57,23 @@ Public Class DeliveryTests
     End Sub
 
     <Fact>
+    Public Sub BackOutsideReviewEntersASectionWhoseCommentMarkedQuestionsAreDone()
+        Using d As New Delivery()
+            d.Start()
+            d.Send("NEXT", "Q1")
+            d.Send("NEXT", "Q2")
+            d.Send("NEXT", "Review")
+            Dim nav As Navigator = d.OpenNavigator()
+            DirectCast(nav.ResultXml.DocumentElement.SelectSingleNode("Props/Group[@Name='S1']"), XmlElement).SetAttribute("WR", "1")
+
+            nav.Navigate(Navigator.EnumNavigation.enPrevious)
+
+            Assert.False(nav.CurrentPageIsReview)
+            Assert.Equal("Q2", DirectCast(nav.ResultXml.SelectSingleNode(nav.ResultXml.DocumentElement.GetAttribute("Cur")), XmlElement).GetAttribute("Name"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ResponseIsSavedAndIsThereAfterARestart()
         Using d As New Delivery()
             d.Start()
