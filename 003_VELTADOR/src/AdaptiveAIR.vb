@@ -528,7 +528,7 @@ Public Class AdaptiveAIR
                     If _IgnoreCache OrElse Not InitializeFromCache() Then
 
                         Dim Params() As SqlClient.SqlParameter = {BRIDATOR.Data.SqlHelper.MakeParam("@FormID", SqlDbType.BigInt, 8, _FormID), BRIDATOR.Data.SqlHelper.MakeParam("@Language", SqlDbType.VarChar, _Language.Length, _Language)}
-                        Dim DS As DataSet = Nothing
+                        Dim DS As DataSet = BRIDATOR.Data.SqlHelper.ExecuteDataset(_ConnectionString, CommandType.StoredProcedure, "dbo.VELTADOR_Adaptive_GetSelectionData_02", Params)
 
                         ' Table order: 0 gamma, 1 theta, 2 thetak, 3 Bstar grid, 4 information
                         ' and weight, 5 lambda and weight, 6 class/strand counts, 7 strands, 8

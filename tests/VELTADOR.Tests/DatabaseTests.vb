@@ -103,6 +103,41 @@ Public Class DatabaseTests
     End Sub
 
     ''' <summary>
+    ''' The AIR selector loads its pool from the database when built: here information weights 10 and
+    ''' 20 at information 0 and 1, so information 0.3 weighs 13.
+    ''' </summary>
+    <Fact>
+    Public Sub AIRSelectorLoadsItsPoolFromTheDatabase()
+        Using database As New SqlServer.StandIn.SqlServer()
+            Dim tables As New List(Of DataTable)
+            For Each columns As Object() In {({"Gamma", GetType(Decimal)}), ({"Theta", GetType(Decimal)}), ({"Thetak", GetType(Decimal)}), ({"Bstar", GetType(Decimal)}),
+                                             ({"Information", GetType(Decimal), "Weight", GetType(Decimal)}), ({"Lambda", GetType(Decimal), "Weight", GetType(Decimal)}),
+                                             ({"ClassID", GetType(Long), "Strand", GetType(Long), "Count", GetType(Integer)}), ({"Strand", GetType(Long)})}
+                tables.Add(Table(columns))
+                If tables.Count < 4 Then tables.Last().Rows.Add(0D)
+            Next
+            tables(3).Rows.Add(1D)
+            tables(4).Rows.Add(0D, 10D)
+            tables(4).Rows.Add(1D, 20D)
+            tables(5).Rows.Add(0D, 1D)
+            tables(6).Rows.Add(1L, 5L, 1)
+            tables(7).Rows.Add(5L)
+            For i As Integer = 8 To 9
+                tables.Add(Table("Key", GetType(Long), "ClassID", GetType(Long), "Strand", GetType(Long), "Scale", GetType(String), "Difficulty", GetType(Decimal), "ItemKey", GetType(Long)))
+            Next
+            tables(8).Rows.Add(100L, 1L, 5L, "Logit", 0.5D, 1000L)
+            For i As Integer = 10 To 11
+                tables.Add(Table("Key", GetType(Long), "ItemKey", GetType(Long), "ItemCount", GetType(Integer)))
+            Next
+            database.AddProcedure("VELTADOR_Adaptive_GetSelectionData_02", tables.ToArray())
+
+            Dim selector As New AdaptiveAIR(Delivery.ProgramID, "FORMA", Delivery.FormID, database.ConnectionString, True, -3D, 3D, "ENU")
+
+            Assert.Equal(13D, selector.CalculateInformationWeight(0.3D))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' An adaptive simulation: the host hands CMD a storage marked IsAdaptiveSimulation, which answers
     ''' the form with 004's AdaptiveTestXml and every item with its AdaptiveItem. The database gives the
     ''' section (AS1, Renvivik selection of two to three items) and the pool; START delivers the item
