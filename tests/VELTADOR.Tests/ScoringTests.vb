@@ -1,10 +1,12 @@
+Imports System.Net
 Imports System.Xml
 Imports VELTADOR.Renvivik
 Imports Xunit
 
 ''' <summary>
 ''' Scoring jobs that need no content: a Programming item's answer under a MultiKeyExpression key
-''' (Item), and the Renvivik ability estimate of report ScoringType 12 (Report).
+''' (Item), and the Renvivik ability estimate of report ScoringType 12 (Report); with the Renvivik
+''' organization's allowed networks.
 ''' </summary>
 Public Class ScoringTests
 
@@ -64,6 +66,16 @@ Public Class ScoringTests
         Dim startedAt As New Date(2024, 10, 15, 9, 0, 0)
 
         Assert.Equal(1, periods.Find(startedAt, startedAt.AddHours(1)).Id)
+    End Sub
+
+    ''' <summary>An organization's allowed network lets in the addresses under its mask and no others.</summary>
+    <Fact>
+    Public Sub OnlyAddressesInAnAllowedNetworkHaveAccess()
+        Dim organization As New OrganizationTestSettings(1)
+        organization.AddAllowedNetwork("192.0.2.0", "255.255.255.0")
+
+        Assert.True(organization.IsAccessAllowed(IPAddress.Parse("192.0.2.77")))
+        Assert.False(organization.IsAccessAllowed(IPAddress.Parse("198.51.100.7")))
     End Sub
 
 End Class

@@ -75,9 +75,14 @@ Namespace Renvivik
 
 
         Public Function IsAccessAllowed(ByVal ipAddress As IPAddress) As Boolean
-
+            ' The address is allowed when it lies in the network: its bits under the mask match the
+            ' network's. An address of the other family (IPv4 against IPv6) is not allowed.
+            Dim address As Byte() = ipAddress.GetAddressBytes(), network As Byte() = Me.NetworkId.GetAddressBytes(), mask As Byte() = Me.SubnetMask.GetAddressBytes()
+            If address.Length <> network.Length OrElse mask.Length <> network.Length Then Return False
+            For i As Integer = 0 To address.Length - 1
+                If (address(i) And mask(i)) <> (network(i) And mask(i)) Then Return False
+            Next
             Return True
-
         End Function
 
 
