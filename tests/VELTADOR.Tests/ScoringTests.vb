@@ -6,7 +6,7 @@ Imports Xunit
 ''' <summary>
 ''' Scoring jobs that need no content: a Programming item's answer under a MultiKeyExpression key
 ''' (Item), and the Renvivik ability estimate of report ScoringType 12 (Report); with the Renvivik
-''' organization's allowed networks.
+''' organization's allowed networks and the serialization of testlet parameters.
 ''' </summary>
 Public Class ScoringTests
 
@@ -76,6 +76,20 @@ Public Class ScoringTests
 
         Assert.True(organization.IsAccessAllowed(IPAddress.Parse("192.0.2.77")))
         Assert.False(organization.IsAccessAllowed(IPAddress.Parse("198.51.100.7")))
+    End Sub
+
+    ''' <summary>Testlet parameters, with their logits, go through binary serialization and back.</summary>
+    <Fact>
+    Public Sub TestletParametersSerialize()
+        Dim parameters As New AdaptiveTestletParameterCollection()
+        parameters.Add(New AdaptiveTestletParameters() With {.AdaptiveTestletId = 3, .ProficiencyShiftWhenCorrect = New Logit(0.5D)})
+        Dim stream As New IO.MemoryStream()
+        Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+        formatter.Serialize(stream, parameters)
+        stream.Position = 0
+
+        Dim copy As AdaptiveTestletParameterCollection = CType(formatter.Deserialize(stream), AdaptiveTestletParameterCollection)
+        Assert.Equal(0.5D, copy(New Integer?(3)).ProficiencyShiftWhenCorrect.ToDecimal())
     End Sub
 
 End Class

@@ -4,6 +4,7 @@ Namespace Renvivik
   ''' such as MinNumberOfItems and MaxNumberOfItems is compared with the other. Failed checks throw
   ''' plain System.Exception, not ArgumentException.
   ''' </summary>
+  <Serializable()>
   Public Class AdaptiveTestletParameters
 
     Private _itemPoolId As Integer

@@ -6,6 +6,7 @@ Namespace Renvivik
   ''' A logit presents either measure (the difficulty of an item, for example, or the ability of a student) 
   ''' or calibration (the width of intervals between thresholds on a rating scale).
   ''' </summary>
+  <Serializable()>
   Public NotInheritable Class Logit
     Implements IConvertible
     Implements IComparable
