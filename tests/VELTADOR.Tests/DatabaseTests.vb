@@ -4,7 +4,8 @@ Imports Xunit
 ''' <summary>
 ''' Issue 14: results in database mode (CMD.ResultType slDatabase, a connection string as
 ''' ResultLocation), on stubs/SqlServer, with the tables the procedures that START and the next
-''' page call answer from.
+''' page call answer from; and the adaptive engine's own data access (Renvivik ProviderDataAccess)
+''' on the same stand-in.
 ''' </summary>
 Public Class DatabaseTests
 
@@ -168,6 +169,32 @@ Public Class DatabaseTests
             Assert.Contains("class=""ITSMCOptionText"">D</div>", first)
 
             Assert.Contains("<a name=""A503"">", d.Send("NEXT", "A504", Delivery.Answer(1, "1")))
+        End Using
+    End Sub
+
+    ''' <summary>ProviderDataAccess on the stand-in, for a section group that asks a standard error of 0.3.</summary>
+    Private Shared Function DataAccess(connectionString As String) As Renvivik.ProviderDataAccess
+        Dim document As New Xml.XmlDocument()
+        document.LoadXml("<Result><Group StdError=""0.3""/></Result>")
+        Dim group As Xml.XmlElement = CType(document.DocumentElement.FirstChild, Xml.XmlElement)
+        Return New Renvivik.ProviderDataAccess(connectionString, 1, "FORM", 1, Nothing, False, "en", 0, 7, group, group, 1)
+    End Function
+
+    ''' <summary>A testlet's parameters come from the database on first use and are kept for the next.</summary>
+    <Fact>
+    Public Sub TestletParametersAreLoadedOnFirstUse()
+        Using database As New SqlServer.StandIn.SqlServer()
+            Dim testlet As DataTable = Table("AdaptiveItemPoolId", GetType(Integer), "UnitId", GetType(Integer), "UnitAbbreviation", GetType(String), "SearchByPassage", GetType(String),
+                                             "MaximumSearchRange", GetType(Decimal))
+            testlet.Rows.Add(5, 9, "VOC", "T", 1.5D)
+            database.AddProcedure("PspAdaptiveTestletLoad", testlet)
+            Dim access As Renvivik.ProviderDataAccess = DataAccess(database.ConnectionString)
+
+            Dim parameters As Renvivik.AdaptiveTestletParameters = access.LoadTestletParameters(3)
+            Assert.Equal(5, parameters.ItemPoolId)
+            Assert.Equal("VOC", parameters.UnitAbbreviation)
+            Assert.True(parameters.SearchByPassage)
+            Assert.Same(parameters, access.LoadTestletParameters(3))
         End Using
     End Sub
 

@@ -2171,6 +2171,9 @@ Namespace Renvivik
     End Function
 
     Public Function LoadTestletParameters(ByVal testletId As Long) As AdaptiveTestletParameters
+      If Not _testletParameters.ContainsKey(testletId) Then
+        Return _testletParameters.GetOrAdd(testletId, LoadTestletParametersFromDatabase(testletId))
+      End If
       Return _testletParameters.Item(testletId)
     End Function
 
