@@ -198,4 +198,18 @@ Public Class DatabaseTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SkillsAreLoadedForTheCustomerAndGrade()
+        Using database As New SqlServer.StandIn.SqlServer()
+            Dim skills As DataTable = Table("AdaptiveSkillId", GetType(Integer), "SkillInStandard", GetType(String))
+            skills.Rows.Add(11, "T")
+            skills.Rows.Add(12, "F")
+            database.AddProcedure("PspSkillList", skills)
+
+            Dim loaded As Renvivik.AdaptiveSkillCollection = DataAccess(database.ConnectionString).LoadSkills(New Renvivik.CustomerTestSettings() With {.AreaId = 5}, New Renvivik.GradeLevel(4S))
+            Assert.True(loaded.IsInStandards(11))
+            Assert.False(loaded.IsInStandards(12))
+        End Using
+    End Sub
+
 End Class

@@ -1617,6 +1617,9 @@ Namespace Renvivik
 
       key = customerSettings.GetSkillCacheKey(gradeLevel)
 
+      If Not _skills.ContainsKey(key) Then
+        Return _skills.GetOrAdd(key, LoadSkillsFromDatabase(customerSettings, gradeLevel))
+      End If
       Return _skills(key)
     End Function
 
@@ -1633,7 +1636,6 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@GradeLevel", gradeLevel.ToString())
         command.Parameters.AddWithValue("@CurriculumAlignmentGuideId", customerSettings.CurriculumAlignmentGuideId)
         command.Parameters.AddWithValue("@GradeLevelRange", customerSettings.GradeLevelRange)
-        command.Parameters.AddWithValue("@LimitGradeLevel", "T"c)
         If customerSettings.LimitGradeLevel Then
           command.Parameters.AddWithValue("@LimitGradeLevel", "T"c)
         Else
