@@ -212,4 +212,19 @@ Public Class DatabaseTests
         End Using
     End Sub
 
+    ''' <summary>The customer's T/F flags: 'F' reads as false.</summary>
+    <Fact>
+    Public Sub CustomerFlagsReadFAsFalse()
+        Using database As New SqlServer.StandIn.SqlServer()
+            Dim settings As DataTable = Table("AdaptiveTestDefinitionId", GetType(Integer), "IsPaying", GetType(String), "IsDemo", GetType(String), "LimitGradeLevel", GetType(String))
+            settings.Rows.Add(1, "T", "F", "F")
+            database.AddProcedure("PspCustomerTestingSettingsLoad", settings)
+
+            Dim customer As Renvivik.CustomerTestSettings = DataAccess(database.ConnectionString).LoadCustomerTestSettings(1, 5)
+            Assert.True(customer.IsPaying)
+            Assert.False(customer.IsDemo)
+            Assert.False(customer.LimitGradeLevel)
+        End Using
+    End Sub
+
 End Class

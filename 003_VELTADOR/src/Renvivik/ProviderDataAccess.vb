@@ -2101,7 +2101,7 @@ Namespace Renvivik
     Private Function GetOutputBool(ByVal command As Data.SqlClient.SqlCommand, ByVal parameter As String, ByVal defaultValue As Boolean) As Boolean
       Dim value As Object = GetOutput(command, parameter)
       If value IsNot Nothing Then
-        Return True 'GetOutput method will ensure that value has some value other than null.
+        Return CStr(value).Equals("T")
       Else
         Return defaultValue
       End If
