@@ -227,4 +227,18 @@ Public Class DatabaseTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnItemPoolLoadsWithItsUnit()
+        Using database As New SqlServer.StandIn.SqlServer()
+            Dim items As DataTable = Table("AdaptivePassageId", GetType(Integer), "AdaptiveItemId", GetType(Integer), "AdaptiveContentBuildId", GetType(Integer), "AdaptiveSkillId", GetType(Integer),
+                                           "Difficulty", GetType(Decimal), "ExposureShift", GetType(Decimal), "ItemTypeId", GetType(Integer), "AudioEnabled", GetType(String), "GradeLevel", GetType(String),
+                                           "ScreenAudioExcluded", GetType(String), "BrailleExcluded", GetType(String), "AdjustedMaximumProficiency", GetType(Decimal),
+                                           "AdjustedMinimumProficiency", GetType(Decimal), "IsContentViewer", GetType(String), "UICultureCode", GetType(String), "UnitId", GetType(Integer))
+            items.Rows.Add(DBNull.Value, 501, 1, 11, 0.2D, 0D, 1, "F", "4", "F", "F", 3D, -3D, "F", "en-US", 9)
+            database.AddProcedure("PspAdaptiveItemPoolLoad", items, Table("AdaptivePassageId", GetType(Integer)))
+
+            Assert.Equal(9, DataAccess(database.ConnectionString).LoadItemPool(5).UnitId)
+        End Using
+    End Sub
+
 End Class

@@ -2378,7 +2378,7 @@ Namespace Renvivik
           ' The culture name must be one CultureInfo knows, such as "en-US"; otherwise CultureInfo
           ' throws CultureNotFoundException.
           val.UICulture = New System.Globalization.CultureInfo(CType(GetOutput(command, "@UICultureCode"), String))
-          val.UnitId = CType(GetOutput(command, "@UnitIdUnknown"), Integer)
+          val.UnitId = CType(GetOutput(command, "@UnitId"), Integer)
           val.AddItems(itemList)
           val.AddPassages(passageList)
           Return val
