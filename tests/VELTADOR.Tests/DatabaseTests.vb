@@ -180,6 +180,18 @@ Public Class DatabaseTests
         Return New Renvivik.ProviderDataAccess(connectionString, 1, "FORM", 1, Nothing, False, "en", 0, 7, group, group, 1)
     End Function
 
+    Private Shared Sub AddBands(database As SqlServer.StandIn.SqlServer)
+        Dim bands As DataTable = Table("FromScore", GetType(Integer), "OrEqualTo", GetType(String), "ToScore", GetType(Integer), "Label", GetType(String), "IsCustom", GetType(Integer))
+        bands.Rows.Add(0, "T", 49, "Low", 1)
+        bands.Rows.Add(50, "T", 100, "High", 1)
+        database.AddProcedure("PspDefaultPerformanceBandScoreRangesList", bands)
+    End Sub
+
+    Private Shared Function BandScoreRanges(access As Renvivik.ProviderDataAccess) As Renvivik.PerformanceBandScoreRangesCollection
+        Dim session As New Renvivik.Session() With {.CustomerId = 1, .AreaId = 5, .ActualGradeLevel = New Renvivik.GradeLevel(4S), .AssessmentStartedAt = Date.Now.AddHours(-1)}
+        Return access.GetDefaultBandScoreRanges(session, New Renvivik.NormPeriodCollection(), New Renvivik.TestingWindowCollection())
+    End Function
+
     ''' <summary>A testlet's parameters come from the database on first use and are kept for the next.</summary>
     <Fact>
     Public Sub TestletParametersAreLoadedOnFirstUse()
@@ -238,6 +250,35 @@ Public Class DatabaseTests
             database.AddProcedure("PspAdaptiveItemPoolLoad", items, Table("AdaptivePassageId", GetType(Integer)))
 
             Assert.Equal(9, DataAccess(database.ConnectionString).LoadItemPool(5).UnitId)
+        End Using
+    End Sub
+
+    ''' <summary>Whether the bands are the customer's own comes in an output parameter, after the rows.</summary>
+    <Fact>
+    Public Sub CustomBandsAreMarkedAsCustom()
+        Using database As New SqlServer.StandIn.SqlServer()
+            AddBands(database)
+
+            Dim ranges As Renvivik.PerformanceBandScoreRangesCollection = BandScoreRanges(DataAccess(database.ConnectionString))
+            Assert.True(ranges.IsCustomBands)
+            Assert.Equal("High", ranges.PerformanceBandLabelGet(65, Date.Now, Date.Now))
+        End Using
+    End Sub
+
+    ''' <summary>With a pool of one connection, each call must give its connection back for the next to run.</summary>
+    <Fact>
+    Public Sub EachCallGivesItsConnectionBack()
+        Using database As New SqlServer.StandIn.SqlServer()
+            AddBands(database)
+            Dim settings As DataTable = Table("AdaptiveTestDefinitionId", GetType(Integer))
+            settings.Rows.Add(1)
+            database.AddProcedure("PspCustomerTestingSettingsLoad", settings)
+            Dim access As Renvivik.ProviderDataAccess = DataAccess(database.ConnectionString.Replace("Pooling=false", "Max Pool Size=1;Connect Timeout=3"))
+
+            BandScoreRanges(access)
+            BandScoreRanges(access)
+            access.LoadCustomerTestSettings(1, 5)
+            access.LoadCustomerTestSettings(1, 6)
         End Using
     End Sub
 

@@ -190,7 +190,7 @@ Namespace Renvivik
         AddOutput(command, "@GradeLevel", Data.SqlDbType.Char, 3)
         command.CommandTimeout = MagicNumberForTimeout
 
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         Dim students As New StudentSettings
         students.StudentId = studentId
 
@@ -228,6 +228,7 @@ Namespace Renvivik
         students.OrganizationId = GetOutputInt32(command, "@OrganizationId")
         ' @GradeLevel is CHAR(3), so a shorter grade comes back padded with trailing spaces.
         students.ActualGradeLevel = New GradeLevel(CType(GetOutput(command, "@GradeLevel"), String))
+        reader.Close()
         Return students
       Catch ex As Data.SqlClient.SqlException
         ' Only SqlException is wrapped with the student id; other failures pass up unchanged.
@@ -272,10 +273,8 @@ Namespace Renvivik
         AddOutput(command, "@IsCustom", SqlDbType.Int)
 
         command.CommandTimeout = MagicNumberForTimeout
-        Dim reader As SqlClient.SqlDataReader = command.ExecuteReader()
-
-        Dim outputInt As Integer = GetOutputInt32(command, "@IsCustom")
-        Dim RangesCollection As New PerformanceBandScoreRangesCollection(outputInt <> 0)
+        Dim reader As SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim ranges As New List(Of PerformanceBandScoreRanges)
 
         While reader.Read()
           Dim FromScore As Integer = reader.GetInt32(reader.GetOrdinal("FromScore"))
@@ -284,8 +283,14 @@ Namespace Renvivik
           Dim ToScore As Integer = reader.GetInt32(reader.GetOrdinal("ToScore"))
           Dim PrevLabel As String = reader.GetString(reader.GetOrdinal("Label"))
           Dim PrevRange As New PerformanceBandScoreRanges(FromScore, OrEqualTo, ToScore, PrevLabel)
-          RangesCollection.Add(PrevRange)
+          ranges.Add(PrevRange)
         End While
+        ' The output parameter is set only once the rows have been read and the reader closed.
+        reader.Close()
+
+        Dim outputInt As Integer = GetOutputInt32(command, "@IsCustom")
+        Dim RangesCollection As New PerformanceBandScoreRangesCollection(outputInt <> 0)
+        ranges.ForEach(AddressOf RangesCollection.Add)
 
         Return RangesCollection
       Catch oSqlEx As SqlClient.SqlException
@@ -332,6 +337,7 @@ Namespace Renvivik
           AddOutput(command, "@AssessmentStartedAt", SqlDbType.DateTime)
           command.CommandTimeout = MagicNumberForTimeout
           command.ExecuteNonQuery()
+          connection.Close()
           ' The procedure returns the new instance id, its first instance session id and the start
           ' time recorded by the server. Both scoring paths require AssessmentStartedAt to be set.
           session.AdaptiveTestInstanceId = GetOutputInt32(command, "@AdaptiveTestInstanceId")
@@ -368,6 +374,7 @@ Namespace Renvivik
         End If
 
         command.ExecuteNonQuery()
+        connection.Close()
 
         Return True
 
@@ -490,6 +497,7 @@ Namespace Renvivik
         ' abbreviations of the completed testlets.
         AddScoreTestletParameters(command, testletCollection, session.AreaId)
         command.ExecuteNonQuery()
+        connection.Close()
 
       Catch sqlEx As Data.SqlClient.SqlException
         ' SQL failures are logged with the session id instead of thrown, so the caller carries on
@@ -991,6 +999,7 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@Status", testInstanceStatus)
         command.Parameters.AddWithValue("@CurrentSegment", CInt(session.CurrentSegment))
         command.ExecuteNonQuery()
+        connection.Close()
       Catch ex As Data.SqlClient.SqlException
         Throw New Exception(String.Format("Sql exception marking assessment as finished (sessionId={0}, adaptiveTestInstanceId={1}, adaptiveTestInstanceSessionId={2}", session.Id, session.AdaptiveTestInstanceId, session.AdaptiveTestInstanceSessionId), ex)
       End Try
@@ -1140,6 +1149,7 @@ Namespace Renvivik
         End If
         command.Parameters.AddWithValue("@ClientErrorCode", clientErrorCode)
         command.ExecuteNonQuery()
+        connection.Close()
       Catch ex2 As Exception
         'We are going to swallow any exception in the code that is responsible for logging the exception.
       End Try
@@ -1163,6 +1173,7 @@ Namespace Renvivik
         AddOutput(command, "@BrowserId", SqlDbType.Int)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
 
         Return CType(command.Parameters("@BrowserId").Value, Integer)
       Catch ex As SqlClient.SqlException
@@ -1233,6 +1244,7 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@PassageReadTime", testletState.PassageReadTimes.Sum)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
       Catch ex As Data.SqlClient.SqlException
         'If the exception results from a duplicate primary key, a different algorithm is used.
         If IsPrimaryKeyViolation(ex) Then
@@ -1273,6 +1285,7 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@Reason", reason)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
       Catch sqlEx As Data.SqlClient.SqlException
         If Not IsPrimaryKeyViolation(sqlEx) Then
           Throw New Exception(String.Format("Sql exception recording assessment irregularity for adaptiveTestInstanceId={0}: {1}", adaptiveTestInstanceId, reason), sqlEx)
@@ -1339,6 +1352,7 @@ Namespace Renvivik
           AddOutput(command, "@TestInstanceStatus", SqlDbType.Int)
           command.CommandTimeout = MagicNumberForTimeout
           command.ExecuteNonQuery()
+          connection.Close()
 
           ' 0 means stored. 1 and all spoil codes return False. 2 and 3 mean the item already had
           ' an answer and count as success. Any other code is taken as a spoil reason, the same
@@ -1413,6 +1427,7 @@ Namespace Renvivik
         AddOutput(command, "@TestInstanceStatus", SqlDbType.Int)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
 
         Dim errorCode As Integer = GetOutputInt32(command, "@TestInstanceStatus")
         If errorCode <> 0 Then
@@ -1464,7 +1479,7 @@ Namespace Renvivik
         End If
         command.CommandTimeout = MagicNumberForTimeout
 
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
 
         'Read items
         While reader.Read()
@@ -1492,6 +1507,7 @@ Namespace Renvivik
           End If
         End While
 
+        reader.Close()
         Return New AssessmentHistory(itemCollection, passageCollection, completedPassageCollection)
       Catch sqlEx As Data.SqlClient.SqlException
         Throw New Exception(String.Format("Sql exception retrieving student history for sessionId={0}, studentId={1}", session.Id, session.StudentId), sqlEx)
@@ -1533,6 +1549,7 @@ Namespace Renvivik
         AddOutput(command, "@NextItem", SqlDbType.Int)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
 
         ' A NULL @NextItem yields an item struct with id 0.
         Return New AdaptiveItemStruct(GetOutputInt32(command, "@NextItem"), 0, 0, 0, 0D, 0D, EItemTypes.Unspecified, False, Nothing, False, False)
@@ -1553,6 +1570,7 @@ Namespace Renvivik
         AddOutput(command, "@PassageNumber", SqlDbType.Int)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
 
         ' A NULL or 0 @PassageNumber becomes Nothing through LoadTrialPassage.
         Return LoadTrialPassage(GetOutputInt32(command, "@PassageNumber"))
@@ -1581,6 +1599,7 @@ Namespace Renvivik
         AddOutput(command, "@AdaptivePassageNumber", SqlDbType.Int)
         AddOutput(command, "@AdaptiveSkillId", SqlDbType.Int)
         command.ExecuteNonQuery()
+        connection.Close()
 
         Dim adaptiveItemNumber As Integer = GetOutputInt32(command, "@AdaptiveItemNumber")
         If adaptiveItemNumber = 0 Then
@@ -1607,6 +1626,7 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@AdaptiveTestInstanceId", adaptiveTestInstanceId)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
       Catch sqlEx As Data.SqlClient.SqlException
         Throw New Exception(String.Format("Sql exception marking adaptiveTestInstance (id={0}) for rescore", adaptiveTestInstanceId), sqlEx)
       End Try
@@ -1655,7 +1675,7 @@ Namespace Renvivik
         End If
 
         command.CommandTimeout = MagicNumberForTimeout
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         'Read skills
         While reader.Read()
           If reader.Item(reader.GetOrdinal("SkillInStandard")).Equals("T") Then
@@ -1664,6 +1684,7 @@ Namespace Renvivik
             skillList.Add(New AdaptiveSkillStruct(CInt(reader.Item(reader.GetOrdinal("AdaptiveSkillId"))), False))
           End If
         End While
+        reader.Close()
         Return skillList
       Catch ex As Exception
         Throw New Exception(String.Format("Sql exception retrieving skill list for customerId={0}, areaId={1}, gradeLevel={2}", customerSettings.CustomerId, customerSettings.AreaId, gradeLevel), ex)
@@ -1692,6 +1713,7 @@ Namespace Renvivik
           command.Parameters.AddWithValue("@AssessmentSessionId", session.Id)
           AddOutput(command, "@Proficiency", SqlDbType.Real)
           command.ExecuteNonQuery()
+          connection.Close()
           Return New ScaledScore(GetOutputLogit(command, "@Proficiency"), session.AreaId)
         Catch sqlEx As Data.SqlClient.SqlException
           Throw New Exception(String.Format("Sql exception retrieving proficiency rating for session {0}.", session.Id), sqlEx)
@@ -1716,6 +1738,7 @@ Namespace Renvivik
         AddOutput(command, "@StudentId", SqlDbType.Int)
         AddOutput(command, "@AreaId", SqlDbType.Int)
         command.ExecuteNonQuery()
+        connection.Close()
 
         'Confirm that this student has access to the session
         If GetOutputInt32(command, "@StudentId") <> studentId Then
@@ -1769,6 +1792,7 @@ Namespace Renvivik
         AddOutput(command, "@GradeLevelRange", SqlDbType.Int)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
         customer = New CustomerTestSettings
         customer.AreaId = areaId
         customer.CustomerId = customerId
@@ -1884,7 +1908,7 @@ Namespace Renvivik
         Dim command As New System.Data.SqlClient.SqlCommand(SpOrganizationTestingSettingsLoad, connection)
         command.CommandType = CommandType.StoredProcedure
         command.Parameters.AddWithValue("@OrganizationId", organizationId)
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         Dim organization As New OrganizationTestSettings(organizationId)
 
         'Read test bank allowed time information.
@@ -1955,6 +1979,7 @@ Namespace Renvivik
           organization.GradeBasedRestrictedAreaIds.Add(reader.GetInt32(reader.GetOrdinal("AreaId")), String.Format("{0},{1}", gradeLevelFrom, gradeLevelTo))
         End While
 
+        reader.Close()
         Return organization
       Catch sqlEx As SqlClient.SqlException
         Throw New Exception("Error retrieving organization test settings from database for organizationId=" + organizationId.ToString(), sqlEx)
@@ -1979,7 +2004,7 @@ Namespace Renvivik
         Dim command As New System.Data.SqlClient.SqlCommand(SpOrganizationSupportContactInfoLoad, connection)
         command.CommandType = CommandType.StoredProcedure
         command.Parameters.AddWithValue("@OrganizationId", organizationId)
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         Dim organizationInfo As New OrganizationSupportContactInfo(organizationId)
 
         While reader.Read()
@@ -2011,6 +2036,7 @@ Namespace Renvivik
           organizationInfo.AddSupportContactInfo(supportContactInfo)
         End While
 
+        reader.Close()
         Return organizationInfo
       Catch ex As System.Data.SqlClient.SqlException
         Throw New Exception("Error retrieving organization support contacts information from database for organizationId = " + organizationId.ToString(), ex)
@@ -2122,7 +2148,7 @@ Namespace Renvivik
         Dim command As New System.Data.SqlClient.SqlCommand(SpAdaptiveTestDefinitionsList, connection)
         command.CommandType = Data.CommandType.StoredProcedure
         command.CommandTimeout = MagicNumberForTimeout
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         Dim definition As AdaptiveTestDefinition
 
         'Load definitions
@@ -2166,6 +2192,7 @@ Namespace Renvivik
           definitions(adaptiveTestDefinitionId).AddEndingPoint(adaptiveTestEndingPoint, connector)
         End While
 
+        reader.Close()
         Return definitions
       Catch sqlEx As Data.SqlClient.SqlException
         Throw New Exception("Sql exception retrieving test definitions from database", sqlEx)
@@ -2223,6 +2250,7 @@ Namespace Renvivik
         AddOutput(command, "@MaxFirstTestGradeRange", SqlDbType.Int)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
 
 
         Dim testletParameters As New AdaptiveTestletParameters
@@ -2319,7 +2347,7 @@ Namespace Renvivik
         AddOutput(command, "@IsContentViewer", SqlDbType.Char, 1)
         AddOutput(command, "@UICultureCode", SqlDbType.VarChar, 11)
         AddOutput(command, "@UnitId", SqlDbType.Int)
-        Dim reader As SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
 
         If reader.HasRows Then
           Dim itemList As New List(Of AdaptiveItemStruct)
@@ -2381,6 +2409,7 @@ Namespace Renvivik
           val.UnitId = CType(GetOutput(command, "@UnitId"), Integer)
           val.AddItems(itemList)
           val.AddPassages(passageList)
+          reader.Close()
           Return val
         End If
       Catch sqlEx As SqlClient.SqlException
@@ -2454,6 +2483,7 @@ Namespace Renvivik
         sqlCmd.CommandTimeout = MagicNumberForTimeout
         sqlCmd.CommandType = CommandType.Text
         sqlCmd.ExecuteNonQuery()
+        sqlConn.Close()
 
         Return True
       Catch sqlEx As Data.SqlClient.SqlException
@@ -2871,13 +2901,14 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@CustomerId", customerId)
         command.Parameters.AddWithValue("@GradeLevel", studentGradeLevel)
         command.CommandTimeout = MagicNumberForTimeout
-        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader()
+        Dim reader As System.Data.SqlClient.SqlDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         Dim areaIds As New List(Of Integer)
         'Read areaIds
         While reader.Read()
           Dim areaId As Integer = reader.GetInt32(reader.GetOrdinal("AreaId"))
           areaIds.Add(areaId)
         End While
+        reader.Close()
         Return areaIds
       Catch sqlEx As Data.SqlClient.SqlException
         Throw New Exception(String.Format("Sql exception loading customer test restrictions for grade for customerId={0}, studentGradeLevel={1}", customerId, studentGradeLevel), sqlEx)
@@ -2969,6 +3000,7 @@ Namespace Renvivik
       AddOutput(command, "@ResponseCount", SqlDbType.Int)
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
       Return GetOutputInt32(command, "@ResponseCount")
 
     End Function
@@ -2994,6 +3026,7 @@ Namespace Renvivik
       command.CommandTimeout = MagicNumberForTimeout
       Try
         command.ExecuteNonQuery()
+        connection.Close()
         session.AdaptiveTestInstanceSessionId = GetOutputInt32(command, "@AdaptiveTestInstanceSessionId")
       Catch ex As Data.SqlClient.SqlException
         Throw New Exception("Sql Exception attempting to create new adaptive test instance session for AdaptiveTestInstanceId " _
@@ -3042,6 +3075,7 @@ Namespace Renvivik
 
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
 
         Dim sessionId As Long = GetOutputInt64(command, "@AssessmentSessionId")
 
@@ -3315,6 +3349,7 @@ Namespace Renvivik
       AddOutput(command, "@LastProficiency", SqlDbType.Real)
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
 
       Return GetOutputLogit(command, "@LastProficiency")
 
@@ -3426,6 +3461,7 @@ Namespace Renvivik
 
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
       If session.Status = AssessmentSessionStatus.Spoiled Then
         SpoilAdaptiveTestInstance(session)
       End If
@@ -3445,6 +3481,7 @@ Namespace Renvivik
       AddOutput(command, "@AssessmentSessionId", SqlDbType.BigInt)
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
       Return GetOutputInt64(command, "@AssessmentSessionId")
     End Function
 
@@ -3476,6 +3513,7 @@ Namespace Renvivik
         command.Parameters.AddWithValue("@TestInstanceStatus", CType(session.SpoilReason, Integer))
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
       Catch ex As Data.SqlClient.SqlException
         Throw New Exception("Sql Exception attempting to spoil adaptive test instance " _
                             + session.AdaptiveTestInstanceId.ToString() + " for session " _
@@ -3496,6 +3534,7 @@ Namespace Renvivik
       AddOutput(command, "@AdaptiveTestInstanceId", SqlDbType.Int)
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
       Return GetOutputInt32(command, "@AdaptiveTestInstanceId")
     End Function
 
@@ -3603,6 +3642,7 @@ Namespace Renvivik
         AddOutput(command, "@LastTestCompletedTime", SqlDbType.DateTime)
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
         session.Id = CType(GetOutput(command, "@AssessmentSessionId"), Long)
         session.LastTestCompletedTime = CType(GetOutput(command, "@LastTestCompletedTime"), Date?)
         ' Session.Id must be set before this call, because the event is recorded against it.
@@ -3627,6 +3667,7 @@ Namespace Renvivik
       AddOutput(command, "@UniqueId", SqlDbType.UniqueIdentifier)
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
       Dim result As Object = GetOutput(command, "@UniqueId")
       If result Is Nothing Then
         Return Nothing
@@ -3666,6 +3707,7 @@ Namespace Renvivik
       AddOutput(command, "@MachineId", SqlDbType.Int)
       command.CommandTimeout = MagicNumberForTimeout
       command.ExecuteNonQuery()
+      connection.Close()
       Dim val As New MachineIdentity(uniqueId, GetOutputInt32(command, "@MachineId"))
       ' A machine id of 0 means the unique id is unknown. It throws, so an identity with id 0 is
       ' never returned.
@@ -3728,6 +3770,7 @@ Namespace Renvivik
         End If
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
       Catch oEx As Exception
         LogError(oEx)
       End Try
@@ -3761,6 +3804,7 @@ Namespace Renvivik
         End If
         command.CommandTimeout = MagicNumberForTimeout
         command.ExecuteNonQuery()
+        connection.Close()
       Catch oEx As Exception
         LogError(oEx)
       End Try
